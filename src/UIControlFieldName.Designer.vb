@@ -1,0 +1,93 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class UIControlFieldName
+    Inherits System.Windows.Forms.UserControl
+
+    'UserControl overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container
+        Me.GroupBox = New System.Windows.Forms.GroupBox
+        Me.LabelLength = New System.Windows.Forms.Label
+        Me.LabelTip = New System.Windows.Forms.Label
+        Me.ToolTipParam = New System.Windows.Forms.ToolTip(Me.components)
+        Me.ComboBox1 = New System.Windows.Forms.ComboBox
+        Me.GroupBox.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'GroupBox
+        '
+        Me.GroupBox.Controls.Add(Me.ComboBox1)
+        Me.GroupBox.Controls.Add(Me.LabelLength)
+        Me.GroupBox.Controls.Add(Me.LabelTip)
+        Me.GroupBox.Location = New System.Drawing.Point(4, 4)
+        Me.GroupBox.Name = "GroupBox"
+        Me.GroupBox.Size = New System.Drawing.Size(450, 48)
+        Me.GroupBox.TabIndex = 21
+        Me.GroupBox.TabStop = False
+        Me.GroupBox.Text = "label"
+        '
+        'LabelLength
+        '
+        Me.LabelLength.AutoSize = True
+        Me.LabelLength.Location = New System.Drawing.Point(247, 21)
+        Me.LabelLength.Name = "LabelLength"
+        Me.LabelLength.Size = New System.Drawing.Size(152, 13)
+        Me.LabelLength.TabIndex = 6
+        Me.LabelLength.Text = "(< 15 characters for shapefiles)"
+        '
+        'LabelTip
+        '
+        Me.LabelTip.BackColor = System.Drawing.Color.White
+        Me.LabelTip.Font = New System.Drawing.Font("Arial Black", 12.0!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.LabelTip.ForeColor = System.Drawing.Color.Blue
+        Me.LabelTip.Location = New System.Drawing.Point(418, 14)
+        Me.LabelTip.Name = "LabelTip"
+        Me.LabelTip.Size = New System.Drawing.Size(26, 26)
+        Me.LabelTip.TabIndex = 5
+        Me.LabelTip.Text = "?"
+        Me.LabelTip.TextAlign = System.Drawing.ContentAlignment.TopCenter
+        '
+        'ComboBox1
+        '
+        Me.ComboBox1.FormattingEnabled = True
+        Me.ComboBox1.Location = New System.Drawing.Point(6, 18)
+        Me.ComboBox1.Name = "ComboBox1"
+        Me.ComboBox1.Size = New System.Drawing.Size(235, 21)
+        Me.ComboBox1.TabIndex = 7
+        '
+        'UIControlFieldName
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.Controls.Add(Me.GroupBox)
+        Me.Name = "UIControlFieldName"
+        Me.Size = New System.Drawing.Size(458, 56)
+        Me.GroupBox.ResumeLayout(False)
+        Me.GroupBox.PerformLayout()
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents GroupBox As System.Windows.Forms.GroupBox
+    Friend WithEvents LabelLength As System.Windows.Forms.Label
+    Friend WithEvents LabelTip As System.Windows.Forms.Label
+    Friend WithEvents ToolTipParam As System.Windows.Forms.ToolTip
+    Friend WithEvents ComboBox1 As System.Windows.Forms.ComboBox
+
+End Class

@@ -1,0 +1,93 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class UIControlNumeric
+    Inherits System.Windows.Forms.UserControl
+
+    'UserControl overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container
+        Me.GroupBox = New System.Windows.Forms.GroupBox
+        Me.LabelTip = New System.Windows.Forms.Label
+        Me.TextBoxValue = New System.Windows.Forms.TextBox
+        Me.ToolTipParam = New System.Windows.Forms.ToolTip(Me.components)
+        Me.LabelWarning = New System.Windows.Forms.Label
+        Me.GroupBox.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'GroupBox
+        '
+        Me.GroupBox.Controls.Add(Me.LabelWarning)
+        Me.GroupBox.Controls.Add(Me.LabelTip)
+        Me.GroupBox.Controls.Add(Me.TextBoxValue)
+        Me.GroupBox.Location = New System.Drawing.Point(4, 4)
+        Me.GroupBox.Name = "GroupBox"
+        Me.GroupBox.Size = New System.Drawing.Size(450, 48)
+        Me.GroupBox.TabIndex = 21
+        Me.GroupBox.TabStop = False
+        Me.GroupBox.Text = "label"
+        '
+        'LabelTip
+        '
+        Me.LabelTip.BackColor = System.Drawing.Color.White
+        Me.LabelTip.Font = New System.Drawing.Font("Arial Black", 12.0!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.LabelTip.ForeColor = System.Drawing.Color.Blue
+        Me.LabelTip.Location = New System.Drawing.Point(418, 14)
+        Me.LabelTip.Name = "LabelTip"
+        Me.LabelTip.Size = New System.Drawing.Size(26, 26)
+        Me.LabelTip.TabIndex = 5
+        Me.LabelTip.Text = "?"
+        Me.LabelTip.TextAlign = System.Drawing.ContentAlignment.TopCenter
+        '
+        'TextBoxValue
+        '
+        Me.TextBoxValue.Location = New System.Drawing.Point(6, 18)
+        Me.TextBoxValue.Name = "TextBoxValue"
+        Me.TextBoxValue.Size = New System.Drawing.Size(228, 20)
+        Me.TextBoxValue.TabIndex = 4
+        '
+        'LabelWarning
+        '
+        Me.LabelWarning.AutoSize = True
+        Me.LabelWarning.BackColor = System.Drawing.Color.White
+        Me.LabelWarning.ForeColor = System.Drawing.Color.FromArgb(CType(CType(192, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer))
+        Me.LabelWarning.Location = New System.Drawing.Point(240, 21)
+        Me.LabelWarning.Name = "LabelWarning"
+        Me.LabelWarning.Size = New System.Drawing.Size(113, 13)
+        Me.LabelWarning.TabIndex = 7
+        Me.LabelWarning.Text = "value must be numeric"
+        '
+        'UIControlNumeric
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.Controls.Add(Me.GroupBox)
+        Me.Name = "UIControlNumeric"
+        Me.Size = New System.Drawing.Size(458, 56)
+        Me.GroupBox.ResumeLayout(False)
+        Me.GroupBox.PerformLayout()
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents GroupBox As System.Windows.Forms.GroupBox
+    Friend WithEvents LabelTip As System.Windows.Forms.Label
+    Friend WithEvents TextBoxValue As System.Windows.Forms.TextBox
+    Friend WithEvents ToolTipParam As System.Windows.Forms.ToolTip
+    Friend WithEvents LabelWarning As System.Windows.Forms.Label
+End Class
