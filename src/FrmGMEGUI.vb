@@ -788,13 +788,13 @@ Match:
     End Sub
 
     ''' <summary>
-    ''' There is no Handles clause, so this runs only if it is attached with AddHandler.
+    ''' Sets HasFinishedNavigating once the page has loaded.
     ''' </summary>
-    Private Sub wbOP_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs)
+    Private Sub wbOP_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles wbOP.DocumentCompleted
         HasFinishedNavigating = True
     End Sub
 
-    Private Sub wbOP_Navigated(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserNavigatedEventArgs)
+    Private Sub wbOP_Navigated(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserNavigatedEventArgs) Handles wbOP.Navigated
         HasFinishedNavigating = True
     End Sub
 

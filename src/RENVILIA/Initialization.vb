@@ -168,6 +168,7 @@ Public Module Initialization
         SHAPEFILE
         PERSONALGEODATABASE
         FILEGEODATABASE
+        DBASE
     End Enum
 
     Friend Enum SE_KERNEL_TYPE
@@ -421,7 +422,7 @@ Public Module Initialization
     Friend Sub ReleaseCOMObject(ByVal COMObject As Object)
         Dim Result As Integer = 0
 
-        If Not COMObject Is Nothing Then
+        If Not COMObject Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(COMObject) Then
             Do
                 Result = System.Runtime.InteropServices.Marshal.ReleaseComObject(COMObject)
             Loop While Result > 0

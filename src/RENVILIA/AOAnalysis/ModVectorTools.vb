@@ -234,7 +234,7 @@ Module ModVectorTools
                         pFeatCursor.Flush()
                         iCount = 0
                     End If
-                    GardaTia.RENVILIA.AOAnalysis.ReleaseCOMObject(pFeature)
+                    Initialization.ReleaseCOMObject(pFeature)
                     pFeature = pFeatCursor2.NextFeature
                 Loop
                 If iCount > 0 Then

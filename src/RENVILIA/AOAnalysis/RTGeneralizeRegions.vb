@@ -531,8 +531,8 @@ Namespace RENVILIA.AOAnalysis
                     Throw
                 End If
             Finally
-                If Not RW3 Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RW3)
-                If Not RWin Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RWin)
+                If Not RW3 Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(RW3) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RW3)
+                If Not RWin Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(RWin) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RWin)
                 Me.StatusMessage = ""
                 InformProgress(0)
                 ' The writer is released and cleared here, so SetOutput must be called again

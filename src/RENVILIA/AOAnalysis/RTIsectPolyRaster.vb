@@ -207,9 +207,9 @@ Namespace RENVILIA.AOAnalysis
                 End If
 
                 If bThematic Then
-                    ' Any pixel type ordered after PT_S32 is rejected, since classes are matched
+                    ' Any pixel type ordered after PT_LONG is rejected, since classes are matched
                     ' against integer unique values.
-                    If RR.PixelType > rtPixelType.PT_S32 Then
+                    If RR.PixelType > rstPixelType.PT_LONG Then
                         MsgLog.AddMessage("The input raster is not an integer raster and therefore cannot be treated as a thematic raster.", SEMessageType.mtError)
                         G_ERROR = True
                         Return 0

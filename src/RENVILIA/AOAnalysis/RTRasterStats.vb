@@ -210,63 +210,63 @@ Friend Class RTRasterStats
                 ' so only they are released.
                 If EndError = True Then
                     If pSuitabilityRP Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityRP)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pSuitabilityRP) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityRP)
                         pSuitabilityRP = Nothing
                     End If
                     If pSuitabilityBand Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityBand)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pSuitabilityBand) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityBand)
                         pSuitabilityBand = Nothing
                     End If
                 Else
                     If pPixelBlock Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pPixelBlock) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
                         pPixelBlock = Nothing
                     End If
                     If pEnv Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnv)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pEnv) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnv)
                         pEnv = Nothing
                     End If
                     If pSuitabilityPixelBlock Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityPixelBlock)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pSuitabilityPixelBlock) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityPixelBlock)
                         pSuitabilityPixelBlock = Nothing
                     End If
                     If pSuitabilityPixels Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityPixels)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pSuitabilityPixels) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityPixels)
                         pSuitabilityPixels = Nothing
                     End If
                     If pCursorPoint Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pCursorPoint) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
                         pCursorPoint = Nothing
                     End If
                     If pUpperLeft Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pUpperLeft) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
                         pUpperLeft = Nothing
                     End If
                     If pSuitabilityRP Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityRP)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pSuitabilityRP) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityRP)
                         pSuitabilityRP = Nothing
                     End If
                     If pSuitabilityBand Is Nothing = False Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityBand)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(pSuitabilityBand) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSuitabilityBand)
                         pSuitabilityBand = Nothing
                     End If
                 End If
 
             Else
                 If pPixelBlock Is Nothing = False Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(pPixelBlock) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
                     pPixelBlock = Nothing
                 End If
                 If pEnv Is Nothing = False Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnv)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(pEnv) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnv)
                     pEnv = Nothing
                 End If
                 If pCursorPoint Is Nothing = False Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(pCursorPoint) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
                     pCursorPoint = Nothing
                 End If
                 If pUpperLeft Is Nothing = False Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(pUpperLeft) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
                     pUpperLeft = Nothing
                 End If
             End If
@@ -372,15 +372,15 @@ Friend Class RTRasterStats
             If G_DEBUG = True Then ShowErrorMessage(ex) Else Throw
         Finally
             If pPixelBlock Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pPixelBlock) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
                 pPixelBlock = Nothing
             End If
             If pCursorPoint Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pCursorPoint) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
                 pCursorPoint = Nothing
             End If
             If pUpperLeft Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pUpperLeft) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
                 pUpperLeft = Nothing
             End If
         End Try
@@ -504,23 +504,23 @@ Friend Class RTRasterStats
             If G_DEBUG = True Then ShowErrorMessage(ex) Else Throw
         Finally
             If pPointCollection Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pPointCollection)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pPointCollection) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pPointCollection)
                 pPointCollection = Nothing
             End If
             If pRawPixels Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRawPixels)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pRawPixels) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pRawPixels)
                 pRawPixels = Nothing
             End If
             If pPixelBlock Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pPixelBlock) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pPixelBlock)
                 pPixelBlock = Nothing
             End If
             If pCursorPoint Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pCursorPoint) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursorPoint)
                 pCursorPoint = Nothing
             End If
             If pUpperLeft Is Nothing = False Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pUpperLeft) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pUpperLeft)
                 pUpperLeft = Nothing
             End If
         End Try

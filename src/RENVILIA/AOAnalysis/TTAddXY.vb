@@ -309,8 +309,8 @@ skipEmptyGeometry:
     Finally
       ' After a cancel, pipxNewFeature still holds the next fetched feature, which is released
       ' here.
-      If Not pipxNewFeature Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pipxNewFeature)
-      If Not piplCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(piplCursor)
+      If Not pipxNewFeature Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pipxNewFeature) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pipxNewFeature)
+      If Not piplCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(piplCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(piplCursor)
       StatusMessage = ""
       ' Clears the status text and progress on every exit path, including errors.
       InformProgress(0)

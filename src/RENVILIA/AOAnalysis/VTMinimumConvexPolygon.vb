@@ -20,8 +20,8 @@ Friend Class VTMinimumConvexPolygon
     sUIDFld = ""
   End Sub
 
-  Friend WriteOnly Property InputFeatureClassInterface() As GardaTia.RENVILIA.UTFeatureClassInterface
-    Set(ByVal Value As GardaTia.RENVILIA.UTFeatureClassInterface)
+  Friend WriteOnly Property InputFeatureClassInterface() As GardaTia.RENVILIA.AOAnalysis.UTFeatureClassInterface
+    Set(ByVal Value As GardaTia.RENVILIA.AOAnalysis.UTFeatureClassInterface)
 
       If Not Value Is Nothing Then
         FCI = Value
@@ -30,8 +30,8 @@ Friend Class VTMinimumConvexPolygon
     End Set
   End Property
 
-  Friend WriteOnly Property OutputFeatureClassInterface() As GardaTia.RENVILIA.UTFeatureClassInterface
-    Set(ByVal Value As GardaTia.RENVILIA.UTFeatureClassInterface)
+  Friend WriteOnly Property OutputFeatureClassInterface() As GardaTia.RENVILIA.AOAnalysis.UTFeatureClassInterface
+    Set(ByVal Value As GardaTia.RENVILIA.AOAnalysis.UTFeatureClassInterface)
 
       If Not Value Is Nothing Then
         FCIOut = Value

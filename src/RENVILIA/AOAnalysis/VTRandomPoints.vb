@@ -1406,20 +1406,20 @@ Cleanup:
         Dim dYMax As Double = pPoly.Envelope.YMax
 
         '.
-        ReDim GetRandomPointsInPolygon(Count - 1)
+        Dim pPnts(Count - 1) As IPoint : GetRandomPointsInPolygon = pPnts
 
         Try
             'Add a random point to the point feature class
             pRelOp = pPoly
 
             For i = 0 To Count - 1
-                GetRandomPointsInPolygon(i) = New ESRI.ArcGIS.Geometry.Point
+                pPnts(i) = New ESRI.ArcGIS.Geometry.Point
                 ' This is rejection sampling within the envelope. A triangle that fills half its
                 ' box accepts about half the draws, or two draws per point.
-                GetRandomPointsInPolygon(i).X = dXMin + (G_MASTER_RANDOM.NextDouble * (dXMax - dXMin))
-                GetRandomPointsInPolygon(i).Y = dYMin + (G_MASTER_RANDOM.NextDouble * (dYMax - dYMin))
+                pPnts(i).X = dXMin + (G_MASTER_RANDOM.NextDouble * (dXMax - dXMin))
+                pPnts(i).Y = dYMin + (G_MASTER_RANDOM.NextDouble * (dYMax - dYMin))
 
-                If Not pRelOp.Contains(GetRandomPointsInPolygon(i)) Then
+                If Not pRelOp.Contains(pPnts(i)) Then
                     ' Decrementing i reuses the same slot for the next draw. nTries counts
                     ' rejections over the whole call, not per point.
                     i -= 1 : nTries += 1

@@ -18,7 +18,7 @@ Namespace RENVILIA.AOAnalysis
     ''' inside the polygon are written with a running CIRCLEID and the source UID value.
     ''' </summary>
     Friend Class VTGenCirclesInPoly
-        Inherits GardaTia.RENVILIA.BaseClasses.BTProgressMonitor
+        Inherits GardaTia.RENVILIA.BTProgressMonitor
 
         Private pRefPoly As IPolygon
         Private RefFCI As UTFeatureClassInterface
@@ -289,7 +289,7 @@ Namespace RENVILIA.AOAnalysis
     ''' inside the polygon are written with a running HEXID and the source UID value.
     ''' </summary>
     Friend Class VTGenHexagonsInPolys
-        Inherits GardaTia.RENVILIA.BaseClasses.BTProgressMonitor
+        Inherits GardaTia.RENVILIA.BTProgressMonitor
 
         Private pRefPoly As IPolygon
         Private RefFCI As UTFeatureClassInterface

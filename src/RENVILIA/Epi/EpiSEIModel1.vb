@@ -174,7 +174,7 @@ Namespace RENVILIA.Epi
                 ' and StatsPopLog keeps its earlier value, which is Nothing before the first run.
                 StatsPLog = New StatsEventLogSimpleSEIRV(aPLog, TT / 100, TT)
             Catch ex As Exception
-                MsgBox("Error: " & ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "Error")
+                MsgBox("Error: " & ex.Message, MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical, "Error")
             End Try
         End Sub
 

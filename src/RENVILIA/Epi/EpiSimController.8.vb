@@ -3,7 +3,7 @@ Imports GardaTia.RENVILIA.Math
 
 Namespace RENVILIA.Epi
     Partial Friend Class EpiSimController
-        Inherits GardaTia.BTFrameWork.BTProgressMonitor
+        Inherits GardaTia.RENVILIA.BTProgressMonitor
 
         ''' <summary>
         ''' Averages CalculateR0 over Iters runs for each kappa/beta pair and writes the grid as an

@@ -661,7 +661,7 @@ Namespace RENVILIA.R
       '------------------------------------------------------------------------------------------------------------------
       ' EvaluateNoReturn()(Overload)      Run a command against an interactive session of R that does not return a value
       '------------------------------------------------------------------------------------------------------------------
-      Friend Function EvaluateNoReturn(ByVal sCmd() As String) As Boolean
+      Friend Function EvaluateNoReturn(ByVal ParamArray sCmd() As String) As Boolean
          Try
             ' Run the command and all those before it in the session
             WriteLineToRScript(sCmd)

@@ -1,0 +1,318 @@
+Namespace RENVILIA
+Partial Module UICommandsModule
+
+    ''' <summary>
+    ''' Fills G_CommandArray with one definition per command, in name order, and then builds the
+    ''' category list. Parameter names are the names each command's handler reads, in the order the
+    ''' command text is written. A category filter is a substring test, so no category name may be
+    ''' part of another.
+    ''' </summary>
+    Friend Sub GenerateCommandArray()
+
+        G_CommandArray = Nothing
+
+        AddCommandDefinition("access.summary", "Summarise an Access database", "Files", _
+            "Lists the tables of an Access database with their fields and record counts.", _
+            NewCommandParameter("file", GME_PARAMETER_TYPE.TYPE_FILE, "The Access database file (.mdb)."))
+
+        AddCommandDefinition("citation", "Citation", "Tools", _
+            "Shows the suggested citation for the program and for the R tools it uses.")
+
+        AddCommandDefinition("convert.units", "Convert units", "Tools", _
+            "Converts a value from one unit to one or more other units of the same kind (length or area).", _
+            NewCommandParameter("value", GME_PARAMETER_TYPE.TYPE_REAL, "The value to convert."), _
+            NewCommandParameter("units", GME_PARAMETER_TYPE.TYPE_TEXT, "The units as c(from, to, ...): the first is the unit of the value, the others the units to convert to (M, FT, KM, MI, M2, FT2, KM2, MI2, HECTARES, ACRES)."))
+
+        AddCommandDefinition("delimiter", "Set the delimiter", "Tools", _
+            "Sets the character that separates the fields of the text tables the program reads and writes.", _
+            NewCommandParameter("char", GME_PARAMETER_TYPE.TYPE_LIST, "A keyword or the delimiting character itself; options: COMMA, SPACE, TAB, SEMICOLON, COLON, NONE."))
+
+        AddCommandDefinition("deletefield", "Delete fields", "Vector data", _
+            "Deletes fields from a feature data source: one name, a c(...) list of names, * for all non-system fields, or a name with a leading and/or trailing *.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field(s) to delete.", GetFields:=True, MultiChoice:=True))
+
+        AddCommandDefinition("epi.stochsimsei1", "Stochastic SEI simulation", "Epidemics and simulations", _
+            "Runs a stochastic SEI epidemic model a number of times and writes the summary statistics of each class over time, and the times to first fade-out and to extinction, as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder for the CSV files."), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("timestep", GME_PARAMETER_TYPE.TYPE_REAL, "The time step of the output time series."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The initial number of exposed in each exposed stage (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The initial number of infectious in each infectious stage (default 0).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The rate of leaving each exposed stage."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The rate of leaving each infectious stage."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True))
+
+        AddCommandDefinition("epi.stochsimspom", "Stochastic patch occupancy simulation", "Epidemics and simulations", _
+            "Runs the patch occupancy model a number of times and writes the summed T and V vectors of every run as an R script of two matrices.", _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The input population data file."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output R script file.", IsOutput:=True), _
+            NewCommandParameter("model", GME_PARAMETER_TYPE.TYPE_LIST, "The model to run; options: R2, D2."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of runs (default 1).", IsOptional:=True), _
+            NewCommandParameter("initinf", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infected patches.", IsOptional:=True), _
+            NewCommandParameter("nv", GME_PARAMETER_TYPE.TYPE_INTEGER, "The length of the V vector."), _
+            NewCommandParameter("nt", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps (the length of the T vector)."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter beta."), _
+            NewCommandParameter("delta", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter delta."), _
+            NewCommandParameter("kappa", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter kappa."), _
+            NewCommandParameter("psi", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter psi."), _
+            NewCommandParameter("mu", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter mu."), _
+            NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter phi."), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter rho."), _
+            NewCommandParameter("tau", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter tau."), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps to write.", IsOptional:=True), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The length of the burn-in (default 1).", IsOptional:=True), _
+            NewCommandParameter("writedata", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the data of each run (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("writelimit", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of runs whose data are written.", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("export.csv", "Export a table to a text file", "Files", _
+            "Writes the rows of a table as delimited text to a new file. With transpose, each field becomes one line: its name followed by its value in every row.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file (must not exist).", IsOutput:=True), _
+            NewCommandParameter("transpose", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write one line per field instead of one line per row (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("hbrsf1", "Sample points around observed points", "Vector analysis", _
+            "Copies the observed points (BUFFID 0, USED 1) to the output, then for each buffer distance adds n random points that lie within that distance of an observed point (BUFFID and BUFFDIST set, USED 0).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The observed points."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("buffers", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The buffer distances."), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of random points per buffer distance."))
+
+        AddCommandDefinition("import.hadisst", "Import HadISST data", "Rasters", _
+            "Imports the sea-surface-temperature rasters of the HadISST files in a folder into the output folder.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The folder holding the HadISST files."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder for the rasters."))
+
+        AddCommandDefinition("julian", "Julian day", "Tools", _
+            "Reports the day of the year of a date.", _
+            NewCommandParameter("date", GME_PARAMETER_TYPE.TYPE_TEXT, "The date."))
+
+        AddCommandDefinition("licensestatus", "Licence status", "Tools", _
+            "Reports the status of the ESRI licence.")
+
+        AddCommandDefinition("list.raster", "List rasters", "Rasters", _
+            "Lists the raster datasets in a folder and stores their full paths (and optionally their names) as variables.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The folder to search."), _
+            NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Only list datasets whose name matches this text.", IsOptional:=True), _
+            NewCommandParameter("searchgdb", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Also search geodatabases (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("subfolders", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Also search the subfolders (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("print", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Print the list (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("variable", GME_PARAMETER_TYPE.TYPE_TEXT, "The variable that stores the full paths (default rasterlist).", IsOptional:=True), _
+            NewCommandParameter("namevariable", GME_PARAMETER_TYPE.TYPE_TEXT, "A variable to store the dataset names in.", IsOptional:=True))
+
+        AddCommandDefinition("list.vector", "List vector datasets", "Vector data", _
+            "Lists the vector datasets in a folder and stores their full paths (and optionally their names) as variables.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The folder to search."), _
+            NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Only list datasets whose name matches this text.", IsOptional:=True), _
+            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The geometry type to list (default ANY); options: ANY, POINT, POLYLINE, POLYGON.", IsOptional:=True), _
+            NewCommandParameter("subfolders", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Also search the subfolders (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("print", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Print the list (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("variable", GME_PARAMETER_TYPE.TYPE_TEXT, "The variable that stores the full paths (default vectorlist).", IsOptional:=True), _
+            NewCommandParameter("namevariable", GME_PARAMETER_TYPE.TYPE_TEXT, "A variable to store the dataset names in.", IsOptional:=True))
+
+        AddCommandDefinition("ls", "List variables", "Tools", _
+            "Lists the variables defined in this session and their values.")
+
+        AddCommandDefinition("r.graphsettings", "R graph settings", "R statistics", _
+            "Sets the labels and title of the next R graph, and the size, point size, colours and file type of all later ones.", _
+            NewCommandParameter("xlab", GME_PARAMETER_TYPE.TYPE_TEXT, "The x axis label of the next graph.", IsOptional:=True), _
+            NewCommandParameter("ylab", GME_PARAMETER_TYPE.TYPE_TEXT, "The y axis label of the next graph.", IsOptional:=True), _
+            NewCommandParameter("main", GME_PARAMETER_TYPE.TYPE_TEXT, "The title of the next graph.", IsOptional:=True), _
+            NewCommandParameter("width", GME_PARAMETER_TYPE.TYPE_INTEGER, "The graph width in pixels.", IsOptional:=True), _
+            NewCommandParameter("height", GME_PARAMETER_TYPE.TYPE_INTEGER, "The graph height in pixels.", IsOptional:=True), _
+            NewCommandParameter("pointsize", GME_PARAMETER_TYPE.TYPE_INTEGER, "The text point size.", IsOptional:=True), _
+            NewCommandParameter("fillcol", GME_PARAMETER_TYPE.TYPE_TEXT, "The fill colour (an R colour name).", IsOptional:=True), _
+            NewCommandParameter("linecol", GME_PARAMETER_TYPE.TYPE_TEXT, "The line colour (an R colour name).", IsOptional:=True), _
+            NewCommandParameter("filetype", GME_PARAMETER_TYPE.TYPE_LIST, "The image file type (default png); options: png, jpg, bmp.", IsOptional:=True))
+
+        AddCommandDefinition("r.hist", "Histogram (R)", "R statistics", _
+            "Draws a histogram of a field through R.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field to plot.", GetFields:=True), _
+            NewCommandParameter("breaks", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of breaks.", IsOptional:=True), _
+            NewCommandParameter("freq", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Plot frequencies (TRUE, the default) or probabilities (FALSE).", IsOptional:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to use.", IsOptional:=True))
+
+        AddCommandDefinition("r.loaddata", "Load data into R", "R statistics", _
+            "Copies the values of one or more fields into R, one R vector per field.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("fields", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field(s) to load.", GetFields:=True, MultiChoice:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to use.", IsOptional:=True))
+
+        AddCommandDefinition("r.ls", "List R objects", "R statistics", _
+            "Lists the objects in the R session.")
+
+        AddCommandDefinition("r.plotxy", "XY scatter plot (R)", "R statistics", _
+            "Draws an XY scatter plot of two fields through R.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("xfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field for the x axis.", GetFields:=True), _
+            NewCommandParameter("yfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field for the y axis.", GetFields:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to use.", IsOptional:=True))
+
+        AddCommandDefinition("r.setpath", "Set the R path", "R statistics", _
+            "Sets the folder of the R installation (the folder that holds Rscript.exe).", _
+            NewCommandParameter("path", GME_PARAMETER_TYPE.TYPE_FOLDER, "The folder that holds Rscript.exe."))
+
+        AddCommandDefinition("r.writedatatofield", "Write R data to a field", "R statistics", _
+            "Writes an R vector into a new field of a feature data source, matching each feature to an element of the vector by unique ID.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The feature data source to add the field to.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the features.", GetFields:=True), _
+            NewCommandParameter("datafield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The name of the new field.", IsOutput:=True), _
+            NewCommandParameter("fieldtype", GME_PARAMETER_TYPE.TYPE_LIST, "The type of the new field; options: STRING, LONG, SHORT, DOUBLE."), _
+            NewCommandParameter("ruid", GME_PARAMETER_TYPE.TYPE_TEXT, "The R vector of unique IDs."), _
+            NewCommandParameter("rvector", GME_PARAMETER_TYPE.TYPE_TEXT, "The R vector of data values, in the same order as the IDs."))
+
+        AddCommandDefinition("r.writedatatoraster", "Write an R matrix to a raster", "R statistics", _
+            "Writes an R numeric matrix to a new single-band raster, placed like a reference raster or by its lower-left corner, cell size and projection.", _
+            NewCommandParameter("rmatrix", GME_PARAMETER_TYPE.TYPE_TEXT, "The R matrix."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("reference", GME_PARAMETER_TYPE.TYPE_RASTER, "A raster whose position, cell size and projection the output takes.", IsOptional:=True), _
+            NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "A projection file (.prj) for the output.", IsOptional:=True), _
+            NewCommandParameter("llx", GME_PARAMETER_TYPE.TYPE_REAL, "The x coordinate of the lower-left corner.", IsOptional:=True), _
+            NewCommandParameter("lly", GME_PARAMETER_TYPE.TYPE_REAL, "The y coordinate of the lower-left corner.", IsOptional:=True), _
+            NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_REAL, "The cell size.", IsOptional:=True), _
+            NewCommandParameter("pixeltype", GME_PARAMETER_TYPE.TYPE_LIST, "The pixel type (default double); options: double, float, long, short.", IsOptional:=True))
+
+        AddCommandDefinition("raster.create", "Create a raster", "Rasters", _
+            "Creates a new empty single-band raster over an extent.", _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_EXTENT, "The extent: a raster or vector dataset, or c(xmin, xmax, ymin, ymax)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_REAL, "The cell size."), _
+            NewCommandParameter("pixeltype", GME_PARAMETER_TYPE.TYPE_LIST, "The pixel type (default LONG); options: LONG, SHORT, DOUBLE, FLOAT, ULONG, USHORT, CHAR, UCHAR, U1, U2, U4.", IsOptional:=True), _
+            NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "A projection file (.prj) for the output.", IsOptional:=True))
+
+        AddCommandDefinition("run", "Run a script", "Tools", _
+            "Runs the commands in a script file. Lines starting with # are comments.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The script file."))
+
+        AddCommandDefinition("sample.empirical", "Sample an empirical distribution", "Files", _
+            "Draws values from an empirical distribution and writes them to a new text file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The distribution file: one line per bin, holding its minimum, maximum and probability."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file (must not exist).", IsOutput:=True), _
+            NewCommandParameter("sample", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of values to draw."))
+
+        AddCommandDefinition("save", "Save the log", "Tools", _
+            "Moves the session log to a new folder.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The new log folder."))
+
+        AddCommandDefinition("setparameter", "Set program options", "Tools", _
+            "Sets program options: interpret-only mode, debug modes and the maximum number of attempts.", _
+            NewCommandParameter("interpretonly", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Only interpret commands, without running them.", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Show errors in debug mode.", IsOptional:=True), _
+            NewCommandParameter("debugr", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Debug mode for R.", IsOptional:=True), _
+            NewCommandParameter("maxattempts", GME_PARAMETER_TYPE.TYPE_INTEGER, "The maximum number of attempts.", IsOptional:=True))
+
+        AddCommandDefinition("setspatialreference", "Set the spatial reference", "Tools", _
+            "Sets the default spatial reference from a vector dataset, a raster or a projection file; the last one given wins.", _
+            NewCommandParameter("vector", GME_PARAMETER_TYPE.TYPE_FEATURE, "A vector dataset.", IsOptional:=True), _
+            NewCommandParameter("raster", GME_PARAMETER_TYPE.TYPE_RASTER, "A raster.", IsOptional:=True), _
+            NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "A projection file (.prj).", IsOptional:=True))
+
+        AddCommandDefinition("setwd", "Set working folders", "Tools", _
+            "Sets the input and/or output working folders; a folder that does not exist is created.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The input working folder.", IsOptional:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output working folder.", IsOptional:=True), _
+            NewCommandParameter("all", GME_PARAMETER_TYPE.TYPE_FOLDER, "One folder for both input and output.", IsOptional:=True))
+
+        AddCommandDefinition("simrabies1", "Rabies simulation (parameter space)", "Epidemics and simulations", _
+            "Runs the stochastic multi-village rabies model over a sampled range of transmission constants.", _
+            NewCommandParameter("infile", GME_PARAMETER_TYPE.TYPE_FILE, "The migration network binary file."), _
+            NewCommandParameter("occfile", GME_PARAMETER_TYPE.TYPE_FILE, "The cell occupancy file."), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulation runs (default 10).", IsOptional:=True), _
+            NewCommandParameter("dur", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each run."), _
+            NewCommandParameter("rdd", GME_PARAMETER_TYPE.TYPE_REAL, "The disease induced death rate."), _
+            NewCommandParameter("rd", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("rei", GME_PARAMETER_TYPE.TYPE_REAL, "The exposed to infectious rate."), _
+            NewCommandParameter("kmin", GME_PARAMETER_TYPE.TYPE_REAL, "The minimum transmission constant."), _
+            NewCommandParameter("kmax", GME_PARAMETER_TYPE.TYPE_REAL, "The maximum transmission constant."), _
+            NewCommandParameter("rtc1min", GME_PARAMETER_TYPE.TYPE_REAL, "The minimum spread parameter."), _
+            NewCommandParameter("rtc1max", GME_PARAMETER_TYPE.TYPE_REAL, "The maximum spread parameter."), _
+            NewCommandParameter("tcprop", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of the restraint zone for the influence of the DSR on transmission (default 0.7).", IsOptional:=True), _
+            NewCommandParameter("tctime", GME_PARAMETER_TYPE.TYPE_REAL, "The time of the influence of the DSR on transmission."), _
+            NewCommandParameter("outfolder", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder."), _
+            NewCommandParameter("outprefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output files."), _
+            NewCommandParameter("divisions", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of divisions of the parameter ranges (default 10).", IsOptional:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_INTEGER, "The summary time interval."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("simrabies2", "Simple SEIR+V rabies model", "Epidemics and simulations", _
+            "Runs the simple SEIR+V model and writes its results to a file.", _
+            NewCommandParameter("outfile", GME_PARAMETER_TYPE.TYPE_FILE, "The output file.", IsOutput:=True), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of iterations (default 10).", IsOptional:=True), _
+            NewCommandParameter("nS", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles."), _
+            NewCommandParameter("nE", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed."), _
+            NewCommandParameter("nI", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious."), _
+            NewCommandParameter("rdd", GME_PARAMETER_TYPE.TYPE_REAL, "The disease induced death rate."), _
+            NewCommandParameter("rei", GME_PARAMETER_TYPE.TYPE_REAL, "The exposed to infectious rate."), _
+            NewCommandParameter("rse", GME_PARAMETER_TYPE.TYPE_REAL, "The susceptible to exposed rate."))
+
+        AddCommandDefinition("timer", "Timer", "Tools", _
+            "Switches the report of each command's processing time on or off.", _
+            NewCommandParameter("on", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "TRUE to switch the timer on, FALSE to switch it off."))
+
+        AddCommandDefinition("uniquevalues", "Unique values", "Vector data", _
+            "Lists the unique values of a field, one per line or as an R vector, and stores them as a variable.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field.", GetFields:=True), _
+            NewCommandParameter("rformat", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the values as an R vector (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("variablename", GME_PARAMETER_TYPE.TYPE_TEXT, "The variable to store the values in (default uniquevalues).", IsOptional:=True), _
+            NewCommandParameter("minimumrecords", GME_PARAMETER_TYPE.TYPE_INTEGER, "Only list values held by at least this many records.", IsOptional:=True))
+
+        CreateCategoryList()
+
+    End Sub
+
+    ''' <summary>
+    ''' Adds one enabled command to the end of G_CommandArray, with its parameters in the order
+    ''' given.
+    ''' </summary>
+    Private Sub AddCommandDefinition(ByVal sName As String, ByVal sTitle As String, ByVal sCategory As String, _
+        ByVal sDescription As String, ByVal ParamArray Params() As UICommandParameter)
+
+        Dim Cmd As New UICommandDefinition(G_GUI_CMDFRM.CommandInterpreter)
+        Cmd.Name = sName
+        Cmd.Title = sTitle
+        Cmd.Category = sCategory
+        Cmd.ShortDescription = sDescription
+        Cmd.EnabledInGUI = True
+        For i As Integer = 0 To Params.GetUpperBound(0)
+            Cmd.AddParameter(Params(i))
+        Next i
+
+        If G_CommandArray Is Nothing Then
+            ReDim G_CommandArray(0)
+        Else
+            ReDim Preserve G_CommandArray(G_CommandArray.GetUpperBound(0) + 1)
+        End If
+        G_CommandArray(G_CommandArray.GetUpperBound(0)) = Cmd
+
+    End Sub
+
+    ''' <summary>
+    ''' IsOutput marks a dataset, file or field the command creates. GetFields links a dataset and
+    ''' its field parameters, so that the fields of the chosen dataset are offered.
+    ''' </summary>
+    Private Function NewCommandParameter(ByVal sName As String, ByVal ParamType As GME_PARAMETER_TYPE, ByVal sDescription As String, _
+        Optional ByVal IsOptional As Boolean = False, Optional ByVal IsOutput As Boolean = False, _
+        Optional ByVal GetFields As Boolean = False, Optional ByVal MultiChoice As Boolean = False) As UICommandParameter
+
+        Dim Param As New UICommandParameter
+        Param.Name = sName
+        Param.ParameterType = ParamType
+        Param.Description = sDescription
+        Param.OptionalParameter = IsOptional
+        Param.InputParameter = Not IsOutput
+        Param.OptionGetFields1 = GetFields
+        Param.OptionFieldMultichoice = MultiChoice
+        Return Param
+
+    End Function
+
+End Module
+End Namespace
