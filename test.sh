@@ -9,7 +9,7 @@ if ! dpkg -s $pkgs >/dev/null 2>&1; then
   apt-get update -qq && apt-get install -y -qq $pkgs >/dev/null || exit 1
 fi
 sh stubs/setup.sh || exit 1
-dotnet build tests/GardaTia.Tests/GardaTia.Tests.vbproj -c Release -nologo -v q || exit 1
+dotnet build tests/GardaTia.Tests/GardaTia.Tests.vbproj -c Release -nologo -v q -clp:ErrorsOnly || exit 1
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48*/xunit.console.exe 2>/dev/null | head -1)
 [ -n "$runner" ] || runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net4*/xunit.console.exe | tail -1)
 work=$(mktemp -d)

@@ -1,4 +1,5 @@
 Imports System.Threading
+Imports System.Diagnostics
 Imports GardaTia.RENVILIA
 
 ''' <summary>
@@ -18,9 +19,9 @@ Public Class ProgramFixture
         Directory.CreateDirectory(WorkFolder)
         Dim ready As New ManualResetEvent(False)
         uiThread = New Thread(Sub()
-                                  uiForm = My.MyProject.Forms.FrmGMEGUI
+                                  uiForm = Global.GardaTia.My.MyProject.Forms.FrmGMEGUI
                                   AddHandler uiForm.Shown, Sub() ready.Set()
-                                  Application.Run(uiForm)
+                                  System.Windows.Forms.Application.Run(uiForm)
                               End Sub)
         uiThread.SetApartmentState(ApartmentState.STA)
         uiThread.IsBackground = True
@@ -57,8 +58,9 @@ Public Class ProgramFixture
         Dim folder As String = Nothing
         OnUi(Sub() folder = uiForm.OutputWriter.OutputFolder)
         Dim logFile As String = Directory.GetFiles(folder.Replace("\", "/"), "Log_*.htm")(0)
-        Using fs As New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), sr As New StreamReader(fs)
-            Return sr.ReadToEnd()
+        ' Mono opens the program's log for writing with FileShare.None, so it is read by another process.
+        Using cat As Process = Process.Start(New ProcessStartInfo("cat", """" & logFile & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return cat.StandardOutput.ReadToEnd()
         End Using
     End Function
 
