@@ -53,6 +53,19 @@ Public Class ProgramFixture
         Return LogText().Substring(before)
     End Function
 
+    ''' <summary>
+    ''' Submits a licence-gated command from behind the licence check: the test's own arrange holds
+    ''' the licence flag for this one command (nothing in the program sets it) and clears it after.
+    ''' </summary>
+    Friend Function SubmitLicensed(commandText As String) As String
+        OnUi(Sub() Initialization.G_HAS_ESRI_LICENSE = True)
+        Try
+            Return Submit(commandText)
+        Finally
+            OnUi(Sub() Initialization.G_HAS_ESRI_LICENSE = False)
+        End Try
+    End Function
+
     ''' <summary>The text of the session log written so far.</summary>
     Friend Function LogText() As String
         Dim folder As String = Nothing
