@@ -780,11 +780,12 @@ Match:
 
     ''' <summary>
     ''' Callers can poll HasFinishedNavigating. It is cleared here and set again by the handlers
-    ''' below.
+    ''' below, or at once by a browser without an engine (Mono's), which loads nothing.
     ''' </summary>
     Friend Sub Navigate(ByVal sURL As String)
         HasFinishedNavigating = False
         wbOP.Navigate(sURL)
+        If wbOP.ReadyState = WebBrowserReadyState.Uninitialized Then HasFinishedNavigating = True
     End Sub
 
     ''' <summary>

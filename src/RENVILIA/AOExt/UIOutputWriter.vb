@@ -156,7 +156,7 @@ Friend Class UIOutputWriter
             FS = Nothing
             Dim sFL() As String = Directory.GetFiles(sFolder)
             For c = 0 To sFL.GetUpperBound(0)
-                sFN = sFL(c).Substring(sFL(c).LastIndexOf("\") + 1)
+                sFN = Path.GetFileName(sFL(c))
                 ' File.Copy is called without overwrite, so a file of the same name already in the
                 ' target raises an exception, which the Catch reports.
                 File.Copy(sFL(c), sFD & "\" & sFN)

@@ -76,7 +76,8 @@ Friend Class EpiSimpleSEIRVModel
       Dim pSW As New System.IO.StreamWriter(pStream)
       pSW.WriteLine("ITER,TIMETOEXT,MAXI,PROPPOPINF")
 
-      Dim pStream2 As New System.IO.FileStream("D:\modeller\proj\study_a\ABC\within\debug.csv", IO.FileMode.Create)
+      ' The event trace, debug.csv, goes into the folder of the summary file.
+      Dim pStream2 As New System.IO.FileStream(sOutFile.Substring(0, sOutFile.LastIndexOfAny({"\"c, "/"c}) + 1) & "debug.csv", IO.FileMode.Create)
       Dim pSW2 As New System.IO.StreamWriter(pStream2)
       pSW2.WriteLine("ITER,TIME,EVENT,S,E,I")
 

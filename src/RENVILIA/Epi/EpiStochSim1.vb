@@ -261,7 +261,7 @@ Namespace RENVILIA.Epi
                     Next i
 
                     ' No event can occur, so the loop stops. Steps after the last one recorded
-                    ' keep their default of zero.
+                    ' are given the final state below.
                     If SumProb = 0 Then
                         Exit Do
                     End If
@@ -431,6 +431,10 @@ LoopExit:
                     End If
 
                 Loop
+                ' The state the run ended in holds until the end time.
+                For j = CurrentTimeStep + 1 To TimeSeriesSteps
+                    TimeSeriesS(j) = CurrentS : TimeSeriesE(j) = CurrentE(0) : TimeSeriesI(j) = CurrentI(0) : TimeSeriesN(j) = CurrentS + CurrentE(0) + CurrentI(0)
+                Next
 
                 If bWriteDebug Then
                     DebugSW.WriteLine("")

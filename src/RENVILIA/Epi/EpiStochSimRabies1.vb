@@ -815,9 +815,9 @@ Namespace RENVILIA.Epi
                         ' With no event possible the run must end, and dividing by a zero total
                         ' would fill TTEs with NaN. Adding TT ends the loop within two passes:
                         ' from currTime = 0 the first pass gives exactly TT, which does not yet
-                        ' exceed TT.
+                        ' exceed TT. No event happened, so such a pass logs nothing.
                         If Diff = 0 Then        'Rates of all events have reached 0. An alternative is to sample individuals in other non-infected sites
-                            currTime += TT
+                            currTime += TT : Continue Do
                         Else
                             For i = 0 To VlgCnt - 1
                                 For j As Integer = 0 To TTEs.GetUpperBound(1)

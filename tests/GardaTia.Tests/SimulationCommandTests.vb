@@ -1,0 +1,82 @@
+<Collection("program")>
+Public Class SimulationCommandTests
+    Private ReadOnly program As ProgramFixture
+
+    Public Sub New(fixture As ProgramFixture)
+        program = fixture
+    End Sub
+
+    ''' <summary>The data rows of a CSV file, split into fields.</summary>
+    Private Shared Function Rows(csvPath As String) As String()()
+        Return File.ReadAllLines(csvPath).Skip(1).Select(Function(line) line.Split(","c)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub StochSimSEI1KeepsAClosedPopulationWholeAtEveryTimeStep()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "sei1")).FullName
+        ' No births, deaths or recoveries: 40 susceptibles and 2 infectious stay 42 animals.
+        Dim log As String = program.Submit("epi.stochsimsei1(out=""" & folder & """, duration=10, timestep=1, ns=40, ni=2, birth=0, death=0, beta=1, exposure=0.5, infectious=0, iterations=3);")
+        Assert.Contains("3 simulations completed", log)
+        Dim s, e, i, n As String()()
+        s = Rows(Path.Combine(folder, "susc.csv"))
+        e = Rows(Path.Combine(folder, "exp.csv"))
+        i = Rows(Path.Combine(folder, "inf.csv"))
+        n = Rows(Path.Combine(folder, "totaln.csv"))
+        Assert.Equal(11, n.Length)
+        For t As Integer = 0 To 10
+            Assert.Equal(CStr(t), n(t)(0))
+            Assert.Equal({"42", "42"}, {n(t)(3), n(t)(4)})
+            Assert.Equal(42.0, CDbl(s(t)(1)) + CDbl(e(t)(1)) + CDbl(i(t)(1)), 6)
+            Assert.InRange(CDbl(s(t)(4)), 0.0, 40.0)
+        Next
+        Assert.Equal("3", Rows(Path.Combine(folder, "fadeout.csv"))(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SimRabies1WritesARunPerParameterSettingWithVillageSizesKept()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "rabies1")).FullName
+        ' Three villages of 20, 30 and 25 susceptibles; the model seeds two exposed and two infectious.
+        File.WriteAllLines(Path.Combine(folder, "villages.csv"), {"VID,X,Y,S,E,I,V,K,INC", "1,0,0,20,0,0,0,0.001,0", "2,1000,0,30,0,0,0,0.001,0", "3,0,1000,25,0,0,0,0.001,0"})
+        File.WriteAllLines(Path.Combine(folder, "occupancy.csv"), {"T1,T2,T3,T4", "1,1,0,0", "0,1,1,0", "0,0,1,1"})
+        Dim log As String = program.Submit("simrabies1(infile=""" & Path.Combine(folder, "villages.csv") & """, occfile=""" & Path.Combine(folder, "occupancy.csv") & """, iters=2, dur=20, interval=5, divisions=1, rdd=0.2, rei=0.5, rd=0.01, kmin=0, kmax=0.01, rtc1min=0.1, rtc1max=0.2, tcprop=0.5, tctime=5, outfolder=""" & folder & """, outprefix=""rab"");")
+        Assert.Contains("Simulations complete.", log)
+        ' Two values each of K and RTC1: four parameter settings of two runs.
+        Dim summary As String()() = Rows(Path.Combine(folder, "rab_summary.csv"))
+        Assert.Equal(8, summary.Length)
+        Assert.Equal({"0", "0.01"}, summary.Select(Function(r) r(5)).Distinct().OrderBy(Function(k) k).ToArray())
+        Dim sizes As Integer() = {20, 30, 25}
+        For Each series In Directory.GetFiles(folder, "Sim*_iter*_timeseries.csv")
+            Dim steps As String()() = Rows(series)
+            Assert.Equal(12, steps.Length)
+            For Each r In steps
+                ' A site's row is 0 where it had no event in the interval, else its village size plus
+                ' its seeds; NTOTAL is then the 75 + 4 animals of all villages (the village's own size
+                ' in a first interval without event).
+                Dim total As Integer = CInt(r(2)) + CInt(r(3)) + CInt(r(4))
+                Dim size As Integer = sizes(CInt(r(0)) - 1)
+                Assert.True(total = 0 OrElse (total >= size AndAlso total <= size + 2), series & ": " & String.Join(",", r))
+                Assert.Contains(r(5), {"0", CStr(size), "79"})
+            Next
+        Next
+        Assert.Equal(8, Directory.GetFiles(folder, "Sim*_iter*_timeseries.csv").Length)
+    End Sub
+
+    <Fact>
+    Public Sub SimRabies2WritesARowPerIterationWithinThePopulation()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "rabies2")).FullName
+        Dim outFile As String = Path.Combine(folder, "seirv.csv")
+        Dim log As String = program.Submit("simrabies2(outfile=""" & outFile & """, iters=4, nS=30, nE=1, nI=1, rse=0.02, rei=0.5, rdd=0.3);")
+        Assert.Contains("Simulations complete.", log)
+        Dim iterations As String()() = Rows(outFile)
+        Assert.Equal({"0", "1", "2", "3"}, iterations.Select(Function(r) r(0)).ToArray())
+        For Each r In iterations
+            Assert.True(CDbl(r(1)) > 0)
+            Assert.InRange(CInt(r(2)), 1, 32)
+            ' The proportion infected is a whole number of the 30 susceptibles.
+            Dim infected As Double = CDbl(r(3)) * 30
+            Assert.InRange(infected, 0.0, 30.0)
+            Assert.Equal(System.Math.Round(infected), infected, 6)
+        Next
+        Assert.True(File.Exists(Path.Combine(folder, "debug.csv")))
+    End Sub
+End Class
