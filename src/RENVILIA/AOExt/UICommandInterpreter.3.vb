@@ -344,6 +344,7 @@ Partial Friend Class UICommandInterpreter
         Try
             If G_RI.EvaluateNoReturn(cmd) = True Then
                 MsgLog.AddMessage("R command sent", SEMessageType.mtPlainText)
+                If G_RI.LastOutput <> "" Then MsgLog.AddMessage(G_RI.LastOutput, SEMessageType.mtROutput)
                 Return
             End If
 

@@ -53,6 +53,8 @@ Namespace RENVILIA.R
       Private bLoadPreviousSession As Boolean = False
       Private sError As String = ""
       Private MsgLog As UTMessageLog
+      ''' <summary>The output of the last single-command EvaluateNoReturn ("" after an error).</summary>
+      Friend ReadOnly Property LastOutput As String = ""
 #End Region  'Private variables
 
       '------------------------------------------------------------------------------------------------------------------
@@ -346,8 +348,9 @@ Namespace RENVILIA.R
             ' Also, a previous files probably exists in the same location, so we need to delete it
             DeleteResultsFile()
 
-            ' Run the command/s
-            ProcessProperties.Arguments = sWD & "\rscript" & CurrentFileIndex & ".txt > " & sWD & "\results.txt 2>&1"
+            ' Run the command/s. The paths are quoted: Mono splits the line shell-style, where an
+            ' unquoted "\" escapes the next character and a space splits a path.
+            ProcessProperties.Arguments = """" & sWD & "\rscript" & CurrentFileIndex & ".txt"" > """ & sWD & "\results.txt"" 2>&1"
             Dim RunProcess As Process = Process.Start(ProcessProperties)
             ' Blocks the calling thread until R finishes, with no timeout.
             RunProcess.WaitForExit()
@@ -457,12 +460,9 @@ Namespace RENVILIA.R
             sr = New StreamReader(fs)
             ' Lines are joined with no separator. A value that dump prints on the line after "name
             ' <-" is therefore read as one string, but a break inside printed output is lost: "1,
-            ' 2" then "3" becomes "1, 23". An empty file returns Nothing, which VB's = compares
-            ' equal to "".
-            GetResultsString = sr.ReadLine()
-            While Not sr.EndOfStream
-               GetResultsString = GetResultsString & sr.ReadLine()
-            End While
+            ' 2" then "3" becomes "1, 23". An empty file returns "". Read in one piece: joining
+            ' line by line takes minutes under Mono for a dump of 100000 values.
+            GetResultsString = sr.ReadToEnd().Replace(vbCr, "").Replace(vbLf, "")
 
          Catch ex As Exception
          Finally
@@ -641,11 +641,14 @@ Namespace RENVILIA.R
             ' objects it created. Evaluate_String, the vector evaluators and GetSymbol never save,
             ' so anything they assign lasts only for their own run.
             WriteLineToRScript("save.image(""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
+            _LastOutput = ""
             If RunRScript() Then
                ' Set only after a successful run, so a failed first command leaves later scripts
                ' without the load line. Once True it is never cleared in this class; the
                ' File.Exists check on userdata.RData still guards against a removed image.
                bLoadPreviousSession = True
+               ' What R printed (e.g. "[1] 5" for mean(x)), line by line, for Cmd_R to show.
+               _LastOutput = String.Join("<br>", File.ReadAllLines(sWD & "\results.txt"))
             End If
             ' Deleting the script here makes the next WriteLineToRScript create a new file, and
             ' only a new file gets the load line.
@@ -903,6 +906,8 @@ Namespace RENVILIA.R
                         ' Skips the 12 characters of "structure(c(": "structure(c(1, 2, 3, 4),
                         ' .Dim = c(2L, 2L))" becomes "1, 2, 3, 4), .Dim = c(2L, 2L))".
                         sResults = sResults.Substring(12)
+                        ' R 4.x writes the attribute as "dim =" where older R wrote ".Dim =".
+                        sResults = sResults.Replace(", dim = ", ", .Dim = ")
                         ' The strategy here is to parse the dimension into two values then parse the values of the matrix
                         ' into a vector before creating a 2-D array and populating it.
                         ' Parse just the dimension part of the value; we don't need to be careful with the L because it will be stripped.

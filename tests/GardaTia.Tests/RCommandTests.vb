@@ -1,0 +1,147 @@
+Imports GardaTia.RENVILIA
+Imports RNG = GardaTia.RENVILIA.Math.RandomNumberGenerator
+
+''' <summary>
+''' The R commands and the R-drawn random numbers, run through Debian's R by the stand-in
+''' stubs/R/bin/Rscript.exe that the program finds through the registry at start.
+''' </summary>
+<Collection("program")>
+Public Class RCommandTests
+    Private ReadOnly program As ProgramFixture
+
+    Public Sub New(fixture As ProgramFixture)
+        program = fixture
+    End Sub
+
+    <Fact>
+    Public Sub RStatementsKeepTheirObjectsBetweenCalls()
+        program.Submit("r(x <- c(1,2,3));")
+        Dim log As String = program.Submit("r(mean(x * 10));")
+        Assert.Contains("[1] 20", log)
+    End Sub
+
+    <Fact>
+    Public Sub FailingRStatementIsReportedAsAnError()
+        Dim log As String = program.Submit("r(log(""ten""));")
+        Assert.Contains("An error occurred when running a command in R", log)
+        Assert.Contains("non-numeric argument to mathematical function", log)
+    End Sub
+
+    <Fact>
+    Public Sub RLsListsTheSessionObjects()
+        program.Submit("r(listed.one <- 1:4);")
+        Dim log As String = program.Submit("r.ls();")
+        Assert.Contains("ls: [1] ", log)
+        Assert.Contains("""listed.one""", log)
+    End Sub
+
+    <Fact>
+    Public Sub RSetPathTakesAnRBinFolderAndRefusesOneWithoutRscript()
+        Dim empty As String = Path.Combine(program.WorkFolder, "no-r")
+        Directory.CreateDirectory(empty)
+        Assert.Contains("The specified path exists but does not contain an Rscript.exe file.", program.Submit("r.setpath(path=""" & empty & """);"))
+        Dim rBin As String = Nothing
+        program.OnUi(Sub() rBin = Initialization.G_RI.RExecutableDirectory.Replace("\", "/"))
+        Assert.Matches("Changed to: R version \d+\.\d+\.\d+", program.Submit("r.setpath(path=""" & rBin & """);"))
+    End Sub
+
+    <Fact>
+    Public Sub RGraphSettingsAreKeptForTheNextGraph()
+        Try
+            program.Submit("r.graphsettings(width=640, height=480, filetype=""jpg"", main=""Counts"");")
+            program.OnUi(Sub()
+                             Assert.Equal(640, Initialization.G_R_GRAPHICPIXELSX)
+                             Assert.Equal(480, Initialization.G_R_GRAPHICPIXELSY)
+                             Assert.Equal("jpg", Initialization.G_R_FILETYPE)
+                             Assert.Equal("Counts", Initialization.G_R_NEXTMAIN)
+                         End Sub)
+        Finally
+            program.OnUi(Sub()
+                             Initialization.G_R_GRAPHICPIXELSX = 500 : Initialization.G_R_GRAPHICPIXELSY = 500
+                             Initialization.G_R_FILETYPE = "png" : Initialization.G_R_NEXTMAIN = ""
+                         End Sub)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CitationGivesRsOwnCitation()
+        Dim log As String = program.Submit("citation();")
+        Assert.Contains("R Core Team", log)
+        Assert.Contains("R Foundation for Statistical Computing", log)
+    End Sub
+
+    <Fact>
+    Public Sub RMatrixIsReadBackFromRsDump()
+        program.Submit("r(m <- matrix(c(1.5, 2, 3, 4), nrow=2));")
+        Dim result As Object = Nothing
+        program.OnUi(Sub() Initialization.G_RI.GetSymbol("m", result))
+        Dim m As Double(,) = DirectCast(result, Double(,))
+        Assert.Equal({1.5, 2.0, 3.0, 4.0}, {m(0, 0), m(1, 0), m(0, 1), m(1, 1)})
+    End Sub
+
+    <Fact>
+    Public Sub SampleEmpiricalDrawsFromTheFilesBins()
+        Dim folder As String = Path.Combine(program.WorkFolder, "empirical")
+        Directory.CreateDirectory(folder)
+        File.WriteAllLines(Path.Combine(folder, "bins.csv"), {"min,max,prob", "0,10,3", "20,30,1"})
+        program.Submit("setwd(in=""" & folder & """, out=""" & folder & """);")
+        Dim log As String = program.Submit("sample.empirical(in=""bins.csv"", out=""s.csv"", sample=2000);")
+        Assert.Contains("2000 samples generated", log)
+        Dim values As Double() = File.ReadAllLines(Path.Combine(folder, "s.csv")).Skip(1).Select(Function(s) CDbl(s)).ToArray()
+        Assert.Equal(2000, values.Length)
+        Assert.All(values, Sub(v) Assert.True((v >= 0 AndAlso v < 10) OrElse (v >= 20 AndAlso v < 30)))
+        Assert.InRange(values.Count(Function(v) v < 10) / 2000.0, 0.7, 0.8)
+    End Sub
+
+    <Fact>
+    Public Sub NormalAndUniformDrawsComeFromR()
+        Dim normal As Double() = Nothing, uniform As Double() = Nothing
+        program.OnUi(Sub()
+                         Initialization.G_ERROR = False
+                         Dim g As New RNG()
+                         g.SetDistributionNormal(10, 2)
+                         normal = g.GetDblArray(20000)
+                         g.SetDistributionUniform(5, 7)
+                         uniform = g.GetDblArray(20000)
+                     End Sub)
+        Assert.InRange(normal.Average(), 9.93, 10.07)
+        Assert.InRange(System.Math.Sqrt(normal.Select(Function(v) (v - 10) ^ 2).Average()), 1.95, 2.05)
+        Assert.All(uniform, Sub(v) Assert.InRange(v, 5.0, 7.0))
+        Assert.InRange(uniform.Average(), 5.98, 6.02)
+    End Sub
+
+    <Fact>
+    Public Sub WrappedCauchyDrawsComeFromCircStats()
+        Dim angles As Double() = Nothing
+        program.OnUi(Sub()
+                         Initialization.G_ERROR = False
+                         Dim g As New RNG()
+                         g.SetDistributionWrappedCauchy(1, 0.6)
+                         angles = g.GetDblArray(20000)
+                     End Sub)
+        Assert.All(angles, Sub(a) Assert.InRange(a, 0.0, 2 * System.Math.PI))
+        Dim c As Double = angles.Select(Function(a) System.Math.Cos(a)).Average()
+        Dim s As Double = angles.Select(Function(a) System.Math.Sin(a)).Average()
+        ' Mean direction = location, mean resultant length = rho.
+        Assert.InRange(System.Math.Atan2(s, c), 0.97, 1.03)
+        Assert.InRange(System.Math.Sqrt(c * c + s * s), 0.58, 0.62)
+    End Sub
+
+    <Fact>
+    Public Sub BivariateNormalDrawsComeFromMass()
+        Dim points As New List(Of Double())
+        program.OnUi(Sub()
+                         Initialization.G_ERROR = False
+                         Dim g As New RNG()
+                         g.Set2DDistributionNormal(0, 3)
+                         For i As Integer = 1 To 20000
+                             points.Add(g.GetNextBivariateValues())
+                         Next
+                     End Sub)
+        Assert.InRange(points.Average(Function(p) p(0)), -0.1, 0.1)
+        Assert.InRange(points.Average(Function(p) p(1)), -0.1, 0.1)
+        Assert.InRange(System.Math.Sqrt(points.Average(Function(p) p(0) ^ 2)), 2.9, 3.1)
+        Assert.InRange(System.Math.Sqrt(points.Average(Function(p) p(1) ^ 2)), 2.9, 3.1)
+        Assert.InRange(points.Average(Function(p) p(0) * p(1)) / 9, -0.05, 0.05)
+    End Sub
+End Class
