@@ -32,6 +32,12 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
             NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field(s) to delete.", GetFields:=True, MultiChoice:=True))
 
+        AddCommandDefinition("download", "Download a file", "Files", _
+            "Downloads the file at a URL into a folder, under the last part of the URL.", _
+            NewCommandParameter("url", GME_PARAMETER_TYPE.TYPE_TEXT, "The URL of the file."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (created if needed).", IsOutput:=True), _
+            NewCommandParameter("overwrite", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Replace a file of the same name (default FALSE).", IsOptional:=True))
+
         AddCommandDefinition("epi.stochsimsei1", "Stochastic SEI simulation", "Epidemics and simulations", _
             "Runs a stochastic SEI epidemic model a number of times and writes the summary statistics of each class over time, and the times to first fade-out and to extinction, as CSV files.", _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder for the CSV files."), _
@@ -76,6 +82,39 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source."), _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file (must not exist).", IsOutput:=True), _
             NewCommandParameter("transpose", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write one line per field instead of one line per row (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("file.append", "Append text files", "Files", _
+            "Appends text files, in the order given, into a new file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The input files, as c(...) (two or more)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output file (must not exist).", IsOutput:=True), _
+            NewCommandParameter("header", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Every file starts with a header line: only the first file's is kept (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("file.countlines", "Count the lines of a text file", "Files", _
+            "Counts the lines of a text file, or only the lines that contain a text.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The input file."), _
+            NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Count only lines containing this text.", IsOptional:=True))
+
+        AddCommandDefinition("file.extractlines", "Extract lines from a text file", "Files", _
+            "Copies a range of lines of a text file (counted from 1) into a new file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The input file."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output file (must not exist).", IsOutput:=True), _
+            NewCommandParameter("startline", GME_PARAMETER_TYPE.TYPE_INTEGER, "The first line to copy (default 1).", IsOptional:=True), _
+            NewCommandParameter("endline", GME_PARAMETER_TYPE.TYPE_INTEGER, "The last line to copy; below startline copies to the end of the file (default).", IsOptional:=True))
+
+        AddCommandDefinition("file.readlines", "Read lines from a text file", "Files", _
+            "Writes a range of lines of a text file (counted from 1) to the output window.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The input file."), _
+            NewCommandParameter("startline", GME_PARAMETER_TYPE.TYPE_INTEGER, "The first line to read (default 1).", IsOptional:=True), _
+            NewCommandParameter("endline", GME_PARAMETER_TYPE.TYPE_INTEGER, "The last line to read; below startline reads to the end of the file (default).", IsOptional:=True))
+
+        AddCommandDefinition("file.split", "Split a text file", "Files", _
+            "Splits a text file into a number of files of about equal length, named prefix1, prefix2, ... with the input's extension.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The input file (with an extension)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (created if needed).", IsOutput:=True), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of files to write."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default part).", IsOptional:=True), _
+            NewCommandParameter("header", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of header lines, repeated at the top of every file (default 0).", IsOptional:=True), _
+            NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Continue each file up to the next line that starts with this text.", IsOptional:=True))
 
         AddCommandDefinition("hbrsf1", "Sample points around observed points", "Vector analysis", _
             "Copies the observed points (BUFFID 0, USED 1) to the output, then for each buffer distance adds n random points that lie within that distance of an observed point (BUFFID and BUFFDIST set, USED 0).", _
@@ -251,6 +290,73 @@ Partial Module UICommandsModule
             NewCommandParameter("rdd", GME_PARAMETER_TYPE.TYPE_REAL, "The disease induced death rate."), _
             NewCommandParameter("rei", GME_PARAMETER_TYPE.TYPE_REAL, "The exposed to infectious rate."), _
             NewCommandParameter("rse", GME_PARAMETER_TYPE.TYPE_REAL, "The susceptible to exposed rate."))
+
+        AddCommandDefinition("simulation.levinsspatial", "Spatial Levins patch occupancy simulation", "Epidemics and simulations", _
+            "Simulates colonisation and extinction of the patches of a point feature class (also simulate.levinsspatial) and writes popdata.csv (occupancy per patch and time step), extinctiontimes.csv and meanoccupancy.csv into the output folder.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input patch point feature data source.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the patches.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (created if needed).", IsOutput:=True), _
+            NewCommandParameter("size", GME_PARAMETER_TYPE.TYPE_INTEGER, "The size of every patch.", IsOptional:=True), _
+            NewCommandParameter("sizefield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field holding the size of each patch (instead of size).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("zetaem", GME_PARAMETER_TYPE.TYPE_REAL, "The exponent of the source patch size in colonisation."), _
+            NewCommandParameter("zetaim", GME_PARAMETER_TYPE.TYPE_REAL, "The exponent of the target patch size in colonisation."), _
+            NewCommandParameter("zetaex", GME_PARAMETER_TYPE.TYPE_REAL, "The exponent of the patch size in extinction."), _
+            NewCommandParameter("kappa", GME_PARAMETER_TYPE.TYPE_REAL, "The distance decay of the dispersal kernel exp(-kappa * distance)."), _
+            NewCommandParameter("erate", GME_PARAMETER_TYPE.TYPE_REAL, "The extinction rate."), _
+            NewCommandParameter("crate", GME_PARAMETER_TYPE.TYPE_REAL, "The colonisation rate."), _
+            NewCommandParameter("initocc", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of patches occupied at the start (drawn at random in R)."), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of the burn-in before the recorded run (default 0).", IsOptional:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The summary time interval."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True))
+
+        AddCommandDefinition("simulation.metapopdy", "Metapopulation dynamics simulation", "Epidemics and simulations", _
+            "Simulates births, deaths and emigration between the populations of a point feature class (also simulate.metapopdy); logistic when k or kfield is given. Writes popdata.csv and extinctiontimes.csv into the output folder and plots the total population.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input population point feature data source.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the populations.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (created if needed).", IsOutput:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The per capita birth rate of every population.", IsOptional:=True), _
+            NewCommandParameter("birthfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field holding each population's birth rate (instead of birth).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The per capita death rate of every population.", IsOptional:=True), _
+            NewCommandParameter("deathfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field holding each population's death rate (instead of death).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("emigration", GME_PARAMETER_TYPE.TYPE_REAL, "The per capita emigration rate of every population.", IsOptional:=True), _
+            NewCommandParameter("emigrationfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field holding each population's emigration rate (instead of emigration).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("n0", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial size of every population.", IsOptional:=True), _
+            NewCommandParameter("n0field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field holding each population's initial size (instead of n0).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("k", GME_PARAMETER_TYPE.TYPE_REAL, "The carrying capacity of every population (logistic model).", IsOptional:=True), _
+            NewCommandParameter("kfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field holding each population's carrying capacity (logistic model).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("alpha", GME_PARAMETER_TYPE.TYPE_REAL, "The distance decay of the dispersal kernel exp(-alpha * distance)."), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The summary time interval."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True))
+
+        AddCommandDefinition("simulation.popdy", "Population dynamics simulation", "Epidemics and simulations", _
+            "Simulates births and deaths in one population (also simulate.popdy); logistic when k is given. Writes popdata.csv and extinctiontimes.csv into the output folder and plots them.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (created if needed).", IsOutput:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The per capita birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The per capita death rate."), _
+            NewCommandParameter("k", GME_PARAMETER_TYPE.TYPE_REAL, "The carrying capacity (logistic model).", IsOptional:=True), _
+            NewCommandParameter("n0", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial population size."), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The summary time interval."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True))
+
+        AddCommandDefinition("spom", "Stochastic patch occupancy model", "Epidemics and simulations", _
+            "Simulates extinction and colonisation events over the patches of a point feature class and writes occupancy.csv (the state of every patch after each event) and debug.csv (the rates before each event) into the output folder.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input patch point feature data source.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique (integer) ID field of the patches.", GetFields:=True), _
+            NewCommandParameter("sizefield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field holding the size of each patch.", GetFields:=True), _
+            NewCommandParameter("occfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field holding the initial occupancy (above 0 is occupied).", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (created if needed).", IsOutput:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of the simulation."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("zetaem", GME_PARAMETER_TYPE.TYPE_REAL, "The exponent of the patch size in emigration (default 1).", IsOptional:=True), _
+            NewCommandParameter("zetaim", GME_PARAMETER_TYPE.TYPE_REAL, "The exponent of the patch size in immigration (default 1).", IsOptional:=True), _
+            NewCommandParameter("zetaex", GME_PARAMETER_TYPE.TYPE_REAL, "The exponent of the patch size in extinction (default 1).", IsOptional:=True), _
+            NewCommandParameter("erate", GME_PARAMETER_TYPE.TYPE_REAL, "The extinction rate (default 1).", IsOptional:=True), _
+            NewCommandParameter("crate", GME_PARAMETER_TYPE.TYPE_REAL, "The colonisation rate (default 1).", IsOptional:=True), _
+            NewCommandParameter("extrate", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of colonisation from outside the patches (default 2).", IsOptional:=True), _
+            NewCommandParameter("alpha", GME_PARAMETER_TYPE.TYPE_REAL, "The distance scale of the dispersal kernel exp(-distance / alpha) (default 50000).", IsOptional:=True))
 
         AddCommandDefinition("timer", "Timer", "Tools", _
             "Switches the report of each command's processing time on or off.", _

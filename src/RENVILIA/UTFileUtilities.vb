@@ -398,7 +398,9 @@ Namespace RENVILIA
                             ' Long, with halves going to even. 100 data lines into 4 files gives
                             ' 25, and 10 into 4 gives 2.5, stored as 2. Each file stops once the
                             ' running line count reaches its multiple of that size.
-                            CheckSplitLine = lCount * lSplitLine
+                            CheckSplitLine = lCount * lSplitLine + HdrLines
+                            ' The last part takes every line left, so none is dropped by the rounding.
+                            If lCount = FileCount Then CheckSplitLine = TotalLines
                             Try
                                 If MatchString = "" Then
                                     Do

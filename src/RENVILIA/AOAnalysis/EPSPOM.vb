@@ -220,9 +220,8 @@ Friend Class EPSPOM
                         sourceRates(i) = sourceRates(i) / uri
                     Next
                     myE = New Exponential(1 / uri)
-                    sf = myE.NextValue
 
-                    currTime = currTime + sf
+                    currTime = currTime + myE.NextValue
 
                     If EventCnt > UBound(TimeLog) Then
                         ReDim Preserve TimeLog(UBound(TimeLog) + 10000)

@@ -100,11 +100,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_download()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_episimstartofoutbreak()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -271,31 +266,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_fieldrename()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_fileappend()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_filecountlines()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_fileextractlines()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_filereadlines()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_filesplit()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -655,32 +625,12 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_simulationlevinsspatial()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_simulationmetapopdy()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_simulationpopdy()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_snappoints()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
 
     Private Sub Cmd_splitdataset()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_spom()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub

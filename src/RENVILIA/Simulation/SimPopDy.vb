@@ -117,7 +117,7 @@ Namespace RENVILIA.Simulation
             Try
                 Dim R As Double
                 Dim cumprob(1) As Double
-                Dim i, j, k As Integer
+                Dim i, j As Integer
                 Dim bPop As Integer
                 Dim nRates As Integer = 2
 
