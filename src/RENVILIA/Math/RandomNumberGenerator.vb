@@ -13,7 +13,7 @@ Friend Class RandomNumberGenerator
     Private bBivariate As Boolean = False
     Private NextIndex As Integer = 0
     Private bReset As Boolean = True
-    Private Param1 As Double, Param2 As Double
+    Private Param1 As Double, Param2 As Double = 1 ' uniform draws lie in 0 to 1 until a distribution is set
     Private ED As MAEmpiricalDistribution
 
     Friend Sub New()

@@ -1,0 +1,186 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading.Tasks
+
+''' <summary>
+''' The population and patch simulations, the file tools and download, typed as a user types them
+''' into working folders the test makes (setwd in = out = the test's folder).
+''' </summary>
+<Collection("program")>
+Public Class SimulationFileCommandTests
+    Private ReadOnly program As ProgramFixture
+
+    Public Sub New(fixture As ProgramFixture)
+        program = fixture
+    End Sub
+
+    ''' <summary>A new folder, set as the input and output working folder.</summary>
+    Private Function WorkIn(name As String) As String
+        Dim folder As String = Path.Combine(program.WorkFolder, name)
+        Directory.CreateDirectory(folder)
+        program.Submit("setwd(in=""" & folder & """, out=""" & folder & """);")
+        Return folder
+    End Function
+
+    ''' <summary>The lines of a CSV output after its header, split into values.</summary>
+    Private Shared Function Rows(file As String) As String()()
+        Return IO.File.ReadAllLines(file).Skip(1).Select(Function(l) l.Split(","c)).ToArray()
+    End Function
+
+    ''' <summary>Four patch points 10 apart, with ID, SIZE and OCC (first two occupied).</summary>
+    Private Shared Sub WritePatches(shp As String)
+        ShapefileData.WriteShapefile(shp, {"POINT (0 0)", "POINT (10 0)", "POINT (0 10)", "POINT (10 10)"},
+            New Dictionary(Of String, Object()) From {
+                {"ID", New Object() {1, 2, 3, 4}},
+                {"SIZE", New Object() {1, 2, 1, 2}},
+                {"N0", New Object() {20, 10, 15, 5}},
+                {"OCC", New Object() {1, 1, 0, 0}}})
+    End Sub
+
+    <Fact>
+    Public Sub PopDyWritesEveryIterationsSizesAndExtinctionTimes()
+        Dim folder As String = WorkIn("popdy")
+        Dim log As String = program.Submit("simulation.popdy(out=""pd"", birth=0.5, death=0.4, k=30, n0=20, duration=5, interval=1, iterations=3);")
+        Assert.Contains("Logistic growth model. Parameters: b=0.5, d=0.4, K=30", log)
+        Dim lines As String() = File.ReadAllLines(Path.Combine(folder, "pd", "popdata.csv"))
+        Assert.Equal("TIMESTEP,ITER1,ITER2,ITER3", lines(0))
+        Assert.Equal("0,20,20,20", lines(1))
+        Dim data = Rows(Path.Combine(folder, "pd", "popdata.csv"))
+        Assert.Equal({"0", "1", "2", "3", "4", "5"}, data.Select(Function(r) r(0)).ToArray())
+        Assert.All(data, Sub(r) Assert.All(r.Skip(1), Sub(v) Assert.InRange(CInt(v), 0, 200)))
+        Assert.Equal(3, Rows(Path.Combine(folder, "pd", "extinctiontimes.csv")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub SimulationWithoutAnOutputFolderIsRefused()
+        Dim folder As String = WorkIn("noout")
+        Dim log As String = program.Submit("simulate.popdy(birth=0.5, death=0.4, n0=20, duration=5, interval=1);")
+        Assert.Contains("The output folder has not been specified.", log)
+        Assert.Empty(Directory.GetFileSystemEntries(folder))
+    End Sub
+
+    <Fact>
+    Public Sub MetaPopDyWritesEachPopulationsSizesOverTime()
+        Dim folder As String = WorkIn("metapopdy")
+        WritePatches(Path.Combine(folder, "pops.shp"))
+        program.SubmitLicensed("simulation.metapopdy(in=""pops.shp"", uidfield=""ID"", n0field=""N0"", birth=0.5, death=0.4, emigration=0.1, alpha=0.01, k=30, duration=4, interval=1, iterations=2, out=""mp"");")
+        Dim lines As String() = File.ReadAllLines(Path.Combine(folder, "mp", "popdata.csv"))
+        Assert.Equal("TIMESTEP,POPUID,ITER1,ITER2", lines(0))
+        Dim data = Rows(Path.Combine(folder, "mp", "popdata.csv"))
+        Assert.Equal(4 * 5, data.Length)
+        Assert.Equal({"0,1,20,20", "0,2,10,10", "0,3,15,15", "0,4,5,5"}, data.Where(Function(r) r(0) = "0").Select(Function(r) String.Join(",", r)).ToArray())
+        Assert.Equal(3, File.ReadAllLines(Path.Combine(folder, "mp", "extinctiontimes.csv")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub LevinsSpatialWritesTheOccupancyOfEveryPatch()
+        Dim folder As String = WorkIn("levins")
+        WritePatches(Path.Combine(folder, "patches.shp"))
+        program.SubmitLicensed("simulation.levinsspatial(in=""patches.shp"", uidfield=""ID"", size=10, zetaem=1, zetaim=1, zetaex=1, kappa=0.1, erate=0.5, crate=0.1, initocc=2, duration=4, interval=1, iterations=2, out=""lv"");")
+        Dim lines As String() = File.ReadAllLines(Path.Combine(folder, "lv", "popdata.csv"))
+        Assert.Equal("ITER,TIMESTEP,P1,P2,P3,P4", lines(0))
+        Dim data = Rows(Path.Combine(folder, "lv", "popdata.csv"))
+        Assert.Equal(2 * 5, data.Length)
+        Assert.All(data, Sub(r) Assert.All(r.Skip(2), Sub(v) Assert.Contains(v, {"0", "1"})))
+        ' Each iteration starts with initocc patches occupied.
+        Assert.All(data.Where(Function(r) r(1) = "0"), Sub(r) Assert.Equal(2, r.Skip(2).Count(Function(v) v = "1")))
+        Assert.Equal(3, File.ReadAllLines(Path.Combine(folder, "lv", "meanoccupancy.csv")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub SpomLogsTheOccupancyAfterEveryEvent()
+        Dim folder As String = WorkIn("spom")
+        WritePatches(Path.Combine(folder, "patches.shp"))
+        Dim log As String = program.Submit("spom(in=""patches.shp"", uidfield=""ID"", sizefield=""SIZE"", occfield=""OCC"", out=""sp"", duration=3, alpha=20);")
+        Assert.Contains("events simulated", log)
+        Dim lines As String() = File.ReadAllLines(Path.Combine(folder, "sp", "occupancy.csv"))
+        Assert.Equal("TIME,P1,P2,P3,P4,GLOBAL", lines(0))
+        Dim data = Rows(Path.Combine(folder, "sp", "occupancy.csv"))
+        Dim times As Double() = data.Select(Function(r) CDbl(r(0))).ToArray()
+        Assert.Equal(times.OrderBy(Function(t) t).ToArray(), times)
+        Assert.True(times.Last() > 3)
+        Assert.All(data, Sub(r) Assert.Equal(If(r.Skip(1).Take(4).Contains("1"), "1", "0"), r(5)))
+        ' Events pick patches at random: more than one patch changes state over the run.
+        Assert.True(Enumerable.Range(1, 4).Count(Function(c) data.Select(Function(r) r(c)).Distinct().Count() > 1) > 1)
+        Assert.Equal(data.Length, File.ReadAllLines(Path.Combine(folder, "sp", "debug.csv")).Length)
+    End Sub
+
+    ''' <summary>A header line and ten data lines "i,vi".</summary>
+    Private Function WriteLines(folder As String) As String()
+        Dim lines As String() = {"id,value"}.Concat(Enumerable.Range(1, 10).Select(Function(i) i & ",v" & i)).ToArray()
+        File.WriteAllLines(Path.Combine(folder, "lines.txt"), lines)
+        Return lines
+    End Function
+
+    <Fact>
+    Public Sub CountLinesCountsAllLinesOrThoseMatching()
+        WriteLines(WorkIn("countlines"))
+        Assert.Contains("Number of lines: 11", program.Submit("file.countlines(in=""lines.txt"");"))
+        Assert.Contains("Number of lines: 2", program.Submit("file.countlines(in=""lines.txt"", match=""v1"");"))
+    End Sub
+
+    <Fact>
+    Public Sub ReadLinesWritesTheRangeToTheLog()
+        WriteLines(WorkIn("readlines"))
+        Dim log As String = program.Submit("file.readlines(in=""lines.txt"", startline=3, endline=5);")
+        Assert.Contains("2,v2<br>3,v3<br>4,v4<br>", log)
+        Assert.DoesNotContain("5,v5", log)
+    End Sub
+
+    <Fact>
+    Public Sub ExtractLinesCopiesTheRangeToANewFile()
+        Dim folder As String = WorkIn("extractlines")
+        Dim lines As String() = WriteLines(folder)
+        program.Submit("file.extractlines(in=""lines.txt"", out=""ex.txt"", startline=2, endline=4);")
+        Assert.Equal(lines.Skip(1).Take(3).ToArray(), File.ReadAllLines(Path.Combine(folder, "ex.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SplitWritesEqualPartsEachWithTheHeader()
+        Dim folder As String = WorkIn("split")
+        Dim lines As String() = WriteLines(folder)
+        program.Submit("file.split(in=""lines.txt"", out=""parts"", n=2, header=1, prefix=""p"");")
+        Dim p1 As String() = File.ReadAllLines(Path.Combine(folder, "parts", "p1.txt"))
+        Dim p2 As String() = File.ReadAllLines(Path.Combine(folder, "parts", "p2.txt"))
+        Assert.Equal(lines.Take(1).Concat(lines.Skip(1).Take(5)).ToArray(), p1)
+        Assert.Equal(lines.Take(1).Concat(lines.Skip(6)).ToArray(), p2)
+    End Sub
+
+    <Fact>
+    Public Sub AppendKeepsOnlyTheFirstHeader()
+        Dim folder As String = WorkIn("append")
+        Dim lines As String() = WriteLines(folder)
+        File.WriteAllLines(Path.Combine(folder, "more.txt"), {"id,value", "11,v11"})
+        Assert.Contains("2 files written", program.Submit("file.append(in=c(""lines.txt"", ""more.txt""), out=""all.txt"", header=TRUE);"))
+        Dim all As String() = File.ReadAllLines(Path.Combine(folder, "all.txt")).Where(Function(l) l.Trim() <> "").ToArray()
+        Assert.Equal(lines.Concat({"11,v11"}).ToArray(), all)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadFetchesTheFileIntoTheOutputFolder()
+        Dim folder As String = WorkIn("download")
+        Dim body As Byte() = Encoding.ASCII.GetBytes("a,b" & vbLf & "1,2" & vbLf)
+        ' A one-request HTTP server on a free loopback port; it stops after 30 s if nobody calls.
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim server As Task = Task.Run(Sub()
+                                          Dim accept = listener.AcceptTcpClientAsync()
+                                          If Not accept.Wait(TimeSpan.FromSeconds(30)) Then listener.Stop() : Return
+                                          Using client As TcpClient = accept.Result, stream As NetworkStream = client.GetStream()
+                                              Dim reader As New StreamReader(stream, Encoding.ASCII)
+                                              Do While reader.ReadLine() <> ""
+                                              Loop
+                                              Dim head As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Type: text/plain" & vbCrLf & "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                                              stream.Write(head, 0, head.Length)
+                                              stream.Write(body, 0, body.Length)
+                                          End Using
+                                          listener.Stop()
+                                      End Sub)
+        Dim log As String = program.Submit("download(url=""http://127.0.0.1:" & port & "/data.csv"", out=""dl"");")
+        server.Wait(TimeSpan.FromSeconds(35))
+        Assert.Contains("File downloaded", log)
+        Assert.Equal(body, File.ReadAllBytes(Path.Combine(folder, "dl", "data.csv")))
+    End Sub
+End Class
