@@ -38,19 +38,23 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property Table() As ITable
     End Interface
 
+    ''' <summary>A layer on a feature class; a new layer has nothing selected.</summary>
     Public Class FeatureLayer
         Implements IFeatureLayer, IFeatureSelection
+        Private FC As IFeatureClass
+        Private Selected As ISelectionSet
         Public Property FeatureClass() As IFeatureClass Implements IFeatureLayer.FeatureClass
             Get
-                Throw NotYet()
+                Return FC
             End Get
             Set(newValue As IFeatureClass)
-                Throw NotYet()
+                FC = newValue
+                Selected = New RowSelection(TryCast(newValue, HeldTable), New Integer() {})
             End Set
         End Property
         Public ReadOnly Property SelectionSet() As ISelectionSet Implements IFeatureSelection.SelectionSet
             Get
-                Throw NotYet()
+                Return Selected
             End Get
         End Property
     End Class

@@ -1,5 +1,6 @@
 ' Stand-in for ESRI ArcObjects (ESRI.ArcGIS.DataSourcesGDB): the types and members the program calls.
-' Members not yet given their behaviour throw NotImplementedException (see README).
+' File geodatabases are ".gdb" folders in the stand-in's own layout (see Geodatabase.vb); the
+' stand-in holds no personal geodatabase.
 
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Catalog
@@ -18,19 +19,27 @@ Imports ESRI.ArcGIS.esriSystem
 
 Namespace ESRI.ArcGIS.DataSourcesGDB
 
+    ''' <summary>File geodatabases in the stand-in's own layout: a ".gdb" folder (see Geodatabase.vb).</summary>
     Public Class FileGDBWorkspaceFactory
         Implements IWorkspaceFactory
         Public Function OpenFromFile(fileName As String, hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
-            Throw NotYet()
+            If Not IsWorkspace(fileName) Then Throw New IO.DirectoryNotFoundException("The file geodatabase does not exist: " & fileName)
+            Return Workspace.Open(fileName, True)
         End Function
         Public Function Open(ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.Open
-            Throw NotYet()
+            Return OpenFromFile(CStr(DirectCast(ConnectionProperties, PropertySet).GetProperty("DATABASE")), hWnd)
         End Function
+        ''' <summary>Makes parentDirectory\Name.gdb (".gdb" added where the name lacks it).</summary>
         Public Function Create(parentDirectory As String, Name As String, ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
-            Throw NotYet()
+            If Not Name.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) Then Name &= ".gdb"
+            Dim path = IO.Path.Combine(StandInPaths.Normalize(parentDirectory), Name)
+            If IO.Directory.Exists(path) Then Throw New InvalidOperationException("The file geodatabase already exists: " & path)
+            IO.Directory.CreateDirectory(path)
+            Return Workspace.Open(path, True).FullName()
         End Function
         Public Function IsWorkspace(fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
-            Throw NotYet()
+            Dim path = StandInPaths.Normalize(fileName)
+            Return path.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) AndAlso IO.Directory.Exists(path)
         End Function
     End Class
 
@@ -38,19 +47,23 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
         Inherits FileGDBWorkspaceFactory
     End Class
 
+    ''' <summary>Personal geodatabases (.mdb): the stand-in holds none, and says so.</summary>
     Public Class AccessWorkspaceFactory
         Implements IWorkspaceFactory
+        Private Shared Function NoPersonalGeodatabase(name As String) As Exception
+            Return New NotSupportedException("The ArcObjects stand-in holds no personal geodatabase (.mdb): " & name & ". Use a shapefile folder or a file geodatabase (.gdb) instead.")
+        End Function
         Public Function OpenFromFile(fileName As String, hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
-            Throw NotYet()
+            Throw NoPersonalGeodatabase(fileName)
         End Function
         Public Function Open(ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.Open
-            Throw NotYet()
+            Throw NoPersonalGeodatabase(CStr(DirectCast(ConnectionProperties, PropertySet).GetProperty("DATABASE")))
         End Function
         Public Function Create(parentDirectory As String, Name As String, ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
-            Throw NotYet()
+            Throw NoPersonalGeodatabase(Name)
         End Function
         Public Function IsWorkspace(fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
-            Throw NotYet()
+            Throw NoPersonalGeodatabase(fileName)
         End Function
     End Class
 

@@ -1,9 +1,19 @@
 ' Stand-in for ESRI ArcObjects: namespaces the program imports that hold none of the types it calls,
-' and the helper the members not yet given their behaviour throw with.
+' the helper the members not yet given their behaviour throw with, and the stand-in's path helper.
 Namespace ESRI.ArcGIS
     Friend Module StandInSupport
         Friend Function NotYet() As Exception
             Return New NotImplementedException("stand-in: not yet implemented")
+        End Function
+    End Module
+
+    Friend Module StandInPaths
+        ''' <summary>A path as the program writes it ("\" separators, "." parts) as this machine's full path.</summary>
+        Friend Function Normalize(path As String) As String
+            If IO.Path.DirectorySeparatorChar = "/"c Then path = path.Replace("\"c, "/"c)
+            Dim full = IO.Path.GetFullPath(path)
+            If full.Length > 1 Then full = full.TrimEnd(IO.Path.DirectorySeparatorChar)
+            Return full
         End Function
     End Module
 End Namespace

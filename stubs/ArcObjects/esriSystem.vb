@@ -112,12 +112,13 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Class UID
         Implements IUID
+        Private Held As Object
         Public Property Value() As Object Implements IUID.Value
             Get
-                Throw NotYet()
+                Return Held
             End Get
             Set(newValue As Object)
-                Throw NotYet()
+                Held = newValue
             End Set
         End Property
     End Class
@@ -145,9 +146,15 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Class PropertySet
         Implements IPropertySet
+        Private ReadOnly Held As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Public Sub SetProperty(Name As String, Value As Object) Implements IPropertySet.SetProperty
-            Throw NotYet()
+            Held(Name) = Value
         End Sub
+        Friend Function GetProperty(name As String) As Object
+            Dim v As Object = Nothing
+            Held.TryGetValue(name, v)
+            Return v
+        End Function
     End Class
 
     Public Class PropertySetClass
