@@ -1855,8 +1855,9 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         Friend Sub SetValues(target As NetTopologySuite.IO.Esri.Dbf.Fields.DbfFieldCollection, fields As Fields, r As HeldRow)
+            ' With no field of its own, the shapefile writer adds a placeholder (Id), left empty.
             Dim indexes = AttributeIndexes(fields)
-            For j As Integer = 0 To target.Count - 1
+            For j As Integer = 0 To Math.Min(target.Count, indexes.Count) - 1
                 Dim i = indexes(j)
                 Dim v = r.Values(i)
                 If v Is Nothing OrElse IsDBNull(v) Then

@@ -1615,9 +1615,8 @@ Namespace ESRI.ArcGIS.Geometry
                 Dim r = RingOf(p.Parts(i))
                 If r Is Nothing Then Continue For
                 Dim sa = NetTopologySuite.Algorithm.Area.OfRingSigned(r.Coordinates)
-                If sa = 0 Then Continue For
                 rings(i) = r.Coordinates
-                If sa > 0 Then shells.Add(i) Else holes.Add(i)
+                If sa >= 0 Then shells.Add(i) Else holes.Add(i)
             Next
             If shells.Count = 0 Then
                 shells.AddRange(holes)
@@ -1849,7 +1848,7 @@ Namespace ESRI.ArcGIS.Geometry
     ''' </summary>
     Friend Module SpatialReferences
 
-        Friend Function FromCS(cs As ProjNet.CoordinateSystems.CoordinateSystem, wkt As String) As ISpatialReference
+        Friend Function FromCS(cs As ProjNet.CoordinateSystems.CoordinateSystem, wkt As String, Optional name As String = Nothing) As ISpatialReference
             Dim sr As SpatialReferenceBase
             If TypeOf cs Is ProjNet.CoordinateSystems.GeographicCoordinateSystem Then
                 sr = New GeographicCoordinateSystemClass
@@ -1858,7 +1857,7 @@ Namespace ESRI.ArcGIS.Geometry
             End If
             sr.CS = cs
             sr.Wkt = If(wkt, cs.WKT)
-            sr.SRName = cs.Name.Replace(" ", "_")
+            sr.SRName = If(name, cs.Name)
             sr.Code = CodeOf(cs)
             Return sr
         End Function
@@ -1911,9 +1910,10 @@ Namespace ESRI.ArcGIS.Geometry
 
         ''' <summary>The systems the program asks for by code: WGS 1984 (4326) and its UTM zones (326nn, 327nn).</summary>
         Friend Function ByCode(code As Integer) As ISpatialReference
-            If code = 4326 Then Return FromCS(ProjNet.CoordinateSystems.GeographicCoordinateSystem.WGS84, Nothing)
+            If code = 4326 Then Return FromCS(ProjNet.CoordinateSystems.GeographicCoordinateSystem.WGS84, Nothing, "GCS_WGS_1984")
             If (code > 32600 AndAlso code <= 32660) OrElse (code > 32700 AndAlso code <= 32760) Then
-                Return FromCS(ProjNet.CoordinateSystems.ProjectedCoordinateSystem.WGS84_UTM(code Mod 100, code < 32700), Nothing)
+                Dim north = code < 32700
+                Return FromCS(ProjNet.CoordinateSystems.ProjectedCoordinateSystem.WGS84_UTM(code Mod 100, north), Nothing, "WGS_1984_UTM_Zone_" & (code Mod 100) & If(north, "N", "S"))
             End If
             Throw New ArgumentException("The stand-in does not know the coordinate system with code " & code & ".")
         End Function

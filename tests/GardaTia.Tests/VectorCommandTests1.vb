@@ -89,6 +89,6 @@ Public Class VectorCommandTests1
                          name = Utilities.G_SR.Name
                      End Sub)
         Assert.Equal(32630, code)
-        Assert.Contains("UTM", name.ToUpperInvariant())
+        Assert.Equal("WGS_1984_UTM_Zone_30N", name)
     End Sub
 End Class
