@@ -1510,6 +1510,19 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Select
         End Function
 
+        ''' <summary>An empty shape of the class's type (a new feature's).</summary>
+        Friend Function EmptyShape() As IGeometry
+            Dim g As GeometryBase
+            Select Case ShapeKind
+                Case esriGeometryType.esriGeometryPoint : g = New PointClass
+                Case esriGeometryType.esriGeometryMultipoint : g = New MultipointClass
+                Case esriGeometryType.esriGeometryPolyline : g = New PolylineClass
+                Case Else : g = New PolygonClass
+            End Select
+            g.SR = SR
+            Return DirectCast(g, IGeometry)
+        End Function
+
         ''' <summary>A shape as stored: a copy, in the class's spatial reference.</summary>
         Friend Function StoredShape(g As IGeometry) As IGeometry
             If g Is Nothing Then Return Nothing
@@ -1605,7 +1618,11 @@ Namespace ESRI.ArcGIS.Geodatabase
             For i As Integer = 0 To Vals.Length - 1
                 Vals(i) = If(backing Is Nothing, DbfFields.DefaultValue(owner.TableFields.Items(i)), backing.Values(i))
             Next
-            If backing IsNot Nothing AndAlso backing.Shape IsNot Nothing Then Geom = DirectCast(DirectCast(backing.Shape, GeometryBase).Copy(), IGeometry)
+            If backing IsNot Nothing AndAlso backing.Shape IsNot Nothing Then
+                Geom = DirectCast(DirectCast(backing.Shape, GeometryBase).Copy(), IGeometry)
+            ElseIf TypeOf owner Is HeldFeatureClass Then
+                Geom = DirectCast(owner, HeldFeatureClass).EmptyShape()
+            End If
         End Sub
 
         Public Property Value(Index As Integer) As Object Implements IRowBuffer.Value
@@ -1991,7 +2008,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                     Add("n"c, m.Value)
                     i += m.Length
                 ElseIf Char.IsLetter(c) OrElse c = "_"c Then
-                    Dim m = Text.RegularExpressions.Regex.Match(s.Substring(i), "^[A-Za-z_][A-Za-z0-9_.]*")
+                    Dim m = Text.RegularExpressions.Regex.Match(s.Substring(i), "^[\p{L}_][\p{L}\p{Nd}_.]*")
                     Dim word = m.Value
                     i += m.Length
                     Select Case word.ToUpperInvariant()

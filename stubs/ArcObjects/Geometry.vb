@@ -714,7 +714,6 @@ Namespace ESRI.ArcGIS.Geometry
                 If Parts.Count = 0 Then Parts.Add(New List(Of NG.Coordinate))
                 Parts(Parts.Count - 1).Add(c)
             End If
-            If SR Is Nothing Then SR = inPoint.SpatialReference
         End Sub
         Public ReadOnly Property PointCount() As Integer Implements IPointCollection.PointCount
             Get
@@ -812,7 +811,6 @@ Namespace ESRI.ArcGIS.Geometry
             Else
                 last.AddRange(pts)
             End If
-            If SR Is Nothing Then SR = seg.SpatialReference
         End Sub
     End Class
 
@@ -839,7 +837,6 @@ Namespace ESRI.ArcGIS.Geometry
         End Property
         Public Sub AddGeometry(inGeometry As IGeometry, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IGeometryCollection.AddGeometry
             AddPart(inGeometry)
-            If SR Is Nothing Then SR = inGeometry.SpatialReference
         End Sub
         Public Function Contains(other As IGeometry) As Boolean Implements IRelationalOperator.Contains
             Return OpContains(other)
