@@ -15,6 +15,43 @@ Partial Module UICommandsModule
             "Lists the tables of an Access database with their fields and record counts.", _
             NewCommandParameter("file", GME_PARAMETER_TYPE.TYPE_FILE, "The Access database file (.mdb)."))
 
+        AddCommandDefinition("addarea", "Add area and perimeter fields", "Vector data", _
+            "Adds an area field and/or a perimeter field to polygon data and fills them with each feature's area and perimeter.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("areafield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The area field.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("perimeterfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The perimeter field.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("areaunits", GME_PARAMETER_TYPE.TYPE_TEXT, "Convert the area, as c(from, to); units: METERS SQUARED, FEET SQUARED, KILOMETERS SQUARED, MILES SQUARED, HECTARES, ACRES.", IsOptional:=True), _
+            NewCommandParameter("lengthunits", GME_PARAMETER_TYPE.TYPE_TEXT, "Convert the perimeter, as c(from, to); units: METERS, FEET, KILOMETERS, MILES.", IsOptional:=True), _
+            NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of fields that already exist (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("addcodedfield", "Add a coded field", "Vector data", _
+            "Adds a field to a table and fills it with a constant, a sequence, a repeated list of values, or random values from a normal or uniform distribution.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field to add.", IsOutput:=True), _
+            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The field type (default SHORT); options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", IsOptional:=True), _
+            NewCommandParameter("constant", GME_PARAMETER_TYPE.TYPE_TEXT, "One value for every record.", IsOptional:=True), _
+            NewCommandParameter("sequence", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "A sequence, as c(start, increment).", IsOptional:=True), _
+            NewCommandParameter("repeat", GME_PARAMETER_TYPE.TYPE_TEXT, "A list of values, as c(a, b, ...), repeated over the records.", IsOptional:=True), _
+            NewCommandParameter("normal", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "Random values from a normal distribution, as c(mean, sd).", IsOptional:=True), _
+            NewCommandParameter("uniform", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "Random values from a uniform distribution, as c(min, max).", IsOptional:=True), _
+            NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("addlength", "Add a length field", "Vector data", _
+            "Adds a length field to polyline data and fills it with each feature's length.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_LINE, "The input polyline data source.", GetFields:=True), _
+            NewCommandParameter("lengthfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The length field.", IsOutput:=True), _
+            NewCommandParameter("lengthunits", GME_PARAMETER_TYPE.TYPE_TEXT, "Convert the length, as c(from, to); units: METERS, FEET, KILOMETERS, MILES.", IsOptional:=True), _
+            NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("addxy", "Add coordinate fields", "Vector data", _
+            "Adds coordinate fields and fills them: X and Y for points; the envelope and the end points for lines; the envelope, the centroid and the label point for polygons.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source."), _
+            NewCommandParameter("env", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Add the envelope (minimum, maximum and middle) of lines and polygons (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("centroid", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Add the centroid of polygons (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("label", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Add the label point of polygons (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("ends", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Add the start and end points of lines (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "A prefix for the new field names.", IsOptional:=True))
+
         AddCommandDefinition("citation", "Citation", "Tools", _
             "Shows the suggested citation for the program and for the R tools it uses.")
 
@@ -23,9 +60,21 @@ Partial Module UICommandsModule
             NewCommandParameter("value", GME_PARAMETER_TYPE.TYPE_REAL, "The value to convert."), _
             NewCommandParameter("units", GME_PARAMETER_TYPE.TYPE_TEXT, "The units as c(from, to, ...): the first is the unit of the value, the others the units to convert to (M, FT, KM, MI, M2, FT2, KM2, MI2, HECTARES, ACRES)."))
 
+        AddCommandDefinition("copyfeaturedataset", "Copy features", "Vector data", _
+            "Copies the features that match a where clause (all of them without one) into a new feature data source of the same geometry type.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The output feature data source.", IsOutput:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to copy.", IsOptional:=True), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the attribute fields too (default TRUE).", IsOptional:=True))
+
         AddCommandDefinition("delimiter", "Set the delimiter", "Tools", _
             "Sets the character that separates the fields of the text tables the program reads and writes.", _
             NewCommandParameter("char", GME_PARAMETER_TYPE.TYPE_LIST, "A keyword or the delimiting character itself; options: COMMA, SPACE, TAB, SEMICOLON, COLON, NONE."))
+
+        AddCommandDefinition("deletefeatures", "Delete features", "Vector data", _
+            "Deletes the features that match a where clause.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source."), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to delete."))
 
         AddCommandDefinition("deletefield", "Delete fields", "Vector data", _
             "Deletes fields from a feature data source: one name, a c(...) list of names, * for all non-system fields, or a name with a leading and/or trailing *.", _
@@ -76,6 +125,22 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source."), _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file (must not exist).", IsOutput:=True), _
             NewCommandParameter("transpose", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write one line per field instead of one line per row (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("field.find", "Find the field with the largest or smallest value", "Vector data", _
+            "For each record, writes the name of the field that holds the largest value and/or of the one that holds the smallest into new fields. The fields searched are those whose names start with a prefix, or a list of names.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source.", GetFields:=True), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "Search the fields whose names start with this prefix.", IsOptional:=True), _
+            NewCommandParameter("fields", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "Search these fields, as c(a, b, ...).", IsOptional:=True, GetFields:=True, MultiChoice:=True), _
+            NewCommandParameter("maxfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The new field for the name of the field with the largest value.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("minfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The new field for the name of the field with the smallest value.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The type of the new fields (default LONG); options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", IsOptional:=True), _
+            NewCommandParameter("removeprefix", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Leave the prefix off the names written (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("field.rename", "Rename a field", "Vector data", _
+            "Renames a field: its values are copied into a new field of the same type and the old field is deleted.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field to rename.", GetFields:=True), _
+            NewCommandParameter("newfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The new name.", IsOutput:=True))
 
         AddCommandDefinition("hbrsf1", "Sample points around observed points", "Vector analysis", _
             "Copies the observed points (BUFFID 0, USED 1) to the output, then for each buffer distance adds n random points that lie within that distance of an observed point (BUFFID and BUFFDIST set, USED 0).", _
@@ -187,6 +252,14 @@ Partial Module UICommandsModule
             NewCommandParameter("pixeltype", GME_PARAMETER_TYPE.TYPE_LIST, "The pixel type (default LONG); options: LONG, SHORT, DOUBLE, FLOAT, ULONG, USHORT, CHAR, UCHAR, U1, U2, U4.", IsOptional:=True), _
             NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "A projection file (.prj) for the output.", IsOptional:=True))
 
+        AddCommandDefinition("reclassifyrecords", "Reclassify records", "Vector data", _
+            "Sets a field from rules in a text file, one per line: a where clause, then ->, then the value given to the records it selects. Records no rule selects get -999 (blank for text).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field to set.", IsOutput:=True), _
+            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The field type (default SHORT); options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", IsOptional:=True), _
+            NewCommandParameter("file", GME_PARAMETER_TYPE.TYPE_FILE, "The rules file."), _
+            NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
+
         AddCommandDefinition("run", "Run a script", "Tools", _
             "Runs the commands in a script file. Lines starting with # are comments.", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The script file."))
@@ -251,6 +324,13 @@ Partial Module UICommandsModule
             NewCommandParameter("rdd", GME_PARAMETER_TYPE.TYPE_REAL, "The disease induced death rate."), _
             NewCommandParameter("rei", GME_PARAMETER_TYPE.TYPE_REAL, "The exposed to infectious rate."), _
             NewCommandParameter("rse", GME_PARAMETER_TYPE.TYPE_REAL, "The susceptible to exposed rate."))
+
+        AddCommandDefinition("splitdataset", "Split a dataset by value", "Vector data", _
+            "Writes one feature data source per unique value of a field, holding the features with that value, named by a prefix followed by the value.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field whose values split the data.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder or geodatabase.", IsOutput:=True), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "A prefix for the output names.", IsOptional:=True))
 
         AddCommandDefinition("timer", "Timer", "Tools", _
             "Switches the report of each command's processing time on or off.", _

@@ -5,26 +5,6 @@ Partial Friend Class UICommandInterpreter
 
 #Region "Placeholders"
 
-    Private Sub Cmd_addarea()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_addcodedfield()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_addlength()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_addxy()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_buffer()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -85,17 +65,7 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_copyfeaturedataset()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_countpointsinpolygons()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_deletefeatures()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -261,16 +231,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_extractedge()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_fieldfind()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_fieldrename()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -605,11 +565,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_reclassifyrecords()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_regiongroup()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -671,11 +626,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_snappoints()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_splitdataset()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
