@@ -353,6 +353,7 @@ Partial Friend Class UICommandInterpreter
         Dim TI As UTTableInterface = Nothing
         Dim FO As TTFieldOps = New TTFieldOps
         Dim sField As String = "", sNewField As String = ""
+        Dim bDone As Boolean
 
         Try
             For i = 0 To Parameters.GetUpperBound(0)
@@ -380,16 +381,17 @@ Partial Friend Class UICommandInterpreter
             If G_ERROR = True Then Exit Sub
 
             FO.InputTableInterface = TI
-            If FO.RenameField(sField, sNewField) Then
-                MsgLog.AddMessage("Field " & sField & " renamed to " & sNewField & ".", SEMessageType.mtMessage)
-            Else
-                G_ERROR = True
-            End If
+            bDone = FO.RenameField(sField, sNewField)
 
             For i = 0 To FO.MsgLog.MessageCount - 1
                 MsgLog.AddMessage(FO.MsgLog.MessageText(i), FO.MsgLog.MessageType(i))
                 If FO.MsgLog.MessageType(i) = SEMessageType.mtError Then G_ERROR = True
             Next
+            If bDone Then
+                MsgLog.AddMessage("Field " & sField & " renamed to " & sNewField & ".", SEMessageType.mtMessage)
+            Else
+                G_ERROR = True
+            End If
 
         Catch ex As Exception
             G_ERROR = True
@@ -418,6 +420,7 @@ Partial Friend Class UICommandInterpreter
         Dim sPrefix As String = ""
         Dim bRemovePrefix As Boolean = False
         Dim sMax As String = "", sMin As String = ""
+        Dim bDone As Boolean
 
         Try
             For i = 0 To Parameters.GetUpperBound(0)
@@ -463,16 +466,17 @@ Partial Friend Class UICommandInterpreter
             Else
                 i = 0
             End If
-            If FO.FindField(sMax <> "", sMin <> "", sMax, sMin, i) Then
-                MsgLog.AddMessage(TI.RowCount & " records updated.", SEMessageType.mtMessage)
-            Else
-                G_ERROR = True
-            End If
+            bDone = FO.FindField(sMax <> "", sMin <> "", sMax, sMin, i)
 
             For i = 0 To FO.MsgLog.MessageCount - 1
                 MsgLog.AddMessage(FO.MsgLog.MessageText(i), FO.MsgLog.MessageType(i))
                 If FO.MsgLog.MessageType(i) = SEMessageType.mtError Then G_ERROR = True
             Next
+            If bDone Then
+                MsgLog.AddMessage(TI.RowCount & " records updated.", SEMessageType.mtMessage)
+            Else
+                G_ERROR = True
+            End If
 
         Catch ex As Exception
             G_ERROR = True
