@@ -85,6 +85,14 @@ Public Class VectorCommandTests2
     End Sub
 
     <Fact>
+    Public Sub AnUnknownFieldTypeNameIsRefusedWithTheNamesAllowed()
+        Dim log As String = program.SubmitLicensed("addcodedfield(field=""C"", type=""BYTE"", constant=1);")
+
+        Assert.Contains("Field type not recognized: BYTE. Options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", log)
+        Assert.DoesNotContain("records updated", log)
+    End Sub
+
+    <Fact>
     Public Sub FieldRenameMovesTheValuesToTheNewName()
         Dim folder As String = WorkingFolder("fieldrename")
         WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(1 1)", "POINT(2 2)"},
