@@ -141,7 +141,8 @@ Public Class VectorCommandTests2
 
         Assert.Contains("2 features copied.", log)
         Dim rows = ReadAttributes(Path.Combine(folder, "copy.shp"))
-        Assert.Equal({1.0, 3.0}, Values(rows, "ID"))
+        ' A copied field named ID is written as RefID.
+        Assert.Equal({1.0, 3.0}, Values(rows, "RefID"))
         Assert.Equal({1.0, 3.0}, ReadGeometries(Path.Combine(folder, "copy.shp")).Select(Function(g) g.Coordinate.X).ToArray())
     End Sub
 
@@ -167,7 +168,7 @@ Public Class VectorCommandTests2
 
         Dim parts As String = Path.Combine(folder, "parts")
         Assert.Equal({"p_a.shp", "p_b.shp"}, Directory.GetFiles(parts, "*.shp").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
-        Assert.Equal({1.0, 3.0}, Values(ReadAttributes(Path.Combine(parts, "p_a.shp")), "ID"))
-        Assert.Equal({2.0}, Values(ReadAttributes(Path.Combine(parts, "p_b.shp")), "ID"))
+        Assert.Equal({1.0, 3.0}, Values(ReadAttributes(Path.Combine(parts, "p_a.shp")), "RefID"))
+        Assert.Equal({2.0}, Values(ReadAttributes(Path.Combine(parts, "p_b.shp")), "RefID"))
     End Sub
 End Class
