@@ -269,7 +269,7 @@ Partial Friend Class UICommandInterpreter
                     Case "field"
                         sField = Arguments(i)
                     Case "type"
-                        NCF.FieldType = GetFieldTypeFromName(Arguments(i))
+                        NCF.FieldType = GetFieldTypeFromName(MsgLog, Arguments(i))
                     Case "constant"
                         ' Numbers are passed as numbers, anything else as text.
                         If IsNumeric(Arguments(i)) Then
@@ -446,7 +446,7 @@ Partial Friend Class UICommandInterpreter
                     Case "minfield"
                         sMin = Arguments(i)
                     Case "type"
-                        FO.OutputFieldType = GetFieldTypeFromName(Arguments(i))
+                        FO.OutputFieldType = GetFieldTypeFromName(MsgLog, Arguments(i))
                     Case "removeprefix"
                         bRemovePrefix = Arguments(i).StartsWith("T") Or Arguments(i).StartsWith("t")
                     Case Else
@@ -515,7 +515,7 @@ Partial Friend Class UICommandInterpreter
                     Case "field"
                         sField = Arguments(i)
                     Case "type"
-                        RR.FieldType = GetFieldTypeFromName(Arguments(i))
+                        RR.FieldType = GetFieldTypeFromName(MsgLog, Arguments(i))
                     Case "update"
                         RR.UpdateField = Arguments(i).StartsWith("T") Or Arguments(i).StartsWith("t")
                     Case "file"
@@ -760,24 +760,6 @@ Partial Friend Class UICommandInterpreter
             FCI = Nothing
         End Try
     End Sub
-
-    ''' <summary>
-    ''' The field type named by a "type" argument: SHORT, LONG, FLOAT, DOUBLE, STRING or DATE. Any
-    ''' other name is an error.
-    ''' </summary>
-    Private Function GetFieldTypeFromName(ByVal sType As String) As esriFieldType
-        Select Case sType.ToUpper
-            Case "SHORT" : Return esriFieldType.esriFieldTypeSmallInteger
-            Case "LONG" : Return esriFieldType.esriFieldTypeInteger
-            Case "FLOAT" : Return esriFieldType.esriFieldTypeSingle
-            Case "DOUBLE" : Return esriFieldType.esriFieldTypeDouble
-            Case "STRING" : Return esriFieldType.esriFieldTypeString
-            Case "DATE" : Return esriFieldType.esriFieldTypeDate
-        End Select
-        MsgLog.AddMessage("Field type not recognized: " & sType & ". Options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", SEMessageType.mtError)
-        G_ERROR = True
-        Return esriFieldType.esriFieldTypeSmallInteger
-    End Function
 
 #End Region
 

@@ -796,5 +796,23 @@ Namespace RENVILIA.AOExt
         End Sub
 #End Region
 
+        ''' <summary>
+        ''' The field type named by a "type" argument: SHORT, LONG, FLOAT, DOUBLE, STRING or DATE. Any
+        ''' other name is an error.
+        ''' </summary>
+        Friend Function GetFieldTypeFromName(ByRef MsgLog As UTMessageLog, ByVal sType As String) As esriFieldType
+            Select Case sType.ToUpper
+                Case "SHORT" : Return esriFieldType.esriFieldTypeSmallInteger
+                Case "LONG" : Return esriFieldType.esriFieldTypeInteger
+                Case "FLOAT" : Return esriFieldType.esriFieldTypeSingle
+                Case "DOUBLE" : Return esriFieldType.esriFieldTypeDouble
+                Case "STRING" : Return esriFieldType.esriFieldTypeString
+                Case "DATE" : Return esriFieldType.esriFieldTypeDate
+            End Select
+            MsgLog.AddMessage("Field type not recognized: " & sType & ". Options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", SEMessageType.mtError)
+            G_ERROR = True
+            Return esriFieldType.esriFieldTypeSmallInteger
+        End Function
+
     End Module
 End Namespace
