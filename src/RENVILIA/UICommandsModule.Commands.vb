@@ -52,6 +52,22 @@ Partial Module UICommandsModule
             NewCommandParameter("ends", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Add the start and end points of lines (default TRUE).", IsOptional:=True), _
             NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "A prefix for the new field names.", IsOptional:=True))
 
+        AddCommandDefinition("buffer", "Buffer features", "Vector analysis", _
+            "Writes a buffer polygon around every feature, at a constant distance or at the distance held in a field.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("dist", GME_PARAMETER_TYPE.TYPE_TEXT, "The buffer distance: a number, or the name of the field that holds each feature's distance."), _
+            NewCommandParameter("lengthunits", GME_PARAMETER_TYPE.TYPE_TEXT, "Convert the distance, as c(from, to); units: METERS, FEET, KILOMETERS, MILES.", IsOptional:=True), _
+            NewCommandParameter("donut", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "For polygons, keep only the ring between the buffer and the polygon (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the attribute fields (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("calc.sharedborders", "Shared borders of polygons", "Vector analysis", _
+            "Writes a line along the border of each pair of neighbouring polygons, with its length (LENGTH) and the IDs of both polygons (SRCUID, NEIGHUID).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The integer unique ID field of the polygons.", GetFields:=True), _
+            NewCommandParameter("tolerance", GME_PARAMETER_TYPE.TYPE_REAL, "Polygons within this distance count as neighbours (default 0: touching).", IsOptional:=True))
+
         AddCommandDefinition("citation", "Citation", "Tools", _
             "Shows the suggested citation for the program and for the R tools it uses.")
 
@@ -66,6 +82,13 @@ Partial Module UICommandsModule
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The output feature data source.", IsOutput:=True), _
             NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to copy.", IsOptional:=True), _
             NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the attribute fields too (default TRUE).", IsOptional:=True))
+
+        AddCommandDefinition("countpntsinpolys", "Count points in polygons", "Vector analysis", _
+            "Adds a field to the polygons holding the number of points in each, or the sum of a weight field of those points.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygon data source (updated)."), _
+            NewCommandParameter("pnt", GME_PARAMETER_TYPE.TYPE_POINT, "The point data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The new count field.", IsOutput:=True), _
+            NewCommandParameter("weightfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A numeric point field to sum instead of counting.", IsOptional:=True, GetFields:=True))
 
         AddCommandDefinition("delimiter", "Set the delimiter", "Tools", _
             "Sets the character that separates the fields of the text tables the program reads and writes.", _
@@ -181,6 +204,51 @@ Partial Module UICommandsModule
             NewCommandParameter("header", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of header lines, repeated at the top of every file (default 0).", IsOptional:=True), _
             NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Continue each file up to the next line that starts with this text.", IsOptional:=True))
 
+        AddCommandDefinition("geom.clip", "Clip features by polygons", "Vector analysis", _
+            "Writes the parts of the input features that lie inside the clip polygons, with the input attributes.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source."), _
+            NewCommandParameter("clip", GME_PARAMETER_TYPE.TYPE_POLYGON, "The clip polygons."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The output feature data source (same geometry type as the input).", IsOutput:=True))
+
+        AddCommandDefinition("geom.difference", "Erase polygons from features", "Vector analysis", _
+            "Erases the clip polygons from the input features, editing the input itself: features wholly inside a clip polygon are deleted.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source (edited)."), _
+            NewCommandParameter("clip", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygons to erase."), _
+            NewCommandParameter("singlepart", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write each remaining piece as its own feature (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("geom.extractpolygoncomponents", "Extract polygon components", "Vector analysis", _
+            "Writes the components of the polygons: each outermost component, the exterior rings of each polygon (holes dropped), or the holes as polygons.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The components (default OUTERMOST); options: OUTERMOST, EXTERIOR, INTERIOR.", IsOptional:=True), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the attribute fields (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("geom.polygonfetch", "Polygon fetch", "Vector analysis", _
+            "Writes the longest straight line inside each polygon between two of its vertices, with the polygon ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons, copied to the lines.", GetFields:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The sampling interval.", IsOptional:=True))
+
+        AddCommandDefinition("geom.polygonfrontback", "Front and back sides of polygons", "Vector analysis", _
+            "Writes the back (Front 0) and front (Front 1) outlines of each polygon as seen from a source point, with the polygon FID (PolyFID).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("source", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The source point, as c(x, y)."))
+
+        AddCommandDefinition("geom.polygonintersections", "Polygon overlaps", "Vector analysis", _
+            "Writes the overlap of every pair of overlapping polygons, with the IDs of both (REFUID, CLIPUID).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons.", GetFields:=True))
+
+        AddCommandDefinition("geom.splitpolysbylines", "Split polygons by lines", "Vector analysis", _
+            "Cuts the polygons with the lines that cross them; the pieces and the uncut polygons are written with their attributes, or replace the polygons in place.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source."), _
+            NewCommandParameter("line", GME_PARAMETER_TYPE.TYPE_LINE, "The cutting lines."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Split the input polygons in place instead of writing an output (default FALSE).", IsOptional:=True))
+
         AddCommandDefinition("hbrsf1", "Sample points around observed points", "Vector analysis", _
             "Copies the observed points (BUFFID 0, USED 1) to the output, then for each buffer distance adds n random points that lie within that distance of an observed point (BUFFID and BUFFDIST set, USED 0).", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The observed points."), _
@@ -193,12 +261,51 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The folder holding the HadISST files."), _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder for the rasters."))
 
+        AddCommandDefinition("isectfeatures", "Intersect features", "Vector analysis", _
+            "Writes where the features of one data source intersect one another, or the features of a second data source, as points, lines or polygons, with the IDs of both features.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the input.", GetFields:=True), _
+            NewCommandParameter("in2", GME_PARAMETER_TYPE.TYPE_FEATURE, "A second feature data source.", IsOptional:=True), _
+            NewCommandParameter("uidfield2", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the second data source.", IsOptional:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The output feature data source.", IsOutput:=True), _
+            NewCommandParameter("dim", GME_PARAMETER_TYPE.TYPE_LIST, "The dimension of the intersections (default 0); options: 0 (points), 1 (lines), 2 (polygons).", IsOptional:=True), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the attribute fields of the input (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("isectpntpoly", "Intersect points with polygons", "Vector analysis", _
+            "Adds fields of the polygons to the points and fills them with the values of the polygon each point falls in.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The point data source (updated)."), _
+            NewCommandParameter("poly", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygon data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A polygon field, or a c(...) list of fields.", GetFields:=True))
+
+        AddCommandDefinition("isectpolypoly", "Intersect polygons with polygons", "Vector analysis", _
+            "Adds fields to the zone polygons summarising a numeric field of the overlapping polygons: area-weighted mean (AWM), minimum (MIN), maximum (MAX) and apportioned sum (AWS), or the area of each class of a thematic field.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The zone polygon data source (updated)."), _
+            NewCommandParameter("poly", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygons to summarise.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The numeric field to summarise.", GetFields:=True), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "A prefix for the new field names.", IsOptional:=True), _
+            NewCommandParameter("thematic", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Treat the (integer) field as classes and write the area of each class (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("proportion", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "With thematic, write each class as a proportion of the zone area (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("awm", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the area-weighted mean (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("min", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the minimum (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("max", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the maximum (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("aws", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the apportioned sum (default TRUE).", IsOptional:=True))
+
         AddCommandDefinition("julian", "Julian day", "Tools", _
             "Reports the day of the year of a date.", _
             NewCommandParameter("date", GME_PARAMETER_TYPE.TYPE_TEXT, "The date."))
 
         AddCommandDefinition("licensestatus", "Licence status", "Tools", _
             "Reports the status of the ESRI licence.")
+
+        AddCommandDefinition("lineofsight2d", "Line of sight (2D)", "Vector analysis", _
+            "Writes the area visible within a radius of a source point, or of each point of a point data source, past barrier polygons.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The barrier polygons."), _
+            NewCommandParameter("source", GME_PARAMETER_TYPE.TYPE_TEXT, "The source: a point data source, or c(x, y)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("radius", GME_PARAMETER_TYPE.TYPE_REAL, "The radius of view."), _
+            NewCommandParameter("mode", GME_PARAMETER_TYPE.TYPE_LIST, "For a point data source, one polygon per point or one combined polygon (default INDEPENDENT); options: INDEPENDENT, UNION, INTERSECT.", IsOptional:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "An output field that takes the FID of each source point.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the source points.", IsOptional:=True))
 
         AddCommandDefinition("list.raster", "List rasters", "Rasters", _
             "Lists the raster datasets in a folder and stores their full paths (and optionally their names) as variables.", _
@@ -220,8 +327,31 @@ Partial Module UICommandsModule
             NewCommandParameter("variable", GME_PARAMETER_TYPE.TYPE_TEXT, "The variable that stores the full paths (default vectorlist).", IsOptional:=True), _
             NewCommandParameter("namevariable", GME_PARAMETER_TYPE.TYPE_TEXT, "A variable to store the dataset names in.", IsOptional:=True))
 
+        AddCommandDefinition("listintersectingfeatures", "List intersecting features", "Vector analysis", _
+            "Writes to a text file, for each feature, the IDs of the features of the same or a second data source that meet it by a spatial relationship.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the input.", GetFields:=True), _
+            NewCommandParameter("in2", GME_PARAMETER_TYPE.TYPE_FEATURE, "A second feature data source.", IsOptional:=True), _
+            NewCommandParameter("uidfield2", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the second data source.", IsOptional:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file.", IsOutput:=True), _
+            NewCommandParameter("linear", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "One line per pair instead of one line per feature with the count (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("relationship", GME_PARAMETER_TYPE.TYPE_LIST, "The spatial relationship (default INTERSECTS); options: INTERSECTS, ENVELOPEINTERSECTS, TOUCHES, OVERLAPS, CROSSES, WITHIN, CONTAINS.", IsOptional:=True))
+
         AddCommandDefinition("ls", "List variables", "Tools", _
             "Lists the variables defined in this session and their values.")
+
+        AddCommandDefinition("pointdistances", "Distances between points", "Vector analysis", _
+            "Writes the distances between the points of one data source, or from each point of one to each point of a second, as a list, a matrix or a summary per point, and/or each point's nearest neighbours.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the input (default FID).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("in2", GME_PARAMETER_TYPE.TYPE_POINT, "A second point data source.", IsOptional:=True), _
+            NewCommandParameter("uidfield2", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the second data source (default FID).", IsOptional:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output distance table.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("format", GME_PARAMETER_TYPE.TYPE_LIST, "The distance table format (default LIST); options: LIST, MATRIX, SUMMARY.", IsOptional:=True), _
+            NewCommandParameter("nn", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of nearest neighbours to write.", IsOptional:=True), _
+            NewCommandParameter("nnout", GME_PARAMETER_TYPE.TYPE_FILE, "The output nearest neighbour table.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("median", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Add the median to the summary (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("multiplier", GME_PARAMETER_TYPE.TYPE_REAL, "Multiply every distance by this value (default 1).", IsOptional:=True))
 
         AddCommandDefinition("r.graphsettings", "R graph settings", "R statistics", _
             "Sets the labels and title of the next R graph, and the size, point size, colours and file type of all later ones.", _
@@ -299,6 +429,15 @@ Partial Module UICommandsModule
             NewCommandParameter("file", GME_PARAMETER_TYPE.TYPE_FILE, "The rules file."), _
             NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
 
+        AddCommandDefinition("ripleysk", "Ripley's K", "Vector analysis", _
+            "Calculates Ripley's K and L functions of the points inside each polygon, with a confidence envelope of L from random patterns, and writes them to RipleysK.csv in the output folder.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source."), _
+            NewCommandParameter("poly", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygons that bound the analysis.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons.", GetFields:=True), _
+            NewCommandParameter("scale", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The distances, as c(minimum, maximum, interval) (default c(0.1, 10, 0.1)).", IsOptional:=True), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of random patterns for the confidence envelope (default 100).", IsOptional:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder.", IsOutput:=True))
+
         AddCommandDefinition("run", "Run a script", "Tools", _
             "Runs the commands in a script file. Lines starting with # are comments.", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The script file."))
@@ -331,6 +470,24 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The input working folder.", IsOptional:=True), _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output working folder.", IsOptional:=True), _
             NewCommandParameter("all", GME_PARAMETER_TYPE.TYPE_FOLDER, "One folder for both input and output.", IsOptional:=True))
+
+        AddCommandDefinition("shiftrotate", "Shift and rotate features", "Vector analysis", _
+            "Writes the features rotated clockwise by an angle in degrees and/or shifted by a distance, constants or values from fields.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The output feature data source (same geometry type as the input).", IsOutput:=True), _
+            NewCommandParameter("rotation", GME_PARAMETER_TYPE.TYPE_TEXT, "The clockwise rotation in degrees: a number, or a field name.", IsOptional:=True), _
+            NewCommandParameter("shift", GME_PARAMETER_TYPE.TYPE_TEXT, "The shift, as c(dx, dy): two numbers, or two field names.", IsOptional:=True), _
+            NewCommandParameter("pivot", GME_PARAMETER_TYPE.TYPE_LIST, "The point each feature turns about; options: UL, UR, LL, LR, CENTRE.", IsOptional:=True), _
+            NewCommandParameter("globalpivot", GME_PARAMETER_TYPE.TYPE_TEXT, "One pivot for every feature: UL, UR, LL, LR or CENTRE of the dataset, or c(x, y).", IsOptional:=True), _
+            NewCommandParameter("rotatefirst", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Rotate before shifting (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the attribute fields (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("simplify", "Simplify lines and polygons", "Vector analysis", _
+            "Writes the polylines or polygons with their vertices thinned by the Douglas-Peucker algorithm.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input polyline or polygon data source."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The output data source (same geometry type as the input).", IsOutput:=True), _
+            NewCommandParameter("tolerance", GME_PARAMETER_TYPE.TYPE_REAL, "The tolerance distance (larger than zero)."), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the attribute fields (default FALSE).", IsOptional:=True))
 
         AddCommandDefinition("simrabies1", "Rabies simulation (parameter space)", "Epidemics and simulations", _
             "Runs the stochastic multi-village rabies model over a sampled range of transmission constants.", _
@@ -414,6 +571,13 @@ Partial Module UICommandsModule
             NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The summary time interval."), _
             NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True))
 
+        AddCommandDefinition("snappoints", "Snap points to features", "Vector analysis", _
+            "Writes the points, each moved onto the nearest feature within a tolerance; SNAPDST holds the distance moved (0 already on a feature, -999 not moved).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source."), _
+            NewCommandParameter("snap", GME_PARAMETER_TYPE.TYPE_FEATURE, "The features to snap to."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("tolerance", GME_PARAMETER_TYPE.TYPE_REAL, "The snap tolerance distance."))
+
         AddCommandDefinition("spom", "Stochastic patch occupancy model", "Epidemics and simulations", _
             "Simulates extinction and colonisation events over the patches of a point feature class and writes occupancy.csv (the state of every patch after each event) and debug.csv (the rates before each event) into the output folder.", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input patch point feature data source.", GetFields:=True), _
@@ -437,6 +601,14 @@ Partial Module UICommandsModule
             NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field whose values split the data.", GetFields:=True), _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder or geodatabase.", IsOutput:=True), _
             NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "A prefix for the output names.", IsOptional:=True))
+
+        AddCommandDefinition("sumlinelengthsinpolys", "Sum line lengths in polygons", "Vector analysis", _
+            "Writes into a field of the polygons the total length of the lines inside each, optionally weighted by a field of the lines.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygon data source (updated)."), _
+            NewCommandParameter("line", GME_PARAMETER_TYPE.TYPE_LINE, "The line data source.", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The output field.", IsOutput:=True), _
+            NewCommandParameter("weightfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A numeric line field to multiply each length by.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
 
         AddCommandDefinition("timer", "Timer", "Tools", _
             "Switches the report of each command's processing time on or off.", _
