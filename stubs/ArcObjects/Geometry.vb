@@ -767,8 +767,11 @@ Namespace ESRI.ArcGIS.Geometry
                 Dim c As New NG.Coordinate(value.X, value.Y)
                 If Parts.Count = 0 Then Parts.Add(New List(Of NG.Coordinate))
                 Dim part = If(last, Parts(Parts.Count - 1), Parts(0))
-                If part.Count = 0 Then
+                ' A part of one point is its own from and to point: the other end is added to it.
+                If part.Count = 0 OrElse (part.Count = 1 AndAlso last) Then
                     part.Add(c)
+                ElseIf part.Count = 1 Then
+                    part.Insert(0, c)
                 ElseIf last Then
                     part(part.Count - 1) = c
                 Else

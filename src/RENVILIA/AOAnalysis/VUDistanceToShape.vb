@@ -110,7 +110,7 @@ Friend Class VUDistanceToShape
             '
             For j = 1 To pPC.PointCount - 1
                 toPoint = pPC.Point(j)
-                If fromPoint.X <> toPoint.X And fromPoint.Y = toPoint.Y Then
+                If fromPoint.X <> toPoint.X Or fromPoint.Y <> toPoint.Y Then
                     'Add Segment to array
                     If SegCnt > X1.GetUpperBound(0) Then
                         ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
@@ -143,10 +143,10 @@ Friend Class VUDistanceToShape
         Next 'For i = 0 To iExteriorRingCount - 1
         If bExteriorOnly Then Return 'Exit If you do not want Holes
         '
-        iInteriorRingCount = pPoly.InteriorRingCount(pExteriorRings(i))
+        iInteriorRingCount = pPoly.InteriorRingCount(pExteriorRings(0))
         If iInteriorRingCount > 0 Then
             ReDim pInteriorRings(iInteriorRingCount - 1)
-            pPoly.QueryInteriorRings(pExteriorRings(i), pInteriorRings(0))
+            pPoly.QueryInteriorRings(pExteriorRings(0), pInteriorRings(0))
             '
             For i = 0 To iInteriorRingCount - 1
                 '
@@ -156,7 +156,7 @@ Friend Class VUDistanceToShape
                 '
                 For j = 1 To pPC.PointCount - 1
                     toPoint = pPC.Point(j)
-                    If fromPoint.X <> toPoint.X And fromPoint.Y = toPoint.Y Then
+                    If fromPoint.X <> toPoint.X Or fromPoint.Y <> toPoint.Y Then
                         'Add Segment to array
                         If SegCnt > X1.GetUpperBound(0) Then
                             ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
@@ -393,7 +393,7 @@ Done:
     Private Function GetClosestDistance(ByVal SegID As Integer) As Double
         Dim dTmp As Double
         '
-        dTmp = (Y2(SegID) - Y1(SegID)) * FromX + _
+        dTmp = (Y1(SegID) - Y2(SegID)) * FromX + _
         (X2(SegID) - X1(SegID)) * FromY + _
         (X1(SegID) * Y2(SegID) - X2(SegID) * Y1(SegID))
         GetClosestDistance = System.Math.Abs(dTmp / _
