@@ -260,7 +260,7 @@ Public Class VectorAnalysisTests
         Shapes("trees", {"POINT(4 4)", "POINT(4 6)", "POINT(6 4)", "POINT(6 6)"})
         Directory.CreateDirectory(Path.Combine(folder, "rk"))
 
-        Dim log = program.SubmitLicensed("ripleysk(in=""trees.shp"", poly=""plot.shp"", uidfield=""PID"", scale=c(1, 2, 1), iters=5, out=""rk"");")
+        Dim log = program.SubmitLicensed("ripleysk(in=""trees.shp"", poly=""plot.shp"", uidfield=""PID"", scale=c(1, 2, 1), iters=1, out=""rk"");")
 
         Assert.Contains("1 polygons analysed.", log)
         Dim lines = File.ReadAllLines(Path.Combine(folder, "rk", "RipleysK.csv"))
@@ -268,8 +268,9 @@ Public Class VectorAnalysisTests
         Assert.Equal("DISTANCE,1,2", lines(0))
         Assert.Equal("POLYGON_1_K,0,40", lines(1))
         Assert.Equal("POLYGON_1_L,1," & (2 - Math.Sqrt(40 / Math.PI)), lines(2))
-        Assert.StartsWith("POLYGON_1_CIL,", lines(3))
-        Assert.StartsWith("POLYGON_1_CIU,", lines(4))
+        ' With fewer than 40 random patterns the envelope is their minimum and maximum: one
+        ' pattern gives the same bounds.
+        Assert.Equal(lines(3).Replace("POLYGON_1_CIL,", ""), lines(4).Replace("POLYGON_1_CIU,", ""))
         ' The distance to the boundary takes every edge: (6, 4) is 2 from the right-hand one.
         Assert.Equal("6,4,2", File.ReadAllLines(Path.Combine(folder, "rk", "debug.csv"))(3))
     End Sub
@@ -320,5 +321,151 @@ Public Class VectorAnalysisTests
 
         Assert.Contains("2 polygons updated.", log)
         Assert.Equal({20.0, 10.0}, Field("sq", "ROADLEN"))
+    End Sub
+    <Fact>
+    Public Sub MissingOrUnknownArgumentsStopTheCommandBeforeAnythingIsWritten()
+        Shapes("sq", {SquareA, SquareB}, Col("PID", 1, 2))
+        Shapes("cut", {"LINESTRING(5 -5, 5 15)"})
+        Shapes("pts", {"POINT(1 1)"})
+
+        Assert.Contains("The buffer distance has not been specified.", program.SubmitLicensed("buffer(in=""sq.shp"", out=""b.shp"");"))
+        Assert.Contains("The output feature source has not been specified.", program.SubmitLicensed("geom.clip(in=""cut.shp"", clip=""sq.shp"");"))
+        Assert.Contains("or use update=TRUE", program.SubmitLicensed("geom.splitpolysbylines(in=""sq.shp"", line=""cut.shp"");"))
+        Assert.Contains("The supported output dimension values are 0, 1 and 2", program.SubmitLicensed("isectfeatures(in=""sq.shp"", uidfield=""PID"", out=""x.shp"", dim=3);"))
+        Assert.Contains("The spatial relationship was not recognised", program.SubmitLicensed("listintersectingfeatures(in=""sq.shp"", uidfield=""PID"", out=""l.csv"", relationship=""NEAR"");"))
+        Assert.Contains("The output folder has not been specified or does not exist.", program.SubmitLicensed("ripleysk(in=""pts.shp"", poly=""sq.shp"", uidfield=""PID"", out=""nowhere"");"))
+        Assert.Contains("Insufficient information", program.SubmitLicensed("pointdistances(in=""cut.shp"");"))
+        Assert.Empty(Directory.GetFiles(folder, "*.*").Where(Function(f) Not {"sq", "cut", "pts"}.Contains(Path.GetFileNameWithoutExtension(f))))
+        ' An argument the command does not know is reported, and the command still runs.
+        Dim log = program.SubmitLicensed("simplify(in=""cut.shp"", out=""s.shp"", tolerance=1, tol=2);")
+        Assert.Contains("An unexpected command argument was encountered: tol.", log)
+        Assert.Single(Geometries("s"))
+    End Sub
+
+    <Fact>
+    Public Sub SplitPolygonsInPlaceReplacesEachCutPolygonByItsPieces()
+        Shapes("sq", {SquareA, SquareD}, Col("PID", 1, 2))
+        Shapes("cut", {"LINESTRING(5 -5, 5 15)", "LINESTRING(-5 5, 15 5)"})
+
+        program.SubmitLicensed("geom.splitpolysbylines(in=""sq.shp"", line=""cut.shp"", update=TRUE);")
+
+        Dim g = Geometries("sq")
+        Assert.Equal({100.0, 25.0, 25.0, 25.0, 25.0}, g.Select(Function(x) x.Area))
+        Assert.Equal({2.0, 1.0, 1.0, 1.0, 1.0}, Field("sq", "PID"))
+    End Sub
+
+    <Fact>
+    Public Sub IntersectFeaturesOfTwoSourcesAsLines()
+        Shapes("roads", {"LINESTRING(-5 5, 25 5)"}, Col("RID", 7))
+        Shapes("sq", {SquareA, SquareB, SquareD}, Col("PID", 1, 2, 3))
+
+        Dim log = program.SubmitLicensed("isectfeatures(in=""roads.shp"", uidfield=""RID"", in2=""sq.shp"", uidfield2=""PID"", out=""parts.shp"", dim=1);")
+
+        Assert.Contains("2 intersection features written.", log)
+        Assert.Equal({10.0, 10.0}, Geometries("parts").Select(Function(x) x.Length))
+        Assert.Equal({7.0, 7.0}, Field("parts", "R1RID"))
+        Assert.Equal({1.0, 2.0}, Field("parts", "R2PID"))
+    End Sub
+
+    <Fact>
+    Public Sub CountPointsSumsTheWeightsAndRefusesAnExistingField()
+        Shapes("sq", {SquareA, SquareB})
+        Shapes("pts", {"POINT(2 2)", "POINT(3 3)", "POINT(15 5)"}, Col("W", 0.5, 2.0, 4.0))
+
+        program.SubmitLicensed("countpntsinpolys(in=""sq.shp"", pnt=""pts.shp"", field=""WSUM"", weightfield=""W"");")
+        Assert.Equal({2.5, 4.0}, Field("sq", "WSUM"))
+
+        Dim log = program.SubmitLicensed("countpntsinpolys(in=""sq.shp"", pnt=""pts.shp"", field=""WSUM"");")
+        Assert.Contains("The specified output field already exists.", log)
+        Assert.Equal({2.5, 4.0}, Field("sq", "WSUM"))
+    End Sub
+
+    <Fact>
+    Public Sub LineOfSightFromAPointSourceIsOnePolygonPerPointOrTheirUnion()
+        Shapes("wall", {"POLYGON((400 -100, 400 100, 600 100, 600 -100, 400 -100))"})
+        Shapes("obs", {"POINT(0 0)", "POINT(5000 0)"})
+
+        program.SubmitLicensed("lineofsight2d(in=""wall.shp"", source=""obs.shp"", out=""each.shp"", radius=1000, uidfield=""OBS"");")
+        program.SubmitLicensed("lineofsight2d(in=""wall.shp"", source=""obs.shp"", out=""all.shp"", radius=1000, mode=""UNION"");")
+
+        Dim perPoint = Geometries("each")
+        Assert.Equal({0.0, 1.0}, Field("each", "OBS"))
+        Assert.False(perPoint(0).Contains(New Point(800, 0)))
+        Assert.True(perPoint(1).Contains(New Point(5000, 500)))
+        Dim all = Geometries("all")
+        Assert.Single(all)
+        Assert.Equal(perPoint(0).Area + perPoint(1).Area, all(0).Area, 3)
+    End Sub
+
+    <Fact>
+    Public Sub PointDistancesBetweenTwoSourcesAsAMatrixAndASummary()
+        Shapes("a", {"POINT(0 0)", "POINT(0 10)"}, Col("PID", 1, 2))
+        Shapes("b", {"POINT(3 4)", "POINT(6 8)"}, Col("QID", 5, 6))
+
+        program.SubmitLicensed("pointdistances(in=""a.shp"", uidfield=""PID"", in2=""b.shp"", uidfield2=""QID"", out=""m.csv"", format=""MATRIX"");")
+        program.SubmitLicensed("pointdistances(in=""a.shp"", uidfield=""PID"", in2=""b.shp"", uidfield2=""QID"", out=""s.csv"", format=""SUMMARY"", multiplier=2);")
+
+        Dim matrix = File.ReadAllLines(Path.Combine(folder, "m.csv"))
+        Assert.Equal({"UID,5,6", "1,5,10"}, matrix.Take(2))
+        Dim row = matrix(2).Split(","c)
+        Assert.Equal("2", row(0))
+        Assert.Equal(Math.Sqrt(45), CDbl(row(1)), 9)
+        Assert.Equal(Math.Sqrt(40), CDbl(row(2)), 9)
+        Dim summary = File.ReadAllLines(Path.Combine(folder, "s.csv"))
+        Assert.Equal("UID1,MEAN,MINIMUM,MAXIMUM,VARIANCE,STANDARDDEV,COUNT", summary(0))
+        Assert.StartsWith("1,15,10,20,", summary(1))
+        Assert.EndsWith(",2", summary(1))
+    End Sub
+
+    <Fact>
+    Public Sub SnapPointsSearchesAmongSeveralSnapFeatures()
+        Shapes("roads", {"LINESTRING(0 0, 10 0)", "LINESTRING(0 5, 10 5)"})
+        Shapes("pts", {"POINT(2 4)", "POINT(3 0)", "POINT(20 20)"})
+
+        Dim log = program.SubmitLicensed("snappoints(in=""pts.shp"", snap=""roads.shp"", out=""snapped.shp"", tolerance=2);")
+
+        Assert.Contains("3 points written.", log)
+        Assert.Equal({New Coordinate(2, 5), New Coordinate(3, 0), New Coordinate(20, 20)}, Geometries("snapped").Select(Function(x) x.Coordinate))
+        Assert.Equal({1.0, 0.0, -999.0}, Field("snapped", "SNAPDST"))
+    End Sub
+
+    <Fact>
+    Public Sub BufferOfAPolygonAsADonutKeepsOnlyTheRingOutside()
+        Shapes("sq", {SquareA})
+
+        program.SubmitLicensed("buffer(in=""sq.shp"", out=""ring.shp"", dist=1, donut=TRUE);")
+
+        Dim ring = Geometries("ring")(0)
+        ' 100 + 4 sides of 10 + four quarter circles, less the square itself.
+        Assert.InRange(ring.Area, 40 + 0.99 * Math.PI, 40 + Math.PI)
+        Assert.False(ring.Contains(New Point(5, 5)))
+        Assert.True(ring.Contains(New Point(5, 10.5)))
+    End Sub
+
+    <Fact>
+    Public Sub ShiftRotateTakesTheShiftFromFieldsAndTurnsAboutAGlobalPivot()
+        Shapes("pts", {"POINT(1 0)", "POINT(0 2)"}, Col("DX", 10.0, 20.0).Concat(Col("DY", 0.0, 5.0)).ToDictionary(Function(k) k.Key, Function(k) k.Value))
+
+        program.SubmitLicensed("shiftrotate(in=""pts.shp"", out=""moved.shp"", rotation=180, globalpivot=c(0, 0), shift=c(""DX"", ""DY""), copyfields=TRUE);")
+
+        Dim g = Geometries("moved")
+        Assert.Equal(9.0, g(0).Coordinate.X, 9)
+        Assert.Equal(0.0, g(0).Coordinate.Y, 9)
+        Assert.Equal(20.0, g(1).Coordinate.X, 9)
+        Assert.Equal(3.0, g(1).Coordinate.Y, 9)
+        Assert.Equal({10.0, 20.0}, Field("moved", "DX"))
+    End Sub
+
+    <Fact>
+    Public Sub SumLineLengthsWeightsEachLineAndOverwritesOnlyWithUpdate()
+        Shapes("sq", {SquareA, SquareB})
+        Shapes("roads", {"LINESTRING(-5 5, 25 5)", "LINESTRING(5 -5, 5 15)"}, Col("W", 2.0, 0.5))
+
+        program.SubmitLicensed("sumlinelengthsinpolys(in=""sq.shp"", line=""roads.shp"", field=""ROADLEN"");")
+        Assert.Contains("already exists", program.SubmitLicensed("sumlinelengthsinpolys(in=""sq.shp"", line=""roads.shp"", field=""ROADLEN"", weightfield=""W"");"))
+        Assert.Equal({20.0, 10.0}, Field("sq", "ROADLEN"))
+        program.SubmitLicensed("sumlinelengthsinpolys(in=""sq.shp"", line=""roads.shp"", field=""ROADLEN"", weightfield=""W"", update=TRUE);")
+
+        Assert.Equal({25.0, 20.0}, Field("sq", "ROADLEN"))
     End Sub
 End Class

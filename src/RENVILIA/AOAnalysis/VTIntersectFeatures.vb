@@ -306,10 +306,13 @@ Namespace RENVILIA.AOAnalysis
                                                             pCw.InsertFeature(pRBuf1)
                                                             lOutCount += 1
                                                         Case 1 'line output requested
-                                                            If Not pGeomColOut.Geometry(iLoop).GeometryType = esriGeometryType.esriGeometryPolyline Then
+                                                            ' The parts of a polyline are paths: each is written as a polyline of its own.
+                                                            If Not pGeomColOut.Geometry(iLoop).GeometryType = esriGeometryType.esriGeometryPath Then
                                                                 Continue For
                                                             End If
-                                                            pRBuf1.Shape = pGeomColOut.Geometry(iLoop)
+                                                            Dim pNewPl As IGeometryCollection = New Polyline
+                                                            pNewPl.AddGeometry(pGeomColOut.Geometry(iLoop))
+                                                            pRBuf1.Shape = pNewPl
                                                             pRBuf1.Value(iFldFID1leveled) = pRFeat1.Value(iFldR1)
                                                             pRBuf1.Value(iFldFID2leveled) = pIdentFeat.Value(iFldR2)
                                                             If bCopyFlds Then
@@ -459,10 +462,13 @@ Namespace RENVILIA.AOAnalysis
                                                     pCw.InsertFeature(pRBuf1)
                                                     lOutCount += 1
                                                 Case 1 'line output requested
-                                                    If Not pGeomColOut.Geometry(iLoop).GeometryType = esriGeometryType.esriGeometryPolyline Then
+                                                    ' The parts of a polyline are paths: each is written as a polyline of its own.
+                                                    If Not pGeomColOut.Geometry(iLoop).GeometryType = esriGeometryType.esriGeometryPath Then
                                                         Continue For
                                                     End If
-                                                    pRBuf1.Shape = pGeomColOut.Geometry(iLoop)
+                                                    Dim pNewPl As IGeometryCollection = New Polyline
+                                                    pNewPl.AddGeometry(pGeomColOut.Geometry(iLoop))
+                                                    pRBuf1.Shape = pNewPl
                                                     pRBuf1.Value(iFldFID1leveled) = pRFeat1.Value(iFldR1)
                                                     pRBuf1.Value(iFldFID2leveled) = pIdentFeat.Value(iFldR2)
                                                     If bCopyFlds Then
