@@ -215,6 +215,18 @@ Public Class VectorAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub IsectPolyPolyThematicWritesTheShareOfEachClass()
+        Shapes("zone", {SquareA})
+        Shapes("soil", {"POLYGON((0 0, 0 10, 3 10, 3 0, 0 0))", "POLYGON((3 0, 3 10, 20 10, 20 0, 3 0))"})
+        program.SubmitLicensed("addcodedfield(in=""soil.shp"", field=""CLS"", type=""LONG"", repeat=c(1, 2));")
+
+        program.SubmitLicensed("isectpolypoly(in=""zone.shp"", poly=""soil.shp"", field=""CLS"", thematic=TRUE, proportion=TRUE);")
+
+        Assert.Equal(0.3, Field("zone", "V1")(0), 9)
+        Assert.Equal(0.7, Field("zone", "V2")(0), 9)
+    End Sub
+
+    <Fact>
     Public Sub LineOfSightLeavesTheShadowBehindABarrier()
         Shapes("wall", {"POLYGON((400 -100, 400 100, 600 100, 600 -100, 400 -100))"})
 
