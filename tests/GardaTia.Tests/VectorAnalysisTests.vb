@@ -23,7 +23,10 @@ Public Class VectorAnalysisTests
         program.Submit("setwd(all=""" & folder & """);")
     End Sub
 
-    ''' <summary>Writes name.shp (and a UTM 30N .prj) in the working folder.</summary>
+    ''' <summary>
+    ''' Writes name.shp in the working folder, with a UTM 30N .prj: outputs take the inputs'
+    ''' system, whatever default spatial reference an earlier test left.
+    ''' </summary>
     Private Sub Shapes(name As String, wkts As String(), Optional columns As Dictionary(Of String, Object()) = Nothing)
         ShapefileData.WriteShapefile(Path.Combine(folder, name & ".shp"), wkts, columns)
         File.WriteAllText(Path.Combine(folder, name & ".prj"), Utm30N)
@@ -456,7 +459,7 @@ Public Class VectorAnalysisTests
 
     <Fact>
     Public Sub ShiftRotateTakesTheShiftFromFieldsAndTurnsAboutAGlobalPivot()
-        Shapes("pts", {"POINT(1 0)", "POINT(0 2)"}, Col("DX", 10.0, 20.0).Concat(Col("DY", 0.0, 5.0)).ToDictionary(Function(k) k.Key, Function(k) k.Value))
+        Shapes("pts", {"POINT(1 0)", "POINT(0 2)"}, New Dictionary(Of String, Object()) From {{"DX", {10.0, 20.0}}, {"DY", {0.0, 5.0}}})
 
         program.SubmitLicensed("shiftrotate(in=""pts.shp"", out=""moved.shp"", rotation=180, globalpivot=c(0, 0), shift=c(""DX"", ""DY""), copyfields=TRUE);")
 
