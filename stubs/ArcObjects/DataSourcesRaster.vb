@@ -1,5 +1,5 @@
 ' Stand-in for ESRI ArcObjects (ESRI.ArcGIS.DataSourcesRaster): the types and members the program calls.
-' Members not yet given their behaviour throw NotImplementedException (see README).
+' Its classes are in Rasters.vb.
 
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Catalog
@@ -89,49 +89,4 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
     Public Interface IRasterCalcUniqueValues
         Sub AddFromRaster(raster As IRaster, iBand As Integer, UniqueValues As IUniqueValues)
     End Interface
-
-    Public Class RasterWorkspaceFactory
-        Implements IWorkspaceFactory
-        Public Function OpenFromFile(fileName As String, hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
-            Throw NotYet()
-        End Function
-        Public Function Open(ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.Open
-            Throw NotYet()
-        End Function
-        Public Function Create(parentDirectory As String, Name As String, ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
-            Throw NotYet()
-        End Function
-        Public Function IsWorkspace(fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
-            Throw NotYet()
-        End Function
-    End Class
-
-    Public Class RasterWorkspaceFactoryClass
-        Inherits RasterWorkspaceFactory
-    End Class
-
-    Public Class RasterGeometryProc
-        Implements IRasterGeometryProc
-        Public Sub Warp(sourceControlPoints As IPointCollection, targetControlPoints As IPointCollection, transformType As esriGeoTransTypeEnum, ipRaster As IRaster) Implements IRasterGeometryProc.Warp
-            Throw NotYet()
-        End Sub
-        Public Sub Rectify(saveas_name As String, Format As String, ipRaster As IRaster) Implements IRasterGeometryProc.Rectify
-            Throw NotYet()
-        End Sub
-    End Class
-
-    Public Class RasterGeometryProcClass
-        Inherits RasterGeometryProc
-    End Class
-
-    Public Class RasterCalcUniqueValues
-        Implements IRasterCalcUniqueValues
-        Public Sub AddFromRaster(raster As IRaster, iBand As Integer, UniqueValues As IUniqueValues) Implements IRasterCalcUniqueValues.AddFromRaster
-            Throw NotYet()
-        End Sub
-    End Class
-
-    Public Class RasterCalcUniqueValuesClass
-        Inherits RasterCalcUniqueValues
-    End Class
 End Namespace

@@ -1,5 +1,5 @@
 ' Stand-in for ESRI ArcObjects (ESRI.ArcGIS.SpatialAnalyst): the types and members the program calls.
-' Members not yet given their behaviour throw NotImplementedException (see README).
+' Its classes are in Rasters.vb.
 
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Catalog
@@ -22,32 +22,4 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Function Rectangle(inRaster As IGeoDataset, inRectangle As IEnvelope, selectInside As Boolean) As IGeoDataset
         Function Polygon(inRaster As IGeoDataset, inPolygon As IPolygon, selectInside As Boolean) As IGeoDataset
     End Interface
-
-    Public Class RasterExtractionOp
-        Implements IExtractionOp, IRasterAnalysisEnvironment
-        Public Function Rectangle(inRaster As IGeoDataset, inRectangle As IEnvelope, selectInside As Boolean) As IGeoDataset Implements IExtractionOp.Rectangle
-            Throw NotYet()
-        End Function
-        Public Function Polygon(inRaster As IGeoDataset, inPolygon As IPolygon, selectInside As Boolean) As IGeoDataset Implements IExtractionOp.Polygon
-            Throw NotYet()
-        End Function
-        Public Sub SetCellSize(envType As esriRasterEnvSettingEnum, Optional cellSizeProvider As Object = Nothing) Implements IRasterAnalysisEnvironment.SetCellSize
-            Throw NotYet()
-        End Sub
-        Public Property OutSpatialReference() As ISpatialReference Implements IRasterAnalysisEnvironment.OutSpatialReference
-            Get
-                Throw NotYet()
-            End Get
-            Set(newValue As ISpatialReference)
-                Throw NotYet()
-            End Set
-        End Property
-        Public Sub SetExtent(envType As esriRasterEnvSettingEnum, Optional extentProvider As Object = Nothing, Optional snapRasterData As Object = Nothing) Implements IRasterAnalysisEnvironment.SetExtent
-            Throw NotYet()
-        End Sub
-    End Class
-
-    Public Class RasterExtractionOpClass
-        Inherits RasterExtractionOp
-    End Class
 End Namespace
