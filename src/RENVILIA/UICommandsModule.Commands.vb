@@ -55,6 +55,21 @@ Partial Module UICommandsModule
         AddCommandDefinition("citation", "Citation", "Tools", _
             "Shows the suggested citation for the program and for the R tools it uses.")
 
+        AddCommandDefinition("clipraster", "Clip a raster", "Rasters", _
+            "Clips a raster to the polygons of a feature data source (or to their extent), or to an extent.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("clip", GME_PARAMETER_TYPE.TYPE_FEATURE, "The features to clip to (cells whose centres lie in a polygon are kept).", IsOptional:=True), _
+            NewCommandParameter("toextent", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Clip to the extent of the clip features rather than to their polygons (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_EXTENT, "The extent to clip to instead, as c(xmin, xmax, ymin, ymax).", IsOptional:=True))
+
+        AddCommandDefinition("convert.polygonstoraster", "Convert polygons to a raster", "Rasters", _
+            "Writes a new raster over the extent of the polygons: cells whose centres lie in a polygon take its field value (text values become codes listed in the raster's attribute table), the others are NoData.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field whose values the cells take.", GetFields:=True), _
+            NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_REAL, "The cell size."))
+
         AddCommandDefinition("convert.units", "Convert units", "Tools", _
             "Converts a value from one unit to one or more other units of the same kind (length or area).", _
             NewCommandParameter("value", GME_PARAMETER_TYPE.TYPE_REAL, "The value to convert."), _
@@ -126,6 +141,13 @@ Partial Module UICommandsModule
             NewCommandParameter("writelimit", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of runs whose data are written.", IsOptional:=True), _
             NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True))
 
+        AddCommandDefinition("export.asciigrid", "Export a raster to an ASCII grid", "Rasters", _
+            "Writes one band of a raster to an ASCII grid text file (a six-line header, then one line of values per row).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output ASCII grid file.", IsOutput:=True), _
+            NewCommandParameter("band", GME_PARAMETER_TYPE.TYPE_INTEGER, "The band to write (0 for the first, the default).", IsOptional:=True), _
+            NewCommandParameter("nodata", GME_PARAMETER_TYPE.TYPE_TEXT, "The value written for NoData cells (default the raster's NoData value).", IsOptional:=True))
+
         AddCommandDefinition("export.csv", "Export a table to a text file", "Files", _
             "Writes the rows of a table as delimited text to a new file. With transpose, each field becomes one line: its name followed by its value in every row.", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source."), _
@@ -188,6 +210,14 @@ Partial Module UICommandsModule
             NewCommandParameter("buffers", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The buffer distances."), _
             NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of random points per buffer distance."))
 
+        AddCommandDefinition("import.asciigrid", "Import an ASCII grid", "Rasters", _
+            "Imports an ASCII grid text file (header ncols, nrows, xllcorner or xllcenter, yllcorner or yllcenter, cellsize and an optional NODATA_value, then one line per row) into a new raster.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The ASCII grid file."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "The projection file (.prj) of the grid."), _
+            NewCommandParameter("pixeltype", GME_PARAMETER_TYPE.TYPE_LIST, "The pixel type (default DOUBLE); options: DOUBLE, FLOAT, LONG, SHORT, CHAR.", IsOptional:=True), _
+            NewCommandParameter("delimiter", GME_PARAMETER_TYPE.TYPE_TEXT, "The character between the values (default a space).", IsOptional:=True))
+
         AddCommandDefinition("import.hadisst", "Import HadISST data", "Rasters", _
             "Imports the sea-surface-temperature rasters of the HadISST files in a folder into the output folder.", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The folder holding the HadISST files."), _
@@ -196,6 +226,13 @@ Partial Module UICommandsModule
         AddCommandDefinition("julian", "Julian day", "Tools", _
             "Reports the day of the year of a date.", _
             NewCommandParameter("date", GME_PARAMETER_TYPE.TYPE_TEXT, "The date."))
+
+        AddCommandDefinition("juliaset", "Julia set raster", "Rasters", _
+            "Writes a raster of the escape counts (times 10) of the Julia set of z -> z^2 + c.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("constant", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The constant c as c(real part, imaginary part) (default c(-0.7, -0.4)).", IsOptional:=True), _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_EXTENT, "The extent as c(xmin, xmax, ymin, ymax), limits between -2 and 2 (default the whole square).", IsOptional:=True), _
+            NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_REAL, "The cell size (default 0.0025).", IsOptional:=True))
 
         AddCommandDefinition("licensestatus", "Licence status", "Tools", _
             "Reports the status of the ESRI licence.")
@@ -283,6 +320,14 @@ Partial Module UICommandsModule
             NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_REAL, "The cell size.", IsOptional:=True), _
             NewCommandParameter("pixeltype", GME_PARAMETER_TYPE.TYPE_LIST, "The pixel type (default double); options: double, float, long, short.", IsOptional:=True))
 
+        AddCommandDefinition("raster.combinethematic", "Combine two thematic rasters", "Rasters", _
+            "Writes a raster whose cells hold a code for each pair of classes of two integer rasters; its attribute table lists the classes of each code (RASTER1, RASTER2).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The first integer raster."), _
+            NewCommandParameter("in2", GME_PARAMETER_TYPE.TYPE_RASTER, "The second integer raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_REAL, "The output cell size (default the finer of the two).", IsOptional:=True), _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_EXTENT, "The output extent as c(xmin, xmax, ymin, ymax) (default the overlap of the two).", IsOptional:=True))
+
         AddCommandDefinition("raster.create", "Create a raster", "Rasters", _
             "Creates a new empty single-band raster over an extent.", _
             NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_EXTENT, "The extent: a raster or vector dataset, or c(xmin, xmax, ymin, ymax)."), _
@@ -291,6 +336,27 @@ Partial Module UICommandsModule
             NewCommandParameter("pixeltype", GME_PARAMETER_TYPE.TYPE_LIST, "The pixel type (default LONG); options: LONG, SHORT, DOUBLE, FLOAT, ULONG, USHORT, CHAR, UCHAR, U1, U2, U4.", IsOptional:=True), _
             NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "A projection file (.prj) for the output.", IsOptional:=True))
 
+        AddCommandDefinition("raster.mergepolygons", "Merge polygons into a raster", "Rasters", _
+            "Burns polygons into an existing raster: cells whose centres lie in a polygon are combined with its field value (1 without a field); NoData cells take the value itself.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("raster", GME_PARAMETER_TYPE.TYPE_RASTER, "The raster to update (in the output folder)."), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field whose values are burned in.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("operation", GME_PARAMETER_TYPE.TYPE_LIST, "How a value is combined with the cell (default OVERWRITE); options: OVERWRITE, ADD, SUBTRACT, MULTIPLY, DIVIDE.", IsOptional:=True))
+
+        AddCommandDefinition("raster.shift", "Shift a raster", "Rasters", _
+            "Writes a copy of a raster with its origin moved by a distance in x and in y.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("x", GME_PARAMETER_TYPE.TYPE_REAL, "The shift in x (map units).", IsOptional:=True), _
+            NewCommandParameter("y", GME_PARAMETER_TYPE.TYPE_REAL, "The shift in y (map units).", IsOptional:=True))
+
+        AddCommandDefinition("reclassify", "Reclassify a raster", "Rasters", _
+            "Reclassifies a raster by a recode file: one line per range, from, to and the new value (NODATA for NoData); values no range covers become NoData.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("file", GME_PARAMETER_TYPE.TYPE_FILE, "The recode file."), _
+            NewCommandParameter("real", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write real-number cells (double in an .img, else float; default FALSE).", IsOptional:=True))
+
         AddCommandDefinition("reclassifyrecords", "Reclassify records", "Vector data", _
             "Sets a field from rules in a text file, one per line: a where clause, then ->, then the value given to the records it selects. Records no rule selects get -999 (blank for text).", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source.", GetFields:=True), _
@@ -298,6 +364,12 @@ Partial Module UICommandsModule
             NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The field type (default SHORT); options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", IsOptional:=True), _
             NewCommandParameter("file", GME_PARAMETER_TYPE.TYPE_FILE, "The rules file."), _
             NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("reproject.raster", "Reproject a raster", "Rasters", _
+            "Reprojects a raster into the coordinate system of a projection file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "The projection file (.prj) of the output."))
 
         AddCommandDefinition("run", "Run a script", "Tools", _
             "Runs the commands in a script file. Lines starting with # are comments.", _

@@ -769,6 +769,8 @@ Namespace ESRI.ArcGIS.Geometry
                 Dim part = If(last, Parts(Parts.Count - 1), Parts(0))
                 If part.Count = 0 Then
                     part.Add(c)
+                ElseIf last AndAlso part.Count = 1 Then
+                    part.Add(c)
                 ElseIf last Then
                     part(part.Count - 1) = c
                 Else

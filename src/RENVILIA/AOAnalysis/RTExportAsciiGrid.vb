@@ -58,6 +58,7 @@ Friend Class RTExportAsciiGrid
                 Dim strDataLine As String = ""
                 Dim strWriteOutput As String = ""
                 'write the file header
+                RR.BandIndex = BandIndex
                 If sNoData = "" Then sNoData = CStr(RR.NoDataValue)
                 pSW.WriteLine("ncols " & CStr(RR.Columns))
                 pSW.WriteLine("nrows " & CStr(RR.Rows))

@@ -243,7 +243,7 @@ Friend Class RTImportAsciiGrid
             ' The nodata value is converted to the output type. CInt, CShort and CByte round and
             ' throw OverflowException outside their range, so -9999 with CHAR fails, because Byte
             ' only holds 0 to 255.
-            If bNoData Then
+            If bNoData And Not G_ERROR Then
                 Select Case sDataType.ToUpper
                     Case "DOUBLE"
                         RW.SetNodataValue = dNodataValue

@@ -699,6 +699,7 @@ Namespace RENVILIA.AOAnalysis
 
                 pExt.YMin = dYMin
                 pExt.YMax = dYMax
+                pRP.Extent = pExt
 
             End If
             dNDV = GetNoDataValue(pRP)

@@ -137,11 +137,11 @@ Friend Class RTReclassify
                         ' keeps it NoData unless some range covers that value.
                         If RR_PB.GetNoDataMaskVal(0, x, y) = 0 Then
                             'set to nodata
-                            vWriterArray(x, y, 0) = GetRecodeValue(Double.MinValue)
+                            vWriterArray(x, y) = GetRecodeValue(Double.MinValue)
                         Else
                             'process
                             'make sure only values are from the 1st band
-                            vWriterArray(x, y, 0) = GetRecodeValue(RR_PB.GetVal(0, x, y))
+                            vWriterArray(x, y) = GetRecodeValue(RR_PB.GetVal(0, x, y))
                         End If
                     Next
                     ' On cancel the current block is not written, but statistics are still

@@ -150,7 +150,8 @@ Friend Class RTReprojectRaster
 
       ' From here RR reads the new output, so statistics are computed on it and the Finally block
       ' releases this reader; an earlier exception releases the input reader instead.
-      RR = GetRasterReader2(sOut, MsgLog)
+      RR = New RTRasterReader
+      RR.OpenRasterDataset(sOut)
       RasterBandCollection = CType(RR.RasterDataSet, IRasterBandCollection)
       For i As Integer = 0 To RasterBandCollection.Count - 1
         RasterBand = RasterBandCollection.Item(i)

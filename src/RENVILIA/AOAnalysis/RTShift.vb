@@ -87,6 +87,7 @@ Friend Class RTShift
       For j = 0 To RR.BandCount - 1
         RR.BandIndex = j
         RW.BandIndex = j
+        RW.SetNodataValue = RR.NoDataValue
         For i = 0 To RR.ReaderWindowCount - 1
           PixelBlockReader = RR.GetReaderWindow(i, False)
           PixelBlockWriter = RW.GetWriterWindow(i, False)

@@ -322,8 +322,10 @@ Partial Friend Class UICommandInterpreter
                     pSR = pReader.SpatialReference
                 End If
 
-                ' Matrix dimension 0 becomes raster rows and dimension 1 becomes columns. For
-                ' example, a 3 x 4 R matrix gives a raster 3 rows high and 4 columns wide.
+                ' Matrix dimension 0 becomes raster columns and dimension 1 becomes rows (the
+                ' writer below takes rows first, the pixel array columns first). For example, a
+                ' 3 x 4 R matrix gives a raster 4 rows high and 3 columns wide, m[i, j] in column
+                ' i, row j.
                 intRows = dblMatrix.GetUpperBound(0) + 1
                 intCols = dblMatrix.GetUpperBound(1) + 1
 
