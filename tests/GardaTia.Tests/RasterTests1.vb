@@ -73,6 +73,15 @@ Public Class RasterTests1
         Assert.Equal({"NODATA_value -1", "-1 2 3", "4 5 -1"}, grid.Skip(5))
     End Sub
 
+    <Theory>
+    <InlineData("grid")>
+    <InlineData("work!dem")>
+    <InlineData("dem.tif")>
+    Public Sub GridsGeodatabaseRastersAndTiffsHoldTheirCells(raster As String)
+        Import(raster, Header2x3, {"1 2 3", "4 -9999 6"})
+        Assert.Equal({"cellsize 10", "NODATA_value -9999", "1 2 3", "4 -9999 6"}, Export(raster).Skip(4))
+    End Sub
+
     <Fact>
     Public Sub ImportOntoAnExistingRasterIsRefused()
         Import("twice.img", Header2x3, {"1 2 3", "4 5 6"})

@@ -105,6 +105,8 @@ Friend Class RTRasterReader
                         ' Grids have an empty sExt, so only the folder name is passed.
                         pRDS = pRWS.OpenRasterDataset(sName & sExt)
                     ElseIf bPGDB Or bFileGDB Then
+                        ' A geodatabase raster lies in the geodatabase, not in the folder holding it.
+                        pWS = If(bPGDB, CType(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactory, IWorkspaceFactory), New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory).OpenFromFile(sDir & "\" & sGDBName & If(bPGDB, ".mdb", ".gdb"), 0)
                         pRWSEx = CType(pWS, IRasterWorkspaceEx)
                         pRDS = pRWSEx.OpenRasterDataset(sName)
                     End If
@@ -218,6 +220,8 @@ Friend Class RTRasterReader
                     bWSExists = True
                 End If
             End If
+            ' A geodatabase raster is taken to be there where its geodatabase is; opening it tells.
+            bRExists = bWSExists
         Else
             If Directory.Exists(sDir) Then
                 bWSExists = True
