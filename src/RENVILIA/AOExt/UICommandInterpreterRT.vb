@@ -390,7 +390,8 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     ''' <summary>
-    ''' Writes the new raster "out" of the escape counts of the Julia set of z -> z^2 + c, with
+    ''' Writes the new raster "out" of the escape counts (10 times the steps until |z|^2 reaches 4,
+    ''' 810 where it does not within 80) of the Julia set of z -> z^2 + c, with
     ''' "constant" c as c(real part, imaginary part) (default c(-0.7, -0.4)), over "extent"
     ''' c(xmin, xmax, ymin, ymax) (limits inside -2 to 2; default the whole square) at "cellsize"
     ''' (default 0.0025).
