@@ -32,6 +32,233 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
             NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field(s) to delete.", GetFields:=True, MultiChoice:=True))
 
+        AddCommandDefinition("epi.simstartofoutbreak", "Start of outbreak simulation", "Epidemics and simulations", _
+            "Runs an SEIR model until a target number of deaths a number of times and writes the death times and intervals (deathtimes.csv) and the probability of a major outbreak after each death (awpmo.csv).", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("deaths", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of deaths that ends each run."), _
+            NewCommandParameter("diseasedeathonly", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Count only the deaths from the disease (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("bailout", GME_PARAMETER_TYPE.TYPE_REAL, "The time that ends a run in any case (default 1000000).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimpatchocc1", "Patch occupancy simulation", "Epidemics and simulations", _
+            "Draws the parameters of the patch occupancy model from their priors and simulates it a number of times, appending each run to <prefix>_ABC.csv; with fitthreshold, fittarget and writelimit it writes <prefix>_fitsims.csv and <prefix>_rawsims.csv instead.", _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The patch file (CSV with a header: ID, NAME, X, Y, two unused columns, the trickle distance, then the size at each time step)."), _
+            NewCommandParameter("inocc", GME_PARAMETER_TYPE.TYPE_FILE, "The observed occupancy file (CSV with a header: TIME, NAME; one record per occupied patch and time step)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps."), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The burn-in length (default 1).", IsOptional:=True), _
+            NewCommandParameter("metric", GME_PARAMETER_TYPE.TYPE_INTEGER, "The distance metric (1 to 6) that decides acceptance (default 1).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("writedata", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the simulated data of each run (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest beta of the prior."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest beta of the prior."), _
+            NewCommandParameter("mindelta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest delta of the prior."), _
+            NewCommandParameter("maxdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest delta of the prior."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa of the prior."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa of the prior."), _
+            NewCommandParameter("minpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest psi of the prior."), _
+            NewCommandParameter("maxpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest psi of the prior."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("minphi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest phi of the prior."), _
+            NewCommandParameter("maxphi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest phi of the prior."), _
+            NewCommandParameter("gamma1", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma1 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma2", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma2 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma3", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma3 (default 0).", IsOptional:=True), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The detection probability rho."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients c(p1, p2, p3, p4) of tau = p1 + p2 mu + p3 mu^2 + p4 mu^3; missing ones are 0."), _
+            NewCommandParameter("fitthreshold", GME_PARAMETER_TYPE.TYPE_REAL, "With fittarget and writelimit: the fit threshold.", IsOptional:=True), _
+            NewCommandParameter("fittarget", GME_PARAMETER_TYPE.TYPE_INTEGER, "With fitthreshold and writelimit: the number of runs kept in _fitsims.csv.", IsOptional:=True), _
+            NewCommandParameter("writelimit", GME_PARAMETER_TYPE.TYPE_INTEGER, "With fitthreshold and fittarget: the number of runs written to _rawsims.csv.", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimpatchocc1smc", "Patch occupancy SMC fit", "Epidemics and simulations", _
+            "Fits the patch occupancy model by sequential Monte Carlo ABC with a fixed perturbation kernel and no weights, and writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The patch file (CSV with a header: ID, NAME, X, Y, two unused columns, the trickle distance, then the size at each time step)."), _
+            NewCommandParameter("inocc", GME_PARAMETER_TYPE.TYPE_FILE, "The observed occupancy file (CSV with a header: TIME, NAME; one record per occupied patch and time step)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps."), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The burn-in length (default 1).", IsOptional:=True), _
+            NewCommandParameter("metric", GME_PARAMETER_TYPE.TYPE_INTEGER, "The distance metric (1 to 6) that decides acceptance (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest beta of the prior."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest beta of the prior."), _
+            NewCommandParameter("mindelta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest delta of the prior."), _
+            NewCommandParameter("maxdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest delta of the prior."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa of the prior."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa of the prior."), _
+            NewCommandParameter("minpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest psi of the prior."), _
+            NewCommandParameter("maxpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest psi of the prior."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("minphi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest phi of the prior."), _
+            NewCommandParameter("maxphi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest phi of the prior."), _
+            NewCommandParameter("gamma1", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma1 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma2", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma2 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma3", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma3 (default 0).", IsOptional:=True), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The detection probability rho."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients c(p1, p2, p3, p4) of tau = p1 + p2 mu + p3 mu^2 + p4 mu^3; missing ones are 0."), _
+            NewCommandParameter("kbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the beta perturbation."), _
+            NewCommandParameter("kdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the delta perturbation."), _
+            NewCommandParameter("kkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the kappa perturbation."), _
+            NewCommandParameter("kpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the psi perturbation."), _
+            NewCommandParameter("kmu", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the mu perturbation."), _
+            NewCommandParameter("kphi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the phi perturbation."))
+
+        AddCommandDefinition("epi.stochsimpatchocc1smc2", "Patch occupancy SMC fit 2", "Epidemics and simulations", _
+            "Fits the patch occupancy model by sequential Monte Carlo ABC with importance weights, and writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The patch file (CSV with a header: ID, NAME, X, Y, two unused columns, the trickle distance, then the size at each time step)."), _
+            NewCommandParameter("inocc", GME_PARAMETER_TYPE.TYPE_FILE, "The observed occupancy file (CSV with a header: TIME, NAME; one record per occupied patch and time step)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps."), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The burn-in length (default 1).", IsOptional:=True), _
+            NewCommandParameter("metric", GME_PARAMETER_TYPE.TYPE_INTEGER, "The distance metric (1 to 6) that decides acceptance (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest beta of the prior."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest beta of the prior."), _
+            NewCommandParameter("mindelta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest delta of the prior."), _
+            NewCommandParameter("maxdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest delta of the prior."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa of the prior."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa of the prior."), _
+            NewCommandParameter("minpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest psi of the prior."), _
+            NewCommandParameter("maxpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest psi of the prior."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("minphi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest phi of the prior."), _
+            NewCommandParameter("maxphi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest phi of the prior."), _
+            NewCommandParameter("gamma1", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma1 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma2", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma2 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma3", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma3 (default 0).", IsOptional:=True), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The detection probability rho."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients c(p1, p2, p3, p4) of tau = p1 + p2 mu + p3 mu^2 + p4 mu^3; missing ones are 0."), _
+            NewCommandParameter("kbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the beta perturbation."), _
+            NewCommandParameter("kdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the delta perturbation."), _
+            NewCommandParameter("kkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the kappa perturbation."), _
+            NewCommandParameter("kpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the psi perturbation."), _
+            NewCommandParameter("kmu", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the mu perturbation."), _
+            NewCommandParameter("kphi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the phi perturbation."))
+
+        AddCommandDefinition("epi.stochsimpatchocc1smc3", "Patch occupancy SMC fit 3", "Epidemics and simulations", _
+            "Fits the patch occupancy model by sequential Monte Carlo ABC with importance weights and kernels set from the previous stage, and writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The patch file (CSV with a header: ID, NAME, X, Y, two unused columns, the trickle distance, then the size at each time step)."), _
+            NewCommandParameter("inocc", GME_PARAMETER_TYPE.TYPE_FILE, "The observed occupancy file (CSV with a header: TIME, NAME; one record per occupied patch and time step)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps."), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The burn-in length (default 1).", IsOptional:=True), _
+            NewCommandParameter("metric", GME_PARAMETER_TYPE.TYPE_INTEGER, "The distance metric (1 to 6) that decides acceptance (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest beta of the prior."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest beta of the prior."), _
+            NewCommandParameter("mindelta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest delta of the prior."), _
+            NewCommandParameter("maxdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest delta of the prior."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa of the prior."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa of the prior."), _
+            NewCommandParameter("minpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest psi of the prior."), _
+            NewCommandParameter("maxpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest psi of the prior."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("minphi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest phi of the prior."), _
+            NewCommandParameter("maxphi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest phi of the prior."), _
+            NewCommandParameter("gamma1", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma1 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma2", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma2 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma3", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma3 (default 0).", IsOptional:=True), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The detection probability rho."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients c(p1, p2, p3, p4) of tau = p1 + p2 mu + p3 mu^2 + p4 mu^3; missing ones are 0."))
+
+        AddCommandDefinition("epi.stochsimpatchocc1smc4", "Patch occupancy SMC fit 4", "Epidemics and simulations", _
+            "Fits the patch occupancy model by sequential Monte Carlo ABC with importance weights (variant 4), and writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The patch file (CSV with a header: ID, NAME, X, Y, two unused columns, the trickle distance, then the size at each time step)."), _
+            NewCommandParameter("inocc", GME_PARAMETER_TYPE.TYPE_FILE, "The observed occupancy file (CSV with a header: TIME, NAME; one record per occupied patch and time step)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps."), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The burn-in length (default 1).", IsOptional:=True), _
+            NewCommandParameter("metric", GME_PARAMETER_TYPE.TYPE_INTEGER, "The distance metric (1 to 6) that decides acceptance (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest beta of the prior."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest beta of the prior."), _
+            NewCommandParameter("mindelta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest delta of the prior."), _
+            NewCommandParameter("maxdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest delta of the prior."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa of the prior."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa of the prior."), _
+            NewCommandParameter("minpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest psi of the prior."), _
+            NewCommandParameter("maxpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest psi of the prior."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("minphi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest phi of the prior."), _
+            NewCommandParameter("maxphi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest phi of the prior."), _
+            NewCommandParameter("gamma1", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma1 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma2", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma2 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma3", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma3 (default 0).", IsOptional:=True), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The detection probability rho."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients c(p1, p2, p3, p4) of tau = p1 + p2 mu + p3 mu^2 + p4 mu^3; missing ones are 0."), _
+            NewCommandParameter("kbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the beta perturbation."), _
+            NewCommandParameter("kdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the delta perturbation."), _
+            NewCommandParameter("kkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the kappa perturbation."), _
+            NewCommandParameter("kpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the psi perturbation."), _
+            NewCommandParameter("kmu", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the mu perturbation."), _
+            NewCommandParameter("kphi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the phi perturbation."))
+
+        AddCommandDefinition("epi.stochsimpatchocc1smc5", "Patch occupancy SMC fit 5", "Epidemics and simulations", _
+            "Fits the patch occupancy model by sequential Monte Carlo ABC with importance weights (variant 5), and writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The patch file (CSV with a header: ID, NAME, X, Y, two unused columns, the trickle distance, then the size at each time step)."), _
+            NewCommandParameter("inocc", GME_PARAMETER_TYPE.TYPE_FILE, "The observed occupancy file (CSV with a header: TIME, NAME; one record per occupied patch and time step)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps."), _
+            NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The burn-in length (default 1).", IsOptional:=True), _
+            NewCommandParameter("metric", GME_PARAMETER_TYPE.TYPE_INTEGER, "The distance metric (1 to 6) that decides acceptance (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest beta of the prior."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest beta of the prior."), _
+            NewCommandParameter("mindelta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest delta of the prior."), _
+            NewCommandParameter("maxdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest delta of the prior."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa of the prior."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa of the prior."), _
+            NewCommandParameter("minpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest psi of the prior."), _
+            NewCommandParameter("maxpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest psi of the prior."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("minphi", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest phi of the prior."), _
+            NewCommandParameter("maxphi", GME_PARAMETER_TYPE.TYPE_REAL, "The largest phi of the prior."), _
+            NewCommandParameter("gamma1", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma1 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma2", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma2 (default 0).", IsOptional:=True), _
+            NewCommandParameter("gamma3", GME_PARAMETER_TYPE.TYPE_REAL, "The fixed parameter gamma3 (default 0).", IsOptional:=True), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The detection probability rho."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients c(p1, p2, p3, p4) of tau = p1 + p2 mu + p3 mu^2 + p4 mu^3; missing ones are 0."), _
+            NewCommandParameter("kbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the beta perturbation."), _
+            NewCommandParameter("kdelta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the delta perturbation."), _
+            NewCommandParameter("kkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the kappa perturbation."), _
+            NewCommandParameter("kpsi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the psi perturbation."), _
+            NewCommandParameter("kmu", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the mu perturbation."), _
+            NewCommandParameter("kphi", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the phi perturbation."))
+
         AddCommandDefinition("epi.stochsimsei1", "Stochastic SEI simulation", "Epidemics and simulations", _
             "Runs a stochastic SEI epidemic model a number of times and writes the summary statistics of each class over time, and the times to first fade-out and to extinction, as CSV files.", _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder for the CSV files."), _
@@ -48,6 +275,225 @@ Partial Module UICommandsModule
             NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The rate of leaving each infectious stage."), _
             NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True))
 
+        AddCommandDefinition("epi.stochsimseiivhi", "Stochastic SEIIV simulation with highly infectious hosts", "Epidemics and simulations", _
+            "Runs the SEIIV model with normal and highly infectious hosts a number of times and writes the fade-out and extinction times, the statistics of each run and the infectious counts as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("infectioushi", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the highly infectious class."), _
+            NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of the exposed that become highly infectious."), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission scaling parameter rho."), _
+            NewCommandParameter("himodel", GME_PARAMETER_TYPE.TYPE_INTEGER, "The highly infectious model, 1 to 5 (default 0).", IsOptional:=True), _
+            NewCommandParameter("r0", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Count the secondary infections of the first case only (R0) (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimseiivhi_r0grid", "R0 grid of the SEIIV model with highly infectious hosts", "Epidemics and simulations", _
+            "Estimates R0 of the SEIIV model over a grid of transmission rates and kappa values (the mean over the runs of each cell) and writes the grid as the R script r0matrix.r.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("infectioushi", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the highly infectious class."), _
+            NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of the exposed that become highly infectious."), _
+            NewCommandParameter("himodel", GME_PARAMETER_TYPE.TYPE_INTEGER, "The highly infectious model, 1 to 5 (default 0).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest transmission rate."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest transmission rate."), _
+            NewCommandParameter("betainterval", GME_PARAMETER_TYPE.TYPE_REAL, "The step between the transmission rates of the grid."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa."), _
+            NewCommandParameter("kappainterval", GME_PARAMETER_TYPE.TYPE_REAL, "The step between the kappa values of the grid."), _
+            NewCommandParameter("r0limit", GME_PARAMETER_TYPE.TYPE_REAL, "The mean R0 above which the larger transmission rates of a kappa are skipped."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimseiivhismc", "SMC fit of the SEIIV model with highly infectious hosts", "Epidemics and simulations", _
+            "Fits rho, the highly infectious model and the transmission model (with eps and Nt for model 3) of the SEIIV model to an observed outbreak size distribution by sequential Monte Carlo ABC, and writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("observed", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The observed outbreak size distribution, as c(...)."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("infectioushi", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the highly infectious class."), _
+            NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of the exposed that become highly infectious."), _
+            NewCommandParameter("minrho", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest rho of the prior."), _
+            NewCommandParameter("maxrho", GME_PARAMETER_TYPE.TYPE_REAL, "The largest rho of the prior."), _
+            NewCommandParameter("krho", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the rho perturbation."), _
+            NewCommandParameter("mineps", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest eps of the prior (transmission model 3)."), _
+            NewCommandParameter("maxeps", GME_PARAMETER_TYPE.TYPE_REAL, "The largest eps of the prior (transmission model 3)."), _
+            NewCommandParameter("keps", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the eps perturbation."), _
+            NewCommandParameter("minnt", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest Nt of the prior (transmission model 3)."), _
+            NewCommandParameter("maxnt", GME_PARAMETER_TYPE.TYPE_REAL, "The largest Nt of the prior (transmission model 3)."), _
+            NewCommandParameter("knt", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the Nt perturbation."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimseiivhismc_2", "SMC fit of the SEIIV model (rho and beta)", "Epidemics and simulations", _
+            "Fits rho, beta and the highly infectious model of the SEIIV model to an observed outbreak size distribution by sequential Monte Carlo ABC, and writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("observed", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The observed outbreak size distribution, as c(...)."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("infectioushi", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the highly infectious class."), _
+            NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of the exposed that become highly infectious."), _
+            NewCommandParameter("transmodel", GME_PARAMETER_TYPE.TYPE_INTEGER, "The transmission model."), _
+            NewCommandParameter("minrho", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest rho of the prior."), _
+            NewCommandParameter("maxrho", GME_PARAMETER_TYPE.TYPE_REAL, "The largest rho of the prior."), _
+            NewCommandParameter("krho", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the rho perturbation."), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest transmission rate."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest transmission rate."), _
+            NewCommandParameter("kbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the beta perturbation."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimseiivhismc_3", "SMC fit of the SEIIV model with detection (rho and beta)", "Epidemics and simulations", _
+            "Fits rho and beta (and the highly infectious model) of the SEIIV model by sequential Monte Carlo ABC to an observed distribution of detected outbreak sizes, computed in R; writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("observed", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The observed outbreak size distribution, as c(...)."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("infectioushi", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the highly infectious class."), _
+            NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of the exposed that become highly infectious."), _
+            NewCommandParameter("himodel", GME_PARAMETER_TYPE.TYPE_INTEGER, "The highly infectious model, 1 to 5; 0 or less draws it for each particle (default 0).", IsOptional:=True), _
+            NewCommandParameter("minrho", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest rho of the prior."), _
+            NewCommandParameter("maxrho", GME_PARAMETER_TYPE.TYPE_REAL, "The largest rho of the prior."), _
+            NewCommandParameter("krho", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the rho perturbation."), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest transmission rate."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest transmission rate."), _
+            NewCommandParameter("kbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the beta perturbation."), _
+            NewCommandParameter("detection", GME_PARAMETER_TYPE.TYPE_REAL, "The probability that a case is detected."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimseiivhismc_4", "SMC fit of the SEIIV model with detection (rho, beta from rho)", "Epidemics and simulations", _
+            "Fits rho (and the highly infectious model) of the SEIIV model, with beta a cubic in rho, by sequential Monte Carlo ABC to an observed distribution of detected outbreak sizes, computed in R; writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("observed", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The observed outbreak size distribution, as c(...)."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("infectioushi", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the highly infectious class."), _
+            NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of the exposed that become highly infectious."), _
+            NewCommandParameter("himodel", GME_PARAMETER_TYPE.TYPE_INTEGER, "The highly infectious model, 1 to 5; 0 or less draws it for each particle (default 0).", IsOptional:=True), _
+            NewCommandParameter("minrho", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest rho of the prior."), _
+            NewCommandParameter("maxrho", GME_PARAMETER_TYPE.TYPE_REAL, "The largest rho of the prior."), _
+            NewCommandParameter("krho", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the rho perturbation."), _
+            NewCommandParameter("detection", GME_PARAMETER_TYPE.TYPE_REAL, "The probability that a case is detected."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients of the cubic in rho giving beta, four per highly infectious model, as c(...)."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimseir", "Stochastic SEIR simulation", "Epidemics and simulations", _
+            "Runs a stochastic SEIR model a number of times and writes each run's S, E, I, N and persistence series as rows of the raw CSV files in the ""_raw"" folder beside the output folder.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("timestep", GME_PARAMETER_TYPE.TYPE_REAL, "The time step of the output time series."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("nr", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of recovered (default 0).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True))
+
+        AddCommandDefinition("epi.stochsimseir2", "Stochastic SEIR simulation (until fade-out)", "Epidemics and simulations", _
+            "Runs a stochastic SEIR model until the infection fades out, a number of times, and writes the fade-out and extinction times and the statistics of each run as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("nr", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of recovered (default 0).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True))
+
+        AddCommandDefinition("epi.stochsimsir", "Stochastic SIR simulation", "Epidemics and simulations", _
+            "Runs a stochastic SIR model a number of times; writes each run's series to the raw CSV files in the ""_raw"" folder beside the output folder, and their summary statistics over time, the fade-out and extinction times and the statistics of each run in the output folder.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("timestep", GME_PARAMETER_TYPE.TYPE_REAL, "The time step of the output time series."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("nr", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of recovered (default 0).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True))
+
         AddCommandDefinition("epi.stochsimspom", "Stochastic patch occupancy simulation", "Epidemics and simulations", _
             "Runs the patch occupancy model a number of times and writes the summed T and V vectors of every run as an R script of two matrices.", _
             NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The input population data file."), _
@@ -56,7 +502,7 @@ Partial Module UICommandsModule
             NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of runs (default 1).", IsOptional:=True), _
             NewCommandParameter("initinf", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infected patches.", IsOptional:=True), _
             NewCommandParameter("nv", GME_PARAMETER_TYPE.TYPE_INTEGER, "The length of the V vector."), _
-            NewCommandParameter("nt", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps (the length of the T vector)."), _
+            NewCommandParameter("nt", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps written (the length of the T vector)."), _
             NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter beta."), _
             NewCommandParameter("delta", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter delta."), _
             NewCommandParameter("kappa", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter kappa."), _
@@ -65,11 +511,322 @@ Partial Module UICommandsModule
             NewCommandParameter("phi", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter phi."), _
             NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter rho."), _
             NewCommandParameter("tau", GME_PARAMETER_TYPE.TYPE_REAL, "Model parameter tau."), _
-            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps to write.", IsOptional:=True), _
+            NewCommandParameter("timesteps", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps simulated, at least nt (default nt).", IsOptional:=True), _
             NewCommandParameter("burnin", GME_PARAMETER_TYPE.TYPE_INTEGER, "The length of the burn-in (default 1).", IsOptional:=True), _
-            NewCommandParameter("writedata", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the data of each run (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("writedata", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the data of each run beside the output script, as <name>_run<n>_iter1_*.csv (default FALSE).", IsOptional:=True), _
             NewCommandParameter("writelimit", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of runs whose data are written.", IsOptional:=True), _
             NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimspseirthesis1", "Stochastic SEIR simulation in groups", "Epidemics and simulations", _
+            "Runs the SEIR model in groups of the given sizes a number of times and writes the first run's matrices and the outbreaks, transmissions between groups and summary of every run as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("groupsizes", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The size of each group, as c(...); 6, 12, 24 or 48 groups."), _
+            NewCommandParameter("vstages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of vaccinated stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The step interval."), _
+            NewCommandParameter("eps", GME_PARAMETER_TYPE.TYPE_REAL, "The contact rate parameter eps (0 density, 1 frequency dependent)."), _
+            NewCommandParameter("nt", GME_PARAMETER_TYPE.TYPE_REAL, "The contact rate target population size Nt."), _
+            NewCommandParameter("kappa", GME_PARAMETER_TYPE.TYPE_REAL, "The distance decay of the transmission between populations."), _
+            NewCommandParameter("mu", GME_PARAMETER_TYPE.TYPE_REAL, "The mixing parameter mu."), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission scaling parameter rho."), _
+            NewCommandParameter("r0", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Count the secondary infections of the first case only (R0) (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimspseirthesis1_init1", "Initial SMC sample of the grouped SEIR model", "Epidemics and simulations", _
+            "Draws the initial sample of particles (mu, beta and the group structure model) of the grouped SEIR model from the prior by ABC against an observed distribution of detected outbreak sizes, computed in R, and writes it as a CSV file.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("observed", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The observed outbreak size distribution, as c(...)."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("vstages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of vaccinated stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The step interval."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest transmission rate."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest transmission rate."), _
+            NewCommandParameter("model", GME_PARAMETER_TYPE.TYPE_INTEGER, "The group structure model, 1 to 4 (6, 12, 24 or 48 groups of 288 hosts); 0 draws it for each particle (default 0).", IsOptional:=True), _
+            NewCommandParameter("detection", GME_PARAMETER_TYPE.TYPE_REAL, "The probability that a case is detected."))
+
+        AddCommandDefinition("epi.stochsimspseirthesis1_r0grid", "R0 grid of the grouped SEIR model", "Epidemics and simulations", _
+            "Estimates R0 of the grouped SEIR model over a grid of transmission rates and kappa values and writes the grid as the R script r0matrix.r.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("groupsizes", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The size of each group, as c(...); 6, 12, 24 or 48 groups."), _
+            NewCommandParameter("vstages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of vaccinated stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest transmission rate."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest transmission rate."), _
+            NewCommandParameter("betainterval", GME_PARAMETER_TYPE.TYPE_REAL, "The step between the transmission rates of the grid."), _
+            NewCommandParameter("minkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest kappa."), _
+            NewCommandParameter("maxkappa", GME_PARAMETER_TYPE.TYPE_REAL, "The largest kappa."), _
+            NewCommandParameter("kappainterval", GME_PARAMETER_TYPE.TYPE_REAL, "The step between the kappa values of the grid."), _
+            NewCommandParameter("r0limit", GME_PARAMETER_TYPE.TYPE_REAL, "The mean R0 above which the larger transmission rates of a kappa are skipped."))
+
+        AddCommandDefinition("epi.stochsimspseirthesis1_smc1", "SMC fit of the grouped SEIR model (mu and beta)", "Epidemics and simulations", _
+            "Fits mu, beta and the group structure model of the grouped SEIR model by sequential Monte Carlo ABC to an observed distribution of detected outbreak sizes, computed in R; writes the initial sample and the particles of each stage as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("observed", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The observed outbreak size distribution, as c(...)."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("vstages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of vaccinated stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The step interval."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("kmu", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the mu perturbation."), _
+            NewCommandParameter("minbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest transmission rate."), _
+            NewCommandParameter("maxbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The largest transmission rate."), _
+            NewCommandParameter("kbeta", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the beta perturbation."), _
+            NewCommandParameter("model", GME_PARAMETER_TYPE.TYPE_INTEGER, "The group structure model, 1 to 4 (6, 12, 24 or 48 groups of 288 hosts); 0 draws it for each particle (default 0).", IsOptional:=True), _
+            NewCommandParameter("detection", GME_PARAMETER_TYPE.TYPE_REAL, "The probability that a case is detected."), _
+            NewCommandParameter("initsample", GME_PARAMETER_TYPE.TYPE_FILE, "An initial sample file (as written by epi.stochsimspseirthesis1_init1) to start from instead of sampling the prior.", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimspseirthesis1_smc2", "SMC fit of the grouped SEIR model (mu, beta from mu)", "Epidemics and simulations", _
+            "Fits mu and the group structure model of the grouped SEIR model, with beta a cubic in mu, by sequential Monte Carlo ABC to an observed distribution of detected outbreak sizes, computed in R; writes the particles of each stage as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("particles", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of particles per SMC stage."), _
+            NewCommandParameter("epsilon", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The tolerance of each SMC stage, as c(...); one stage per value."), _
+            NewCommandParameter("observed", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The observed outbreak size distribution, as c(...)."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("vstages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of vaccinated stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The step interval."), _
+            NewCommandParameter("minmu", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest mu of the prior."), _
+            NewCommandParameter("maxmu", GME_PARAMETER_TYPE.TYPE_REAL, "The largest mu of the prior."), _
+            NewCommandParameter("kmu", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the mu perturbation."), _
+            NewCommandParameter("model", GME_PARAMETER_TYPE.TYPE_INTEGER, "The group structure model, 1 to 4 (6, 12, 24 or 48 groups of 288 hosts); 0 draws it for each particle (default 0).", IsOptional:=True), _
+            NewCommandParameter("detection", GME_PARAMETER_TYPE.TYPE_REAL, "The probability that a case is detected."), _
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients of the cubic giving beta, as c(...)."))
+
+        AddCommandDefinition("epi.stochsimspseirv", "Stochastic spatial SEIRV simulation", "Epidemics and simulations", _
+            "Runs the SEIRV model in populations read from a file, linked by distance on a torus, a number of times and writes the first run's matrices and the outbreaks, transmissions between populations and summary of every run as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("inpop", GME_PARAMETER_TYPE.TYPE_FILE, "The population file (CSV with a header: ID, X, Y, S, E, I, R, V)."), _
+            NewCommandParameter("npop", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of populations in the population file."), _
+            NewCommandParameter("xmin", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest x of the (toroidal) extent."), _
+            NewCommandParameter("xmax", GME_PARAMETER_TYPE.TYPE_REAL, "The largest x of the extent."), _
+            NewCommandParameter("ymin", GME_PARAMETER_TYPE.TYPE_REAL, "The smallest y of the extent."), _
+            NewCommandParameter("ymax", GME_PARAMETER_TYPE.TYPE_REAL, "The largest y of the extent."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("eps", GME_PARAMETER_TYPE.TYPE_REAL, "The contact rate parameter eps (0 density, 1 frequency dependent)."), _
+            NewCommandParameter("nt", GME_PARAMETER_TYPE.TYPE_REAL, "The contact rate target population size Nt."), _
+            NewCommandParameter("kappa", GME_PARAMETER_TYPE.TYPE_REAL, "The distance decay of the transmission between populations."), _
+            NewCommandParameter("rho", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission scaling parameter rho."), _
+            NewCommandParameter("vstages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of vaccinated stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The step interval."))
+
+        AddCommandDefinition("epi.stochsimvalvatec1", "Stochastic SEI simulation (Valvatec model 1)", "Epidemics and simulations", _
+            "Runs the Valvatec model 1 (SEI) a number of times and writes the summary statistics of each class over time, the fade-out and extinction times and the statistics of each run as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("timestep", GME_PARAMETER_TYPE.TYPE_REAL, "The time step of the output time series."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("inmemory", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Keep every run in memory and write the raw tables (rawsusc, rawexp, rawinf) in the output folder, instead of writing each run to the raw files in the ""_raw"" folder beside it (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimvalvatec1_2", "Stochastic SEI simulation (Valvatec model 1.2)", "Epidemics and simulations", _
+            "Runs the Valvatec model 1.2 until the infection fades out, a number of times, and writes the fade-out and extinction times and the statistics of each run as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("nv", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of vaccinated (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimvalvatec2", "Stochastic SEI simulation with slow incubators (Valvatec model 2)", "Epidemics and simulations", _
+            "Runs the Valvatec model 2 (normal and slow incubators) a number of times and writes the summary statistics of each class over time, the fade-out and extinction times, the statistics of each run and the incubator counts as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("timestep", GME_PARAMETER_TYPE.TYPE_REAL, "The time step of the output time series."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("exposslow", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class for slow incubators."), _
+            NewCommandParameter("propslow", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of slow incubators."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("inmemory", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Keep every run in memory and write the raw tables (rawsusc, rawexp, rawinf) in the output folder, instead of writing each run to the raw files in the ""_raw"" folder beside it (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimvalvatec2_2", "Stochastic SEI simulation with slow incubators (Valvatec model 2.2)", "Epidemics and simulations", _
+            "Runs the Valvatec model 2.2 until the infection fades out, a number of times, and writes the fade-out and extinction times, the statistics of each run and the incubator counts as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("exposslow", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class for slow incubators."), _
+            NewCommandParameter("propslow", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of slow incubators."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimvalvatec3", "Stochastic SEI simulation with carriers (Valvatec model 3)", "Epidemics and simulations", _
+            "Runs the Valvatec model 3 (normal and carrier infectious) a number of times and writes the summary statistics of each class over time, the fade-out and extinction times, the statistics of each run and the infectious counts as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("timestep", GME_PARAMETER_TYPE.TYPE_REAL, "The time step of the output time series."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("propcarrier", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of carriers."), _
+            NewCommandParameter("initcarrier", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "The initial infectious are carriers (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("inmemory", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Keep every run in memory and write the raw tables (rawsusc, rawexp, rawinf) in the output folder, instead of writing each run to the raw files in the ""_raw"" folder beside it (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimvalvatec3_2", "Stochastic SEI simulation with carriers (Valvatec model 3.2)", "Epidemics and simulations", _
+            "Runs the Valvatec model 3.2 until the infection fades out, a number of times, and writes the fade-out and extinction times, the statistics of each run and the infectious counts as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("propcarrier", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of carriers."), _
+            NewCommandParameter("initcarrier", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "The initial infectious are carriers (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("rq", GME_PARAMETER_TYPE.TYPE_REAL, "The carrier rate parameter Q."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimvalvatec4", "Stochastic SEI simulation with immunity (Valvatec model 4)", "Epidemics and simulations", _
+            "Runs the Valvatec model 4 (a proportion immune) a number of times and writes the summary statistics of each class over time, the fade-out and extinction times, the statistics of each run and the infectious counts as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each simulation."), _
+            NewCommandParameter("timestep", GME_PARAMETER_TYPE.TYPE_REAL, "The time step of the output time series."), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("propimmune", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion immune."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_FILE, "A debug file to write (overwritten).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("inmemory", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Keep every run in memory and write the raw tables (rawsusc, rawexp, rawinf) in the output folder, instead of writing each run to the raw files in the ""_raw"" folder beside it (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("epi.stochsimvalvatec4_2", "Stochastic SEI simulation with immunity (Valvatec model 4.2)", "Epidemics and simulations", _
+            "Runs the Valvatec model 4.2 until the infection fades out, a number of times, and writes the fade-out and extinction times, the statistics of each run and the infectious counts as CSV files.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations (default 1).", IsOptional:=True), _
+            NewCommandParameter("suffix", GME_PARAMETER_TYPE.TYPE_TEXT, "Text added to the name of every output file (default none).", IsOptional:=True), _
+            NewCommandParameter("estages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of exposed stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("istages", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of infectious stages (default 1).", IsOptional:=True), _
+            NewCommandParameter("birth", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("death", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("exposure", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the exposed class."), _
+            NewCommandParameter("infectious", GME_PARAMETER_TYPE.TYPE_REAL, "The rate of leaving the infectious class."), _
+            NewCommandParameter("beta", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate."), _
+            NewCommandParameter("external", GME_PARAMETER_TYPE.TYPE_REAL, "The external infection rate (default 0).", IsOptional:=True), _
+            NewCommandParameter("propimmune", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion immune."), _
+            NewCommandParameter("ns", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles (default 1000).", IsOptional:=True), _
+            NewCommandParameter("ne", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed (default 0).", IsOptional:=True), _
+            NewCommandParameter("ni", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious (default 0).", IsOptional:=True))
 
         AddCommandDefinition("export.csv", "Export a table to a text file", "Files", _
             "Writes the rows of a table as delimited text to a new file. With transpose, each field becomes one line: its name followed by its value in every row.", _
@@ -251,6 +1008,24 @@ Partial Module UICommandsModule
             NewCommandParameter("rdd", GME_PARAMETER_TYPE.TYPE_REAL, "The disease induced death rate."), _
             NewCommandParameter("rei", GME_PARAMETER_TYPE.TYPE_REAL, "The exposed to infectious rate."), _
             NewCommandParameter("rse", GME_PARAMETER_TYPE.TYPE_REAL, "The susceptible to exposed rate."))
+
+        AddCommandDefinition("simrabies3", "Stochastic SEI rabies model", "Epidemics and simulations", _
+            "Runs the stochastic SEI rabies model a number of times and writes the persistence times (_persistence.csv), the summary statistics per time interval (_summary.csv) and the time series of the first ten runs (_iter<n>_timeseries.csv).", _
+            NewCommandParameter("outfolder", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
+            NewCommandParameter("outprefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output files."), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulation runs (default 10).", IsOptional:=True), _
+            NewCommandParameter("dur", GME_PARAMETER_TYPE.TYPE_REAL, "The duration of each run."), _
+            NewCommandParameter("rb", GME_PARAMETER_TYPE.TYPE_REAL, "The birth rate."), _
+            NewCommandParameter("rd", GME_PARAMETER_TYPE.TYPE_REAL, "The natural death rate."), _
+            NewCommandParameter("rdd", GME_PARAMETER_TYPE.TYPE_REAL, "The disease induced death rate."), _
+            NewCommandParameter("rei", GME_PARAMETER_TYPE.TYPE_REAL, "The exposed to infectious rate."), _
+            NewCommandParameter("rse", GME_PARAMETER_TYPE.TYPE_REAL, "The transmission rate (susceptible to exposed)."), _
+            NewCommandParameter("nS", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of susceptibles."), _
+            NewCommandParameter("nE", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of exposed."), _
+            NewCommandParameter("nI", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of infectious."), _
+            NewCommandParameter("nV", GME_PARAMETER_TYPE.TYPE_INTEGER, "The initial number of vaccinated (default 0).", IsOptional:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The summary time interval."), _
+            NewCommandParameter("debug", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write a debug file (default FALSE).", IsOptional:=True))
 
         AddCommandDefinition("timer", "Timer", "Tools", _
             "Switches the report of each command's processing time on or off.", _

@@ -210,7 +210,7 @@ Partial Class UICommandInterpreter
                     '**************************************************
                     '**************************************************
                 Case "nv"
-                    ' nv sizes the V rows and nt sizes the T rows and the population read. Both
+                    ' nv sizes the V rows and nt sizes the T rows (and, without timesteps, the population read). Both
                     ' default to 0, which leaves the matrices empty.
                     nEnvt = CInt(Arguments(i))
                     '**************************************************
@@ -286,16 +286,24 @@ Partial Class UICommandInterpreter
             ' Columns are runs and rows are vector positions. A negative size throws here.
             ReDim vVector(0 To nEnvt - 1, 0 To iIterations - 1)
             ReDim tVector(0 To nPop - 1, 0 To iIterations - 1)
+            ' The model runs timesteps steps (default nt), of which the first nt are written.
+            If iTimeSteps = 0 Then iTimeSteps = nPop
 
             For execCnt = 0 To iIterations - 1
 
                 ' A new model instance per run, so no model state carries over from the previous
                 ' run.
                 myEpi = New GardaTia.RENVILIA.Epi.EpiPatchOcc1
-                myEpi.SetPopulationData2(sInPopFile, nPop)
+                myEpi.InitialInfections = iInitInf
+                myEpi.WriteDebugFile = bDebug
+                ' Each run's own data files sit beside the output script, e.g. out_run2_iter1_infm.csv.
+                myEpi.SetOutput(IO.Path.GetDirectoryName(IO.Path.GetFullPath(sOutFile)), IO.Path.GetFileNameWithoutExtension(sOutFile) & "_run" & CStr(execCnt + 1))
+                myEpi.SetPopulationData2(sInPopFile, iTimeSteps)
                 myEpi.SetParameters(dBeta, dDelta, dKappa, dPsi, dMu, dPhi, 0, 0, 0, dRho, dTau, iBurnIn)
 
                 myEpi.Calculate(sModel)
+                ' writelimit caps the runs whose data are written; -1 (the default) writes every run.
+                If bWriteData AndAlso (iWriteLimit < 0 OrElse execCnt < iWriteLimit) Then myEpi.WriteSimulatedData()
 
                 For i = 0 To nEnvt - 1
                     vVector(i, execCnt) = myEpi.SumVVector(i)

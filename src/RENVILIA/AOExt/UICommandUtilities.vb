@@ -231,6 +231,21 @@ Namespace RENVILIA.AOExt
             Return Params
         End Function
 
+        ''' <summary>
+        ''' Reads a numeric argument given either as one value or as a c(...) list, e.g. "0.5" or
+        ''' "c(10, 5, 2)", into an array. A badly formatted list sets G_ERROR (see
+        ''' ParseParameterArray) and its unread entries are 0.
+        ''' </summary>
+        Friend Function ParseNumericVector(ByRef MsgLog As UTMessageLog, ByVal cmd As String) As Double()
+            If Not cmd.StartsWith("c(") Then Return New Double() {CDbl(cmd)}
+            Dim Params() As String = ParseParameterArray(MsgLog, cmd, True)
+            Dim Values(Params.GetUpperBound(0)) As Double
+            For k As Integer = 0 To Params.GetUpperBound(0)
+                If Params(k) IsNot Nothing Then Values(k) = CDbl(Params(k))
+            Next
+            Return Values
+        End Function
+
         Friend Function GetRasterDataSet(ByRef MsgLog As UTMessageLog, ByVal name As String, Optional ByVal bInput As Boolean = True) As IRasterDataset
             'The purpose of this function is to provide easy access to an IRasterDataset interface.  
             'Input variables:

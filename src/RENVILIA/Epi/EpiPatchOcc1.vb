@@ -105,6 +105,15 @@ Namespace RENVILIA.Epi
             End Get
         End Property
 
+        ''' <summary>
+        ''' The number of distinct patches Calculate infects at time 0, from 0 to the patch count.
+        ''' </summary>
+        Friend WriteOnly Property InitialInfections() As Integer
+            Set(ByVal iVal As Integer)
+                InitInfections = iVal
+            End Set
+        End Property
+
         Friend Sub SetOutput(ByVal OutputFolder As String, _
             ByVal OutputPrefix As String)
 

@@ -180,7 +180,7 @@ Friend Class EpiStochSimRabies2
         Try
             'now we send in means and std devs for each simulated time period for each pop estimates 
             'ie summary stats for popn estimates (s,e,i,n) in first iteration for each day in timeseries, progressing in subsequent lines thru iterations...
-            FS = New System.IO.FileStream(sOutFolder & "\" & sPrefix & "_iter" & iter + 1 & "_timeseries.csv", System.IO.FileMode.Create)
+            FS = New System.IO.FileStream(sOutFolder & "\" & sPrefix & "_summary.csv", System.IO.FileMode.Create)
             SW = New System.IO.StreamWriter(FS)
             SW.WriteLine("TIMESTEP,ITERS,MEANS,SDS,MINS,MAXS,MEANE,SDE,MINE,MAXE,MEANI,SDI,MINI,MAXI,MEANN,SDN,MINN,MAXN")
             ' Every DELog entry is built with the same SummaryTimeInterval and TT, so the first
