@@ -615,7 +615,7 @@ Partial Module UICommandsModule
             NewCommandParameter("initsample", GME_PARAMETER_TYPE.TYPE_FILE, "An initial sample file (as written by epi.stochsimspseirthesis1_init1) to start from instead of sampling the prior.", IsOptional:=True))
 
         AddCommandDefinition("epi.stochsimspseirthesis1_smc2", "SMC fit of the grouped SEIR model (mu, beta from mu)", "Epidemics and simulations", _
-            "Fits mu and the group structure model of the grouped SEIR model, with beta a cubic in mu, by sequential Monte Carlo ABC to an observed distribution of detected outbreak sizes, computed in R; writes the particles of each stage as CSV files.", _
+            "Fits mu and the group structure model of the grouped SEIR model, with beta a polynomial in mu, by sequential Monte Carlo ABC to an observed distribution of detected outbreak sizes, computed in R; writes the particles of each stage as CSV files.", _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder (made if it does not exist)."), _
             NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output file names (default none).", IsOptional:=True), _
             NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of simulations per candidate particle (default 1).", IsOptional:=True), _
@@ -636,7 +636,7 @@ Partial Module UICommandsModule
             NewCommandParameter("kmu", GME_PARAMETER_TYPE.TYPE_REAL, "The standard deviation of the mu perturbation."), _
             NewCommandParameter("model", GME_PARAMETER_TYPE.TYPE_INTEGER, "The group structure model, 1 to 4 (6, 12, 24 or 48 groups of 288 hosts); 0 draws it for each particle (default 0).", IsOptional:=True), _
             NewCommandParameter("detection", GME_PARAMETER_TYPE.TYPE_REAL, "The probability that a case is detected."), _
-            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients of the cubic giving beta, as c(...)."))
+            NewCommandParameter("coeff", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The coefficients of the polynomial in mu giving beta, five per group structure model (six for model 4), as c(...)."))
 
         AddCommandDefinition("epi.stochsimspseirv", "Stochastic spatial SEIRV simulation", "Epidemics and simulations", _
             "Runs the SEIRV model in populations read from a file, linked by distance on a torus, a number of times and writes the first run's matrices and the outbreaks, transmissions between populations and summary of every run as CSV files.", _

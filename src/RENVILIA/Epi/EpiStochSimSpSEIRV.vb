@@ -265,8 +265,9 @@ Friend Class EpiStochSimSpSEIRV
                     iEvent = iEvent + 1
 
                     ' Within-population force of infection is contact rate times beta times S
-                    ' times I, divided by N.
-                    RAMatrix(Selpop, iEvent) = ContactRate(Pops(Selpop).CurrentN) * (RBeta * Pops(Selpop).CurrentS * Pops(Selpop).CurrentI(-1)) / Pops(Selpop).CurrentN
+                    ' times I, divided by N. With no susceptibles it is 0, which also keeps an
+                    ' emptied population (N = 0, so 0/0) from turning every rate into NaN.
+                    RAMatrix(Selpop, iEvent) = If(Pops(Selpop).CurrentS = 0, 0, ContactRate(Pops(Selpop).CurrentN) * (RBeta * Pops(Selpop).CurrentS * Pops(Selpop).CurrentI(-1)) / Pops(Selpop).CurrentN)
                     iEvent = iEvent + 1
 
                     For p = 0 To PopCnt - 1
@@ -278,7 +279,7 @@ Friend Class EpiStochSimSpSEIRV
                         Else
                             ' Coupling decays exponentially with distance. Example: kappa = 0.1
                             ' and distance 10 scale the within-population form by rho times 0.368.
-                            RAMatrix(Selpop, iEvent) = RRho * System.Math.Exp(-RKappa * DM(Selpop, p)) * ContactRate(Pops(Selpop).CurrentN) * (RBeta * Pops(Selpop).CurrentS * Pops(p).CurrentI(-1)) / Pops(Selpop).CurrentN
+                            RAMatrix(Selpop, iEvent) = If(Pops(Selpop).CurrentS = 0, 0, RRho * System.Math.Exp(-RKappa * DM(Selpop, p)) * ContactRate(Pops(Selpop).CurrentN) * (RBeta * Pops(Selpop).CurrentS * Pops(p).CurrentI(-1)) / Pops(Selpop).CurrentN)
                         End If
 
                         iEvent = iEvent + 1
