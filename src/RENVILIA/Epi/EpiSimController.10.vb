@@ -192,7 +192,7 @@ Partial Friend Class EpiSimController
                 ' 100. The observed profile must be on the same scale to be comparable.
                 G_RI.EvaluateNoReturn("spr <- tmp3$density")
 
-                G_RI.GetSymbol("spr", myVal, False)
+                G_RI.GetSymbol("spr", myVal, True)
                 ' If R returns nothing, SampleOutbreaks keeps the previous candidate's densities,
                 ' or the initial zeros on the first pass.
                 If Not myVal Is Nothing Then

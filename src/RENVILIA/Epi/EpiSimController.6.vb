@@ -200,7 +200,7 @@ Partial Class EpiSimController
                         ' density of 0.25 / 0.01 = 25.
                         G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
                         G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                        G_RI.GetSymbol("spr", qValue, False)
+                        G_RI.GetSymbol("spr", qValue, True)
                         If Not (qValue Is Nothing) Then
                             SimulatedTraj = qValue
                         Else
@@ -327,7 +327,7 @@ Partial Class EpiSimController
                         G_RI.EvaluateNoReturn("tmp2 <- tmp1[tmp1>0]/n")
                         G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
                         G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                        G_RI.GetSymbol("spr", qValue, False)
+                        G_RI.GetSymbol("spr", qValue, True)
                         If Not (qValue Is Nothing) Then
                             SimulatedTraj = qValue
                         Else

@@ -147,7 +147,7 @@ Namespace RENVILIA.Epi
                             ' same scale.
                             Initialization.G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
                             Initialization.G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                            Initialization.G_RI.GetSymbol("spr", robj, False)
+                            Initialization.G_RI.GetSymbol("spr", robj, True)
                             ' If R returns nothing, the fit is computed from dDens as it stands
                             ' after the message box.
                             If robj IsNot Nothing Then
@@ -249,7 +249,7 @@ Namespace RENVILIA.Epi
                             Initialization.G_RI.EvaluateNoReturn("tmp2 <- tmp1[tmp1>0]/n")
                             Initialization.G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
                             Initialization.G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                            Initialization.G_RI.GetSymbol("spr", robj, False)
+                            Initialization.G_RI.GetSymbol("spr", robj, True)
                             If robj IsNot Nothing Then
                                 dDens = CType(robj, Double())
                             Else

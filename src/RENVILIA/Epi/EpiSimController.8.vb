@@ -257,7 +257,7 @@ Namespace RENVILIA.Epi
                                 Initialization.G_RI.EvaluateNoReturn("tmp2 <- tmp1[tmp1>0]/n")
                                 Initialization.G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
                                 Initialization.G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                                Initialization.G_RI.GetSymbol("spr", obj, False)
+                                Initialization.G_RI.GetSymbol("spr", obj, True)
                                 If Not obj Is Nothing Then
                                     SsSizes = obj
                                 Else
@@ -415,7 +415,7 @@ Namespace RENVILIA.Epi
                             Initialization.G_RI.EvaluateNoReturn("tmp2 <- tmp1[tmp1>0]/n")
                             Initialization.G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
                             Initialization.G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                            Initialization.G_RI.GetSymbol("spr", obj, False)
+                            Initialization.G_RI.GetSymbol("spr", obj, True)
                             If Not obj Is Nothing Then
                                 SsSizes = obj
                             Else

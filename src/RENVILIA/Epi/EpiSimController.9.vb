@@ -219,7 +219,7 @@ Namespace RENVILIA.Epi
                             G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
 
                             G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                            G_RI.GetSymbol("spr", robj, False)
+                            G_RI.GetSymbol("spr", robj, True)
                             If Not robj Is Nothing Then
                                 spredictor = robj
                             Else
@@ -372,7 +372,7 @@ Namespace RENVILIA.Epi
                             G_RI.EvaluateNoReturn("tmp2 <- tmp1[tmp1>0]/n")
                             G_RI.EvaluateNoReturn("tmp3 <- hist(tmp2, breaks=seq(0,1,0.01), plot=F)")
                             G_RI.EvaluateNoReturn("spr <- tmp3$density")
-                            G_RI.GetSymbol("spr", robj, False)
+                            G_RI.GetSymbol("spr", robj, True)
                             If Not robj Is Nothing Then
                                 spredictor = robj
                             Else
