@@ -44,8 +44,9 @@ Public Class EpiCommandTests
     End Function
 
     ''' <summary>
-    ''' The SMC commands draw their perturbations (and some their fit) from R: fail at once when R
-    ''' does not answer, rather than later on a message box.
+    ''' The SMC commands draw their perturbations from R (a failure shows in the log), and some fit
+    ''' the outbreak sizes in R, where an unread result ends on a message box: those fail at once
+    ''' when R does not answer.
     ''' </summary>
     Private Sub AssertRAnswers()
         Assert.DoesNotContain("Error", program.Submit("r(rtest <- c(0.5, 0.25));"))
@@ -213,7 +214,6 @@ Public Class EpiCommandTests
     <InlineData("epi.stochsimpatchocc1smc4")>
     <InlineData("epi.stochsimpatchocc1smc5")>
     Public Sub PatchOccSmcWritesTheParticlesOfEachStage(command As String)
-        AssertRAnswers()
         WritePatches(Out("patches.csv"), Out("occ.csv"))
         Dim kernels As String = If(command.EndsWith("smc3"), "", "kbeta=0.05, kdelta=0.1, kkappa=0.1, kpsi=0.1, kmu=0.1, kphi=0.1, ")
         Run(command & "(out=""" & Out("ps") & """, prefix=""ps"", inpop=""" & Out("patches.csv") & """, inocc=""" & Out("occ.csv") & """, timesteps=6, particles=3, epsilon=c(1, 1), " & kernels & PRIORS & ", minphi=0, maxphi=1);")
@@ -226,27 +226,28 @@ Public Class EpiCommandTests
     End Sub
 
     ' 10 susceptibles and 1 infectious; observed holds the density of each outbreak size 0 to 11.
-    Private Const SMC As String = "prefix=""s"", iterations=10, particles=2, epsilon=c(1000000, 1000000), observed=c(0, 0.5, 0.2, 0.1, 0.1, 0.05, 0.05, 0, 0, 0, 0, 0), ns=10, ni=1, birth=0, death=0.01, exposure=0.5, infectious=0.3, infectioushi=0.2, phi=0.1, minrho=0.2, maxrho=0.8, krho=0.1"
+    ' The fits made in R take a few R runs per candidate, so they run one particle.
+    Private Const SMC As String = "prefix=""s"", iterations=10, epsilon=c(1000000, 1000000), observed=c(0, 0.5, 0.2, 0.1, 0.1, 0.05, 0.05, 0, 0, 0, 0, 0), ns=10, ni=1, birth=0, death=0.01, exposure=0.5, infectious=0.3, infectioushi=0.2, phi=0.1, minrho=0.2, maxrho=0.8, krho=0.1"
 
     <Theory>
-    <InlineData("epi.stochsimseiivhismc", "beta=0.05, mineps=0, maxeps=1, keps=0.1, minnt=1, maxnt=20, knt=1")>
-    <InlineData("epi.stochsimseiivhismc_2", "transmodel=1, minbeta=0.01, maxbeta=0.1, kbeta=0.01")>
-    <InlineData("epi.stochsimseiivhismc_3", "himodel=1, minbeta=0.01, maxbeta=0.1, kbeta=0.01, detection=1")>
-    <InlineData("epi.stochsimseiivhismc_4", "himodel=1, detection=1, coeff=c(0.01, 0.05, 0, 0)")>
-    Public Sub SeiivhiSmcWritesTheParticlesOfEachStage(command As String, args As String)
-        AssertRAnswers()
-        Run(command & "(out=""" & Out("smc") & """, " & SMC & ", " & args & ");")
-        Assert.True(Rows(Out("smc") & "/s_initialsample.csv").Length >= 2)
+    <InlineData("epi.stochsimseiivhismc", "beta=0.05, mineps=0, maxeps=1, keps=0.1, minnt=1, maxnt=20, knt=1", 2)>
+    <InlineData("epi.stochsimseiivhismc_2", "transmodel=1, minbeta=0.01, maxbeta=0.1, kbeta=0.01", 2)>
+    <InlineData("epi.stochsimseiivhismc_3", "himodel=1, minbeta=0.01, maxbeta=0.1, kbeta=0.01, detection=1", 1)>
+    <InlineData("epi.stochsimseiivhismc_4", "himodel=1, detection=1, coeff=c(0.01, 0.05, 0, 0)", 1)>
+    Public Sub SeiivhiSmcWritesTheParticlesOfEachStage(command As String, args As String, particleCount As Integer)
+        If args.Contains("detection") Then AssertRAnswers()
+        Run(command & "(out=""" & Out("smc") & """, particles=" & particleCount & ", " & SMC & ", " & args & ");")
+        Assert.True(Rows(Out("smc") & "/s_initialsample.csv").Length >= particleCount)
         For Each stage In {"1", "2"}
             Dim particles = Rows(Out("smc") & "/s_stage" & stage & "_particles.csv")
-            Assert.Equal(2, particles.Length)
+            Assert.Equal(particleCount, particles.Length)
             ' RHO, the third column, stays within its prior.
             Assert.All(particles, Sub(r) Assert.InRange(Num(r(2)), 0.2, 0.8))
         Next
     End Sub
 
-    ' One group structure (6 groups of 48 hosts), every case detected.
-    Private Const THESIS As String = "prefix=""t"", iterations=2, particles=2, observed=c(0, 0.5, 0.2, 0.1), birth=0, death=0.01, exposure=0.5, infectious=0.3, model=1, detection=1, interval=1, minmu=0.1, maxmu=0.9"
+    ' One group structure (6 groups of 48 hosts), every case detected; one particle (the fit is made in R).
+    Private Const THESIS As String = "prefix=""t"", iterations=2, particles=1, observed=c(0, 0.5, 0.2, 0.1), birth=0, death=0.01, exposure=0.5, infectious=0.3, model=1, detection=1, interval=1, minmu=0.1, maxmu=0.9"
 
     <Theory>
     <InlineData("epi.stochsimspseirthesis1_smc1", "epsilon=c(1000000, 1000000), kmu=0.1, minbeta=0.01, maxbeta=0.05, kbeta=0.01", 2)>
@@ -257,7 +258,7 @@ Public Class EpiCommandTests
         Run(command & "(out=""" & Out("tsmc") & """, " & THESIS & ", " & args & ");")
         For stage As Integer = 1 To stages
             Dim particles = Rows(Out("tsmc") & "/t_stage" & stage & "_particles.csv")
-            Assert.Equal(2, particles.Length)
+            Assert.Equal(1, particles.Length)
             ' MU, the third column, stays within its prior.
             Assert.All(particles, Sub(r) Assert.InRange(Num(r(2)), 0.1, 0.9))
         Next
