@@ -136,7 +136,7 @@ Public Class EpiCommandTests
     Public Sub SpSeirvLinksThePopulationsOfTheFileOnATorus()
         Dim pop As String = Out("pop.csv")
         IO.File.WriteAllLines(pop, {"ID,X,Y,S,E,I,R,V", "1,10,10,30,0,2,0,0", "2,60,20,30,0,0,0,0", "3,30,90,30,0,0,0,0"})
-        Run("epi.stochsimspseirv(out=""" & Out("sp") & """, iterations=3, inpop=""" & pop & """, npop=3, xmin=0, xmax=100, ymin=0, ymax=100, birth=0, death=0.01, exposure=0.5, infectious=0.3, beta=0.5, eps=1, nt=30, kappa=0.01, rho=0.5, interval=1);")
+        Run("epi.stochsimspseirv(out=""" & Out("sp") & """, iterations=3, inpop=""" & pop & """, npop=3, xmin=0, xmax=100, ymin=0, ymax=100, birth=0.005, death=0.02, exposure=0.5, infectious=0.3, beta=0.5, eps=1, nt=30, kappa=0.01, rho=0.5, interval=1);")
         ' (10,10) to (60,20) is 50 by 10; (10,10) to (30,90) wraps round to 20 by 20. The model
         ' keeps distances in thousands of map units.
         Dim dist = IO.File.ReadAllLines(Out("sp") & "/torrdistmat.csv")(0).Split(","c)
@@ -144,7 +144,8 @@ Public Class EpiCommandTests
         Assert.Equal(System.Math.Sqrt(800) / 1000, Num(dist(2).Trim()), 9)
         Dim summary = Rows(Out("sp") & "/mpsummary.csv")
         Assert.Equal(3, summary.Length)
-        Assert.All(summary, Sub(r) Assert.InRange(CInt(r(1)) + CInt(r(2)), 0, 90))
+        ' OBPOPCNT: the seeded population and at most the two others have an outbreak.
+        Assert.All(summary, Sub(r) Assert.InRange(CInt(r(7)), 1, 3))
     End Sub
 
     <Fact>

@@ -380,7 +380,7 @@ Friend Class EpiStochSimSpSEIRV
                         cRAMatrix(Selpop, p) = cRAMatrix(Selpop, p - 1) + RAMatrix(Selpop, p)
                     Next p
                     If Selpop < PopCnt - 1 Then
-                        cRAMatrix(Selpop + 1, 0) = cRAMatrix(Selpop, iEvents - 1)
+                        cRAMatrix(Selpop + 1, 0) = cRAMatrix(Selpop, iEvents - 1) + RAMatrix(Selpop + 1, 0)
                     End If
                 Next Selpop
 
