@@ -55,6 +55,49 @@ Partial Module UICommandsModule
         AddCommandDefinition("citation", "Citation", "Tools", _
             "Shows the suggested citation for the program and for the R tools it uses.")
 
+        AddCommandDefinition("convert.linestopoints", "Convert lines to points", "Vector data", _
+            "Writes one point per vertex of each polyline; every point carries the line's unique ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_LINE, "The input polyline data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the lines, copied to the points.", GetFields:=True))
+
+        AddCommandDefinition("convert.pointstolines", "Convert points to lines", "Vector data", _
+            "Joins the points that share a unique ID, in the order of a numeric field, into one polyline per ID or into two-point segments.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The field whose values group the points into lines.", GetFields:=True), _
+            NewCommandParameter("orderfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The numeric field that orders the points of a line.", GetFields:=True), _
+            NewCommandParameter("split", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write each pair of consecutive points as a segment of its own (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("convert.pointstopolygons", "Convert points to polygons", "Vector data", _
+            "Builds one polygon per unique ID from the points that share it, taking them as vertices in the order of a numeric field.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The field whose values group the points into polygons.", GetFields:=True), _
+            NewCommandParameter("orderfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The numeric field that orders the vertices of a polygon.", GetFields:=True))
+
+        AddCommandDefinition("convert.polygonstolines", "Convert polygons to lines", "Vector data", _
+            "Writes the boundary of each polygon as a polyline that carries the polygon's unique ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons, copied to the lines.", GetFields:=True))
+
+        AddCommandDefinition("convert.polygonstopoints", "Convert polygons to points", "Vector data", _
+            "Writes every vertex of each polygon as a point that carries the polygon's unique ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons, copied to the points.", GetFields:=True))
+
+        AddCommandDefinition("convert.tabletolines", "Convert a table to lines", "Vector data", _
+            "Makes one straight line per table row, from the from x, y coordinates to the to x, y coordinates, with the row's unique ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the rows, copied to the lines.", GetFields:=True), _
+            NewCommandParameter("fromxfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field of the start x coordinates.", GetFields:=True), _
+            NewCommandParameter("fromyfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field of the start y coordinates.", GetFields:=True), _
+            NewCommandParameter("toxfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field of the end x coordinates.", GetFields:=True), _
+            NewCommandParameter("toyfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field of the end y coordinates.", GetFields:=True))
+
         AddCommandDefinition("convert.units", "Convert units", "Tools", _
             "Converts a value from one unit to one or more other units of the same kind (length or area).", _
             NewCommandParameter("value", GME_PARAMETER_TYPE.TYPE_REAL, "The value to convert."), _
@@ -181,6 +224,123 @@ Partial Module UICommandsModule
             NewCommandParameter("header", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of header lines, repeated at the top of every file (default 0).", IsOptional:=True), _
             NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Continue each file up to the next line that starts with this text.", IsOptional:=True))
 
+        AddCommandDefinition("gencirclesinpolys", "Generate circles in polygons", "Vector analysis", _
+            "Fills each polygon with a triangular lattice of circles at a random offset; only circles wholly inside a polygon are written, numbered CIRCLEID and with the polygon's unique ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons, copied to the circles.", GetFields:=True), _
+            NewCommandParameter("radius", GME_PARAMETER_TYPE.TYPE_REAL, "The radius of the circles."), _
+            NewCommandParameter("spacing", GME_PARAMETER_TYPE.TYPE_REAL, "The distance between the centres (default radius x 1.732).", IsOptional:=True))
+
+        AddCommandDefinition("gencondrandompnts", "Generate random points around points", "Vector analysis", _
+            "Writes random points around each input point, offset by draws from a bivariate distribution; each carries the centre's unique ID and a point number.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input (centre) point data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("distribution", GME_PARAMETER_TYPE.TYPE_TEXT, "The offset distribution: c(BVNORMAL, sd) or c(BVUNIFORM, [minimum,] maximum) distance."), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of points per centre.", IsOptional:=True), _
+            NewCommandParameter("nfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the number of points for each centre (instead of n).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the centres (default the object ID).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("mindist", GME_PARAMETER_TYPE.TYPE_REAL, "The minimum distance between the points of one centre.", IsOptional:=True), _
+            NewCommandParameter("exclude", GME_PARAMETER_TYPE.TYPE_POLYGON, "Polygons in which no point may fall.", IsOptional:=True))
+
+        AddCommandDefinition("genhexagonsinpolys", "Generate hexagons in polygons", "Vector analysis", _
+            "Fills each polygon with a staggered lattice of hexagons at a random offset; only hexagons wholly inside a polygon are written, numbered HEXID and with the polygon's unique ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons, copied to the hexagons.", GetFields:=True), _
+            NewCommandParameter("dimension", GME_PARAMETER_TYPE.TYPE_REAL, "The distance from a hexagon's centre to its flat sides."), _
+            NewCommandParameter("spacing", GME_PARAMETER_TYPE.TYPE_REAL, "The gap between neighbouring hexagons (default 0).", IsOptional:=True))
+
+        AddCommandDefinition("genmcp", "Generate minimum convex polygons", "Vector analysis", _
+            "Writes the minimum convex polygon of the points: one for all of them, or one per unique ID with at least three points.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The field whose values group the points (default: all points in one polygon).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the points to use.", IsOptional:=True))
+
+        AddCommandDefinition("genpointinpoly", "Generate a point in each polygon", "Vector analysis", _
+            "Writes one point per polygon: its label point, which lies inside it, or its centroid.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("centroid", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the centroid instead of the label point (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the polygons' attributes to the points (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("genrandompnts", "Generate random points", "Vector analysis", _
+            "Writes random points within an extent, within polygons, or within the cells of a raster, optionally at a minimum distance from each other and outside exclusion polygons.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of points."), _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The extent, as c(xmin, xmax, ymin, ymax).", IsOptional:=True), _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_GEODATASET, "Polygons or a raster to place the points in (instead of an extent).", IsOptional:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the polygons.", IsOptional:=True), _
+            NewCommandParameter("mindist", GME_PARAMETER_TYPE.TYPE_REAL, "The minimum distance between points.", IsOptional:=True), _
+            NewCommandParameter("exclude", GME_PARAMETER_TYPE.TYPE_POLYGON, "Polygons in which no point may fall.", IsOptional:=True), _
+            NewCommandParameter("probsurface", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Raster only: accept points with a probability of the cell value over the largest value (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("preventnodata", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Raster only: keep points out of NoData cells (default TRUE).", IsOptional:=True))
+
+        AddCommandDefinition("genregionsampleplots", "Generate regional sample plots", "Vector analysis", _
+            "Builds a grid of sample plots, and optionally of zones, over reference polygons; plots are cut by barriers, small pieces merged into neighbours, and plots without suitable habitat dropped.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The reference polygon data source: plots are kept where they meet it."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output plot polygon data source.", IsOutput:=True), _
+            NewCommandParameter("plotsize", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The plot size: one value or c(width, height)."), _
+            NewCommandParameter("outzones", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output zone polygon data source.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("zonesize", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The zone size: one value or c(width, height).", IsOptional:=True), _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The extent of the grids, as c(xmin, xmax, ymin, ymax) (default the reference's).", IsOptional:=True), _
+            NewCommandParameter("snap", GME_PARAMETER_TYPE.TYPE_REAL, "Round the extent outwards to a multiple of this value.", IsOptional:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the reference polygons.", IsOptional:=True), _
+            NewCommandParameter("barrierpolygons", GME_PARAMETER_TYPE.TYPE_POLYGON, "Polygons cut out of the plots.", IsOptional:=True), _
+            NewCommandParameter("barrierlines", GME_PARAMETER_TYPE.TYPE_LINE, "Lines that split the plots.", IsOptional:=True), _
+            NewCommandParameter("minarea", GME_PARAMETER_TYPE.TYPE_REAL, "The share of a whole plot below which a piece is merged (default 0.8).", IsOptional:=True), _
+            NewCommandParameter("tolerance", GME_PARAMETER_TYPE.TYPE_REAL, "The distance tolerance of the merges (default 1).", IsOptional:=True), _
+            NewCommandParameter("suitability", GME_PARAMETER_TYPE.TYPE_RASTER, "A habitat raster (1 = suitable): the proportion and area of suitable habitat are added and unsuitable plots dropped.", IsOptional:=True))
+
+        AddCommandDefinition("genregularpntsinpolys", "Generate regular points in polygons", "Vector analysis", _
+            "Writes a regular grid of points inside each polygon, optionally rotated and at a random offset; each point carries the polygon's unique ID and a point number.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons, copied to the points.", GetFields:=True), _
+            NewCommandParameter("xdist", GME_PARAMETER_TYPE.TYPE_REAL, "The distance between points along x.", IsOptional:=True), _
+            NewCommandParameter("ydist", GME_PARAMETER_TYPE.TYPE_REAL, "The distance between points along y.", IsOptional:=True), _
+            NewCommandParameter("xdistfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the x distance for each polygon.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("ydistfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the y distance for each polygon.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("rotation", GME_PARAMETER_TYPE.TYPE_REAL, "The rotation of the grid in radians (default 0).", IsOptional:=True), _
+            NewCommandParameter("rotationfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the rotation (radians) for each polygon.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("randomize", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Start the grid at a random offset (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("exclude", GME_PARAMETER_TYPE.TYPE_POLYGON, "Polygons in which no point may fall.", IsOptional:=True))
+
+        AddCommandDefinition("genshapes", "Generate shapes around points", "Vector analysis", _
+            "Writes one polygon of a given shape, size and rotation around each point; each carries the point's object ID.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("shape", GME_PARAMETER_TYPE.TYPE_LIST, "The shape; options: CIRCLE, DIAMOND, HEXAGON, SQUARE, TRIANGLE, RECTANGLE, ELLIPSE."), _
+            NewCommandParameter("dim1", GME_PARAMETER_TYPE.TYPE_REAL, "The first dimension: the radius, or half the width.", IsOptional:=True), _
+            NewCommandParameter("dim2", GME_PARAMETER_TYPE.TYPE_REAL, "The second dimension (diamond, rectangle, ellipse): half the height.", IsOptional:=True), _
+            NewCommandParameter("dim1field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the first dimension for each point.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("dim2field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the second dimension for each point.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("rotation", GME_PARAMETER_TYPE.TYPE_REAL, "The rotation in degrees (default 0).", IsOptional:=True), _
+            NewCommandParameter("rotationfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the rotation (degrees) for each point.", IsOptional:=True, GetFields:=True))
+
+        AddCommandDefinition("genstratrandompnts", "Generate stratified random points", "Vector analysis", _
+            "Writes random points inside each polygon, a fixed number or a number from a field, each with the polygon's unique ID and a point number.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of points per polygon.", IsOptional:=True), _
+            NewCommandParameter("nfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the number of points for each polygon (instead of n).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the polygons (default the object ID).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("mindist", GME_PARAMETER_TYPE.TYPE_REAL, "The minimum distance between the points of one polygon.", IsOptional:=True), _
+            NewCommandParameter("exclude", GME_PARAMETER_TYPE.TYPE_POLYGON, "Polygons in which no point may fall.", IsOptional:=True))
+
+        AddCommandDefinition("genvecgrid", "Generate a vector grid", "Vector analysis", _
+            "Writes a grid of points, lines or polygon cells over an extent, optionally only where it meets the features of the extent's data source.", _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FEATURE, "The output feature data source.", IsOutput:=True), _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_EXTENT, "The extent: a vector dataset, or c(xmin, xmax, ymin, ymax)."), _
+            NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The cell size: one value or c(width, height)."), _
+            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The grid type (default POLYGON); options: POINT, LINE, POLYGON.", IsOptional:=True), _
+            NewCommandParameter("snap", GME_PARAMETER_TYPE.TYPE_REAL, "Round the extent outwards to a multiple of this value.", IsOptional:=True), _
+            NewCommandParameter("overlap", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Keep only what meets the features of the extent's data source (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("offset", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Points: shift every other row by half a cell (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("idfield", GME_PARAMETER_TYPE.TYPE_TEXT, "The ID field of the grid features (default CELLID).", IsOptional:=True), _
+            NewCommandParameter("firstid", GME_PARAMETER_TYPE.TYPE_INTEGER, "The first ID (default 1).", IsOptional:=True))
+
         AddCommandDefinition("hbrsf1", "Sample points around observed points", "Vector analysis", _
             "Copies the observed points (BUFFID 0, USED 1) to the output, then for each buffer distance adds n random points that lie within that distance of an observed point (BUFFID and BUFFDIST set, USED 0).", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The observed points."), _
@@ -196,6 +356,15 @@ Partial Module UICommandsModule
         AddCommandDefinition("julian", "Julian day", "Tools", _
             "Reports the day of the year of a date.", _
             NewCommandParameter("date", GME_PARAMETER_TYPE.TYPE_TEXT, "The date."))
+
+        AddCommandDefinition("kmeans", "K-means clustering (R)", "R statistics", _
+            "Groups the features into clusters by R's k-means over numeric fields and writes each feature's cluster number into a field.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("fields", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The numeric fields to cluster on, as c(a, b, ...).", GetFields:=True, MultiChoice:=True), _
+            NewCommandParameter("clusters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of clusters (default 10).", IsOptional:=True), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The maximum number of iterations (default 10).", IsOptional:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The cluster field (default CLUSTER).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "A text file for the clusters' sizes, within-cluster sums of squares and centres.", IsOptional:=True, IsOutput:=True))
 
         AddCommandDefinition("licensestatus", "Licence status", "Tools", _
             "Reports the status of the ESRI licence.")
@@ -222,6 +391,31 @@ Partial Module UICommandsModule
 
         AddCommandDefinition("ls", "List variables", "Tools", _
             "Lists the variables defined in this session and their values.")
+
+        AddCommandDefinition("mergesampleplots", "Merge sample plots", "Vector analysis", _
+            "Copies sample plots (and zones) and merges each one whose suitable habitat area is below a minimum into a neighbour chosen by a rule.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input plots (PlotArea, PrSuitHab, ArSuitHab, ZoneID fields)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output plot data source.", IsOutput:=True), _
+            NewCommandParameter("plotrule", GME_PARAMETER_TYPE.TYPE_INTEGER, "The plot merge rule: 1 the neighbour with the most suitable habitat; 2 and 3 use the suitability raster."), _
+            NewCommandParameter("minplotarea", GME_PARAMETER_TYPE.TYPE_REAL, "The suitable habitat area (ArSuitHab) below which a plot is merged."), _
+            NewCommandParameter("inzones", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input zones.", IsOptional:=True), _
+            NewCommandParameter("outzones", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output zone data source: zones are merged only when it is given.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("zonerule", GME_PARAMETER_TYPE.TYPE_INTEGER, "The zone merge rule (as plotrule).", IsOptional:=True), _
+            NewCommandParameter("minzonearea", GME_PARAMETER_TYPE.TYPE_REAL, "The suitable habitat area below which a zone is merged.", IsOptional:=True), _
+            NewCommandParameter("suitability", GME_PARAMETER_TYPE.TYPE_RASTER, "The habitat suitability raster (rules 2 and 3).", IsOptional:=True))
+
+        AddCommandDefinition("plss.dividesections", "Divide PLSS sections", "Vector analysis", _
+            "Divides each section polygon into its sixteen quarter-quarter sections (QQSID, QQSAREA).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input section polygons."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output polygon data source.", IsOutput:=True), _
+            NewCommandParameter("copyfields", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Copy the sections' attributes (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("r.deldir", "Delaunay and Dirichlet tessellation (R)", "R statistics", _
+            "Writes the edges of the Delaunay triangulation and/or of the Dirichlet (Voronoi) tiles of the points, computed by R's deldir package, as lines.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source."), _
+            NewCommandParameter("delaunay", GME_PARAMETER_TYPE.TYPE_LINE, "The output Delaunay edges.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("dirichlet", GME_PARAMETER_TYPE.TYPE_LINE, "The output Dirichlet edges, with the enclosing rectangle.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("extent", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The enclosing rectangle, as c(xmin, xmax, ymin, ymax).", IsOptional:=True))
 
         AddCommandDefinition("r.graphsettings", "R graph settings", "R statistics", _
             "Sets the labels and title of the next R graph, and the size, point size, colours and file type of all later ones.", _
@@ -258,6 +452,19 @@ Partial Module UICommandsModule
             NewCommandParameter("xfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field for the x axis.", GetFields:=True), _
             NewCommandParameter("yfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field for the y axis.", GetFields:=True), _
             NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to use.", IsOptional:=True))
+
+        AddCommandDefinition("r.sample", "Random sample of features (R)", "R statistics", _
+            "Draws a random sample of features, a number or a proportion, overall, per stratum or weighted, and sets a new field to 1 for them.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source.", GetFields:=True), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of features to sample.", IsOptional:=True), _
+            NewCommandParameter("proportion", GME_PARAMETER_TYPE.TYPE_REAL, "The proportion of features to sample (instead of n).", IsOptional:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The sample field (default RNDSAMP).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("stratafield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "An integer or text field of strata, each sampled in turn.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("nstrata", GME_PARAMETER_TYPE.TYPE_INTEGER, "Sample only this many strata, picked at random.", IsOptional:=True), _
+            NewCommandParameter("weightfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A numeric field of sampling weights (without strata).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("where", GME_PARAMETER_TYPE.TYPE_TEXT, "A where clause that selects the features to sample from.", IsOptional:=True), _
+            NewCommandParameter("overwrite", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Replace the sample field if it exists (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("verbose", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "List the records drawn (default FALSE).", IsOptional:=True))
 
         AddCommandDefinition("r.setpath", "Set the R path", "R statistics", _
             "Sets the folder of the R installation (the folder that holds Rscript.exe).", _
@@ -308,6 +515,19 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The distribution file: one line per bin, holding its minimum, maximum and probability."), _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file (must not exist).", IsOutput:=True), _
             NewCommandParameter("sample", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of values to draw."))
+
+        AddCommandDefinition("sampleperppointsalonglines", "Sample points perpendicular to lines", "Vector analysis", _
+            "Places stations at an interval along each line and writes points on both sides of the line, perpendicular to it, at given distances.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_LINE, "The input polyline data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output point data source.", IsOutput:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the lines, copied to the points.", GetFields:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The distance between stations along a line."), _
+            NewCommandParameter("distances", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The distances of the points from the line, as c(d1, d2, ...)."), _
+            NewCommandParameter("intervalfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field with the interval for each line.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("start", GME_PARAMETER_TYPE.TYPE_REAL, "The distance of the first station from the start of the line (default random).", IsOptional:=True), _
+            NewCommandParameter("linepoint", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the station on the line too (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("screen", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Drop stations with a point nearer than the largest distance to earlier points or other lines (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("exclude", GME_PARAMETER_TYPE.TYPE_POLYGON, "Polygons in which no point may fall.", IsOptional:=True))
 
         AddCommandDefinition("save", "Save the log", "Tools", _
             "Moves the session log to a new folder.", _
@@ -449,6 +669,24 @@ Partial Module UICommandsModule
             NewCommandParameter("rformat", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the values as an R vector (default FALSE).", IsOptional:=True), _
             NewCommandParameter("variablename", GME_PARAMETER_TYPE.TYPE_TEXT, "The variable to store the values in (default uniquevalues).", IsOptional:=True), _
             NewCommandParameter("minimumrecords", GME_PARAMETER_TYPE.TYPE_INTEGER, "Only list values held by at least this many records.", IsOptional:=True))
+
+        AddCommandDefinition("zonalplotselection", "Select plots by zone", "Vector analysis", _
+            "For each plot type, picks a number of zones holding enough plots of that type and a number of plots in each, and sets a new field to 1 for them.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input plots (ZoneID and PlotID fields).", GetFields:=True), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The numeric plot type field.", GetFields:=True), _
+            NewCommandParameter("outfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The new field that marks the selected plots.", IsOutput:=True), _
+            NewCommandParameter("nzones", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of zones per plot type."), _
+            NewCommandParameter("nplots", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of plots per zone."), _
+            NewCommandParameter("replacement", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "A zone may be picked for more than one plot type (default TRUE).", IsOptional:=True))
+
+        AddCommandDefinition("zonalplotsummary", "Summarise plots by zone", "Vector analysis", _
+            "Writes, for each zone and plot type, the summed plot area and the number of plots to a text file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input plots (ZoneID field).", GetFields:=True), _
+            NewCommandParameter("inzones", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input zones (ZoneID field)."), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The numeric plot type field.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file.", IsOutput:=True), _
+            NewCommandParameter("units", GME_PARAMETER_TYPE.TYPE_TEXT, "The units of the coordinate system (default M).", IsOptional:=True), _
+            NewCommandParameter("areaunits", GME_PARAMETER_TYPE.TYPE_TEXT, "The units of the areas: M2, FT2, KM2, MI2, ACRES, HECTARES (default those of the coordinate system).", IsOptional:=True))
 
         CreateCategoryList()
 

@@ -30,37 +30,7 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_convertlinestopoints()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_convertpointstolines()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_convertpointstopolygons()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_convertpolygonstolines()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_convertpolygonstopoints()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_convertpolygonstoraster()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_converttabletolines()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -230,62 +200,7 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_gencirclesinpolys()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_gencondrandompnts()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_generalizeregions()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genhexagonsinpolys()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genmcp()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genpointinpoly()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genrandompnts()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genregionsampleplots()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genregularpntsinpolys()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genshapes()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genstratrandompnts()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_genvecgrid()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -415,11 +330,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_kmeans()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_lineofsight2d()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -446,11 +356,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_ltsmovementparameters()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_mergesampleplots()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -495,11 +400,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_plssdividesections()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_pointdistances()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -525,11 +425,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_Rdeldir()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_reclassify()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -546,16 +441,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_ripleysk()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_Rsample()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_sampleperppointsalonglines()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -586,16 +471,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_sumlinelengthsinpolys()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_zonalplotselection()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_zonalplotsummary()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
