@@ -769,6 +769,9 @@ Namespace ESRI.ArcGIS.Geometry
                 Dim part = If(last, Parts(Parts.Count - 1), Parts(0))
                 If part.Count = 0 Then
                     part.Add(c)
+                ElseIf part.Count = 1 Then
+                    ' A lone vertex is the other end: setting this one makes a two-point curve.
+                    If last Then part.Add(c) Else part.Insert(0, c)
                 ElseIf last Then
                     part(part.Count - 1) = c
                 Else
