@@ -119,4 +119,201 @@ Public Class ConversionGenerationTests
 
 #End Region
 
+#Region "Generation"
+
+    <Fact>
+    Public Sub GenCirclesInPolysWritesLatticeCirclesWhollyInsideEachPolygon()
+        Dim folder As String = WorkingFolder("circles")
+        WriteShapefile(Path.Combine(folder, "area.shp"), {"POLYGON((0 0, 0 100, 100 100, 100 0, 0 0))"},
+                       New Dictionary(Of String, Object()) From {{"AREAID", Column(5)}})
+
+        Dim log As String = program.SubmitLicensed("gencirclesinpolys(in=""area.shp"", out=""circles.shp"", uidfield=""AREAID"", radius=10);")
+
+        Dim area = ReadGeometries(Path.Combine(folder, "area.shp"))(0)
+        Dim circles = ReadGeometries(Path.Combine(folder, "circles.shp"))
+        Assert.Contains(circles.Count & " circles generated.", log)
+        Assert.True(circles.Count >= 9, circles.Count & " circles")
+        Assert.All(circles, Sub(c) Assert.True(area.Contains(c)))
+        Assert.All(circles, Sub(c) Assert.InRange(c.Area, 0.99 * Math.PI * 100, Math.PI * 100))
+        ' Centres are radius x sqrt(3) apart, so the circles overlap and none coincide.
+        Assert.Equal(10 * Math.Sqrt(3), MinimumDistance(circles.Select(Function(c) CType(c.Centroid, Geometry)).ToList()), 3)
+        Dim rows = ReadAttributes(Path.Combine(folder, "circles.shp"))
+        Assert.Equal(Enumerable.Range(1, circles.Count).Select(Function(i) CDbl(i)), Values(rows, "CIRCLEID"))
+        Assert.All(Values(rows, "AREAID"), Sub(v) Assert.Equal(5.0, v))
+    End Sub
+
+    <Fact>
+    Public Sub GenHexagonsInPolysWritesHexagonsWhollyInsideEachPolygon()
+        Dim folder As String = WorkingFolder("hexagons")
+        WriteShapefile(Path.Combine(folder, "area.shp"), {"POLYGON((0 0, 0 100, 100 100, 100 0, 0 0))"},
+                       New Dictionary(Of String, Object()) From {{"AREAID", Column(5)}})
+
+        Dim log As String = program.SubmitLicensed("genhexagonsinpolys(in=""area.shp"", out=""hexes.shp"", uidfield=""AREAID"", dimension=5, spacing=2);")
+
+        Dim area = ReadGeometries(Path.Combine(folder, "area.shp"))(0)
+        Dim hexes = ReadGeometries(Path.Combine(folder, "hexes.shp"))
+        Assert.Contains(hexes.Count & " hexagons generated.", log)
+        Assert.True(hexes.Count >= 10, hexes.Count & " hexagons")
+        Assert.All(hexes, Sub(h) Assert.True(area.Contains(h)))
+        ' A hexagon 5 from its centre to each flat side has an area of 2 x sqrt(3) x 5².
+        Assert.All(hexes, Sub(h) Assert.Equal(2 * Math.Sqrt(3) * 25, h.Area, 6))
+        Assert.All(hexes, Sub(h) Assert.Equal(7, h.NumPoints))
+        Assert.Equal(Enumerable.Range(1, hexes.Count).Select(Function(i) CDbl(i)), Values(ReadAttributes(Path.Combine(folder, "hexes.shp")), "HEXID"))
+    End Sub
+
+    <Fact>
+    Public Sub GenRandomPntsFillsTheExtentKeepingTheMinimumDistance()
+        Dim folder As String = WorkingFolder("randomextent")
+
+        Dim log As String = program.SubmitLicensed("genrandompnts(out=""rnd.shp"", extent=c(0, 100, 0, 50), n=30, mindist=6);")
+
+        Assert.Contains("30 random points generated.", log)
+        Dim pts = ReadGeometries(Path.Combine(folder, "rnd.shp"))
+        Assert.Equal(30, pts.Count)
+        Assert.All(pts, Sub(p) Assert.True(p.Coordinate.X >= 0 And p.Coordinate.X <= 100 And p.Coordinate.Y >= 0 And p.Coordinate.Y <= 50))
+        Assert.True(MinimumDistance(pts) >= 6)
+        Assert.Equal(Enumerable.Range(1, 30).Select(Function(i) CDbl(i)), Values(ReadAttributes(Path.Combine(folder, "rnd.shp")), "PNTID"))
+    End Sub
+
+    <Fact>
+    Public Sub GenRandomPntsPlacesPointsInTheSelectedPolygonsOutsideTheExclusions()
+        Dim folder As String = WorkingFolder("randompolys")
+        WriteShapefile(Path.Combine(folder, "fields.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"},
+                       New Dictionary(Of String, Object()) From {{"NAME", Column("a", "b")}})
+        WriteShapefile(Path.Combine(folder, "ponds.shp"), {"POLYGON((0 0, 0 10, 5 10, 5 0, 0 0))"})
+
+        Dim log As String = program.SubmitLicensed("genrandompnts(in=""fields.shp"", where=""NAME = 'a'"", exclude=""ponds.shp"", out=""rnd.shp"", n=25);")
+
+        Assert.Contains("25 random points generated.", log)
+        Dim pts = ReadGeometries(Path.Combine(folder, "rnd.shp"))
+        Assert.Equal(25, pts.Count)
+        Assert.All(pts, Sub(p) Assert.True(p.Coordinate.X > 5 And p.Coordinate.X < 10 And p.Coordinate.Y > 0 And p.Coordinate.Y < 10, XY(p)))
+    End Sub
+
+    <Fact>
+    Public Sub GenCondRandomPntsScattersPointsWithinTheRadiusOfEachCentre()
+        Dim folder As String = WorkingFolder("condrandom")
+        WriteShapefile(Path.Combine(folder, "dens.shp"), {"POINT(0 0)", "POINT(100 100)"},
+                       New Dictionary(Of String, Object()) From {{"DEN", Column(11, 12)}})
+
+        Dim log As String = program.SubmitLicensed("gencondrandompnts(in=""dens.shp"", out=""visits.shp"", uidfield=""DEN"", n=10, distribution=c(BVUNIFORM, 5));")
+
+        Assert.Contains("20 random points generated.", log)
+        Dim pts = ReadGeometries(Path.Combine(folder, "visits.shp"))
+        Dim rows = ReadAttributes(Path.Combine(folder, "visits.shp"))
+        Assert.Equal(20, pts.Count)
+        For i As Integer = 0 To 19
+            Dim centre As New Coordinate(If(i < 10, 0, 100), If(i < 10, 0, 100))
+            Assert.True(pts(i).Coordinate.Distance(centre) < 5, XY(pts(i)))
+            Assert.Equal(If(i < 10, 11.0, 12.0), Values(rows, "DEN")(i))
+            Assert.Equal(CDbl(i Mod 10 + 1), Values(rows, "PNTID")(i))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GenStratRandomPntsWritesTheNumberEachPolygonAsksFor()
+        Dim folder As String = WorkingFolder("stratrandom")
+        WriteShapefile(Path.Combine(folder, "strata.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"},
+                       New Dictionary(Of String, Object()) From {{"STRATUM", Column(1, 2)}, {"NPTS", Column(3, 5)}})
+
+        Dim log As String = program.SubmitLicensed("genstratrandompnts(in=""strata.shp"", out=""rnd.shp"", uidfield=""STRATUM"", nfield=""NPTS"", mindist=1);")
+
+        Assert.Contains("8 random points generated.", log)
+        Dim polys = ReadGeometries(Path.Combine(folder, "strata.shp"))
+        Dim pts = ReadGeometries(Path.Combine(folder, "rnd.shp"))
+        Dim strata = Values(ReadAttributes(Path.Combine(folder, "rnd.shp")), "STRATUM")
+        Assert.Equal({1.0, 1.0, 1.0, 2.0, 2.0, 2.0, 2.0, 2.0}, strata)
+        For i As Integer = 0 To 7
+            Assert.True(polys(CInt(strata(i)) - 1).Contains(pts(i)), XY(pts(i)))
+        Next
+        Assert.True(MinimumDistance(pts.Take(3).ToList()) >= 1 And MinimumDistance(pts.Skip(3).ToList()) >= 1)
+    End Sub
+
+    <Fact>
+    Public Sub GenRegularPntsInPolysWritesTheGridPointsInsideEachPolygon()
+        Dim folder As String = WorkingFolder("regular")
+        WriteShapefile(Path.Combine(folder, "plots.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))"},
+                       New Dictionary(Of String, Object()) From {{"PLOT", Column(9)}})
+
+        Dim log As String = program.SubmitLicensed("genregularpntsinpolys(in=""plots.shp"", out=""grid.shp"", uidfield=""PLOT"", xdist=2, ydist=5, randomize=FALSE);")
+
+        ' The grid starts at the top-left corner; points on the boundary are not inside.
+        Assert.Contains("4 points generated.", log)
+        Assert.Equal({"2,5", "4,5", "6,5", "8,5"}, ReadGeometries(Path.Combine(folder, "grid.shp")).Select(AddressOf XY))
+        Dim rows = ReadAttributes(Path.Combine(folder, "grid.shp"))
+        Assert.Equal({1.0, 2.0, 3.0, 4.0}, Values(rows, "PNTID"))
+        Assert.Equal({9.0, 9.0, 9.0, 9.0}, Values(rows, "PLOT"))
+    End Sub
+
+    <Fact>
+    Public Sub GenShapesDrawsTheNamedShapeAroundEachPoint()
+        Dim folder As String = WorkingFolder("shapes")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(0 0)", "POINT(100 50)"})
+
+        Dim log As String = program.SubmitLicensed("genshapes(in=""pts.shp"", out=""plots.shp"", shape=""rectangle"", dim1=5, dim2=2);")
+
+        Assert.Contains("2 shapes generated.", log)
+        Dim plots = ReadGeometries(Path.Combine(folder, "plots.shp"))
+        Assert.Equal({40.0, 40.0}, plots.Select(Function(g) g.Area))
+        Assert.Equal(New Envelope(-5, 5, -2, 2), plots(0).EnvelopeInternal)
+        Assert.Equal({0.0, 1.0}, Values(ReadAttributes(Path.Combine(folder, "plots.shp")), "Ref_FID"))
+    End Sub
+
+    <Fact>
+    Public Sub GenVecGridCoversTheExtentWithNumberedCells()
+        Dim folder As String = WorkingFolder("vecgrid")
+
+        Dim log As String = program.SubmitLicensed("genvecgrid(out=""cells.shp"", extent=c(0, 30, 0, 20), cellsize=10);")
+
+        Assert.Contains("6 grid features generated.", log)
+        Dim cells = ReadGeometries(Path.Combine(folder, "cells.shp"))
+        Assert.All(cells, Sub(c) Assert.Equal(100.0, c.Area))
+        Dim rows = ReadAttributes(Path.Combine(folder, "cells.shp"))
+        Assert.Equal({1.0, 2.0, 3.0, 4.0, 5.0, 6.0}, Values(rows, "CELLID"))
+        ' Rows run from the top down, cells from left to right.
+        Assert.Equal({0.0, 10.0, 20.0, 0.0, 10.0, 20.0}, Values(rows, "MinX"))
+        Assert.Equal({20.0, 20.0, 20.0, 10.0, 10.0, 10.0}, Values(rows, "MaxY"))
+    End Sub
+
+    <Fact>
+    Public Sub GenVecGridWithOverlapKeepsOnlyThePointsOnTheExtentsFeatures()
+        Dim folder As String = WorkingFolder("vecgridoverlap")
+        WriteShapefile(Path.Combine(folder, "tri.shp"), {"POLYGON((0 0, 0 20, 20 0, 0 0))"})
+
+        Dim log As String = program.SubmitLicensed("genvecgrid(out=""nodes.shp"", extent=""tri.shp"", cellsize=10, type=""POINT"", overlap=TRUE);")
+
+        ' Of the 3 x 3 nodes, those with x + y <= 20 lie on the triangle.
+        Assert.Contains("6 grid features generated.", log)
+        Assert.Equal({"0,20", "0,10", "10,10", "0,0", "10,0", "20,0"}, ReadGeometries(Path.Combine(folder, "nodes.shp")).Select(AddressOf XY))
+    End Sub
+
+    <Fact>
+    Public Sub GenPointInPolyWritesTheCentroidWithTheCopiedAttributes()
+        Dim folder As String = WorkingFolder("pointinpoly")
+        WriteShapefile(Path.Combine(folder, "polys.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 4, 30 4, 30 0, 20 0))"},
+                       New Dictionary(Of String, Object()) From {{"NAME", Column("a", "b")}})
+
+        Dim log As String = program.SubmitLicensed("genpointinpoly(in=""polys.shp"", out=""cents.shp"", centroid=TRUE, copyfields=TRUE);")
+
+        Assert.Contains("2 points generated.", log)
+        Assert.Equal({"5,5", "25,2"}, ReadGeometries(Path.Combine(folder, "cents.shp")).Select(AddressOf XY))
+        Assert.Equal({"a", "b"}, ReadAttributes(Path.Combine(folder, "cents.shp")).Select(Function(r) CStr(r("NAME"))))
+    End Sub
+
+    <Fact>
+    Public Sub GenMCPWritesTheConvexHullOfEachGroupOfThreeOrMorePoints()
+        Dim folder As String = WorkingFolder("mcp")
+        WriteShapefile(Path.Combine(folder, "fixes.shp"), {"POINT(0 0)", "POINT(10 0)", "POINT(0 10)", "POINT(2 2)", "POINT(50 50)", "POINT(60 50)", "POINT(60 60)", "POINT(70 70)", "POINT(80 80)"},
+                       New Dictionary(Of String, Object()) From {{"ANIMAL", Column(1, 1, 1, 1, 2, 2, 2, 3, 3)}})
+
+        Dim log As String = program.SubmitLicensed("genmcp(in=""fixes.shp"", out=""ranges.shp"", uidfield=""ANIMAL"");")
+
+        ' Animal 3 has only two fixes, so it gets no polygon.
+        Assert.Contains("2 minimum convex polygons generated.", log)
+        Assert.Equal({50.0, 50.0}, ReadGeometries(Path.Combine(folder, "ranges.shp")).Select(Function(g) g.Area))
+        Assert.Equal({1.0, 2.0}, Values(ReadAttributes(Path.Combine(folder, "ranges.shp")), "ANIMAL"))
+    End Sub
+
+#End Region
+
 End Class

@@ -514,8 +514,8 @@ Namespace RENVILIA.AOAnalysis
                                     fBuf.Value(FIID) = ID
                                     fBuf.Value(FILX) = p3.X
                                     fBuf.Value(FIUX) = p1.X
-                                    fBuf.Value(FILY) = p3.Y
-                                    fBuf.Value(FIUY) = p1.Y
+                                    fBuf.Value(FILY) = p1.Y
+                                    fBuf.Value(FIUY) = p3.Y
                                     fBuf.Value(FICX) = (p3.X + p1.X) / 2
                                     fBuf.Value(FICY) = (p3.Y + p1.Y) / 2
                                     fCur.InsertFeature(fBuf)
