@@ -316,4 +316,169 @@ Public Class ConversionGenerationTests
 
 #End Region
 
+#Region "Sample plots"
+
+    <Fact>
+    Public Sub GenRegionSamplePlotsWritesPlotsAndZonesOverTheReference()
+        Dim folder As String = WorkingFolder("regionplots")
+        WriteShapefile(Path.Combine(folder, "region.shp"), {"POLYGON((0 0, 0 20, 40 20, 40 0, 0 0))"})
+
+        Dim log As String = program.SubmitLicensed("genregionsampleplots(in=""region.shp"", out=""plots.shp"", plotsize=10, outzones=""zones.shp"", zonesize=20);")
+
+        Assert.Contains("2 zones created", log)
+        Assert.Contains("8 sample plots written.", log)
+        Dim plots = ReadAttributes(Path.Combine(folder, "plots.shp"))
+        Assert.Equal({1.0, 2.0, 3.0, 4.0, 5.0, 6.0, 7.0, 8.0}, Values(plots, "PlotID"))
+        Assert.Equal({1.0, 1.0, 2.0, 2.0, 1.0, 1.0, 2.0, 2.0}, Values(plots, "ZoneID"))
+        Assert.All(Values(plots, "PLOTAREA"), Sub(a) Assert.Equal(100.0, a))
+        Assert.False(plots(0).ContainsKey("MinX"))
+        Assert.Equal({400.0, 400.0}, Values(ReadAttributes(Path.Combine(folder, "zones.shp")), "ZONEAREA"))
+    End Sub
+
+    <Fact>
+    Public Sub MergeSamplePlotsMergesAPoorPlotIntoItsNeighbourInTheZone()
+        Dim folder As String = WorkingFolder("mergeplots")
+        WriteShapefile(Path.Combine(folder, "plots.shp"),
+                       {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((10 0, 10 10, 20 10, 20 0, 10 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"},
+                       New Dictionary(Of String, Object()) From {{"PlotID", Column(1, 2, 3)}, {"ZoneID", Column(1, 1, 2)}, {"PlotArea", Column(100.0, 100.0, 100.0)},
+                                                                 {"PrSuitHab", Column(0.1, 0.5, 0.9)}, {"ArSuitHab", Column(10.0, 50.0, 90.0)}})
+
+        Dim log As String = program.SubmitLicensed("mergesampleplots(in=""plots.shp"", out=""merged.shp"", plotrule=1, minplotarea=20);")
+
+        ' Plot 1 is below 20; its only neighbour in zone 1 is plot 2.
+        Assert.Contains("1 plots identified for merging", log)
+        Assert.Contains("2 plots after merging.", log)
+        Assert.Equal({200.0, 100.0}, ReadGeometries(Path.Combine(folder, "merged.shp")).Select(Function(g) g.Area))
+        Dim rows = ReadAttributes(Path.Combine(folder, "merged.shp"))
+        Assert.Equal({200.0, 100.0}, Values(rows, "PlotArea"))
+        Assert.Equal(0.3, Values(rows, "PrSuitHab")(0), 9)
+        Assert.Equal({60.0, 90.0}, Values(rows, "ArSuitHab"))
+        Assert.Equal({1.0, 0.0}, Values(rows, "MergeStat"))
+        Assert.False(rows(0).ContainsKey("TmpDelRec"))
+    End Sub
+
+    <Fact>
+    Public Sub PLSSDivideSectionsCutsEachSectionIntoSixteenQuarterQuarters()
+        Dim folder As String = WorkingFolder("plss")
+        WriteShapefile(Path.Combine(folder, "sections.shp"), {"POLYGON((1000 1000, 1000 2600, 2600 2600, 2600 1000, 1000 1000))"},
+                       New Dictionary(Of String, Object()) From {{"SEC", Column(14)}})
+
+        Dim log As String = program.SubmitLicensed("plss.dividesections(in=""sections.shp"", out=""qqs.shp"", copyfields=TRUE);")
+
+        Assert.Contains("1 sections divided.", log)
+        Dim pieces = ReadGeometries(Path.Combine(folder, "qqs.shp"))
+        Assert.Equal(16, pieces.Count)
+        Assert.All(pieces, Sub(g) Assert.Equal(160000.0, g.Area, 3))
+        Dim rows = ReadAttributes(Path.Combine(folder, "qqs.shp"))
+        Assert.Equal(16, rows.Select(Function(r) CStr(r("QQSID"))).Distinct().Count())
+        Dim swsw As Integer = rows.FindIndex(Function(r) CStr(r("QQSID")) = "SWSW")
+        Assert.Equal(New Envelope(1000, 1400, 1000, 1400), pieces(swsw).EnvelopeInternal)
+        Assert.All(Values(rows, "SEC"), Sub(v) Assert.Equal(14.0, v))
+    End Sub
+
+    <Fact>
+    Public Sub SamplePerpPointsAlongLinesPlacesPointsOnBothSidesAtEachStation()
+        Dim folder As String = WorkingFolder("perppoints")
+        WriteShapefile(Path.Combine(folder, "transect.shp"), {"LINESTRING(0 0, 100 0)"},
+                       New Dictionary(Of String, Object()) From {{"LINE", Column(4)}})
+
+        Dim log As String = program.SubmitLicensed("sampleperppointsalonglines(in=""transect.shp"", out=""pts.shp"", uidfield=""LINE"", interval=25, start=10, distances=c(5, 8));")
+
+        ' Stations at 10, 35, 60 and 85; at each, points 5 and 8 away on either side.
+        Assert.Contains("16 sample points generated.", log)
+        Dim pts = ReadGeometries(Path.Combine(folder, "pts.shp"))
+        Assert.Equal({10.0, 10.0, 10.0, 10.0, 35.0, 35.0, 35.0, 35.0}, pts.Take(8).Select(Function(p) Math.Round(p.Coordinate.X, 9)))
+        Assert.Equal({5.0, 5.0, 8.0, 8.0}, pts.Take(4).Select(Function(p) Math.Round(Math.Abs(p.Coordinate.Y), 9)))
+        Assert.Equal(0.0, pts(0).Coordinate.Y + pts(1).Coordinate.Y, 9)
+        Dim rows = ReadAttributes(Path.Combine(folder, "pts.shp"))
+        Assert.Equal({1.0, 1.0, 1.0, 1.0, 2.0}, Values(rows, "SETID").Take(5))
+        Assert.Equal({1.0, 1.0, 2.0, 2.0}, Values(rows, "STRATUM").Take(4))
+        Assert.All(Values(rows, "LINE"), Sub(v) Assert.Equal(4.0, v))
+    End Sub
+
+    ''' <summary>Four 10 x 10 plots: zone 1 holds three of type 1, zone 2 one of type 1 and none else.</summary>
+    Private Shared Sub WriteZonedPlots(folder As String)
+        WriteShapefile(Path.Combine(folder, "plots.shp"),
+                       {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((10 0, 10 10, 20 10, 20 0, 10 0))", "POLYGON((0 10, 0 20, 10 20, 10 10, 0 10))", "POLYGON((30 0, 30 10, 40 10, 40 0, 30 0))"},
+                       New Dictionary(Of String, Object()) From {{"PlotID", Column(1, 2, 3, 4)}, {"ZoneID", Column(1, 1, 1, 2)}, {"PTYPE", Column(1, 1, 2, 1)}})
+        WriteShapefile(Path.Combine(folder, "zones.shp"), {"POLYGON((0 0, 0 20, 20 20, 20 0, 0 0))", "POLYGON((20 0, 20 20, 40 20, 40 0, 20 0))"},
+                       New Dictionary(Of String, Object()) From {{"ZoneID", Column(1, 2)}})
+    End Sub
+
+    <Fact>
+    Public Sub ZonalPlotSummaryWritesTheAreaAndCountOfEachZoneAndPlotType()
+        Dim folder As String = WorkingFolder("plotsummary")
+        WriteZonedPlots(folder)
+
+        Dim log As String = program.SubmitLicensed("zonalplotsummary(in=""plots.shp"", inzones=""zones.shp"", field=""PTYPE"", out=""summary.csv"", areaunits=""KM2"");")
+
+        Assert.Contains("Plot summary written to", log)
+        Assert.Equal({"ZONE,PLOTTYPE,AREA,PLOTCNT", "1,1,0.0002,2", "1,2,0.0001,1", "2,1,0.0001,1"}, File.ReadAllLines(Path.Combine(folder, "summary.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub ZonalPlotSelectionFlagsPlotsOnlyInZonesWithEnoughOfTheType()
+        Dim folder As String = WorkingFolder("plotselection")
+        WriteZonedPlots(folder)
+
+        Dim log As String = program.SubmitLicensed("zonalplotselection(in=""plots.shp"", field=""PTYPE"", outfield=""PICKED"", nzones=1, nplots=2);")
+
+        ' Type 1: only zone 1 holds two plots of it, and it holds exactly two. Type 2: no zone holds two.
+        Assert.Contains("Plot type: 1<br>Number of eligable zones: 1", log)
+        Assert.Contains("Plot type: 2<br>Number of eligable zones: 0", log)
+        Assert.Equal({1.0, 1.0, 0.0, 0.0}, Values(ReadAttributes(Path.Combine(folder, "plots.shp")), "PICKED"))
+    End Sub
+
+#End Region
+
+#Region "R statistics"
+
+    <Fact>
+    Public Sub KMeansPutsTheTwoGroupsOfValuesInTwoClusters()
+        Dim folder As String = WorkingFolder("kmeans")
+        WriteShapefile(Path.Combine(folder, "sites.shp"), {"POINT(0 0)", "POINT(1 0)", "POINT(2 0)", "POINT(3 0)", "POINT(4 0)", "POINT(5 0)"},
+                       New Dictionary(Of String, Object()) From {{"ALT", Column(1.0, 2.0, 3.0, 101.0, 102.0, 103.0)}, {"TEMP", Column(10.0, 11.0, 10.0, 3.0, 4.0, 3.0)}})
+
+        Dim log As String = program.SubmitLicensed("kmeans(in=""sites.shp"", fields=c(ALT, TEMP), clusters=2, out=""clusters.csv"");")
+
+        Assert.Contains("2 clusters written to field CLUSTER.", log)
+        Dim c = Values(ReadAttributes(Path.Combine(folder, "sites.shp")), "CLUSTER")
+        Assert.Equal({c(0), c(0), c(0)}, c.Take(3))
+        Assert.Equal({c(3), c(3), c(3)}, c.Skip(3))
+        Assert.NotEqual(c(0), c(3))
+        Dim lines = File.ReadAllLines(Path.Combine(folder, "clusters.csv"))
+        Assert.Equal("CLUSTER,SIZE,WITHINSS,CENTER1,CENTER2", lines(0))
+        Assert.Equal(CInt(c(0)) & ",3,", lines(CInt(c(0))).Substring(0, 4))
+        Assert.EndsWith(",2,10.3333333333333", lines(CInt(c(0))))
+    End Sub
+
+    <Fact>
+    Public Sub RDeldirWritesTheDelaunayEdgesOfThePoints()
+        Dim folder As String = WorkingFolder("deldir")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(0 0)", "POINT(10 0)", "POINT(5 10)", "POINT(5 3)", "POINT(5 3)"})
+
+        Dim log As String = program.SubmitLicensed("r.deldir(in=""pts.shp"", delaunay=""tri.shp"");")
+
+        ' A triangle with one point inside (given twice): three sides and three spokes.
+        Assert.Contains("6 line segments written.", log)
+        Dim edges = ReadGeometries(Path.Combine(folder, "tri.shp")).Select(Function(g) g.Length).OrderBy(Function(l) l).ToArray()
+        Assert.Equal({Math.Sqrt(34), Math.Sqrt(34), 7.0, 10.0, Math.Sqrt(125), Math.Sqrt(125)}.Select(Function(l) Math.Round(l, 9)), edges.Select(Function(l) Math.Round(l, 9)))
+    End Sub
+
+    <Fact>
+    Public Sub RSampleFlagsTheNumberAskedForInEachStratum()
+        Dim folder As String = WorkingFolder("rsample")
+        WriteShapefile(Path.Combine(folder, "units.shp"), Enumerable.Range(0, 10).Select(Function(i) "POINT(" & i & " 0)").ToArray(),
+                       New Dictionary(Of String, Object()) From {{"ZONE", Column("a", "a", "a", "a", "a", "b", "b", "b", "b", "b")}})
+
+        Dim log As String = program.SubmitLicensed("r.sample(in=""units.shp"", n=2, stratafield=""ZONE"");")
+
+        Assert.Contains("4 features sampled.", log)
+        Dim picked = Values(ReadAttributes(Path.Combine(folder, "units.shp")), "RNDSAMP")
+        Assert.Equal(2.0, picked.Take(5).Sum())
+        Assert.Equal(2.0, picked.Skip(5).Sum())
+    End Sub
+
+#End Region
+
 End Class

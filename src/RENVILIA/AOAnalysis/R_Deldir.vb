@@ -209,10 +209,13 @@ Namespace RENVILIA.AOAnalysis
 
                 If bDelaunay Then
                     ' Columns 1 to 4 of delsgs hold x1, y1, x2, y2 for each segment, so each row
-                    ' of dblTemp becomes one polyline.
-                    If G_RI.EvaluateNoReturn("tmp1 <- tmpdd$delsgs[,1:4]") = False Then Exit Function
+                    ' of dblTemp becomes one polyline. delsgs is a data frame, which GetSymbol does
+                    ' not read, so the columns are bound into a plain numeric matrix as for dirsgs.
+                    If G_RI.EvaluateNoReturn("tmp1 <- cbind(tmpdd$delsgs[,1], tmpdd$delsgs[,2], tmpdd$delsgs[,3], tmpdd$delsgs[,4])") = False Then Exit Function
                     ReDim dblTemp(0, 0)
-                    If G_RI.GetSymbol("tmp1", dblTemp, False) = False Then Exit Function
+                    ' Read as doubles: whole-number coordinates would otherwise come back as an
+                    ' integer matrix, which dblTemp cannot hold.
+                    If G_RI.GetSymbol("tmp1", dblTemp, True) = False Then Exit Function
 
                     Try
                         FCIDel.StartEditing()
@@ -265,7 +268,7 @@ Namespace RENVILIA.AOAnalysis
                     ' that GetSymbol can read it into dblTemp.
                     If G_RI.EvaluateNoReturn("tmp2 <- cbind(tmpdd$dirsgs[,1][], tmpdd$dirsgs[,2][], tmpdd$dirsgs[,3][], tmpdd$dirsgs[,4][])") = False Then Exit Function
                     ReDim dblTemp(0, 0)
-                    If G_RI.GetSymbol("tmp2", dblTemp, False) = False Then Exit Function
+                    If G_RI.GetSymbol("tmp2", dblTemp, True) = False Then Exit Function
                     ReDim dblExtent(0)
                     ' rw is read back from R rather than taken from SetExtent, because without a
                     ' custom extent deldir chooses the rectangle itself.

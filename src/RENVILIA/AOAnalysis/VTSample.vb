@@ -329,6 +329,9 @@ Namespace RENVILIA.AOAnalysis
                                         Exit For
                                     End If
                                 Next
+                                ' The walk stops at the last sampled feature, short of the
+                                ' cursor's end, so the flags are flushed out.
+                                pFeatureCursor.Flush()
                                 ReleaseCOMObject(pFeature)
                                 SampleSize = SampleSize + Recs.GetLength(0)
                             Catch ex As Exception
@@ -433,6 +436,9 @@ CancelProcessing:
                                         Exit For
                                     End If
                                 Next
+                                ' The walk stops at the last sampled feature, short of the
+                                ' cursor's end, so the flags are flushed out.
+                                pFeatureCursor.Flush()
                                 ReleaseCOMObject(pFeature)
                                 SampleSize = SampleSize + Recs.GetLength(0)
                             Catch ex As Exception
@@ -558,6 +564,7 @@ CancelProcessing2:
                                         If Not pFeature Is Nothing Then
                                             pFeature.Value(OID) = 1
                                             pFeatureCursor.UpdateFeature(pFeature)
+                                            pFeatureCursor.Flush()
                                             If Initialization.G_CANCEL_ALL_PROCESSING Then
                                                 ' Exit Try still runs the Finally block, which
                                                 ' releases the cursor and the feature.
@@ -611,6 +618,7 @@ CancelProcessing2:
                                             Exit For
                                         End If
                                     Next
+                                    pFeatureCursor.Flush()
                                     ReleaseCOMObject(pFeature)
                                 Catch ex As Exception
                                     G_ERROR = True

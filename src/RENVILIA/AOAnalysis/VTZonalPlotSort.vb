@@ -404,16 +404,16 @@ Namespace RENVILIA.AOAnalysis
 		Friend WriteOnly Property AreaUnits() As String
 			Set(ByVal Value As String)
 				sAUnits = Value.ToUpper
-				' Known aliases map to one long name. Any other text passes through uppercased.
+				' Known aliases map to the unit converter's name. Any other text passes through uppercased.
 				Select Case sAUnits
 					Case "M2", "M^2", "SQUARE METERS"
-						sAUnits = "SQUARE METERS"
+						sAUnits = "METERS SQUARED"
 					Case "FT2", "FT^2", "SQUARE FEET"
-						sAUnits = "SQUARE FEET"
+						sAUnits = "FEET SQUARED"
 					Case "MI2", "MI^2", "SQUARE MILES"
-						sAUnits = "SQUARE MILES"
+						sAUnits = "MILES SQUARED"
 					Case "KM2", "KM^2", "SQUARE KILOMETERS"
-						sAUnits = "SQUARE KILOMETERS"
+						sAUnits = "KILOMETERS SQUARED"
 					Case "A", "ACRES"
 						sAUnits = "ACRES"
 					Case "H", "HECTARES"
