@@ -481,4 +481,63 @@ Public Class ConversionGenerationTests
 
 #End Region
 
+#Region "Rules and errors"
+
+    <Fact>
+    Public Sub MissingOrInvalidValuesStopTheCommandBeforeAnythingIsWritten()
+        Dim folder As String = WorkingFolder("missing")
+        WriteShapefile(Path.Combine(folder, "lines.shp"), {"LINESTRING(0 0, 10 0)"}, New Dictionary(Of String, Object()) From {{"LINEID", Column(1)}})
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(0 0)"})
+
+        Assert.Contains("The unique ID field (uidfield) has not been specified.", program.SubmitLicensed("convert.linestopoints(in=""lines.shp"", out=""verts.shp"");"))
+        Assert.Contains("The sample size (n) must be greater than 0.", program.SubmitLicensed("genrandompnts(out=""rnd.shp"", extent=c(0, 10, 0, 10));"))
+        Assert.Contains("The cell size has not been specified.", program.SubmitLicensed("genvecgrid(out=""grid.shp"", extent=c(0, 10, 0, 10));"))
+        Assert.Contains("The grid type must be POINT, LINE or POLYGON.", program.SubmitLicensed("genvecgrid(out=""grid.shp"", extent=c(0, 10, 0, 10), cellsize=1, type=""HEX"");"))
+        Assert.Contains("The shape is not recognized: star. Options: CIRCLE, DIAMOND, HEXAGON, SQUARE, TRIANGLE, RECTANGLE, ELLIPSE.", program.SubmitLicensed("genshapes(in=""pts.shp"", out=""shapes.shp"", shape=""star"", dim1=1);"))
+        ' Offsets are drawn as x, y pairs, so a one-dimensional distribution is refused.
+        Assert.Contains("The distribution must be given as c(BVNORMAL, sd) or c(BVUNIFORM, [minimum,] maximum).", program.SubmitLicensed("gencondrandompnts(in=""pts.shp"", out=""rnd.shp"", n=5, distribution=c(NORMAL, 0, 1));"))
+        Assert.Empty(Directory.GetFiles(folder, "*.shp").Select(Function(f) Path.GetFileName(f)).Except({"lines.shp", "pts.shp"}))
+    End Sub
+
+    <Fact>
+    Public Sub AnInputOfTheWrongGeometryTypeIsRefused()
+        Dim folder As String = WorkingFolder("wrongtype")
+        WriteShapefile(Path.Combine(folder, "polys.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))"}, New Dictionary(Of String, Object()) From {{"PID", Column(1)}})
+
+        Dim log As String = program.SubmitLicensed("convert.linestopoints(in=""polys.shp"", out=""verts.shp"", uidfield=""PID"");")
+
+        Assert.Contains("Specified feature dataset is of the wrong type", log)
+        Assert.Contains("The specified feature data source could not be found.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "verts.shp")))
+    End Sub
+
+    <Fact>
+    Public Sub TheToolsOwnRulesAreReported()
+        Dim folder As String = WorkingFolder("toolrules")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(0 0)", "POINT(5 5)", "POINT(9 9)"},
+                       New Dictionary(Of String, Object()) From {{"TRACK", Column(1, 1, 2)}, {"SEQ", Column(1, 2, 1)}, {"PICK", Column(1, 0, 1)}})
+
+        ' A group of one point makes no line.
+        Dim log As String = program.SubmitLicensed("convert.pointstolines(in=""pts.shp"", out=""tracks.shp"", uidfield=""TRACK"", orderfield=""SEQ"");")
+        Assert.Contains("a unique ID corresponded to only one record", log)
+        Assert.Contains("1 lines created.", log)
+        ' An existing sample field is kept unless overwrite is asked for.
+        log = program.SubmitLicensed("r.sample(in=""pts.shp"", n=1, field=""PICK"");")
+        Assert.Contains("set overwrite=TRUE", log)
+        Assert.Equal({1.0, 0.0, 1.0}, Values(ReadAttributes(Path.Combine(folder, "pts.shp")), "PICK"))
+        log = program.SubmitLicensed("kmeans(in=""pts.shp"", fields=""SEQ"", clusters=4);")
+        Assert.Contains("The number of clusters is greater than the number of records.", log)
+        ' Random points that cannot keep their distance stop after the allowed attempts.
+        program.Submit("setparameter(maxattempts=50);")
+        Try
+            log = program.SubmitLicensed("genrandompnts(out=""crowd.shp"", extent=c(0, 1, 0, 1), n=10, mindist=5);")
+        Finally
+            program.Submit("setparameter(maxattempts=1000000);")
+        End Try
+        Assert.Contains("Unable to generate a valid random point within an acceptable number of attempts (50)", log)
+        Assert.Single(ReadGeometries(Path.Combine(folder, "crowd.shp")))
+    End Sub
+
+#End Region
+
 End Class
