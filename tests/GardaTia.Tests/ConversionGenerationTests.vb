@@ -336,6 +336,24 @@ Public Class ConversionGenerationTests
     End Sub
 
     <Fact>
+    Public Sub GenRegionSamplePlotsCutsPlotsByBarriersAndMergesTheSmallPieces()
+        Dim folder As String = WorkingFolder("regionbarrier")
+        WriteShapefile(Path.Combine(folder, "region.shp"), {"POLYGON((0 0, 0 10, 30 10, 30 0, 0 0))"})
+        WriteShapefile(Path.Combine(folder, "lake.shp"), {"POLYGON((8 -1, 8 11, 9 11, 9 -1, 8 -1))"})
+
+        Dim log As String = program.SubmitLicensed("genregionsampleplots(in=""region.shp"", out=""plots.shp"", plotsize=10, barrierpolygons=""lake.shp"");")
+
+        ' The lake leaves 8 of plot 1 (kept: at least 0.8 of a plot) and a piece of 1, which
+        ' joins plot 2, the neighbour it shares a border with.
+        Assert.Contains("1 fragments identified for merging", log)
+        Assert.Contains("3 sample plots written.", log)
+        Dim rows = ReadAttributes(Path.Combine(folder, "plots.shp"))
+        Assert.Equal({2.0, 3.0, 1.0}, Values(rows, "PlotID"))
+        Assert.Equal({110.0, 100.0, 80.0}, Values(rows, "PLOTAREA"))
+        Assert.Equal(New Envelope(9, 20, 0, 10), ReadGeometries(Path.Combine(folder, "plots.shp"))(0).EnvelopeInternal)
+    End Sub
+
+    <Fact>
     Public Sub MergeSamplePlotsMergesAPoorPlotIntoItsNeighbourInTheZone()
         Dim folder As String = WorkingFolder("mergeplots")
         WriteShapefile(Path.Combine(folder, "plots.shp"),
@@ -450,6 +468,21 @@ Public Class ConversionGenerationTests
         Assert.Equal("CLUSTER,SIZE,WITHINSS,CENTER1,CENTER2", lines(0))
         Assert.Equal(CInt(c(0)) & ",3,", lines(CInt(c(0))).Substring(0, 4))
         Assert.EndsWith(",2,10.3333333333333", lines(CInt(c(0))))
+    End Sub
+
+    <Fact>
+    Public Sub KMeansOnOneFieldWritesTheClusterCentres()
+        Dim folder As String = WorkingFolder("kmeans1")
+        WriteShapefile(Path.Combine(folder, "sites.shp"), {"POINT(0 0)", "POINT(1 0)", "POINT(2 0)", "POINT(3 0)", "POINT(4 0)", "POINT(5 0)"},
+                       New Dictionary(Of String, Object()) From {{"ALT", Column(1.0, 2.0, 3.0, 101.0, 102.0, 103.0)}})
+
+        Dim log As String = program.SubmitLicensed("kmeans(in=""sites.shp"", fields=""ALT"", clusters=2, field=""GROUP"", out=""centres.csv"");")
+
+        Assert.Contains("2 clusters written to field GROUP.", log)
+        Dim c = Values(ReadAttributes(Path.Combine(folder, "sites.shp")), "GROUP")
+        Dim lines = File.ReadAllLines(Path.Combine(folder, "centres.csv"))
+        Assert.Equal(c(0) & ",3,2,2", lines(CInt(c(0))))
+        Assert.Equal(c(3) & ",3,2,102", lines(CInt(c(3))))
     End Sub
 
     <Fact>

@@ -267,14 +267,16 @@ Namespace RENVILIA.AOAnalysis
                 'get cluster data 
                 '
                 iclus = G_RI.Evaluate_VectorInt32("km$cluster")
-                G_RI.EvaluateNoReturn("tmp <- km$centers")
+                ' The centres are a matrix with a column per field; with one field it is read
+                ' as the plain vector a.
+                G_RI.EvaluateNoReturn("tmp <- " & If(Me.NFlds = 1, "as.vector(km$centers)", "km$centers"))
 
                 'get cluster centers
-                '
+                ' (read as doubles: whole-number centres would otherwise come back as integers)
                 If (Me.NFlds = 1) Then
-                    If (Not G_RI.GetSymbol("tmp", a, False)) Then Exit Sub
+                    If (Not G_RI.GetSymbol("tmp", a, True)) Then Exit Sub
                 Else
-                    If (Not G_RI.GetSymbol("tmp", b, False)) Then Exit Sub
+                    If (Not G_RI.GetSymbol("tmp", b, True)) Then Exit Sub
                 End If
 
                 withinss = G_RI.Evaluate_VectorDouble("km$withinss")
