@@ -55,6 +55,22 @@ Partial Module UICommandsModule
         AddCommandDefinition("citation", "Citation", "Tools", _
             "Shows the suggested citation for the program and for the R tools it uses.")
 
+        AddCommandDefinition("cliprasterbypolys", "Clip a raster by each polygon", "Rasters", _
+            "Clips a raster by each polygon of a polygon data source: one raster per polygon, named by a prefix and the polygon's unique ID, with the cells outside the polygon set to NoData.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("poly", GME_PARAMETER_TYPE.TYPE_POLYGON, "The clipping polygons.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The field holding each polygon's unique ID.", GetFields:=True), _
+            NewCommandParameter("outfolder", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder.", IsOutput:=True), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output raster names.", IsOptional:=True), _
+            NewCommandParameter("format", GME_PARAMETER_TYPE.TYPE_LIST, "The output format (default IMG); options: IMG, TIFF, GRID.", IsOptional:=True))
+
+        AddCommandDefinition("contour", "Contour lines", "Rasters", _
+            "Writes the contour lines of a raster at every multiple of an interval above a base value, each with its level in the CONTOUR field.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("interval", GME_PARAMETER_TYPE.TYPE_REAL, "The contour interval."), _
+            NewCommandParameter("base", GME_PARAMETER_TYPE.TYPE_REAL, "The value the levels are counted from (default 0).", IsOptional:=True))
+
         AddCommandDefinition("convert.units", "Convert units", "Tools", _
             "Converts a value from one unit to one or more other units of the same kind (length or area).", _
             NewCommandParameter("value", GME_PARAMETER_TYPE.TYPE_REAL, "The value to convert."), _
@@ -132,6 +148,12 @@ Partial Module UICommandsModule
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output text file (must not exist).", IsOutput:=True), _
             NewCommandParameter("transpose", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write one line per field instead of one line per row (default FALSE).", IsOptional:=True))
 
+        AddCommandDefinition("extractedge", "Extract the edges between cell values", "Rasters", _
+            "Writes each cell side between cells of different value of an integer raster as a line, with the two values in EDGE1 (the smaller) and EDGE2 and both in EDGE.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input integer raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("band", GME_PARAMETER_TYPE.TYPE_INTEGER, "The band (default 1).", IsOptional:=True))
+
         AddCommandDefinition("field.find", "Find the field with the largest or smallest value", "Vector data", _
             "For each record, writes the name of the field that holds the largest value and/or of the one that holds the smallest into new fields. The fields searched are those whose names start with a prefix, or a list of names.", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source.", GetFields:=True), _
@@ -181,6 +203,14 @@ Partial Module UICommandsModule
             NewCommandParameter("header", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of header lines, repeated at the top of every file (default 0).", IsOptional:=True), _
             NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Continue each file up to the next line that starts with this text.", IsOptional:=True))
 
+        AddCommandDefinition("generalizeregions", "Generalize regions", "Rasters", _
+            "Merges the regions of a region group raster (see regiongroup) that hold fewer than a number of cells into their largest neighbouring region, and writes each cell's region value.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The region group raster."), _
+            NewCommandParameter("table", GME_PARAMETER_TYPE.TYPE_TABLE, "The region group table (REGIONID, CELLVAL, CELLCNT)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("mincells", GME_PARAMETER_TYPE.TYPE_INTEGER, "The minimum number of cells of a region."), _
+            NewCommandParameter("eightneighbours", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Count diagonal neighbours too (default TRUE).", IsOptional:=True))
+
         AddCommandDefinition("hbrsf1", "Sample points around observed points", "Vector analysis", _
             "Copies the observed points (BUFFID 0, USED 1) to the output, then for each buffer distance adds n random points that lie within that distance of an observed point (BUFFID and BUFFDIST set, USED 0).", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The observed points."), _
@@ -193,9 +223,59 @@ Partial Module UICommandsModule
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FOLDER, "The folder holding the HadISST files."), _
             NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder for the rasters."))
 
+        AddCommandDefinition("import.hdfaster", "Import an ASTER scene", "Rasters", _
+            "Imports an ASTER scene from two HDF files dumped as text into a nine-band raster, and rectifies it into a second raster named after it with an r.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TEXT, "The two input files, as c(file with bands 1 to 3N, file with bands 4 to 9)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True))
+
+        AddCommandDefinition("isectlinerst", "Intersect lines with a raster", "Rasters", _
+            "Writes statistics of the raster cells each line crosses to fields of the line: the length-weighted mean (LWM), MIN, MAX, and the first and last cell values (BEG, END); or, for a thematic raster, the length in each cell value.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_LINE, "The input polyline data source."), _
+            NewCommandParameter("raster", GME_PARAMETER_TYPE.TYPE_RASTER, "The raster."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "A prefix for the new field names.", IsOptional:=True), _
+            NewCommandParameter("thematic", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Treat the raster as thematic: one field per cell value, V plus the value (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("proportion", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "With thematic, write shares of the line length (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("isectpntrst", "Intersect points with a raster", "Rasters", _
+            "Writes the raster cell value under each point to a field (one field per band, named with B and the band number, when the raster has several).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source.", GetFields:=True), _
+            NewCommandParameter("raster", GME_PARAMETER_TYPE.TYPE_RASTER, "The raster."), _
+            NewCommandParameter("field", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field to write.", IsOutput:=True), _
+            NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("isectpolyrst", "Intersect polygons with a raster", "Rasters", _
+            "Writes statistics of the raster cells whose centres lie in each polygon to fields of the polygon (MN, MIN, MAX, STD, CNT, SUM, MED, QLOW, QUPP), or, for a thematic raster, the cell count of each value and VSUM.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source."), _
+            NewCommandParameter("raster", GME_PARAMETER_TYPE.TYPE_RASTER, "The raster."), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "A prefix for the new field names (up to 6 characters for shapefiles).", IsOptional:=True), _
+            NewCommandParameter("metrics", GME_PARAMETER_TYPE.TYPE_TEXT, "Only these statistics, one name or c(...): MEAN, MIN, MAX, SD, COUNT, SUM, MEDIAN, QUANTILES, QLOW, QUPP.", IsOptional:=True), _
+            NewCommandParameter("quantiles", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Calculate the median and quantiles (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("thematic", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Treat the raster as thematic: one field per cell value, V plus the value (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("proportion", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "With thematic, write shares of the polygon's cell count (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("partial", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Include polygons that lie only partly over the raster (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("membership", GME_PARAMETER_TYPE.TYPE_POINT, "Point data to receive the centres of the cells counted, with the polygon's OID in TMREFOID.", IsOptional:=True, IsOutput:=True))
+
+        AddCommandDefinition("isopleth", "Isopleths of a density raster", "Rasters", _
+            "Writes the isopleths of a density raster: for each proportion, the contour at the highest density whose cells at or above it hold at least that proportion of the raster's total, with the proportion in the ISOPLETH field.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input density raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output polyline data source.", IsOutput:=True), _
+            NewCommandParameter("quantiles", GME_PARAMETER_TYPE.TYPE_NUMERICVECTOR, "The proportions of the total (greater than 0, at most 1), one value or c(...)."))
+
         AddCommandDefinition("julian", "Julian day", "Tools", _
             "Reports the day of the year of a date.", _
             NewCommandParameter("date", GME_PARAMETER_TYPE.TYPE_TEXT, "The date."))
+
+        AddCommandDefinition("kde", "Kernel density estimate", "Rasters", _
+            "Writes a kernel density estimate of points to a raster. The bandwidth is given or estimated in R (package ks).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The input point data source.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster.", IsOutput:=True), _
+            NewCommandParameter("cellsize", GME_PARAMETER_TYPE.TYPE_REAL, "The cell size."), _
+            NewCommandParameter("bandwidth", GME_PARAMETER_TYPE.TYPE_TEXT, "c(variance x, variance y, covariance), or an estimator: PLUGIN, LSCV, BCV, BCV2, SCV, CVH."), _
+            NewCommandParameter("kernel", GME_PARAMETER_TYPE.TYPE_LIST, "The kernel (default GAUSSIAN); options: GAUSSIAN, QUARTIC, UNIFORM.", IsOptional:=True), _
+            NewCommandParameter("weightfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A field of point weights.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("scalingfactor", GME_PARAMETER_TYPE.TYPE_REAL, "The factor the densities are multiplied by (default 1000000).", IsOptional:=True), _
+            NewCommandParameter("normalize", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Divide by the number of points (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("edgeinflation", GME_PARAMETER_TYPE.TYPE_REAL, "A distance to widen the raster by on every side (default 0).", IsOptional:=True))
 
         AddCommandDefinition("licensestatus", "Licence status", "Tools", _
             "Reports the status of the ESRI licence.")
@@ -222,6 +302,19 @@ Partial Module UICommandsModule
 
         AddCommandDefinition("ls", "List variables", "Tools", _
             "Lists the variables defined in this session and their values.")
+
+        AddCommandDefinition("neighbourhoodstatistics", "Neighbourhood statistics", "Rasters", _
+            "Computes statistics of a raster over a circle around each cell and writes each statistic asked for to its own raster.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("radius", GME_PARAMETER_TYPE.TYPE_REAL, "The radius of the circle, in map units (at least one cell)."), _
+            NewCommandParameter("sum", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster of the sums.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("min", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster of the minima.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("max", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster of the maxima.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("mean", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster of the means.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("sd", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster of the standard deviations.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("median", GME_PARAMETER_TYPE.TYPE_RASTER, "The output raster of the medians.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("band", GME_PARAMETER_TYPE.TYPE_INTEGER, "The band (default 1).", IsOptional:=True), _
+            NewCommandParameter("edges", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Also compute the cells nearer the raster edge than the radius (default TRUE).", IsOptional:=True))
 
         AddCommandDefinition("r.graphsettings", "R graph settings", "R statistics", _
             "Sets the labels and title of the next R graph, and the size, point size, colours and file type of all later ones.", _
@@ -291,6 +384,13 @@ Partial Module UICommandsModule
             NewCommandParameter("pixeltype", GME_PARAMETER_TYPE.TYPE_LIST, "The pixel type (default LONG); options: LONG, SHORT, DOUBLE, FLOAT, ULONG, USHORT, CHAR, UCHAR, U1, U2, U4.", IsOptional:=True), _
             NewCommandParameter("prj", GME_PARAMETER_TYPE.TYPE_FILE, "A projection file (.prj) for the output.", IsOptional:=True))
 
+        AddCommandDefinition("raster.profile", "Raster profile", "Rasters", _
+            "Plots through R the values of every band of a raster along one row or column, and can save them as the R object rasterprofile.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
+            NewCommandParameter("row", GME_PARAMETER_TYPE.TYPE_INTEGER, "The row, counted from 1 at the top.", IsOptional:=True), _
+            NewCommandParameter("column", GME_PARAMETER_TYPE.TYPE_INTEGER, "The column, counted from 1 at the left.", IsOptional:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "A file to save rasterprofile to (R's save).", IsOptional:=True, IsOutput:=True))
+
         AddCommandDefinition("reclassifyrecords", "Reclassify records", "Vector data", _
             "Sets a field from rules in a text file, one per line: a where clause, then ->, then the value given to the records it selects. Records no rule selects get -999 (blank for text).", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The input table or feature data source.", GetFields:=True), _
@@ -298,6 +398,14 @@ Partial Module UICommandsModule
             NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The field type (default SHORT); options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", IsOptional:=True), _
             NewCommandParameter("file", GME_PARAMETER_TYPE.TYPE_FILE, "The rules file."), _
             NewCommandParameter("update", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Overwrite the values of a field that already exists (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("regiongroup", "Region group", "Rasters", _
+            "Groups the touching cells of equal value of a raster into numbered regions, and writes a summary table (REGIONID, CELLVAL, CELLCNT, and AREA) beside the output as a DBF of its name.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input integer raster."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_RASTER, "The output region raster.", IsOutput:=True), _
+            NewCommandParameter("band", GME_PARAMETER_TYPE.TYPE_INTEGER, "The band (default 1).", IsOptional:=True), _
+            NewCommandParameter("eightneighbours", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Join cells that touch diagonally too (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("area", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Add the AREA of each region to the table (default FALSE).", IsOptional:=True))
 
         AddCommandDefinition("run", "Run a script", "Tools", _
             "Runs the commands in a script file. Lines starting with # are comments.", _
@@ -363,6 +471,22 @@ Partial Module UICommandsModule
             NewCommandParameter("rdd", GME_PARAMETER_TYPE.TYPE_REAL, "The disease induced death rate."), _
             NewCommandParameter("rei", GME_PARAMETER_TYPE.TYPE_REAL, "The exposed to infectious rate."), _
             NewCommandParameter("rse", GME_PARAMETER_TYPE.TYPE_REAL, "The susceptible to exposed rate."))
+
+        AddCommandDefinition("simulation.gridspread", "Grid spread simulation", "Rasters", _
+            "Simulates events that start at random cells and spread to neighbouring cells, and writes rasters of the cell states (1 never active, 2 active, 3 expired) and summary tables.", _
+            NewCommandParameter("spread", GME_PARAMETER_TYPE.TYPE_RASTER, "The raster of spread probabilities."), _
+            NewCommandParameter("susceptibility", GME_PARAMETER_TYPE.TYPE_RASTER, "The raster of susceptibilities (the probability that an event takes)."), _
+            NewCommandParameter("duration", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps of each run."), _
+            NewCommandParameter("erate", GME_PARAMETER_TYPE.TYPE_REAL, "The event rate."), _
+            NewCommandParameter("outfolder", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder.", IsOutput:=True), _
+            NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output names.", IsOptional:=True), _
+            NewCommandParameter("iterations", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of runs (default 1).", IsOptional:=True), _
+            NewCommandParameter("eventduration", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of time steps an event lasts.", IsOptional:=True), _
+            NewCommandParameter("spreadconstant", GME_PARAMETER_TYPE.TYPE_REAL, "The factor of the spread probabilities, above 0 and at most 1 (default 1).", IsOptional:=True), _
+            NewCommandParameter("susceptibilityconstant", GME_PARAMETER_TYPE.TYPE_REAL, "The factor of the susceptibilities, above 0 and at most 1 (default 1).", IsOptional:=True), _
+            NewCommandParameter("force", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Force an event in the first time step (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("binary", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Take the spread raster as yes/no and spread with the constant alone (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("writefrequency", GME_PARAMETER_TYPE.TYPE_INTEGER, "Write the state rasters every this many time steps (default 0: at the end only).", IsOptional:=True))
 
         AddCommandDefinition("simulation.levinsspatial", "Spatial Levins patch occupancy simulation", "Epidemics and simulations", _
             "Simulates colonisation and extinction of the patches of a point feature class (also simulate.levinsspatial) and writes popdata.csv (occupancy per patch and time step), extinctiontimes.csv and meanoccupancy.csv into the output folder.", _

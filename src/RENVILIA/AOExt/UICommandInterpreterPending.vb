@@ -20,16 +20,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_cliprasterbypolys()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_contour()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_convertlinestopoints()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -225,22 +215,12 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_extractedge()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_gencirclesinpolys()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
 
     Private Sub Cmd_gencondrandompnts()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_generalizeregions()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -365,17 +345,7 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_importhdfaster()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_isectfeatures()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_isectlinerst()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -385,32 +355,12 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_isectpntrst()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_isectpolypoly()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_isectpolyrst()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_isopleth()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_juliaset()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_kde()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -480,11 +430,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_neighbourhoodstatistics()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_networkgrow()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -515,11 +460,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_rasterprofile()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_rastershift()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -531,11 +471,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_reclassify()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_regiongroup()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -571,11 +506,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_SimRabies3()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_simulationgridspread()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub

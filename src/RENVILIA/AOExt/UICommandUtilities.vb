@@ -814,5 +814,112 @@ Namespace RENVILIA.AOExt
             Return esriFieldType.esriFieldTypeSmallInteger
         End Function
 
+        ''' <summary>
+        ''' Writes the contour lines of the raster read by RR at each of Levels to the polyline data
+        ''' FCI, with Values(k) in the double field sField of the lines of Levels(k), and returns the
+        ''' number of lines written. Cell centres are the grid nodes: a cell is inside a level when its
+        ''' value is at or above it, and each square of four neighbouring centres gives the segments
+        ''' where the level crosses its sides (marching squares); a square crossed on all four sides is
+        ''' split by the mean of its four values. Squares touching NoData give none. CGIsoplethBuilder
+        ''' joins the segments of each level into lines.
+        ''' </summary>
+        Friend Function WriteContourLines(ByVal RR As RTRasterReader, ByVal FCI As UTFeatureClassInterface, ByVal Levels() As Double, ByVal Values() As Double, ByVal sField As String) As Integer
+            Dim r, c, k, m, j, N As Integer
+            Dim dV(RR.Rows - 1, RR.Columns - 1) As Double
+            Dim bND(RR.Rows - 1, RR.Columns - 1) As Boolean
+            Dim dRow() As Double = Nothing, bRow() As Boolean = Nothing
+            ' The crossings on the top, right, bottom and left sides of the current square.
+            Dim X(3), Y(3) As Double
+            Dim bX(3) As Boolean
+            Dim X0, X1, Y0, Y1 As Double
+            Dim IB As Geometry.CGIsoplethBuilder
+            Dim pPC As IPointCollection
+            Dim pPnt As IPoint
+            Dim pFC As IFeatureCursor
+            Dim pFB As IFeatureBuffer
+
+            For r = 0 To RR.Rows - 1
+                RR.ReadOneRow(dRow, bRow, r)
+                For c = 0 To RR.Columns - 1
+                    dV(r, c) = dRow(c)
+                    bND(r, c) = bRow(c)
+                Next
+            Next
+
+            Dim iFld As Integer = FCI.FeatureClass.FindField(sField)
+            If iFld = -1 Then iFld = AddNewField(sField, FCI, esriFieldType.esriFieldTypeDouble, 0, 0)
+            FCI.StartEditing()
+            pFC = FCI.FeatureClass.Insert(True)
+            pFB = FCI.FeatureClass.CreateFeatureBuffer()
+            For k = 0 To Levels.GetUpperBound(0)
+                IB = New Geometry.CGIsoplethBuilder
+                For r = 0 To RR.Rows - 2
+                    Y0 = RR.YMax - (r + 0.5) * RR.CellSizeY
+                    Y1 = Y0 - RR.CellSizeY
+                    For c = 0 To RR.Columns - 2
+                        If bND(r, c) Or bND(r, c + 1) Or bND(r + 1, c) Or bND(r + 1, c + 1) Then Continue For
+                        X0 = RR.XMin + (c + 0.5) * RR.CellSizeX
+                        X1 = X0 + RR.CellSizeX
+                        ' Each side is measured from its top or left end, so the two squares that
+                        ' share a side give the same point and the builder can join them.
+                        bX(0) = ContourCrossing(X0, Y0, dV(r, c), X1, Y0, dV(r, c + 1), Levels(k), X(0), Y(0))
+                        bX(1) = ContourCrossing(X1, Y0, dV(r, c + 1), X1, Y1, dV(r + 1, c + 1), Levels(k), X(1), Y(1))
+                        bX(2) = ContourCrossing(X0, Y1, dV(r + 1, c), X1, Y1, dV(r + 1, c + 1), Levels(k), X(2), Y(2))
+                        bX(3) = ContourCrossing(X0, Y0, dV(r, c), X0, Y1, dV(r + 1, c), Levels(k), X(3), Y(3))
+                        If bX(0) And bX(1) And bX(2) And bX(3) Then
+                            ' A saddle: when the centre sides with the top-left corner, the lines
+                            ' cut off the top-right and bottom-left corners, else the other two.
+                            If ((dV(r, c) + dV(r, c + 1) + dV(r + 1, c) + dV(r + 1, c + 1)) / 4 >= Levels(k)) = (dV(r, c) >= Levels(k)) Then
+                                IB.Add(X(0), Y(0), X(1), Y(1))
+                                IB.Add(X(2), Y(2), X(3), Y(3))
+                            Else
+                                IB.Add(X(3), Y(3), X(0), Y(0))
+                                IB.Add(X(1), Y(1), X(2), Y(2))
+                            End If
+                        Else
+                            m = -1
+                            For j = 0 To 3
+                                If bX(j) Then
+                                    ' A level met exactly at a corner can give a segment of no
+                                    ' length, which is left out.
+                                    If m > -1 AndAlso Not (X(m) = X(j) And Y(m) = Y(j)) Then IB.Add(X(m), Y(m), X(j), Y(j))
+                                    m = j
+                                End If
+                            Next
+                        End If
+                    Next
+                Next
+                For m = 0 To IB.Count - 1
+                    pPC = New Polyline
+                    For j = 0 To IB.ItemCount(m) - 1
+                        pPnt = New ESRI.ArcGIS.Geometry.Point
+                        pPnt.PutCoords(IB.ItemX(m)(j), IB.ItemY(m)(j))
+                        pPC.AddPoint(pPnt)
+                    Next
+                    pFB.Shape = pPC
+                    pFB.Value(iFld) = Values(k)
+                    pFC.InsertFeature(pFB)
+                    N += 1
+                Next
+            Next
+            pFC.Flush()
+            FCI.StopEditing()
+            ReleaseCOMObject(pFB)
+            ReleaseCOMObject(pFC)
+            Return N
+        End Function
+
+        ''' <summary>
+        ''' True when Level separates the values V1 and V2 at the ends (X1, Y1) and (X2, Y2) of a
+        ''' side; X and Y then hold the point where it crosses, interpolated from the first end.
+        ''' </summary>
+        Private Function ContourCrossing(ByVal X1 As Double, ByVal Y1 As Double, ByVal V1 As Double, ByVal X2 As Double, ByVal Y2 As Double, ByVal V2 As Double, _
+            ByVal Level As Double, ByRef X As Double, ByRef Y As Double) As Boolean
+            If (V1 >= Level) = (V2 >= Level) Then Return False
+            X = X1 + (Level - V1) / (V2 - V1) * (X2 - X1)
+            Y = Y1 + (Level - V1) / (V2 - V1) * (Y2 - Y1)
+            Return True
+        End Function
+
     End Module
 End Namespace
