@@ -1,0 +1,286 @@
+Imports System.Diagnostics
+Imports NetTopologySuite.IO.Esri.Dbf
+
+''' <summary>
+''' The raster analysis commands of the "Rasters" category, typed into the interpreter from behind
+''' the licence check, on rasters each test imports from an ASCII grid it writes and shapefiles it
+''' writes into its own folder; raster results are read back through export.asciigrid.
+''' </summary>
+<Collection("program")>
+Public Class RasterTests2
+    Private ReadOnly program As ProgramFixture
+
+    Private Const Prj As String = "PROJCS[""WGS_1984_UTM_Zone_33N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",15.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]"
+
+    Public Sub New(fixture As ProgramFixture)
+        program = fixture
+    End Sub
+
+    ''' <summary>A new folder that is both working folders of the interpreter.</summary>
+    Private Function WorkingFolder(name As String) As String
+        Dim folder As String = Path.Combine(program.WorkFolder, name & "-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(folder)
+        program.Submit("setwd(all=""" & folder & """);")
+        Return folder
+    End Function
+
+    ''' <summary>
+    ''' Imports name.img from an ASCII grid of the rows given, top row first: cells of 10 from the
+    ''' origin (0, 0), -9999 for NoData.
+    ''' </summary>
+    Private Sub WriteRaster(folder As String, name As String, ParamArray rows As String())
+        File.WriteAllLines(Path.Combine(folder, name & ".asc"),
+                           {"ncols " & rows(0).Split(" "c).Length, "nrows " & rows.Length, "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -9999"}.Concat(rows))
+        File.WriteAllText(Path.Combine(folder, name & ".prj"), Prj)
+        program.SubmitLicensed("import.asciigrid(in=""" & name & ".asc"", out=""" & name & ".img"", prj=""" & name & ".prj"", pixeltype=""LONG"");")
+        Assert.True(File.Exists(Path.Combine(folder, name & ".img")), "import.asciigrid wrote no " & name & ".img")
+    End Sub
+
+    ''' <summary>The cells of a raster, by row from the top, as export.asciigrid writes them.</summary>
+    Private Function ReadRaster(folder As String, raster As String) As Double()()
+        Dim asc As String = Path.GetFileNameWithoutExtension(raster) & "-" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".asc"
+        program.SubmitLicensed("export.asciigrid(in=""" & raster & """, out=""" & asc & """);")
+        Return File.ReadAllLines(Path.Combine(folder, asc)).Skip(6).
+            Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
+    End Function
+
+    Private Shared Function Values(rows As List(Of Dictionary(Of String, Object)), field As String) As Double()
+        Return rows.Select(Function(r) Convert.ToDouble(r(field))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub RegionGroupNumbersTouchingCellsOfOneValueAsOneRegion()
+        Dim folder As String = WorkingFolder("regiongroup")
+        WriteRaster(folder, "g", "1 2 2", "2 1 2", "2 2 1")
+
+        Dim log As String = program.SubmitLicensed("regiongroup(in=""g.img"", out=""rg.img"");")
+
+        Assert.Contains("2 regions found.", log)
+        ' Diagonal neighbours join: the 1s make one region, the 2s another.
+        Dim ids = ReadRaster(folder, "rg.img")
+        Assert.Equal({ids(0)(0), ids(0)(0)}, {ids(1)(1), ids(2)(2)})
+        Assert.True(ids.SelectMany(Function(r) r).Where(Function(v) v <> ids(0)(0)).All(Function(v) v = ids(0)(1)))
+        Assert.NotEqual(ids(0)(0), ids(0)(1))
+        Dim table As New List(Of String)
+        Using dbf As New DbfReader(Path.Combine(folder, "rg.dbf"))
+            For Each record In dbf
+                table.Add(Convert.ToInt32(record("REGIONID")) & ":" & Convert.ToInt32(record("CELLVAL")) & ":" & Convert.ToInt32(record("CELLCNT")))
+            Next
+        End Using
+        Assert.Equal({ids(0)(0) & ":1:3", ids(0)(1) & ":2:6"}.OrderBy(Function(s) s), table.OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub RegionGroupRefusesAnOutputRasterThatExists()
+        Dim folder As String = WorkingFolder("regiongroup-exists")
+        WriteRaster(folder, "g", "1 2", "2 1")
+
+        Dim log As String = program.SubmitLicensed("regiongroup(in=""g.img"", out=""g.img"");")
+
+        Assert.Contains("The specified output raster dataset already exists", log)
+        Assert.DoesNotContain("regions found", log)
+        Assert.False(File.Exists(Path.Combine(folder, "g.dbf")))
+    End Sub
+
+    <Fact>
+    Public Sub GeneralizeRegionsMergesASmallRegionIntoItsLargestNeighbour()
+        Dim folder As String = WorkingFolder("generalizeregions")
+        WriteRaster(folder, "g", "1 1 5 5", "1 2 5 5", "1 1 5 5")
+        program.SubmitLicensed("regiongroup(in=""g.img"", out=""rg.img"");")
+
+        Dim log As String = program.SubmitLicensed("generalizeregions(in=""rg.img"", table=""rg.dbf"", out=""gen.img"", mincells=2);")
+
+        Assert.Contains("1 cells merged into larger regions.", log)
+        ' The lone 2 touches five 1s and six 5s: it joins the larger region.
+        Assert.Equal({New Double() {1, 1, 5, 5}, New Double() {1, 5, 5, 5}, New Double() {1, 1, 5, 5}}, ReadRaster(folder, "gen.img"))
+    End Sub
+
+    <Fact>
+    Public Sub ExtractEdgeWritesEachCellSideBetweenDifferentValues()
+        Dim folder As String = WorkingFolder("extractedge")
+        WriteRaster(folder, "g", "1 2", "3 2")
+
+        Dim log As String = program.SubmitLicensed("extractedge(in=""g.img"", out=""edges.shp"");")
+
+        Assert.Contains("3 edge segments written.", log)
+        Dim rows = ReadAttributes(Path.Combine(folder, "edges.shp"))
+        Dim lines = ReadGeometries(Path.Combine(folder, "edges.shp"))
+        Assert.Equal({"1_2", "1_3", "2_3"}, rows.Select(Function(r) CStr(r("EDGE"))).OrderBy(Function(s) s))
+        Dim i13 As Integer = rows.FindIndex(Function(r) CStr(r("EDGE")) = "1_3")
+        Dim env = lines(i13).EnvelopeInternal
+        Assert.Equal({0.0, 10.0, 10.0, 10.0}, {env.MinX, env.MaxX, env.MinY, env.MaxY})
+        Assert.Equal({1.0, 3.0}, {Convert.ToDouble(rows(i13)("EDGE1")), Convert.ToDouble(rows(i13)("EDGE2"))})
+    End Sub
+
+    <Fact>
+    Public Sub NeighbourhoodStatisticsWritesTheMeanAndMaximumOfEachCellsCircle()
+        Dim folder As String = WorkingFolder("neighbourhood")
+        WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
+
+        Dim log As String = program.SubmitLicensed("neighbourhoodstatistics(in=""g.img"", radius=10, mean=""mean.img"", max=""max.img"");")
+
+        Assert.Contains("Neighbourhood statistics calculated.", log)
+        ' A radius of one cell takes the cell and its four side neighbours within the raster.
+        Dim mean = ReadRaster(folder, "mean.img")
+        Dim expected = {New Double() {7 / 3, 11 / 4, 11 / 3}, New Double() {17 / 4, 5, 23 / 4}, New Double() {19 / 3, 29 / 4, 23 / 3}}
+        For r As Integer = 0 To 2
+            For c As Integer = 0 To 2
+                Assert.Equal(expected(r)(c), mean(r)(c), 4)
+            Next
+        Next
+        Assert.Equal({New Double() {4, 5, 6}, New Double() {7, 8, 9}, New Double() {8, 9, 9}}, ReadRaster(folder, "max.img"))
+    End Sub
+
+    <Fact>
+    Public Sub KdeWithAnEstimatedBandwidthWritesADensityThatIntegratesToOne()
+        Dim folder As String = WorkingFolder("kde")
+        WriteShapefile(Path.Combine(folder, "pts.shp"),
+                       {"POINT(10 10)", "POINT(20 15)", "POINT(35 20)", "POINT(40 45)", "POINT(55 30)", "POINT(60 70)",
+                        "POINT(70 55)", "POINT(80 80)", "POINT(85 60)", "POINT(90 95)", "POINT(30 65)", "POINT(65 20)"})
+        File.WriteAllText(Path.Combine(folder, "pts.prj"), Prj)
+
+        Dim log As String = program.SubmitLicensed("kde(in=""pts.shp"", out=""kde.img"", cellsize=2, bandwidth=""PLUGIN"");")
+
+        Assert.Contains("Bandwidth (variance x, variance y, xy covariance):", log)
+        Assert.Contains("(Plug-in; N=12)", log)
+        Assert.Contains("Kernel density raster written.", log)
+        ' Densities are per 1000 x 1000 map units: the cells of 2 x 2 sum to the whole.
+        Dim volume As Double = ReadRaster(folder, "kde.img").SelectMany(Function(r) r).Where(Function(v) v > 0).Sum() * 4 / 1000000.0
+        Assert.InRange(volume, 0.98, 1.01)
+    End Sub
+
+    <Fact>
+    Public Sub IsectPntRstWritesTheCellValueUnderEachPoint()
+        Dim folder As String = WorkingFolder("isectpntrst")
+        WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(5 25)", "POINT(15 15)", "POINT(25 5)"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1, 2, 3}}})
+
+        Dim log As String = program.SubmitLicensed("isectpntrst(in=""pts.shp"", raster=""g.img"", field=""VAL"");")
+
+        Assert.Contains("3 point values written.", log)
+        Assert.Equal({1.0, 5.0, 9.0}, Values(ReadAttributes(Path.Combine(folder, "pts.shp")), "VAL"))
+    End Sub
+
+    <Fact>
+    Public Sub IsectLineRstWritesTheLengthWeightedStatisticsOfTheCellsCrossed()
+        Dim folder As String = WorkingFolder("isectlinerst")
+        WriteRaster(folder, "g", "10 20 30")
+        WriteShapefile(Path.Combine(folder, "lines.shp"), {"LINESTRING(1 5, 29 5)"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1}}})
+
+        Dim log As String = program.SubmitLicensed("isectlinerst(in=""lines.shp"", raster=""g.img"");")
+
+        Assert.Contains("1 features processed.", log)
+        ' 9 units in 10, 10 in 20 and 9 in 30.
+        Dim row = ReadAttributes(Path.Combine(folder, "lines.shp"))(0)
+        Assert.Equal(20.0, Convert.ToDouble(row("LWM")), 6)
+        Assert.Equal({10.0, 30.0, 10.0, 30.0}, {"MIN", "MAX", "BEG", "END"}.Select(Function(f) Convert.ToDouble(row(f))))
+    End Sub
+
+    <Fact>
+    Public Sub IsectPolyRstWritesTheStatisticsOfTheCellsInEachPolygon()
+        Dim folder As String = WorkingFolder("isectpolyrst")
+        WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
+        WriteShapefile(Path.Combine(folder, "polys.shp"), {"POLYGON((0 0, 0 30, 20 30, 20 0, 0 0))"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1}}})
+
+        Dim log As String = program.SubmitLicensed("isectpolyrst(in=""polys.shp"", raster=""g.img"");")
+
+        Assert.Contains("1 features processed.", log)
+        ' The two left columns: 1, 2, 4, 5, 7, 8.
+        Dim row = ReadAttributes(Path.Combine(folder, "polys.shp"))(0)
+        Assert.Equal({4.5, 1.0, 8.0, 6.0, 27.0}, {"MN", "MIN", "MAX", "CNT", "SUM"}.Select(Function(f) Convert.ToDouble(row(f))))
+    End Sub
+
+    <Fact>
+    Public Sub ClipRasterByPolysWritesOneRasterPerPolygon()
+        Dim folder As String = WorkingFolder("cliprasterbypolys")
+        WriteRaster(folder, "g", "1 2 3 4", "5 6 7 8")
+        WriteShapefile(Path.Combine(folder, "polys.shp"),
+                       {"POLYGON((1 1, 1 19, 18 19, 18 1, 1 1))", "POLYGON((21 1, 21 19, 39 19, 39 1, 21 1))"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1, 2}}})
+
+        Dim log As String = program.SubmitLicensed("cliprasterbypolys(in=""g.img"", poly=""polys.shp"", uidfield=""ID"", outfolder=""" & folder & """, prefix=""clip"");")
+
+        Assert.Contains("Raster clipped by each polygon.", log)
+        Assert.Equal({New Double() {1, 2}, New Double() {5, 6}}, ReadRaster(folder, "clip1.img"))
+        Assert.Equal({New Double() {3, 4}, New Double() {7, 8}}, ReadRaster(folder, "clip2.img"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportHdfAsterReportsAMissingInputFileAsAnError()
+        Dim folder As String = WorkingFolder("hdfaster")
+        File.WriteAllText(Path.Combine(folder, "b4to9.txt"), "")
+
+        Dim log As String = program.SubmitLicensed("import.hdfaster(in=c(""b1to3.txt"", ""b4to9.txt""), out=""aster.img"");")
+
+        Assert.Contains("Input file 1 does not exist.", log)
+        Assert.DoesNotContain("ASTER scene imported.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "aster.img")))
+    End Sub
+
+    <Fact>
+    Public Sub RasterProfilePlotsARowAndSavesItsValuesForR()
+        Dim folder As String = WorkingFolder("rasterprofile")
+        WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
+
+        Dim log As String = program.SubmitLicensed("raster.profile(in=""g.img"", row=2, out=""profile.RData"");")
+
+        Assert.Contains("Profile of raster values (row: 2)", log)
+        ' Columns: x, y, then the band's values.
+        Dim psi As New ProcessStartInfo("Rscript", "-e ""load('" & Path.Combine(folder, "profile.RData") & "'); cat(rasterprofile[,1], rasterprofile[,2], rasterprofile[,3])""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using r As Process = Process.Start(psi)
+            Assert.Equal("5 15 25 15 15 15 4 5 6", r.StandardOutput.ReadToEnd().Trim())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GridSpreadWithCertainSpreadActivatesTheWholeGrid()
+        Dim folder As String = WorkingFolder("gridspread")
+        WriteRaster(folder, "p", "1 1 1", "1 1 1", "1 1 1")
+        WriteRaster(folder, "s", "1 1 1", "1 1 1", "1 1 1")
+
+        Dim log As String = program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=4, erate=1, eventduration=10, force=TRUE, binary=TRUE, spreadconstant=1, outfolder=""" & folder & """, prefix=""run"");")
+
+        Assert.Contains("Simulation complete.", log)
+        ' Every cell lies within two cells of the first events, so by step 4 all are active (2).
+        Assert.Equal({New Double() {2, 2, 2}, New Double() {2, 2, 2}, New Double() {2, 2, 2}}, ReadRaster(folder, "runi1t4.img"))
+        Assert.Equal(5, File.ReadAllLines(Path.Combine(folder, "run_rawdata.csv")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub ContourWritesAClosedLineAroundAPeakAtEachLevel()
+        Dim folder As String = WorkingFolder("contour")
+        WriteRaster(folder, "g", "1 1 1", "1 9 1", "1 1 1")
+
+        Dim log As String = program.SubmitLicensed("contour(in=""g.img"", out=""contours.shp"", interval=4);")
+
+        Assert.Contains("2 contour lines written at 2 levels.", log)
+        ' Level 4 crosses each side between the peak's centre and a neighbour's 6.25 from the
+        ' peak, level 8 1.25 from it: two closed diamonds.
+        Dim levels = Values(ReadAttributes(Path.Combine(folder, "contours.shp")), "CONTOUR")
+        Dim lines = ReadGeometries(Path.Combine(folder, "contours.shp"))
+        Assert.Equal({4.0, 8.0}, levels)
+        Assert.Equal(4 * System.Math.Sqrt(2) * 6.25, lines(0).Length, 6)
+        Assert.Equal(4 * System.Math.Sqrt(2) * 1.25, lines(1).Length, 6)
+        Assert.All(lines, Sub(l) Assert.True(l.Coordinates.First().Equals2D(l.Coordinates.Last())))
+    End Sub
+
+    <Fact>
+    Public Sub IsoplethEnclosesTheCellsHoldingTheProportionOfTheVolume()
+        Dim folder As String = WorkingFolder("isopleth")
+        WriteRaster(folder, "d", "0 0 0 0 0", "0 2 2 2 0", "0 2 4 2 0", "0 2 2 2 0", "0 0 0 0 0")
+
+        Dim log As String = program.SubmitLicensed("isopleth(in=""d.img"", out=""iso.shp"", quantiles=0.9);")
+
+        Assert.Contains("1 isopleth lines written.", log)
+        ' 90 % of the total of 20 needs the peak and seven of the eight 2s: the line at 2 runs
+        ' through the centres of the ring of 2s.
+        Dim line = ReadGeometries(Path.Combine(folder, "iso.shp"))(0)
+        Assert.Equal({0.9}, Values(ReadAttributes(Path.Combine(folder, "iso.shp")), "ISOPLETH"))
+        Assert.Equal(80.0, line.Length, 6)
+        Assert.True(line.Coordinates.First().Equals2D(line.Coordinates.Last()))
+        Assert.Equal({15.0, 35.0, 15.0, 35.0}, {line.EnvelopeInternal.MinX, line.EnvelopeInternal.MaxX, line.EnvelopeInternal.MinY, line.EnvelopeInternal.MaxY})
+    End Sub
+End Class
