@@ -198,12 +198,13 @@ Public Class RasterTests2
         Dim folder As String = WorkingFolder("cliprasterbypolys")
         WriteRaster(folder, "g", "1 2 3 4", "5 6 7 8")
         WriteShapefile(Path.Combine(folder, "polys.shp"),
-                       {"POLYGON((1 1, 1 19, 18 19, 18 1, 1 1))", "POLYGON((21 1, 21 19, 39 19, 39 1, 21 1))"},
+                       {"POLYGON((1 1, 1 19, 18 19, 18 1, 1 1))", "POLYGON((21 1, 21 19, 50 19, 50 1, 21 1))"},
                        New Dictionary(Of String, Object()) From {{"ID", {1, 2}}})
 
         Dim log As String = program.SubmitLicensed("cliprasterbypolys(in=""g.img"", poly=""polys.shp"", uidfield=""ID"", outfolder=""" & folder & """, prefix=""clip"");")
 
         Assert.Contains("Raster clipped by each polygon.", log)
+        ' The second polygon reaches past the raster's right edge: its raster ends there.
         Assert.Equal({New Double() {1, 2}, New Double() {5, 6}}, ReadRaster(folder, "clip1.img"))
         Assert.Equal({New Double() {3, 4}, New Double() {7, 8}}, ReadRaster(folder, "clip2.img"))
     End Sub
