@@ -58,7 +58,7 @@ Partial Module UICommandsModule
         AddCommandDefinition("cliprasterbypolys", "Clip a raster by each polygon", "Rasters", _
             "Clips a raster by each polygon of a polygon data source: one raster per polygon, named by a prefix and the polygon's unique ID, with the cells outside the polygon set to NoData.", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_RASTER, "The input raster."), _
-            NewCommandParameter("poly", GME_PARAMETER_TYPE.TYPE_POLYGON, "The clipping polygons.", GetFields:=True), _
+            NewCommandParameter("clip", GME_PARAMETER_TYPE.TYPE_POLYGON, "The clipping polygons.", GetFields:=True), _
             NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The field holding each polygon's unique ID.", GetFields:=True), _
             NewCommandParameter("outfolder", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder.", IsOutput:=True), _
             NewCommandParameter("prefix", GME_PARAMETER_TYPE.TYPE_TEXT, "The prefix of the output raster names.", IsOptional:=True), _

@@ -201,7 +201,7 @@ Public Class RasterTests2
                        {"POLYGON((1 1, 1 19, 18 19, 18 1, 1 1))", "POLYGON((21 1, 21 19, 50 19, 50 1, 21 1))"},
                        New Dictionary(Of String, Object()) From {{"ID", {1, 2}}})
 
-        Dim log As String = program.SubmitLicensed("cliprasterbypolys(in=""g.img"", poly=""polys.shp"", uidfield=""ID"", outfolder=""" & folder & """, prefix=""clip"");")
+        Dim log As String = program.SubmitLicensed("cliprasterbypolys(in=""g.img"", clip=""polys.shp"", uidfield=""ID"", outfolder=""" & folder & """, prefix=""clip"");")
 
         Assert.Contains("Raster clipped by each polygon.", log)
         ' The second polygon reaches past the raster's right edge: its raster ends there.

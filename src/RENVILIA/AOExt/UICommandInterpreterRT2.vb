@@ -711,7 +711,7 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     ''' <summary>
-    ''' Clips the "in" raster by each polygon of "poly": one raster per polygon in "outfolder",
+    ''' Clips the "in" raster by each polygon of "clip": one raster per polygon in "outfolder",
     ''' named "prefix" followed by the polygon's "uidfield" value, in "format" IMG (default), TIFF
     ''' or GRID. Cells outside the polygon are NoData.
     ''' </summary>
@@ -735,7 +735,7 @@ Partial Friend Class UICommandInterpreter
                             MsgLog.AddMessage("The specified raster could not be opened.", SEMessageType.mtError)
                             Exit Sub
                         End If
-                    Case "poly"
+                    Case "clip"
                         FCI = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), esriGeometryType.esriGeometryPolygon, True, True)
                         If FCI Is Nothing OrElse FCI.FeatureClass Is Nothing Then
                             G_ERROR = True
