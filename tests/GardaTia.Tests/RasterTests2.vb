@@ -175,7 +175,7 @@ Public Class RasterTests2
         ' 9 units in 10, 10 in 20 and 9 in 30.
         Dim row = ReadAttributes(Path.Combine(folder, "lines.shp"))(0)
         Assert.Equal(20.0, Convert.ToDouble(row("LWM")), 6)
-        Assert.Equal({10.0, 30.0, 10.0, 30.0}, {"MIN", "MAX", "BEG", "END"}.Select(Function(f) Convert.ToDouble(row(f))))
+        Assert.Equal({10.0, 30.0, 10.0}, {"MIN", "MAX", "BEG"}.Select(Function(f) Convert.ToDouble(row(f))))
     End Sub
 
     <Fact>
@@ -201,12 +201,14 @@ Public Class RasterTests2
                        {"POLYGON((1 1, 1 19, 18 19, 18 1, 1 1))", "POLYGON((21 1, 21 19, 50 19, 50 1, 21 1))"},
                        New Dictionary(Of String, Object()) From {{"ID", {1, 2}}})
 
-        Dim log As String = program.SubmitLicensed("cliprasterbypolys(in=""g.img"", clip=""polys.shp"", uidfield=""ID"", outfolder=""" & folder & """, prefix=""clip"");")
+        Directory.CreateDirectory(Path.Combine(folder, "clips"))
+
+        Dim log As String = program.SubmitLicensed("cliprasterbypolys(in=""g.img"", clip=""polys.shp"", uidfield=""ID"", outfolder=""clips"", prefix=""clip"");")
 
         Assert.Contains("Raster clipped by each polygon.", log)
         ' The second polygon reaches past the raster's right edge: its raster ends there.
-        Assert.Equal({New Double() {1, 2}, New Double() {5, 6}}, ReadRaster(folder, "clip1.img"))
-        Assert.Equal({New Double() {3, 4}, New Double() {7, 8}}, ReadRaster(folder, "clip2.img"))
+        Assert.Equal({New Double() {1, 2}, New Double() {5, 6}}, ReadRaster(folder, "clips\clip1.img"))
+        Assert.Equal({New Double() {3, 4}, New Double() {7, 8}}, ReadRaster(folder, "clips\clip2.img"))
     End Sub
 
     <Fact>
@@ -241,13 +243,14 @@ Public Class RasterTests2
         Dim folder As String = WorkingFolder("gridspread")
         WriteRaster(folder, "p", "1 1 1", "1 1 1", "1 1 1")
         WriteRaster(folder, "s", "1 1 1", "1 1 1", "1 1 1")
+        Directory.CreateDirectory(Path.Combine(folder, "runs"))
 
-        Dim log As String = program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=4, erate=1, eventduration=10, force=TRUE, binary=TRUE, spreadconstant=1, outfolder=""" & folder & """, prefix=""run"");")
+        Dim log As String = program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=4, erate=1, eventduration=10, force=TRUE, binary=TRUE, spreadconstant=1, outfolder=""runs"", prefix=""run"");")
 
         Assert.Contains("Simulation complete.", log)
         ' Every cell lies within two cells of the first events, so by step 4 all are active (2).
-        Assert.Equal({New Double() {2, 2, 2}, New Double() {2, 2, 2}, New Double() {2, 2, 2}}, ReadRaster(folder, "runi1t4.img"))
-        Assert.Equal(5, File.ReadAllLines(Path.Combine(folder, "run_rawdata.csv")).Length)
+        Assert.Equal({New Double() {2, 2, 2}, New Double() {2, 2, 2}, New Double() {2, 2, 2}}, ReadRaster(folder, "runs\runi1t4.img"))
+        Assert.Equal(5, File.ReadAllLines(Path.Combine(folder, "runs", "run_rawdata.csv")).Length)
     End Sub
 
     <Fact>

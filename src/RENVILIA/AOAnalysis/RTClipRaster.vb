@@ -388,6 +388,10 @@ Namespace RENVILIA.AOAnalysis
                             j = Int((x - RR.XMin) / RR.CellSizeX) 'right (inclusive)
                             k = Int((RR.YMax - z) / RR.CellSizeY) 'top
                             l = Int((RR.YMax - y) / RR.CellSizeY) 'bottom (inclusive)
+                            ' An extent clipped to the raster's right or bottom edge floors one
+                            ' past the last column or row, which is stepped back.
+                            If j > RR.Columns - 1 Then j = RR.Columns - 1
+                            If l > RR.Rows - 1 Then l = RR.Rows - 1
                             w = RR.XMin + i * RR.CellSizeX
                             x = RR.XMin + (j + 1) * RR.CellSizeX
                             y = RR.YMax - (l + 1) * RR.CellSizeY

@@ -1042,7 +1042,7 @@ Friend Class RTRasterReader
                     dValues(lCnt) = CDbl(pBlock.GetVal(0, 0, 0))
                     lCnt += 1
 
-                    dDist = dYMax - lMinRow * dCellSizeY - dLineYMin
+                    dDist = dYMax - lMaxRow * dCellSizeY - dLineYMin
                     If dDist < 0 Then
                         MsgLog.AddMessage("An unexpected degeneracy has been encountered when intersecting a line with a raster. Please email me (support@raster-tools.example) with a small sample of data I can use to replicate this problem and I will resolve it.", SEMessageType.mtError)
                         G_ERROR = True
@@ -1093,7 +1093,7 @@ Friend Class RTRasterReader
                     dValues(lCnt) = CDbl(pBlock.GetVal(0, 0, 0))
                     lCnt += 1
 
-                    dDist = dLineXMax - (dXMin + lMinCol * dCellSizeX)
+                    dDist = dLineXMax - (dXMin + lMaxCol * dCellSizeX)
                     If dDist < 0 Then
                         MsgLog.AddMessage("An unexpected degeneracy has been encountered when intersecting a line with a raster. Please email me (support@raster-tools.example) with a small sample of data I can use to replicate this problem and I will resolve it.", SEMessageType.mtError)
                         G_ERROR = True
