@@ -36,10 +36,10 @@ Public Class RasterTests2
         Assert.True(File.Exists(Path.Combine(folder, name & ".img")), "import.asciigrid wrote no " & name & ".img")
     End Sub
 
-    ''' <summary>The cells of a raster, by row from the top, as export.asciigrid writes them.</summary>
-    Private Function ReadRaster(folder As String, raster As String) As Double()()
+    ''' <summary>The cells of a raster's band (0 the first), by row from the top, as export.asciigrid writes them.</summary>
+    Private Function ReadRaster(folder As String, raster As String, Optional band As Integer = 0) As Double()()
         Dim asc As String = Path.GetFileNameWithoutExtension(raster) & "-" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".asc"
-        program.SubmitLicensed("export.asciigrid(in=""" & raster & """, out=""" & asc & """);")
+        program.SubmitLicensed("export.asciigrid(in=""" & raster & """, out=""" & asc & """, band=" & band & ");")
         Return File.ReadAllLines(Path.Combine(folder, asc)).Skip(6).
             Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
     End Function
@@ -209,6 +209,30 @@ Public Class RasterTests2
         ' The second polygon reaches past the raster's right edge: its raster ends there.
         Assert.Equal({New Double() {1, 2}, New Double() {5, 6}}, ReadRaster(folder, "clips\clip1.img"))
         Assert.Equal({New Double() {3, 4}, New Double() {7, 8}}, ReadRaster(folder, "clips\clip2.img"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportHdfAsterWritesTheNineBandsAndTheRectifiedScene()
+        Dim folder As String = WorkingFolder("hdfaster")
+        ' A 2 x 2 scene as the text dump of its two HDF files: the header, the scene corners
+        ' (latitude, longitude) and UTM zone from the metadata, then the bands.
+        File.WriteAllLines(Path.Combine(folder, "vnir.txt"),
+            {"netcdf vnir {", "dimensions:", vbTab & "ImageLine:VNIR_Swath = 2 ;", vbTab & "ImagePixel:VNIR_Swath = 2 ;",
+             "    ""OBJECT = SCENEFOURCORNERS\n"",",
+             "    ""VALUE = (45.0003, 14.9998)\n"",", "    ""VALUE = (45.0003, 15.0002)\n"",",
+             "    ""VALUE = (44.9997, 14.9998)\n"",", "    ""VALUE = (44.9997, 15.0002)\n"",",
+             "    ""OBJECT = UTMZONECODE1\n"",", "    ""VALUE = 33\n"",",
+             "data:", " Band1 =", "  10, 20,", "  30, 40 ;", " Band2 =", "  11, 21,", "  31, 41 ;", " Band3N =", "  12, 22,", "  32, 42 ;"})
+        File.WriteAllLines(Path.Combine(folder, "swir.txt"),
+            {"data:", " Band4 =", "  4 ;", " Band5 =", "  5 ;", " Band6 =", "  6 ;", " Band7 =", "  7 ;", " Band8 =", "  8 ;", " Band9 =", "  9 ;"})
+
+        Dim log As String = program.SubmitLicensed("import.hdfaster(in=c(""vnir.txt"", ""swir.txt""), out=""aster.img"");")
+
+        Assert.Contains("ASTER scene imported.", log)
+        Assert.Equal({New Double() {10, 20}, New Double() {30, 40}}, ReadRaster(folder, "aster.img"))
+        ' Bands 4 to 9 come at half the resolution: each value fills a 2 x 2 block.
+        Assert.Equal({New Double() {9, 9}, New Double() {9, 9}}, ReadRaster(folder, "aster.img", 8))
+        Assert.True(File.Exists(Path.Combine(folder, "asterr.img")))
     End Sub
 
     <Fact>
