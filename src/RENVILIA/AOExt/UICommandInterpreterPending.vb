@@ -15,11 +15,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_clipraster()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_convertlinestopoints()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -41,11 +36,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_convertpolygonstopoints()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_convertpolygonstoraster()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -210,11 +200,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_exportasciigrid()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_gencirclesinpolys()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -340,11 +325,6 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_importasciigrid()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_isectfeatures()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
@@ -356,11 +336,6 @@ Partial Friend Class UICommandInterpreter
     End Sub
 
     Private Sub Cmd_isectpolypoly()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_juliaset()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
@@ -450,32 +425,7 @@ Partial Friend Class UICommandInterpreter
         G_ERROR = True
     End Sub
 
-    Private Sub Cmd_rastercombinethematic()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_rastermergepolygons()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_rastershift()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
     Private Sub Cmd_Rdeldir()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_reclassify()
-        MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
-        G_ERROR = True
-    End Sub
-
-    Private Sub Cmd_reprojectraster()
         MsgLog.AddMessage("This command is not available yet.", SEMessageType.mtError)
         G_ERROR = True
     End Sub
