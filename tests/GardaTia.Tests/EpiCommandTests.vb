@@ -208,6 +208,15 @@ Public Class EpiCommandTests
         Assert.All(runs, Sub(r) Assert.Equal("3", r(18)))
     End Sub
 
+    <Fact>
+    Public Sub PatchOcc1SimulatesTheOccupancyOfEachRun()
+        WritePatches(Out("patches.csv"), Out("occ.csv"))
+        ' No spread (beta 0), mu 0 and a trickle rate tau of 100 infect every patch at every one
+        ' of the 6 steps, and rho 1 sees each: SIMPREV is 3 x 6.
+        Run("epi.stochsimpatchocc1(out=""" & Out("po") & """, prefix=""po"", inpop=""" & Out("patches.csv") & """, inocc=""" & Out("occ.csv") & """, timesteps=6, iterations=2, rho=1, coeff=c(100));")
+        Assert.All(Rows(Out("po") & "/po_ABC.csv"), Sub(r) Assert.Equal("18", r(19)))
+    End Sub
+
     <Theory>
     <InlineData("epi.stochsimpatchocc1smc")>
     <InlineData("epi.stochsimpatchocc1smc2")>

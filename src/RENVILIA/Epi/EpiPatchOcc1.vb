@@ -390,8 +390,14 @@ Namespace RENVILIA.Epi
 
         End Sub
 
+        ''' <summary>
+        ''' One run for EpiPatchOccSimController with the values of the last SetParameters. D3 is
+        ''' the one model that uses every parameter the controller samples (psi and the trickle
+        ''' term tau * exp(-mu * DistE)). The six FM slots are not filled, so DistanceMetric
+        ''' returns 0 for each.
+        ''' </summary>
         Friend Sub DoSimulation()
-
+            Calculate("D3")
         End Sub
 
         ''' <summary>
