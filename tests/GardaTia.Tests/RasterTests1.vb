@@ -91,11 +91,11 @@ Public Class RasterTests1
     End Sub
 
     <Fact>
-    Public Sub RasterCreateMakesARasterOfNoDataOverTheExtent()
-        Dim log = program.SubmitLicensed("raster.create(extent=c(0, 30, 0, 15), out=""new.img"", cellsize=10);")
+    Public Sub RasterCreateMakesARasterOfNoDataOverTheExtentInANewFolder()
+        Dim log = program.SubmitLicensed("raster.create(extent=c(0, 30, 0, 15), out=""made\new.img"", cellsize=10);")
         Assert.Contains("New raster created", log)
         Assert.Equal({"ncols 3", "nrows 2", "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -2147483648",
-                      "-2147483648 -2147483648 -2147483648", "-2147483648 -2147483648 -2147483648"}, Export("new.img"))
+                      "-2147483648 -2147483648 -2147483648", "-2147483648 -2147483648 -2147483648"}, Export("made\new.img"))
     End Sub
 
     <Fact>

@@ -117,6 +117,9 @@ Namespace RENVILIA.AOAnalysis
                             MsgLog.AddMessage("Could not automatically create this directory: " & sDir, SEMessageType.mtError)
                             Return ErrorStatus
                         End If
+                        pWSF = New RasterWorkspaceFactory
+                        pWS = pWSF.OpenFromFile(sDir, 0)
+                        pRWS = CType(pWS, IRasterWorkspace2)
                     ElseIf bPGDB = True Or bFileGDB = True Then
                         If Directory.Exists(sDir) = False Then
                             Directory.CreateDirectory(sDir)
