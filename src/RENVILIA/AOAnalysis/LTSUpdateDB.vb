@@ -281,8 +281,10 @@ Namespace RENVILIA.AOAnalysis
 
                 ' Both spatial references come from PRJ files and are used only when the input is
                 ' latitude/longitude.
-                pSRef = pSREnv.CreateESRISpatialReferenceFromPRJFile(sInPRJFile)
-                pSRef2 = pSREnv2.CreateESRISpatialReferenceFromPRJFile(sOutPRJFile)
+                If bInLatLon = True Then
+                    pSRef = pSREnv.CreateESRISpatialReferenceFromPRJFile(sInPRJFile)
+                    pSRef2 = pSREnv2.CreateESRISpatialReferenceFromPRJFile(sOutPRJFile)
+                End If
 
                 Dim sFldNames As String = sFldAgentID & ", " & sFldDate
                 ' In lat/lon mode the raw input X/Y go to LON/LAT and the projected values go to

@@ -680,11 +680,7 @@ Partial Class UICommandInterpreter
                                                     MsgLog.AddMessage("ESRI license could not be acquired", SEMessageType.mtError)
                                                     G_ERROR = True
                                                 Else
-                                                    ' Two routines run in sequence for this command
-                                                    ' name, with no check between them. The second one
-                                                    ' runs even if the first sets G_ERROR.
                                                     Cmd_graphminimumspanningtree()
-                                                    Cmd_geomsplitpolysbylines()
                                                 End If
                                             Case "hbrsf1"
                                                 If ESRILicenseConsume() = False Then

@@ -45,7 +45,7 @@ Namespace RENVILIA.Graphs
     Public MaximumExternalNodeUID As Integer
     Public MaximumExternalEdgeUID As Integer
 
-    Friend Sub New()
+    Public Sub New()
         '
         'Redimension arrays to given size
         ReDim EdgeEID(INIT_ARRAY_SIZE)
@@ -458,6 +458,13 @@ Namespace RENVILIA.Graphs
         '
         'Return the number of records successfully inserted
         Return lRecordCnt
+    End Function
+
+    ''' <summary>Reads back a graph written as XML by GTGraphGenerate or GTGraphGenerateFDCore.</summary>
+    Friend Shared Function LoadFromXmlFile(ByVal sFullPath As String) As GTGraphData
+        Using fs As New System.IO.FileStream(sFullPath, IO.FileMode.Open, IO.FileAccess.Read)
+            Return CType(New System.Xml.Serialization.XmlSerializer(GetType(GTGraphData)).Deserialize(fs), GTGraphData)
+        End Using
     End Function
 
     Friend Function GetInternalEdgeID(ByVal ExtEID As Integer) As Integer
