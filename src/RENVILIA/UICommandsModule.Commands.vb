@@ -181,6 +181,72 @@ Partial Module UICommandsModule
             NewCommandParameter("header", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of header lines, repeated at the top of every file (default 0).", IsOptional:=True), _
             NewCommandParameter("match", GME_PARAMETER_TYPE.TYPE_TEXT, "Continue each file up to the next line that starts with this text.", IsOptional:=True))
 
+        AddCommandDefinition("graph.createfrompoints", "Graph from points", "Graphs and networks", _
+            "Joins every pair of points closer than a threshold distance with an edge, and writes the node and edge lists to text files.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The node points.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique (integer) ID field of the nodes.", GetFields:=True), _
+            NewCommandParameter("weightfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A node weight field.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("threshold", GME_PARAMETER_TYPE.TYPE_REAL, "The largest distance at which two nodes are joined."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output edges.", IsOutput:=True), _
+            NewCommandParameter("nodefile", GME_PARAMETER_TYPE.TYPE_FILE, "The output node file (delimited text).", IsOutput:=True), _
+            NewCommandParameter("edgefile", GME_PARAMETER_TYPE.TYPE_FILE, "The output edge file (delimited text).", IsOutput:=True))
+
+        AddCommandDefinition("graph.createfrompolygons", "Graph from polygons", "Graphs and networks", _
+            "Joins every pair of polygons whose boundaries are closer than a threshold distance with an edge between their centres, and writes the boundary links, the node points and the node and edge lists.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The node polygons.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique (integer) ID field of the nodes.", GetFields:=True), _
+            NewCommandParameter("weightfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A node weight field.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("threshold", GME_PARAMETER_TYPE.TYPE_REAL, "The largest distance at which two nodes are joined."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output edges.", IsOutput:=True), _
+            NewCommandParameter("outlinks", GME_PARAMETER_TYPE.TYPE_LINE, "The output boundary-to-boundary links.", IsOutput:=True), _
+            NewCommandParameter("outnodes", GME_PARAMETER_TYPE.TYPE_POINT, "The output node points.", IsOutput:=True), _
+            NewCommandParameter("centroid", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Place nodes at the centroids (default TRUE) or at the label points.", IsOptional:=True), _
+            NewCommandParameter("nodefile", GME_PARAMETER_TYPE.TYPE_FILE, "The output node file (delimited text).", IsOutput:=True), _
+            NewCommandParameter("edgefile", GME_PARAMETER_TYPE.TYPE_FILE, "The output edge file (delimited text).", IsOutput:=True))
+
+        AddCommandDefinition("graph.generate", "Generate a graph", "Graphs and networks", _
+            "Builds a graph from node points and edge lines (line ends snapped to nodes) or from node and edge files, and writes it to an XML file.", _
+            NewCommandParameter("nodes", GME_PARAMETER_TYPE.TYPE_POINT, "The node points.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("nodeuidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the nodes.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("edges", GME_PARAMETER_TYPE.TYPE_LINE, "The edge lines.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("edgeuidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field of the edges.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("weightfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "An edge weight field (default: the straight distance between its nodes).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("tolerance", GME_PARAMETER_TYPE.TYPE_REAL, "The snapping distance of line ends to nodes.", IsOptional:=True), _
+            NewCommandParameter("bidirectional", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Edges run both ways (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("nodefile", GME_PARAMETER_TYPE.TYPE_FILE, "A node file: ID, X, Y[, weight], with a header line.", IsOptional:=True), _
+            NewCommandParameter("edgefile", GME_PARAMETER_TYPE.TYPE_FILE, "An edge file: ID, from node, to node, [weight,] two-way (T/F), with a header line.", IsOptional:=True), _
+            NewCommandParameter("distanceweighted", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Weight the file's edges by their length; the edge file then has no weight column (default TRUE).", IsOptional:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output graph file (XML).", IsOutput:=True))
+
+        AddCommandDefinition("graph.generatefdcore", "Visibility graph", "Graphs and networks", _
+            "Builds the visibility graph between the outer ring vertices of polygons and writes it to an XML file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygons."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The output graph file (XML).", IsOutput:=True), _
+            NewCommandParameter("outnodes", GME_PARAMETER_TYPE.TYPE_POINT, "The output nodes (with outedges).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("outedges", GME_PARAMETER_TYPE.TYPE_LINE, "The output edges (with outnodes).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("outlos", GME_PARAMETER_TYPE.TYPE_POLYGON, "The output line of sight polygons.", IsOptional:=True, IsOutput:=True))
+
+        AddCommandDefinition("graph.genmesh", "Triangular mesh", "Graphs and networks", _
+            "Writes a mesh of equilateral triangles over the extent of a data source: its nodes as points, its sides as lines.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The data source whose extent is covered."), _
+            NewCommandParameter("edgelength", GME_PARAMETER_TYPE.TYPE_REAL, "The side length of the triangles."), _
+            NewCommandParameter("outpoints", GME_PARAMETER_TYPE.TYPE_POINT, "The output nodes.", IsOutput:=True), _
+            NewCommandParameter("outlines", GME_PARAMETER_TYPE.TYPE_LINE, "The output triangle sides.", IsOutput:=True))
+
+        AddCommandDefinition("graph.leastcostpath", "Least cost path", "Graphs and networks", _
+            "Finds the least cost path between two nodes of a graph file and reports its cost and nodes.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The graph file (XML, written by graph.generate)."), _
+            NewCommandParameter("source", GME_PARAMETER_TYPE.TYPE_INTEGER, "The ID of the start node."), _
+            NewCommandParameter("target", GME_PARAMETER_TYPE.TYPE_INTEGER, "The ID of the end node."), _
+            NewCommandParameter("outpoints", GME_PARAMETER_TYPE.TYPE_POINT, "The output nodes.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("outlines", GME_PARAMETER_TYPE.TYPE_LINE, "The output edges.", IsOptional:=True, IsOutput:=True))
+
+        AddCommandDefinition("graph.minimumspanningtree", "Minimum spanning tree", "Graphs and networks", _
+            "Finds the minimum spanning tree of a graph file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The graph file (XML, written by graph.generate)."), _
+            NewCommandParameter("outpoints", GME_PARAMETER_TYPE.TYPE_POINT, "The output nodes.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("outlines", GME_PARAMETER_TYPE.TYPE_LINE, "The output edges.", IsOptional:=True, IsOutput:=True))
+
         AddCommandDefinition("hbrsf1", "Sample points around observed points", "Vector analysis", _
             "Copies the observed points (BUFFID 0, USED 1) to the output, then for each buffer distance adds n random points that lie within that distance of an observed point (BUFFID and BUFFDIST set, USED 0).", _
             NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The observed points."), _
@@ -222,6 +288,146 @@ Partial Module UICommandsModule
 
         AddCommandDefinition("ls", "List variables", "Tools", _
             "Lists the variables defined in this session and their values.")
+
+        AddCommandDefinition("lts.genpaths", "Location time series to lines", "Movement", _
+            "Writes the fixes of each agent in an Access table, in date order, as one line per agent or one line per step.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The Access database."), _
+            NewCommandParameter("table", GME_PARAMETER_TYPE.TYPE_TEXT, "The table of fixes."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output lines.", IsOutput:=True), _
+            NewCommandParameter("agentfield", GME_PARAMETER_TYPE.TYPE_TEXT, "The agent ID field (default AGENTID).", IsOptional:=True), _
+            NewCommandParameter("datefield", GME_PARAMETER_TYPE.TYPE_TEXT, "The date field (default LOCDATE).", IsOptional:=True), _
+            NewCommandParameter("xfield", GME_PARAMETER_TYPE.TYPE_TEXT, "The x-coordinate field (default X).", IsOptional:=True), _
+            NewCommandParameter("yfield", GME_PARAMETER_TYPE.TYPE_TEXT, "The y-coordinate field (default Y).", IsOptional:=True), _
+            NewCommandParameter("agentidisstring", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "The agent IDs are text (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("split", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "One line per step (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("lts.genpoints", "Location time series to points", "Movement", _
+            "Writes the fixes of each agent in an Access table, in date order, as points with the agent ID and date.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The Access database."), _
+            NewCommandParameter("table", GME_PARAMETER_TYPE.TYPE_TEXT, "The table of fixes."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output points.", IsOutput:=True), _
+            NewCommandParameter("agentfield", GME_PARAMETER_TYPE.TYPE_TEXT, "The agent ID field (default AGENTID).", IsOptional:=True), _
+            NewCommandParameter("datefield", GME_PARAMETER_TYPE.TYPE_TEXT, "The date field (default LOCDATE).", IsOptional:=True), _
+            NewCommandParameter("xfield", GME_PARAMETER_TYPE.TYPE_TEXT, "The x-coordinate field (default X).", IsOptional:=True), _
+            NewCommandParameter("yfield", GME_PARAMETER_TYPE.TYPE_TEXT, "The y-coordinate field (default Y).", IsOptional:=True), _
+            NewCommandParameter("agentidisstring", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "The agent IDs are text (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("lts.import", "Import fixes", "Movement", _
+            "Appends the fixes (agent, date and time, coordinates) of a table to a table of an Access database, made when missing.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The table of fixes.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FILE, "The Access database (.mdb).", IsOutput:=True), _
+            NewCommandParameter("table", GME_PARAMETER_TYPE.TYPE_TEXT, "The table in the database."), _
+            NewCommandParameter("agentfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The agent ID field (default AGENTID).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("datefield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The date field (default DATE).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("timefield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "A time of day field.", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("xfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The x-coordinate field (default X).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("yfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The y-coordinate field (default Y).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("latlon", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "The coordinates are longitude and latitude, kept as LON/LAT and projected to X/Y (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("inprj", GME_PARAMETER_TYPE.TYPE_FILE, "The projection file of the input coordinates (with latlon).", IsOptional:=True), _
+            NewCommandParameter("outprj", GME_PARAMETER_TYPE.TYPE_FILE, "The projection file of X/Y (with latlon).", IsOptional:=True), _
+            NewCommandParameter("retain", GME_PARAMETER_TYPE.TYPE_TEXT, "Other fields to copy, as c(a, b, ...).", IsOptional:=True), _
+            NewCommandParameter("agentidisstring", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Store text agent IDs as text (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("lts.movementparameters", "Movement parameters", "Movement", _
+            "Fills the time intervals, step lengths, turn angles and movement rates of the fixes in an Access table, per agent in date order.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FILE, "The Access database."), _
+            NewCommandParameter("table", GME_PARAMETER_TYPE.TYPE_TEXT, "The table of fixes."))
+
+        AddCommandDefinition("movement.pathmetrics", "Path metrics", "Movement", _
+            "Writes the turn angle, step length, bearing and time interval between consecutive points of each path to fields of the points.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The path points.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique (numeric) ID field.", GetFields:=True), _
+            NewCommandParameter("orderfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field giving the order of the points along a path.", GetFields:=True), _
+            NewCommandParameter("groupfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field telling paths apart (default: one path).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("datetimefield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The date and time field (for time intervals).", IsOptional:=True, GetFields:=True), _
+            NewCommandParameter("turnanglefield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The output turn angle field.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("steplengthfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The output step length field.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("bearingfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The output bearing field.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("timeintervalfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The output time interval field (seconds).", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("radians", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Angles in radians (default FALSE, degrees).", IsOptional:=True))
+
+        AddCommandDefinition("movement.simplecrw", "Correlated random walks", "Movement", _
+            "Simulates correlated random walks from start points, drawing turn angles and step lengths from the given distributions, optionally kept inside a boundary polygon.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The start points.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field, copied to the output.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output points, one per step.", IsOutput:=True), _
+            NewCommandParameter("outlines", GME_PARAMETER_TYPE.TYPE_LINE, "The output steps as lines.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("steps", GME_PARAMETER_TYPE.TYPE_TEXT, "The number of steps per path, or the field holding it."), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of paths per start point (default 1).", IsOptional:=True), _
+            NewCommandParameter("tadistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The turn angle distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("sldistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The step length distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("radians", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Turn angles and bearings are in radians (default FALSE, degrees).", IsOptional:=True), _
+            NewCommandParameter("bnd", GME_PARAMETER_TYPE.TYPE_POLYGON, "A boundary polygon the paths stay in.", IsOptional:=True))
+
+        AddCommandDefinition("movement.ssfsamples", "Step selection samples", "Movement", _
+            "For each observed step of a path, draws random steps from turn angle and step length distributions and writes them as lines (for step selection functions).", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The path points.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field, copied to the output.", GetFields:=True), _
+            NewCommandParameter("orderfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The field giving the order of the points along the path.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output steps.", IsOutput:=True), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of random steps per observed step."), _
+            NewCommandParameter("tadistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The turn angle distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("sldistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The step length distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("radians", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Turn angles and bearings are in radians (default FALSE, degrees).", IsOptional:=True), _
+            NewCommandParameter("includeobserved", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write the observed steps too (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("movement.ssfsim1", "Step selection simulation (model)", "Movement", _
+            "Simulates paths inside a boundary, choosing each step among n candidates by a step selection model of raster terms read from a model file.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The start points.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field, copied to the output.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output points, one per step.", IsOutput:=True), _
+            NewCommandParameter("outlines", GME_PARAMETER_TYPE.TYPE_LINE, "The output steps as lines.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("steps", GME_PARAMETER_TYPE.TYPE_TEXT, "The number of steps per path, or the field holding it."), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of paths per start point (default 1).", IsOptional:=True), _
+            NewCommandParameter("tadistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The turn angle distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("sldistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The step length distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("radians", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Turn angles and bearings are in radians (default FALSE, degrees).", IsOptional:=True), _
+            NewCommandParameter("bnd", GME_PARAMETER_TYPE.TYPE_POLYGON, "The boundary polygon the paths stay in."), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of candidate steps per step."), _
+            NewCommandParameter("model", GME_PARAMETER_TYPE.TYPE_FILE, "The model file: lines of raster, coefficient, statistic, and INTERCEPT, value."), _
+            NewCommandParameter("unscaled", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Use the model scores unscaled (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("movement.ssfsim2", "Step selection simulation (raster)", "Movement", _
+            "Simulates paths inside a boundary, choosing each step among n candidates with probability proportional to a statistic of a raster along the step.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The start points.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field, copied to the output.", GetFields:=True), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_POINT, "The output points, one per step.", IsOutput:=True), _
+            NewCommandParameter("outlines", GME_PARAMETER_TYPE.TYPE_LINE, "The output steps as lines.", IsOptional:=True, IsOutput:=True), _
+            NewCommandParameter("steps", GME_PARAMETER_TYPE.TYPE_TEXT, "The number of steps per path, or the field holding it."), _
+            NewCommandParameter("iters", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of paths per start point (default 1).", IsOptional:=True), _
+            NewCommandParameter("tadistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The turn angle distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("sldistr", GME_PARAMETER_TYPE.TYPE_TEXT, "The step length distribution as c(distribution, parameters...): UNIFORM, NORMAL, GAMMA, WEIBULL, BETA, EXPONENTIAL, LOGNORMAL, CAUCHY, WRAPPEDCAUCHY ...."), _
+            NewCommandParameter("radians", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Turn angles and bearings are in radians (default FALSE, degrees).", IsOptional:=True), _
+            NewCommandParameter("bnd", GME_PARAMETER_TYPE.TYPE_POLYGON, "The boundary polygon the paths stay in."), _
+            NewCommandParameter("n", GME_PARAMETER_TYPE.TYPE_INTEGER, "The number of candidate steps per step."), _
+            NewCommandParameter("raster", GME_PARAMETER_TYPE.TYPE_RASTER, "The raster weighting the steps."), _
+            NewCommandParameter("statistic", GME_PARAMETER_TYPE.TYPE_LIST, "The statistic of the raster along a step (default MEAN); options: MIN, MAX, MEAN, MED, SUM, START, END.", IsOptional:=True))
+
+        AddCommandDefinition("network.grow", "Network service areas", "Graphs and networks", _
+            "Finds the network lines within a maximum cost of each point and writes them to NTGROW_<id> shapefiles in the output folder.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POINT, "The source points.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field.", GetFields:=True), _
+            NewCommandParameter("network", GME_PARAMETER_TYPE.TYPE_TEXT, "The network dataset, as geodatabase.gdb!featuredataset!network."), _
+            NewCommandParameter("impedance", GME_PARAMETER_TYPE.TYPE_TEXT, "The impedance attribute (a numeric field of the network's lines; else the line length)."), _
+            NewCommandParameter("maxcost", GME_PARAMETER_TYPE.TYPE_REAL, "The maximum cost."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_FOLDER, "The output folder.", IsOutput:=True), _
+            NewCommandParameter("oneway", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Apply the Oneway restriction (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("hierarchy", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Use the hierarchy attribute (default FALSE).", IsOptional:=True))
+
+        AddCommandDefinition("network.pathanalysis", "Network routes", "Graphs and networks", _
+            "Finds the least cost route over a network dataset between the coordinate pairs of a table.", _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_TABLE, "The table of coordinate pairs.", GetFields:=True), _
+            NewCommandParameter("uidfield", GME_PARAMETER_TYPE.TYPE_UIDFIELDNAME, "The unique ID field.", GetFields:=True), _
+            NewCommandParameter("fromx", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The start x field.", GetFields:=True), _
+            NewCommandParameter("fromy", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The start y field.", GetFields:=True), _
+            NewCommandParameter("tox", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The end x field.", GetFields:=True), _
+            NewCommandParameter("toy", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The end y field.", GetFields:=True), _
+            NewCommandParameter("network", GME_PARAMETER_TYPE.TYPE_TEXT, "The network dataset, as geodatabase.gdb!featuredataset!network."), _
+            NewCommandParameter("impedance", GME_PARAMETER_TYPE.TYPE_TEXT, "The impedance attribute (a numeric field of the network's lines; else the line length)."), _
+            NewCommandParameter("out", GME_PARAMETER_TYPE.TYPE_LINE, "The output routes.", IsOutput:=True), _
+            NewCommandParameter("log", GME_PARAMETER_TYPE.TYPE_FILE, "The log file of the pairs not solved.", IsOutput:=True), _
+            NewCommandParameter("oneway", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Apply the Oneway restriction (default FALSE).", IsOptional:=True), _
+            NewCommandParameter("hierarchy", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Use the hierarchy attribute (default FALSE).", IsOptional:=True))
 
         AddCommandDefinition("r.graphsettings", "R graph settings", "R statistics", _
             "Sets the labels and title of the next R graph, and the size, point size, colours and file type of all later ones.", _
