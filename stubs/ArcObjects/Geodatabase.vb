@@ -968,7 +968,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     ''' <summary>A feature dataset: a subfolder of a ".gdb" folder, its spatial reference in a .prj of its name.</summary>
     Friend Class FeatureDataset
-        Implements IFeatureDataset, IFeatureClassContainer, IDataset, IGeoDataset
+        Implements IFeatureDataset, IFeatureClassContainer, IDataset, IGeoDataset, IFeatureDatasetExtensionContainer
         Private ReadOnly WS As Workspace
         Private ReadOnly Folder As String
         Friend Sub New(ws As Workspace, folder As String)
@@ -1015,6 +1015,10 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return SpatialReferences.FromPrjFile(System.IO.Path.Combine(Folder, Name & ".prj"))
             End Get
         End Property
+        ''' <summary>Its network datasets (NetworkAnalyst.vb).</summary>
+        Public Function FindExtension(datasetType As esriDatasetType) As IFeatureDatasetExtension Implements IFeatureDatasetExtensionContainer.FindExtension
+            Return If(datasetType = esriDatasetType.esriDTNetworkDataset, New NetworkDatasetContainer(WS, Folder), Nothing)
+        End Function
     End Class
 
     Friend Class EnumFeatureClass

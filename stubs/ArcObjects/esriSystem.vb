@@ -129,18 +129,20 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Class StrArray
         Implements IStringArray
+        Friend ReadOnly Items As New List(Of String)
         Public Sub Add(s As String) Implements IStringArray.Add
-            Throw NotYet()
+            Items.Add(s)
         End Sub
         Public Sub RemoveAll() Implements IStringArray.RemoveAll
-            Throw NotYet()
+            Items.Clear()
         End Sub
     End Class
 
     Public Class DoubleArray
         Implements IDoubleArray
+        Friend ReadOnly Items As New List(Of Double)
         Public Sub Add(d As Double) Implements IDoubleArray.Add
-            Throw NotYet()
+            Items.Add(d)
         End Sub
     End Class
 

@@ -354,6 +354,8 @@ Friend Class MMSSFSamples
                     System.Windows.Forms.Application.DoEvents()
                 Next
             End If
+            ' Writes the rows left since the last flush.
+            FCursOut.Flush()
             CCO.Clear()
             CCO = Nothing
 

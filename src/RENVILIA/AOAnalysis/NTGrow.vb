@@ -402,6 +402,7 @@ Friend Class NTGrow
             Loop
 
             ' shutdown
+            pFCur.Flush()
             ReleaseCOMObject(pCur)
             ReleaseCOMObject(pFCur)
             ReleaseCOMObject(pFB)
