@@ -50,8 +50,8 @@ Public Class MovementGraphNetworkTests
 
     <Fact>
     Public Sub SimpleCrwWalksStraightWithoutTurning()
-        ShapefileData.WriteShapefile(InFile("starts.shp"), {"POINT(0 0)", "POINT(500 500)"}, New Dictionary(Of String, Object()) From {{"ID", New Object() {7, 8}}})
-        Dim log = program.SubmitLicensed("movement.simplecrw(in=""starts.shp"", uidfield=""ID"", out=""walk.shp"", outlines=""steps.shp"", steps=3, iters=2, tadistr=c(uniform, 0, 0), sldistr=c(uniform, 10, 10));")
+        ShapefileData.WriteShapefile(InFile("starts.shp"), {"POINT(0 0)", "POINT(500 500)"}, New Dictionary(Of String, Object()) From {{"ANIMAL", New Object() {7, 8}}})
+        Dim log = program.SubmitLicensed("movement.simplecrw(in=""starts.shp"", uidfield=""ANIMAL"", out=""walk.shp"", outlines=""steps.shp"", steps=3, iters=2, tadistr=c(uniform, 0, 0), sldistr=c(uniform, 10, 10));")
         Assert.Contains("16 path points written.", log)
         Dim rows = ShapefileData.ReadAttributes(OutFile("walk.shp"))
         Dim pts = ShapefileData.ReadGeometries(OutFile("walk.shp"))
@@ -60,7 +60,7 @@ Public Class MovementGraphNetworkTests
             Assert.Equal({1, 2, 3, 4}, rows.Skip(i).Take(4).Select(Function(r) CInt(r("STEP"))))
             Assert.Equal(30.0, pts(i).Distance(pts(i + 3)), 6)
         Next
-        Assert.Equal({7, 7, 8, 8}, rows.Where(Function(r) CInt(r("STEP")) = 1).Select(Function(r) CInt(r("ID"))))
+        Assert.Equal({7, 7, 8, 8}, rows.Where(Function(r) CInt(r("STEP")) = 1).Select(Function(r) CInt(r("ANIMAL"))))
         Dim lines = ShapefileData.ReadGeometries(OutFile("steps.shp"))
         Assert.Equal(12, lines.Count)
         Assert.All(lines, Sub(l) Assert.Equal(10.0, l.Length, 6))
@@ -125,7 +125,7 @@ Public Class MovementGraphNetworkTests
     <Fact>
     Public Sub LeastCostPathFollowsTheCheapestEdges()
         WriteSquareGraph()
-        Dim log = program.SubmitLicensed("graph.leastcostpath(in=""" & OutFile("square.xml") & """, source=1, target=3, outlines=""path.shp"");")
+        Dim log = program.SubmitLicensed("graph.leastcostpath(in=""../out/square.xml"", source=1, target=3, outlines=""path.shp"");")
         Assert.Contains("Path cost: 10", log)
         Assert.Contains("Path nodes: 1, 2, 3", log)
         Assert.Equal(20.0, ShapefileData.ReadGeometries(OutFile("path.shp")).Sum(Function(g) g.Length), 6)
@@ -134,7 +134,7 @@ Public Class MovementGraphNetworkTests
     <Fact>
     Public Sub MinimumSpanningTreeKeepsTheLightestEdges()
         WriteSquareGraph()
-        Dim log = program.SubmitLicensed("graph.minimumspanningtree(in=""" & OutFile("square.xml") & """, outpoints=""mstnodes.shp"", outlines=""mst.shp"");")
+        Dim log = program.SubmitLicensed("graph.minimumspanningtree(in=""../out/square.xml"", outpoints=""mstnodes.shp"", outlines=""mst.shp"");")
         Assert.Contains("3 edges in minimum spanning tree", log)
         Dim ids = ShapefileData.ReadAttributes(OutFile("mst.shp")).Select(Function(r) CInt(r("EDGEID"))).OrderBy(Function(i) i).ToList()
         Assert.Equal(3, ids.Count)
@@ -157,11 +157,142 @@ Public Class MovementGraphNetworkTests
 
     <Fact>
     Public Sub VisibilityGraphJoinsTheVerticesThatSeeEachOther()
-        ShapefileData.WriteShapefile(InFile("blocks.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"})
+        ShapefileData.WriteShapefile(InFile("blocks.shp"), {"POLYGON((1 1, 2 9, 9 11, 11 2, 1 1))", "POLYGON((21 3, 23 12, 31 9, 28 1, 21 3))"})
         Dim log = program.SubmitLicensed("graph.generatefdcore(in=""blocks.shp"", out=""vis.xml"", outnodes=""visnodes.shp"", outedges=""visedges.shp"");")
         Assert.Contains("8 nodes added to graph", log)
-        Assert.Equal(8, ShapefileData.ReadGeometries(OutFile("visnodes.shp")).Count)
-        Assert.Equal("", log)
+        Dim nodes = ShapefileData.ReadGeometries(OutFile("visnodes.shp")).Select(Function(g) g.Coordinate.X & " " & g.Coordinate.Y).ToList()
+        Assert.Equal({"1 1", "2 9", "9 11", "11 2", "21 3", "23 12", "28 1", "31 9"}, nodes.OrderBy(Function(n) CDbl(n.Split(" "c)(0))))
+        Dim blocks = ShapefileData.ReadGeometries(InFile("blocks.shp"))
+        Dim edges = ShapefileData.ReadGeometries(OutFile("visedges.shp"))
+        ' Each edge joins two vertices and passes through neither block; the facing vertices see each other.
+        Assert.All(edges, Sub(e)
+                              Assert.Contains(e.Coordinates.First().X & " " & e.Coordinates.First().Y, nodes)
+                              Assert.Contains(e.Coordinates.Last().X & " " & e.Coordinates.Last().Y, nodes)
+                              Assert.All(blocks, Sub(b) Assert.Equal(0.0, b.Intersection(e).Length, 6))
+                          End Sub)
+        Assert.Contains(edges, Function(e) e.Coordinates.First().Equals2D(New NetTopologySuite.Geometries.Coordinate(11, 2)) AndAlso e.Coordinates.Last().Equals2D(New NetTopologySuite.Geometries.Coordinate(21, 3)))
+    End Sub
+
+    Private Const Utm30N As String = "PROJCS[""WGS_1984_UTM_Zone_30N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-3.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]"
+
+    ''' <summary>
+    ''' net.gdb with the feature dataset transport holding the network streets: a square of side 100
+    ''' whose bottom (A) and right (B) sides take 1 minute, the top (D) 5 and the left (C) 50.
+    ''' </summary>
+    Private Sub WriteNetwork()
+        Dim fds = Path.Combine(folder, "in", "net.gdb", "transport")
+        Directory.CreateDirectory(fds)
+        File.WriteAllText(Path.Combine(fds, "transport.prj"), Utm30N)
+        ShapefileData.WriteShapefile(Path.Combine(fds, "streets.shp"), {"LINESTRING(0 0, 100 0)", "LINESTRING(100 0, 100 100)", "LINESTRING(0 0, 0 100)", "LINESTRING(0 100, 100 100)"}, New Dictionary(Of String, Object()) From {
+            {"MINUTES", New Object() {1.0, 1.0, 50.0, 5.0}}})
+    End Sub
+
+    <Fact>
+    Public Sub NetworkPathAnalysisSolvesTheCheapestRoutes()
+        WriteNetwork()
+        ShapefileData.WriteShapefile(InFile("pairs.shp"), {"POINT(0 0)", "POINT(0 0)"}, New Dictionary(Of String, Object()) From {
+            {"PID", New Object() {1, 2}}, {"FX", New Object() {10.0, 40.0}}, {"FY", New Object() {-2.0, -2.0}}, {"TX", New Object() {98.0, 10.0}}, {"TY", New Object() {90.0, 102.0}}})
+        Dim log = program.SubmitLicensed("network.pathanalysis(in=""pairs.dbf"", uidfield=""PID"", fromx=""FX"", fromy=""FY"", tox=""TX"", toy=""TY"", network=""net.gdb!transport!streets"", impedance=""Minutes"", out=""routes.shp"", log=""routes.log"");")
+        Assert.Contains("2 coordinate pairs processed.", log)
+        Dim rows = ShapefileData.ReadAttributes(OutFile("routes.shp"))
+        Assert.Equal({1, 2}, rows.Select(Function(r) CInt(r("REFID"))))
+        ' The second route goes round by the right and top sides: 6.1 minutes over 250, where the
+        ' shorter way by the left side (150) takes 50.9.
+        Assert.Equal({1.8, 6.1}, rows.Select(Function(r) System.Math.Round(CDbl(r("COST")), 6)))
+        Assert.Equal({180.0, 250.0}, ShapefileData.ReadGeometries(OutFile("routes.shp")).Select(Function(g) System.Math.Round(g.Length, 6)))
+        Assert.All(rows, Sub(r) Assert.Equal(2.0, CDbl(r("DIST1")), 6))
+        Assert.Equal(1, CInt(rows(0)("FULLSOLN")))
+    End Sub
+
+    <Fact>
+    Public Sub NetworkGrowWritesTheLinesWithinTheMaximumCost()
+        WriteNetwork()
+        ShapefileData.WriteShapefile(InFile("sources.shp"), {"POINT(50 -1)"}, New Dictionary(Of String, Object()) From {{"SID", New Object() {1}}})
+        Dim log = program.SubmitLicensed("network.grow(in=""sources.shp"", uidfield=""SID"", network=""net.gdb!transport!streets"", impedance=""Minutes"", maxcost=1, out=""grow"");")
+        Assert.Contains("1 source points processed.", log)
+        Dim shp = Path.Combine(folder, "out", "grow", "NTGROW_1.shp")
+        ' Half a minute each way along the bottom, then 50 up the right side and 1 up the left one.
+        Assert.Equal({1.0, 50.0, 50.0, 50.0}, ShapefileData.ReadGeometries(shp).Select(Function(g) System.Math.Round(g.Length, 6)).OrderBy(Function(l) l))
+        Dim rows = ShapefileData.ReadAttributes(shp)
+        Assert.Equal(1.0, rows.Max(Function(r) CDbl(r("CUMTO"))), 6)
+        Assert.Equal(0.0, rows.Min(Function(r) CDbl(r("CUMFROM"))), 6)
+        Assert.All(rows, Sub(r) Assert.Equal(1.0, CDbl(r("DIST1")), 6))
+    End Sub
+
+    ''' <summary>Runs SQL on a database file through SQLite (the Jet stand-in keeps an .mdb as a SQLite file).</summary>
+    Private Shared Function Query(database As String, sql As String) As List(Of Object())
+        Dim rows As New List(Of Object())
+        Using cn As DbConnection = CType(Activator.CreateInstance(Type.GetType("Mono.Data.Sqlite.SqliteConnection, Mono.Data.Sqlite"), "Data Source=" & database), DbConnection)
+            cn.Open()
+            Using cmd = cn.CreateCommand()
+                cmd.CommandText = sql
+                Using rdr = cmd.ExecuteReader()
+                    While rdr.Read()
+                        Dim v(rdr.FieldCount - 1) As Object
+                        rdr.GetValues(v)
+                        rows.Add(v)
+                    End While
+                End Using
+            End Using
+        End Using
+        Return rows
+    End Function
+
+    ''' <summary>track.mdb with table fixes: agent 1 at (0,0), (3,4), (3,10) 100 s apart; agent 2 at (100,100), (100,110) 600 s apart.</summary>
+    Private Function WriteFixesDatabase() As String
+        Dim database = InFile("track.mdb")
+        Query(database, "CREATE TABLE fixes (RECID INTEGER PRIMARY KEY AUTOINCREMENT, AGENTID INTEGER, LOCDATE DATETIME, X FLOAT, Y FLOAT)")
+        Query(database, "INSERT INTO fixes (AGENTID, LOCDATE, X, Y) VALUES (2, '2020-05-01 10:10:00', 100, 110), (1, '2020-05-01 10:01:40', 3, 4), " &
+              "(2, '2020-05-01 10:00:00', 100, 100), (1, '2020-05-01 10:00:00', 0, 0), (1, '2020-05-01 10:03:20', 3, 10)")
+        Return database
+    End Function
+
+    <Fact>
+    Public Sub LtsImportAppendsTheFixesToTheDatabase()
+        ShapefileData.WriteShapefile(InFile("gps.shp"), {"POINT(0 0)", "POINT(0 0)", "POINT(0 0)"}, New Dictionary(Of String, Object()) From {
+            {"ANIMAL", New Object() {4, 4, 9}}, {"DAY", New Object() {New DateTime(2021, 3, 1), New DateTime(2021, 3, 2), New DateTime(2021, 3, 1)}},
+            {"HOUR", New Object() {"06:30:00", "18:00:15", "12:00:00"}}, {"EAST", New Object() {1.5, 2.5, 3.5}}, {"NORTH", New Object() {10.0, 20.0, 30.0}}})
+        Dim log = program.SubmitLicensed("lts.import(in=""gps.dbf"", out=""track.mdb"", table=""fixes"", agentfield=""ANIMAL"", datefield=""DAY"", timefield=""HOUR"", xfield=""EAST"", yfield=""NORTH"");")
+        Assert.Contains("3 records imported.", log)
+        Dim rows = Query(OutFile("track.mdb"), "SELECT AGENTID, LOCDATE, X, Y FROM fixes ORDER BY RECID")
+        Assert.Equal({"4|2021-03-01 06:30:00|1.5|10", "4|2021-03-02 18:00:15|2.5|20", "9|2021-03-01 12:00:00|3.5|30"},
+                     rows.Select(Function(r) r(0).ToString() & "|" & CDate(r(1)).ToString("yyyy-MM-dd HH:mm:ss") & "|" & r(2).ToString() & "|" & r(3).ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub LtsMovementParametersFillsEachFixsStepAndInterval()
+        Dim database = WriteFixesDatabase()
+        Dim log = program.SubmitLicensed("lts.movementparameters(in=""track.mdb"", table=""fixes"");")
+        Assert.Contains("5 records updated.", log)
+        Dim rows = Query(database, "SELECT AGENTID, STEPLENGTH, TIMEINTVLF, TIMEINTVLB, MOVERATE, TURNANGLE FROM fixes ORDER BY AGENTID, LOCDATE")
+        Assert.Equal({5.0, 6.0, -999, 10.0, -999}, rows.Select(Function(r) CDbl(r(1))))
+        Assert.Equal({100, 100, -999, 600, -999}, rows.Select(Function(r) CInt(r(2))))
+        Assert.Equal({-999, 100, 100, -999, 600}, rows.Select(Function(r) CInt(r(3))))
+        Assert.Equal({0.05, 0.06, -999, System.Math.Round(10 / 600, 6), -999}, rows.Select(Function(r) System.Math.Round(CDbl(r(4)), 6)))
+        Assert.Equal({-999.0, -0.6435, -999.0, -999.0, -999.0}, rows.Select(Function(r) System.Math.Round(CDbl(r(5)), 4)))
+    End Sub
+
+    <Fact>
+    Public Sub LtsGenPointsWritesEachAgentsFixesInDateOrder()
+        WriteFixesDatabase()
+        Dim log = program.SubmitLicensed("lts.genpoints(in=""track.mdb"", table=""fixes"", out=""fixes.shp"");")
+        Assert.Contains("2 location time series written.", log)
+        Dim pts = ShapefileData.ReadGeometries(OutFile("fixes.shp")).Select(Function(g) g.Coordinate.X & " " & g.Coordinate.Y).ToList()
+        Dim rows = ShapefileData.ReadAttributes(OutFile("fixes.shp"))
+        Dim byAgent = Enumerable.Range(0, pts.Count).GroupBy(Function(i) CInt(rows(i)("AGENTID"))).OrderBy(Function(g) g.Key).ToList()
+        Assert.Equal({"0 0", "3 4", "3 10"}, byAgent(0).Select(Function(i) pts(i)))
+        Assert.Equal({"100 100", "100 110"}, byAgent(1).Select(Function(i) pts(i)))
+    End Sub
+
+    <Fact>
+    Public Sub LtsGenPathsWritesOneLinePerAgentOrPerStep()
+        WriteFixesDatabase()
+        Dim log = program.SubmitLicensed("lts.genpaths(in=""track.mdb"", table=""fixes"", out=""paths.shp"");")
+        Assert.Contains("2 location time series written.", log)
+        Dim lengths = ShapefileData.ReadGeometries(OutFile("paths.shp")).Select(Function(g) System.Math.Round(g.Length, 6)).OrderBy(Function(l) l)
+        Assert.Equal({10.0, 11.0}, lengths)
+        program.SubmitLicensed("lts.genpaths(in=""track.mdb"", table=""fixes"", out=""steps.shp"", split=TRUE);")
+        Assert.Equal({5.0, 6.0, 10.0}, ShapefileData.ReadGeometries(OutFile("steps.shp")).Select(Function(g) System.Math.Round(g.Length, 6)).OrderBy(Function(l) l))
     End Sub
 
 End Class
