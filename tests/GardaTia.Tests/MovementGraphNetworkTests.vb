@@ -168,7 +168,7 @@ Public Class MovementGraphNetworkTests
         Assert.All(edges, Sub(e)
                               Assert.Contains(e.Coordinates.First().X & " " & e.Coordinates.First().Y, nodes)
                               Assert.Contains(e.Coordinates.Last().X & " " & e.Coordinates.Last().Y, nodes)
-                              Assert.All(blocks, Sub(b) Assert.Equal(0.0, b.Intersection(e).Length, 6))
+                              Assert.All(blocks, Sub(b) Assert.True(e.Relate(b, "F********"), e.ToString()))
                           End Sub)
         Assert.Contains(edges, Function(e) e.Coordinates.First().Equals2D(New NetTopologySuite.Geometries.Coordinate(11, 2)) AndAlso e.Coordinates.Last().Equals2D(New NetTopologySuite.Geometries.Coordinate(21, 3)))
     End Sub
@@ -217,6 +217,41 @@ Public Class MovementGraphNetworkTests
         Assert.Equal(1.0, rows.Max(Function(r) CDbl(r("CUMTO"))), 6)
         Assert.Equal(0.0, rows.Min(Function(r) CDbl(r("CUMFROM"))), 6)
         Assert.All(rows, Sub(r) Assert.Equal(1.0, CDbl(r("DIST1")), 6))
+    End Sub
+
+    ''' <summary>
+    ''' habitat.img: 10 by 10 cells of 10 over 0..100, 0 west of x = 50 and 1 east of it; a
+    ''' boundary square over the same extent; a start point at (55, 50).
+    ''' </summary>
+    Private Sub WriteHabitat()
+        File.WriteAllText(InFile("utm.prj"), Utm30N)
+        File.WriteAllLines(InFile("habitat.asc"), {"ncols 10", "nrows 10", "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -9999"}.Concat(Enumerable.Repeat("0 0 0 0 0 1 1 1 1 1", 10)))
+        Assert.Contains("ASCII grid header data", program.SubmitLicensed("import.asciigrid(in=""habitat.asc"", out=""../in/habitat.img"", prj=""utm.prj"", pixeltype=""LONG"");"))
+        ShapefileData.WriteShapefile(InFile("range.shp"), {"POLYGON((0 0, 0 100, 100 100, 100 0, 0 0))"})
+        ShapefileData.WriteShapefile(InFile("start.shp"), {"POINT(55 50)"}, New Dictionary(Of String, Object()) From {{"ANIMAL", New Object() {3}}})
+    End Sub
+
+    ''' <summary>Every step of the walk ends in the habitat east of x = 50, one path of 5 steps per iteration.</summary>
+    Private Sub AssertWalkStaysEast(log As String)
+        Assert.Contains("12 path points written.", log)
+        Dim pts = ShapefileData.ReadGeometries(OutFile("ssf.shp"))
+        Assert.All(pts, Sub(p) Assert.True(p.Coordinate.X >= 50 AndAlso p.Coordinate.X <= 100, p.ToString()))
+        Assert.All(Enumerable.Range(1, 11).Where(Function(i) i <> 6), Sub(i) Assert.Equal(10.0, pts(i).Distance(pts(i - 1)), 6))
+    End Sub
+
+    <Fact>
+    Public Sub SsfSim1ChoosesStepsByTheModelsRasterTerms()
+        WriteHabitat()
+        File.WriteAllLines(InFile("model.txt"), {"INTERCEPT,-50", "habitat.img,100,END"})
+        Dim log = program.SubmitLicensed("movement.ssfsim1(in=""start.shp"", uidfield=""ANIMAL"", out=""ssf.shp"", steps=5, iters=2, tadistr=c(uniform, -180, 180), sldistr=c(uniform, 10, 10), bnd=""range.shp"", n=20, model=""model.txt"");")
+        AssertWalkStaysEast(log)
+    End Sub
+
+    <Fact>
+    Public Sub SsfSim2WeighsStepsByTheRasterStatistic()
+        WriteHabitat()
+        Dim log = program.SubmitLicensed("movement.ssfsim2(in=""start.shp"", uidfield=""ANIMAL"", out=""ssf.shp"", steps=5, iters=2, tadistr=c(uniform, -180, 180), sldistr=c(uniform, 10, 10), bnd=""range.shp"", n=20, raster=""habitat.img"", statistic=""END"");")
+        AssertWalkStaysEast(log)
     End Sub
 
     ''' <summary>Runs SQL on a database file through SQLite (the Jet stand-in keeps an .mdb as a SQLite file).</summary>
