@@ -1,5 +1,5 @@
-' Stand-in for ESRI ArcObjects (ESRI.ArcGIS.CatalogUI): the types and members the program calls.
-' Members not yet given their behaviour throw NotImplementedException (see README).
+' Stand-in for ESRI ArcObjects (ESRI.ArcGIS.CatalogUI): the catalog dialog, as WinForms file dialogs
+' answering with the path chosen.
 
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Catalog
@@ -29,58 +29,39 @@ Namespace ESRI.ArcGIS.CatalogUI
         Property Name() As String
     End Interface
 
+    ''' <summary>
+    ''' DoModalOpen shows an open file dialog offering what the object filter offers and answers with
+    ''' the files chosen as datasets; DoModalSave shows a save file dialog and answers with the folder
+    ''' chosen (FinalLocation) and the name typed (Name). Both return False when the dialog is cancelled.
+    ''' </summary>
     Public Class GxDialog
         Implements IGxDialog
         Public Property AllowMultiSelect() As Boolean Implements IGxDialog.AllowMultiSelect
-            Get
-                Throw NotYet()
-            End Get
-            Set(newValue As Boolean)
-                Throw NotYet()
-            End Set
-        End Property
         Public Property ButtonCaption() As String Implements IGxDialog.ButtonCaption
-            Get
-                Throw NotYet()
-            End Get
-            Set(newValue As String)
-                Throw NotYet()
-            End Set
-        End Property
         Public Property Title() As String Implements IGxDialog.Title
-            Get
-                Throw NotYet()
-            End Get
-            Set(newValue As String)
-                Throw NotYet()
-            End Set
-        End Property
         Public Property ObjectFilter() As IGxObjectFilter Implements IGxDialog.ObjectFilter
-            Get
-                Throw NotYet()
-            End Get
-            Set(newValue As IGxObjectFilter)
-                Throw NotYet()
-            End Set
-        End Property
+        Public Property Name() As String Implements IGxDialog.Name
+        Private Location As IGxObject
+
         Public Function DoModalOpen(parentWindow As Integer, ByRef Selection As IEnumGxObject) As Boolean Implements IGxDialog.DoModalOpen
-            Throw NotYet()
+            Using d As New System.Windows.Forms.OpenFileDialog With {.Title = Title, .Multiselect = AllowMultiSelect, .Filter = GxFilters.FileFilter(ObjectFilter)}
+                If d.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return False
+                Selection = New EnumGxObject(d.FileNames.Select(Function(f) DirectCast(New GxDataset(f), IGxObject)))
+                Return True
+            End Using
         End Function
         Public Function DoModalSave(parentWindow As Integer) As Boolean Implements IGxDialog.DoModalSave
-            Throw NotYet()
+            Using d As New System.Windows.Forms.SaveFileDialog With {.Title = Title, .FileName = Name, .Filter = GxFilters.FileFilter(ObjectFilter), .OverwritePrompt = False}
+                If d.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return False
+                Location = New GxFolder With {.Folder = System.IO.Path.GetDirectoryName(d.FileName)}
+                Name = System.IO.Path.GetFileName(d.FileName)
+                Return True
+            End Using
         End Function
         Public ReadOnly Property FinalLocation() As IGxObject Implements IGxDialog.FinalLocation
             Get
-                Throw NotYet()
+                Return Location
             End Get
-        End Property
-        Public Property Name() As String Implements IGxDialog.Name
-            Get
-                Throw NotYet()
-            End Get
-            Set(newValue As String)
-                Throw NotYet()
-            End Set
         End Property
     End Class
 
