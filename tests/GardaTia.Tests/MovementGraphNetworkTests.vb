@@ -177,23 +177,24 @@ Public Class MovementGraphNetworkTests
 
     ''' <summary>
     ''' net.gdb with the feature dataset transport holding the network streets: a square of side 100
-    ''' whose bottom (A) and right (B) sides take 1 minute, the top (D) 5 and the left (C) 50.
+    ''' whose bottom (A) and right (B) sides take 1 minute, the top (D) 5 and the left (C) 50, and a
+    ''' street apart from it (E).
     ''' </summary>
     Private Sub WriteNetwork()
         Dim fds = Path.Combine(folder, "in", "net.gdb", "transport")
         Directory.CreateDirectory(fds)
         File.WriteAllText(Path.Combine(fds, "transport.prj"), Utm30N)
-        ShapefileData.WriteShapefile(Path.Combine(fds, "streets.shp"), {"LINESTRING(0 0, 100 0)", "LINESTRING(100 0, 100 100)", "LINESTRING(0 0, 0 100)", "LINESTRING(0 100, 100 100)"}, New Dictionary(Of String, Object()) From {
-            {"MINUTES", New Object() {1.0, 1.0, 50.0, 5.0}}})
+        ShapefileData.WriteShapefile(Path.Combine(fds, "streets.shp"), {"LINESTRING(0 0, 100 0)", "LINESTRING(100 0, 100 100)", "LINESTRING(0 0, 0 100)", "LINESTRING(0 100, 100 100)", "LINESTRING(500 500, 600 500)"}, New Dictionary(Of String, Object()) From {
+            {"MINUTES", New Object() {1.0, 1.0, 50.0, 5.0, 1.0}}})
     End Sub
 
     <Fact>
     Public Sub NetworkPathAnalysisSolvesTheCheapestRoutes()
         WriteNetwork()
-        ShapefileData.WriteShapefile(InFile("pairs.shp"), {"POINT(0 0)", "POINT(0 0)"}, New Dictionary(Of String, Object()) From {
-            {"PID", New Object() {1, 2}}, {"FX", New Object() {10.0, 40.0}}, {"FY", New Object() {-2.0, -2.0}}, {"TX", New Object() {98.0, 10.0}}, {"TY", New Object() {90.0, 102.0}}})
+        ShapefileData.WriteShapefile(InFile("pairs.shp"), {"POINT(0 0)", "POINT(0 0)", "POINT(0 0)"}, New Dictionary(Of String, Object()) From {
+            {"PID", New Object() {1, 2, 3}}, {"FX", New Object() {10.0, 40.0, 10.0}}, {"FY", New Object() {-2.0, -2.0, -2.0}}, {"TX", New Object() {98.0, 10.0, 550.0}}, {"TY", New Object() {90.0, 102.0, 501.0}}})
         Dim log = program.SubmitLicensed("network.pathanalysis(in=""pairs.dbf"", uidfield=""PID"", fromx=""FX"", fromy=""FY"", tox=""TX"", toy=""TY"", network=""net.gdb!transport!streets"", impedance=""Minutes"", out=""routes.shp"", log=""routes.log"");")
-        Assert.Contains("2 coordinate pairs processed.", log)
+        Assert.Contains("3 coordinate pairs processed.", log)
         Dim rows = ShapefileData.ReadAttributes(OutFile("routes.shp"))
         Assert.Equal({1, 2}, rows.Select(Function(r) CInt(r("REFID"))))
         ' The second route goes round by the right and top sides: 6.1 minutes over 250, where the
@@ -202,6 +203,8 @@ Public Class MovementGraphNetworkTests
         Assert.Equal({180.0, 250.0}, ShapefileData.ReadGeometries(OutFile("routes.shp")).Select(Function(g) System.Math.Round(g.Length, 6)))
         Assert.All(rows, Sub(r) Assert.Equal(2.0, CDbl(r("DIST1")), 6))
         Assert.Equal(1, CInt(rows(0)("FULLSOLN")))
+        ' The third pair ends on the street apart: no route, a line in the log.
+        Assert.Equal({"Solver failed, 3, 10, 0, 2, 550, 500, 1"}, File.ReadAllLines(OutFile("routes.log")))
     End Sub
 
     <Fact>
