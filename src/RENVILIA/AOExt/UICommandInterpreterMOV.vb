@@ -503,15 +503,18 @@ Partial Friend Class UICommandInterpreter
         Try
             For i = 0 To Parameters.GetUpperBound(0)
                 Select Case Parameters(i)
-                    Case "nodes", "edges"
-                        If Parameters(i) = "nodes" Then
-                            FCIN = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), esriGeometryType.esriGeometryPoint, True, True)
-                        Else
-                            FCIE = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), esriGeometryType.esriGeometryPolyline, True, True)
-                        End If
-                        If (Parameters(i) = "nodes" AndAlso FCIN Is Nothing) OrElse (Parameters(i) = "edges" AndAlso FCIE Is Nothing) Then
+                    Case "nodes"
+                        FCIN = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), esriGeometryType.esriGeometryPoint, True, True)
+                        If FCIN Is Nothing OrElse FCIN.FeatureClass Is Nothing Then
                             G_ERROR = True
-                            MsgLog.AddMessage("The specified feature data source could not be found.", SEMessageType.mtError)
+                            MsgLog.AddMessage("The specified node feature data source could not be found.", SEMessageType.mtError)
+                            Exit Sub
+                        End If
+                    Case "edges"
+                        FCIE = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), esriGeometryType.esriGeometryPolyline, True, True)
+                        If FCIE Is Nothing OrElse FCIE.FeatureClass Is Nothing Then
+                            G_ERROR = True
+                            MsgLog.AddMessage("The specified edge feature data source could not be found.", SEMessageType.mtError)
                             Exit Sub
                         End If
                     Case "nodeuidfield"
