@@ -33,10 +33,10 @@ Namespace RENVILIA.AOExt
                     GeoType = esriGeometryType.esriGeometryPolygon
             End Select
 
-            ' A drive separator after the first character marks a full path; in
+            ' A drive separator after the first character, or a leading "/", marks a full path; in
             ' "C:\data\roads.shp" it is at index 1. Any other name is resolved against the working
             ' folders.
-            If name.IndexOf(":\") > 0 Then
+            If name.IndexOf(":\") > 0 OrElse name.StartsWith("/") Then
                 i = FClassInterface.OpenFeatureClass(name, GeoType, G_SR, OpenOnly)
             Else
                 If name.StartsWith("[") Then
@@ -89,7 +89,7 @@ Namespace RENVILIA.AOExt
             Dim FClassInterface As New UTFeatureClassInterface
 
             Try
-                If name.IndexOf(":\") > 0 Then
+                If name.IndexOf(":\") > 0 OrElse name.StartsWith("/") Then
                     i = FClassInterface.OpenFeatureClass(name, GeometryType, G_SR, OpenOnly)
                 Else
                     If name.StartsWith("[") Then
@@ -143,7 +143,7 @@ Namespace RENVILIA.AOExt
             Dim j As Integer
             Dim i As Integer
             Dim TableInterface As New UTTableInterface
-            If name.IndexOf(":\") > 0 Then
+            If name.IndexOf(":\") > 0 OrElse name.StartsWith("/") Then
                 i = TableInterface.OpenTable(name, OpenOnly)
             Else
                 If name.StartsWith("[") Then
@@ -259,9 +259,9 @@ Namespace RENVILIA.AOExt
                 MsgLog.AddMessage("This standalone version of GME does not support the [ ] shortcut for specifying layers. Please specify the full path", SEMessageType.mtError)
                 Return Nothing
             End If
-            ' Here a colon in the second character marks a full path. A name shorter than two
-            ' characters throws at this test.
-            If name.Substring(1, 1) = ":" Then
+            ' Here a leading "/" or a colon in the second character marks a full path. Any other
+            ' name shorter than two characters throws at this test.
+            If name.StartsWith("/") OrElse name.Substring(1, 1) = ":" Then
                 RDS = OpenRDS(name)
             Else
                 If bInput And G_WDIn = "" Or (Not bInput And G_WDOut = "") Then
@@ -287,7 +287,7 @@ Namespace RENVILIA.AOExt
                 ' them.
                 Return name
             End If
-            If name.Substring(1, 1) = ":" Then
+            If name.StartsWith("/") OrElse (name.Length > 1 AndAlso name.Substring(1, 1) = ":") Then
                 Return name
             Else
                 If bInput And G_WDIn = "" Or (Not bInput And G_WDOut = "") Then
@@ -321,7 +321,7 @@ Namespace RENVILIA.AOExt
                 MsgLog.AddMessage("This standalone version of GME does not support the [ ] shortcut for specifying layers. Please specify the full path", SEMessageType.mtError)
                 Return Nothing
             End If
-            If name.IndexOf(":\") > 0 Then
+            If name.IndexOf(":\") > 0 OrElse name.StartsWith("/") Then
                 i = RasterReader.OpenRasterDataset(name)
             Else
                 If bInput And G_WDIn = "" Or (Not bInput And G_WDOut = "") Then
