@@ -569,11 +569,11 @@ Public Module Utilities
 
         Try
             Dim rasWSFact As IWorkspaceFactory = New RasterWorkspaceFactory
-            Dim rasWS As IRasterWorkspace = rasWSFact.OpenFromFile(FullPath.Substring(0, FullPath.LastIndexOf("\")), 0)
+            Dim rasWS As IRasterWorkspace = rasWSFact.OpenFromFile(FullPath.Substring(0, FullPath.LastIndexOfAny("\/".ToCharArray)), 0)
             If FullPath.Substring(FullPath.Length - 4, 1) = "." Then
-                RDS = rasWS.OpenRasterDataset(FullPath.Substring(FullPath.LastIndexOf("\") + 1, FullPath.Length - (FullPath.LastIndexOf("\") + 1) - 4))
+                RDS = rasWS.OpenRasterDataset(FullPath.Substring(FullPath.LastIndexOfAny("\/".ToCharArray) + 1, FullPath.Length - (FullPath.LastIndexOfAny("\/".ToCharArray) + 1) - 4))
             Else
-                RDS = rasWS.OpenRasterDataset(FullPath.Substring(FullPath.LastIndexOf("\") + 1, FullPath.Length - (FullPath.LastIndexOf("\") + 1)))
+                RDS = rasWS.OpenRasterDataset(FullPath.Substring(FullPath.LastIndexOfAny("\/".ToCharArray) + 1, FullPath.Length - (FullPath.LastIndexOfAny("\/".ToCharArray) + 1)))
             End If
         Catch ex As System.Exception
             G_ERROR = True : If G_DEBUG Then ShowErrorMessage(ex) Else Throw
@@ -701,10 +701,10 @@ Public Module Utilities
             G_ERROR = True
             Return SE_LAYER_TYPE.UNDEFINED
         Else
-            If sPath.IndexOf(":\") = -1 Then sPath = G_WDIn & "\" & sPath
+            If sPath.IndexOf(":\") = -1 AndAlso Not sPath.StartsWith("/") Then sPath = G_WDIn & "\" & sPath
         End If
-        Dim sFolder As String = sPath.Substring(0, sPath.LastIndexOf("\"))
-        Dim sName As String = sPath.Substring(sPath.LastIndexOf("\") + 1)
+        Dim sFolder As String = sPath.Substring(0, sPath.LastIndexOfAny("\/".ToCharArray))
+        Dim sName As String = sPath.Substring(sPath.LastIndexOfAny("\/".ToCharArray) + 1)
         ' check for possible exception condition - vector layer from geodatabase feature class
         If sName.IndexOf("!") > 0 Then
             Dim sFDS As String = sName.Substring(0, sName.IndexOf("!"))
@@ -801,7 +801,7 @@ Public Module Utilities
             MsgLog.AddMessage("This standalone version of GME does not support the [ ] shortcut for specifying layers. Please specify the full path", SEMessageType.mtError)
             Return Nothing
         Else
-            If name.IndexOf(":\") > 0 Then
+            If name.IndexOf(":\") > 0 OrElse name.StartsWith("/") Then
                 HR = GInRaster.OpenRasterDataset(name)
             Else
                 HR = GInRaster.OpenRasterDataset(G_WDIn & "\" & name)
