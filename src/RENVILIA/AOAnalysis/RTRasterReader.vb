@@ -203,9 +203,10 @@ Friend Class RTRasterReader
         bPGDB = False
         bFileGDB = False
 
-        ' The path must contain a backslash. Otherwise LastIndexOf gives -1 and Substring throws.
-        sDir = sFullpath.Substring(0, sFullpath.LastIndexOf("\"))
-        sName = sFullpath.Substring(sFullpath.LastIndexOf("\") + 1)
+        ' The path must contain a backslash or "/". Otherwise LastIndexOfAny gives -1 and
+        ' Substring throws.
+        sDir = sFullpath.Substring(0, sFullpath.LastIndexOfAny("\/".ToCharArray))
+        sName = sFullpath.Substring(sFullpath.LastIndexOfAny("\/".ToCharArray) + 1)
 
         ' IndexOf > 0 means a leading "!" is not taken as the geodatabase separator.
         If sName.IndexOf("!") > 0 Then

@@ -254,10 +254,10 @@ Namespace RENVILIA.AOAnalysis
             bPGDB = False
             bFileGDB = False
             Try
-                ' The path must contain a backslash. Without one, LastIndexOf returns -1,
-                ' Substring throws, and the catch below sets G_ERROR.
-                sDir = sFullpath.Substring(0, sFullpath.LastIndexOf("\"))
-                sName = sFullpath.Substring(sFullpath.LastIndexOf("\") + 1)
+                ' The path must contain a backslash or "/". Without one, LastIndexOfAny returns
+                ' -1, Substring throws, and the catch below sets G_ERROR.
+                sDir = sFullpath.Substring(0, sFullpath.LastIndexOfAny("\/".ToCharArray))
+                sName = sFullpath.Substring(sFullpath.LastIndexOfAny("\/".ToCharArray) + 1)
                 ' A geodatabase raster is written as "folder\gdbname!raster". For example,
                 ' "C:\Data\Work!Slope" gives sDir "C:\Data", sGDBName "Work" and sName "Slope". A
                 ' "!" at position 0 is not taken as a separator.

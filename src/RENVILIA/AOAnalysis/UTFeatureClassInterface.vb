@@ -648,10 +648,10 @@ FINISH:
             bFileGDB = False
 
             'get the directory
-            sDir = sFullpath.Substring(0, sFullpath.LastIndexOf("\"))
-            ' The path must contain a backslash. Without one, LastIndexOf returns -1 and the
-            ' Substring above throws.
-            sName = sFullpath.Substring(sFullpath.LastIndexOf("\") + 1)
+            sDir = sFullpath.Substring(0, sFullpath.LastIndexOfAny("\/".ToCharArray))
+            ' The path must contain a backslash or "/". Without one, LastIndexOfAny returns -1 and
+            ' the Substring above throws.
+            sName = sFullpath.Substring(sFullpath.LastIndexOfAny("\/".ToCharArray) + 1)
 
             ' The test uses > 0, so a "!" as the very first character is not a separator and the
             ' path is treated as a shapefile.

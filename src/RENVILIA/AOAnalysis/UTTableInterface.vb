@@ -378,10 +378,10 @@ Namespace RENVILIA.AOAnalysis
                     bPGDB = False
                     bFileGDB = False
 
-                    ' The path must contain a backslash, otherwise Substring throws.
+                    ' The path must contain a backslash or "/", otherwise Substring throws.
                     ' "C:\data\soils.dbf" gives sDir "C:\data" and sName "soils.dbf".
-                    sDir = sFullpath.Substring(0, sFullpath.LastIndexOf("\"))
-                    sName = sFullpath.Substring(sFullpath.LastIndexOf("\") + 1)
+                    sDir = sFullpath.Substring(0, sFullpath.LastIndexOfAny("\/".ToCharArray))
+                    sName = sFullpath.Substring(sFullpath.LastIndexOfAny("\/".ToCharArray) + 1)
                     ' "!" at position 0 is not treated as a separator. "db!zones" gives sGDBName
                     ' "db" and sName "zones".
                     If sName.IndexOf("!") > 0 Then 'If geodatabase
