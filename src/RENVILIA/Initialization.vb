@@ -696,10 +696,10 @@ Public Module Initialization
                     While Not sStreamReader.EndOfStream 'Read all history into memory first
                         sLine = sStreamReader.ReadLine
                         If sLine <> "" Then
-                            ' Only lines with a backslash after the first character are kept. Bare
-                            ' file names are dropped, and so is any line that starts with a
-                            ' backslash.
-                            If sLine.IndexOf("\") > 0 Then 'Not just a file name
+                            ' Only lines with a backslash after the first character, or starting
+                            ' with "/", are kept. Bare file names are dropped, and so is any line
+                            ' that starts with a backslash.
+                            If sLine.IndexOf("\") > 0 OrElse sLine.StartsWith("/") Then 'Not just a file name
                                 ' Lines beyond the list size are ignored, and slots that are not
                                 ' filled stay "".
                                 If i > G_GUI_RECENTFILELIST.GetUpperBound(0) Then Exit While 'Out of bounds (shouldnt happen really in normal conditions)
@@ -737,7 +737,7 @@ Public Module Initialization
                     While Not sStreamReader.EndOfStream 'Read all history into memory first
                         sLine = sStreamReader.ReadLine
                         If sLine <> "" Then
-                            If sLine.IndexOf("\") > 0 Then 'Not just a file name
+                            If sLine.IndexOf("\") > 0 OrElse sLine.StartsWith("/") Then 'Not just a file name
                                 If i > G_GUI_RECENTFOLDERLIST.GetUpperBound(0) Then Exit While 'Out of bounds (shouldnt happen really in normal conditions)
                                 G_GUI_RECENTFOLDERLIST(i) = sLine
                                 i += 1
@@ -771,7 +771,7 @@ Public Module Initialization
                     While Not sStreamReader.EndOfStream 'Read all history into memory first
                         sLine = sStreamReader.ReadLine
                         If sLine <> "" Then
-                            If sLine.IndexOf("\") > 0 Then 'Not just a file name
+                            If sLine.IndexOf("\") > 0 OrElse sLine.StartsWith("/") Then 'Not just a file name
                                 If i > G_GUI_RECENTFEATUREDATESETLIST.GetUpperBound(0) Then Exit While 'Out of bounds (shouldnt happen really in normal conditions)
                                 G_GUI_RECENTFEATUREDATESETLIST(i) = sLine
                                 i += 1
@@ -805,7 +805,7 @@ Public Module Initialization
                     While Not sStreamReader.EndOfStream 'Read all history into memory first
                         sLine = sStreamReader.ReadLine
                         If sLine <> "" Then
-                            If sLine.IndexOf("\") > 0 Then 'Not just a file name
+                            If sLine.IndexOf("\") > 0 OrElse sLine.StartsWith("/") Then 'Not just a file name
                                 If i > G_GUI_RECENTRASTERDATESETLIST.GetUpperBound(0) Then Exit While 'Out of bounds (shouldnt happen really in normal conditions)
                                 G_GUI_RECENTRASTERDATESETLIST(i) = sLine
                                 i += 1
