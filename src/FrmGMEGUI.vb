@@ -367,7 +367,11 @@ Match:
     End Sub
 
     Private Sub SyntaxLinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkClickedEventArgs) Handles RichTextBoxSyntax.LinkClicked
-        System.Diagnostics.Process.Start(e.LinkText)
+        Try
+            System.Diagnostics.Process.Start(e.LinkText)
+        Catch ex As Exception
+            ShowErrorMessage(ex)
+        End Try
     End Sub
 
     ''' <summary>
@@ -375,7 +379,11 @@ Match:
     ''' creates.
     ''' </summary>
     Private Sub OnlineHelpLinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
-        System.Diagnostics.Process.Start(e.Link.LinkData)
+        Try
+            System.Diagnostics.Process.Start(e.Link.LinkData)
+        Catch ex As Exception
+            ShowErrorMessage(ex)
+        End Try
     End Sub
 
     Private Sub FrmGMEGUI_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
@@ -769,11 +777,7 @@ Match:
 
         Catch ex As Exception
             G_ERROR = True
-            If G_DEBUG Then
-                ShowErrorMessage(ex)
-            Else
-                Throw
-            End If
+            ShowErrorMessage(ex)
         End Try
 
     End Sub
@@ -888,11 +892,8 @@ Match:
         OpenFileDialogMain.FileName = ""
         If OpenFileDialogMain.ShowDialog() = Windows.Forms.DialogResult.OK Then
             'Get path for future dialogs
-            If OpenFileDialogMain.FileName.LastIndexOf("\") > -1 Then
-                ' Keeps the folder for later dialogs. For example, "C:\data\s.txt" gives
-                ' "C:\data".
-                G_GUI_CURRENTFOLDER = OpenFileDialogMain.FileName.Substring(0, OpenFileDialogMain.FileName.LastIndexOf("\"))
-            End If
+            ' Keeps the folder for later dialogs. For example, "/data/s.txt" gives "/data".
+            G_GUI_CURRENTFOLDER = Path.GetDirectoryName(OpenFileDialogMain.FileName)
 
             'Read script file and run it
             fs = New FileStream(OpenFileDialogMain.FileName, FileMode.Open)
@@ -1124,11 +1125,8 @@ Match:
                 ' The old version is logged before the folder changes. The new one is logged after
                 ' Initialize has run against the new folder.
                 If sCurrentFolder <> "" Then CommandInterpreter.MsgLog.AddMessage("R version change from: " & G_RI.GetCurrentVersion(), SEMessageType.mtInformation)
-                If OpenFileDialogMain.FileName.LastIndexOf("\") > -1 Then
-                    ' The folder is the path up to the last backslash. For example,
-                    ' "C:\R\bin\Rscript.exe" gives "C:\R\bin".
-                    sCurrentFolder = OpenFileDialogMain.FileName.Substring(0, OpenFileDialogMain.FileName.LastIndexOf("\"))
-                End If
+                ' For example, "/x/y/Rscript.exe" gives "/x/y".
+                sCurrentFolder = Path.GetDirectoryName(OpenFileDialogMain.FileName)
                 G_RI.RExecutableDirectory = sCurrentFolder
                 G_RI.Initialize()
                 If sCurrentFolder <> "" Then CommandInterpreter.MsgLog.AddMessage("R version change to: " & G_RI.GetCurrentVersion(), SEMessageType.mtInformation)
