@@ -2,7 +2,7 @@ Imports GardaTia.RENVILIA
 
 ''' <summary>
 ''' The first commit's table and field commands on shapefiles the tests write: deletefield,
-''' uniquevalues, export.csv, list.vector, setspatialreference (and the interpreter's setsr).
+''' uniquevalues, export.csv, list.vector, setspatialreference (and the interpreter's setsr); buffer on rooted paths.
 ''' </summary>
 <Collection("program")>
 Public Class VectorCommandTests1
@@ -78,6 +78,16 @@ Public Class VectorCommandTests1
         Dim code As Integer = 0
         program.OnUi(Sub() code = Utilities.G_SR.FactoryCode)
         Assert.Equal(32630, code)
+    End Sub
+
+    <Fact>
+    Public Sub BufferReadsAndWritesRootedPathsAsTheyAre()
+        ShapefileData.WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(1 2)", "POINT(40 2)"})
+        Dim log = program.SubmitLicensed("buffer(in=""" & folder & "/pts.shp"", out=""" & folder & "/b.shp"", dist=5);")
+        Assert.Contains("2 buffer polygons written.", log)
+        Dim areas = ShapefileData.ReadGeometries(Path.Combine(folder, "b.shp")).Select(Function(g) g.Area).ToList()
+        Assert.Equal(2, areas.Count)
+        Assert.All(areas, Sub(a) Assert.InRange(a, 75.0, 78.6))
     End Sub
 
     <Fact>
