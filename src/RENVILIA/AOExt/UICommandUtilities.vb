@@ -389,7 +389,7 @@ Namespace RENVILIA.AOExt
                     If i <> st.Length Then
                         'If the variable is surrounded with valid separators, replace it with the value, otherwise just add the
                         'variable and move on
-                        If IsValidSeparator(s1.Substring(s1.Length - 1, 1)) And IsValidSeparator(st.Substring(i + 1, 1)) Then
+                        If IsValidSeparator(s1.Substring(s1.Length - 1, 1)) And (i + Var.Length = st.Length OrElse IsValidSeparator(st.Substring(i + Var.Length, 1))) Then
                             s1 &= Value.ToString
                         Else
                             s1 &= Var
