@@ -182,6 +182,8 @@ Partial Friend Class UICommandInterpreter
             For i = 0 To iComLen - 1
                 sCom = Coms(i).Trim
                 If sCom.StartsWith("for(") Or sCom.StartsWith("for (") Then
+                    ' Each loop is expanded from slot 0, so an earlier loop's commands do not run again.
+                    Me.ExecCnt = 0
                     ' An empty header is not expanded and is passed on as an ordinary command.
                     If sCom.StartsWith("for()") Or sCom.StartsWith("for ()") Then
                         If Me.ExecCnt > Me.Execs.GetUpperBound(0) Then
