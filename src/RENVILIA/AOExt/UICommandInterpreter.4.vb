@@ -439,7 +439,11 @@ Partial Friend Class UICommandInterpreter
                     strBuffer = sr.ReadLine.Trim
                     If strBuffer.StartsWith("#") = False Then strCommand = strCommand & strBuffer
                 Loop
+                ' Interpret starts a command list of its own: the list of a loop that called run is
+                ' kept, and put back, so the loop goes on with its next command.
+                Dim OuterExecs() As String = Me.Execs
                 blnKeepGoing = Interpret(strCommand)
+                Me.Execs = OuterExecs
 
                 MsgLog.AddMessage("Finished processing batch file: " & strInputFile & "<br>End time: " & Now, SEMessageType.mtMessage)
 
