@@ -59,4 +59,43 @@ Public Class BuiltInCommandTests
         Dim log As String = program.Submit("buffer(in=""a.shp"", out=""b.shp"", dist=5);")
         Assert.Contains("ESRI license could not be acquired", log)
     End Sub
+
+    ''' <summary>A new working folder holding the script files given (name, text, name, text, ...).</summary>
+    Private Function ScriptFolder(ParamArray scripts As String()) As String
+        Dim folder As String = Path.Combine(program.WorkFolder, "scripts-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(folder)
+        For i As Integer = 0 To scripts.Length - 1 Step 2
+            File.WriteAllText(Path.Combine(folder, scripts(i)), scripts(i + 1))
+        Next
+        program.Submit("setwd(all=""" & folder & """);")
+        Return folder
+    End Function
+
+    Private Shared Function Occurrences(text As String, part As String) As Integer
+        Return (text.Length - text.Replace(part, "").Length) \ part.Length
+    End Function
+
+    <Fact>
+    Public Sub LoopVariableOfSeveralLettersIsReplacedAlsoAtTheEndOfACommand()
+        ScriptFolder("days.txt", "for (day in 1:3) { julian(date=paste(""2010-01-0"", day, sep="""")); lastday <- day; }")
+        Dim log As String = program.Submit("run(in=""days.txt"");")
+        Assert.Equal({1, 1, 1}, {Occurrences(log, "is Julian day 1<"), Occurrences(log, "is Julian day 2<"), Occurrences(log, "is Julian day 3<")})
+        Assert.Contains("<td width=30%>lastday</td><td>3</td>", program.Submit("ls();"))
+    End Sub
+
+    <Fact>
+    Public Sub TwoLoopsInOneTextEachRunTheirOwnCommandsOnce()
+        ScriptFolder("two.txt", "for (a in 1:2) { julian(date=""2010-01-05""); }" & vbLf & "for (b in 1:2) { julian(date=""2010-01-06""); }")
+        Dim log As String = program.Submit("run(in=""two.txt"");")
+        Assert.Equal(2, Occurrences(log, "is Julian day 5<"))
+        Assert.Equal(2, Occurrences(log, "is Julian day 6<"))
+    End Sub
+
+    <Fact>
+    Public Sub RunInsideALoopRunsTheScriptOnEachPass()
+        ScriptFolder("inner.txt", "julian(date=""2010-01-07"");", "outer.txt", "for (p in 1:3) { run(in=""inner.txt""); }")
+        Dim log As String = program.Submit("run(in=""outer.txt"");")
+        Assert.Equal(3, Occurrences(log, "is Julian day 7<"))
+        Assert.DoesNotContain("An important error has occurred", log)
+    End Sub
 End Class
