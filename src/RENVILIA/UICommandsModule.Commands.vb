@@ -1006,7 +1006,7 @@ Partial Module UICommandsModule
             NewCommandParameter("fields", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "Search these fields, as c(a, b, ...).", IsOptional:=True, GetFields:=True, MultiChoice:=True), _
             NewCommandParameter("maxfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The new field for the name of the field with the largest value.", IsOptional:=True, IsOutput:=True), _
             NewCommandParameter("minfield", GME_PARAMETER_TYPE.TYPE_FIELDNAME, "The new field for the name of the field with the smallest value.", IsOptional:=True, IsOutput:=True), _
-            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The type of the new fields (default LONG); options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", IsOptional:=True), _
+            NewCommandParameter("type", GME_PARAMETER_TYPE.TYPE_LIST, "The type of the new fields (default STRING); options: SHORT, LONG, FLOAT, DOUBLE, STRING, DATE.", IsOptional:=True), _
             NewCommandParameter("removeprefix", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Leave the prefix off the names written (default FALSE).", IsOptional:=True))
 
         AddCommandDefinition("field.rename", "Rename a field", "Vector data", _

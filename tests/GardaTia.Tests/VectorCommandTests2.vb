@@ -119,6 +119,19 @@ Public Class VectorCommandTests2
     End Sub
 
     <Fact>
+    Public Sub FieldFindWritesTheFieldNamesAsTextWhenNoTypeIsGiven()
+        Dim folder As String = WorkingFolder("fieldfindtext")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(1 1)", "POINT(2 2)"},
+                       New Dictionary(Of String, Object()) From {{"V1", Column(3, 9)}, {"V2", Column(7, 2)}, {"V3", Column(1, 4)}})
+
+        program.SubmitLicensed("field.find(in=""pts.shp"", prefix=""V"", maxfield=""MAXF"", minfield=""MINF"");")
+
+        Dim rows = ReadAttributes(Path.Combine(folder, "pts.shp"))
+        Assert.Equal({"V2", "V1"}, rows.Select(Function(r) CStr(r("MAXF"))))
+        Assert.Equal({"V3", "V2"}, rows.Select(Function(r) CStr(r("MINF"))))
+    End Sub
+
+    <Fact>
     Public Sub ReclassifyRecordsSetsTheFieldFromTheRulesFile()
         Dim folder As String = WorkingFolder("reclassifyrecords")
         WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(1 1)", "POINT(2 2)", "POINT(3 3)", "POINT(4 4)"},

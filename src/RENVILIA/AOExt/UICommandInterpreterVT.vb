@@ -411,7 +411,7 @@ Partial Friend Class UICommandInterpreter
     ''' into "maxfield" and/or of the one that holds the smallest into "minfield". The fields
     ''' searched are those whose names start with "prefix", or the c(...) list "fields"; with
     ''' "removeprefix" the prefix is left off the names written. "type" is the type of the new
-    ''' fields (default LONG).
+    ''' fields (default STRING).
     ''' </summary>
     Private Sub Cmd_fieldfind()
         Dim i As Integer
@@ -423,6 +423,7 @@ Partial Friend Class UICommandInterpreter
         Dim bDone As Boolean
 
         Try
+            FO.OutputFieldType = esriFieldType.esriFieldTypeString
             For i = 0 To Parameters.GetUpperBound(0)
                 Select Case Parameters(i)
                     Case "in"
