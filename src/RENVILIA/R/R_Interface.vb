@@ -477,6 +477,17 @@ Namespace RENVILIA.R
          End Try
 
       End Function
+      '------------------------------------------------------------------------------------------------------------------
+      ' ExpandIntegerRun()   Writes out a run of integers as dump prints it, "a:b" (counting down when b < a), as c(a, ..., b)
+      '------------------------------------------------------------------------------------------------------------------
+      Private Function ExpandIntegerRun(ByVal m As System.Text.RegularExpressions.Match) As String
+         Dim istart As Integer = CInt(m.Groups(1).Value), iend As Integer = CInt(m.Groups(2).Value)
+         Dim vt(System.Math.Abs(iend - istart)) As String
+         For I As Integer = 0 To vt.GetUpperBound(0)
+            vt(I) = CStr(istart + I * System.Math.Sign(iend - istart))
+         Next
+         Return "c(" & String.Join(", ", vt) & ")"
+      End Function
 
 #End Region    'Private methods
 
@@ -903,6 +914,9 @@ Namespace RENVILIA.R
                         bReturn = False
 
                      Else
+                        ' R 4.x dumps runs of integers as "a:b", in the values and in the dim
+                        ' ("structure(1:12, dim = 3:4)"): each is written out as c(...) first.
+                        sResults = System.Text.RegularExpressions.Regex.Replace(sResults, "(-?\d+):(-?\d+)", AddressOf ExpandIntegerRun)
                         ' Skips the 12 characters of "structure(c(": "structure(c(1, 2, 3, 4),
                         ' .Dim = c(2L, 2L))" becomes "1, 2, 3, 4), .Dim = c(2L, 2L))".
                         sResults = sResults.Substring(12)
@@ -974,13 +988,13 @@ Namespace RENVILIA.R
                      ' Short vector
                   ElseIf sResults.Contains(":") Then
                      ' dump writes a run of integers as "from:to", with both ends included. "3:7"
-                     ' gives 3, 4, 5, 6, 7, which is 7 - 3 + 1 = 5 items.
+                     ' gives 3, 4, 5, 6, 7, which is 7 - 3 + 1 = 5 items; "6:1" counts down.
                      Dim istart As Integer = CInt(sResults.Substring(0, sResults.IndexOf(":")))
                      Dim iend As Integer = CInt(sResults.Substring(sResults.IndexOf(":") + 1))
                      Dim vt() As Integer
-                     vt = New Integer(iend - istart) {}
+                     vt = New Integer(System.Math.Abs(iend - istart)) {}
                      For I As Integer = 0 To vt.GetUpperBound(0)
-                        vt(I) = I + istart
+                        vt(I) = istart + I * System.Math.Sign(iend - istart)
                      Next
                      Result = vt
                      bReturn = True
