@@ -648,10 +648,11 @@ Namespace RENVILIA.R
          Try
             ' Run the command and all those before it in the session
             WriteLineToRScript(sCmd)
-            ' Saving the whole workspace after the command is what lets later scripts see the
-            ' objects it created. Evaluate_String, the vector evaluators and GetSymbol never save,
-            ' so anything they assign lasts only for their own run.
-            WriteLineToRScript("save.image(""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
+            ' Saving the workspace after the command is what lets later scripts see the objects it
+            ' created. Evaluate_String, the vector evaluators and GetSymbol never save, so anything
+            ' they assign lasts only for their own run. .Random.seed is left out: loaded back into
+            ' every later script, it would make their random draws repeat.
+            WriteLineToRScript("save(list=setdiff(ls(all.names=TRUE), "".Random.seed""), file=""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
             _LastOutput = ""
             If RunRScript() Then
                ' Set only after a successful run, so a failed first command leaves later scripts
@@ -679,7 +680,7 @@ Namespace RENVILIA.R
          Try
             ' Run the command and all those before it in the session
             WriteLineToRScript(sCmd)
-            WriteLineToRScript("save.image(""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
+            WriteLineToRScript("save(list=setdiff(ls(all.names=TRUE), "".Random.seed""), file=""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
             If RunRScript() Then
                bLoadPreviousSession = True
             End If
