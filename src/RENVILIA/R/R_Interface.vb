@@ -879,9 +879,9 @@ Namespace RENVILIA.R
                      sResults = sResults.Substring(0, sResults.Length - 1)
                      sValues = Split(sResults, ",")
 
-                     ' Character vector
+                     ' Character vector (without the quotes R prints around each value)
                      If Not IsNumeric(sValues(0)) Then
-                        Result = sValues
+                        Result = sValues.Select(Function(v) v.Trim().Trim(""""c)).ToArray()
                         bReturn = True
 
                      ElseIf sResults.Contains(".") Or bForceDouble Then
@@ -1013,8 +1013,8 @@ Namespace RENVILIA.R
 
                      ' Everything else (such as single strings, etc.)
                   Else
-                     ' A single string keeps the quotes R printed around it.
-                     Result = sResults.Trim()
+                     ' A single string loses the quotes R printed around it.
+                     Result = sResults.Trim().Trim(""""c)
                      bReturn = True
                   End If
 
