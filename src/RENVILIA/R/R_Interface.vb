@@ -1025,11 +1025,13 @@ Namespace RENVILIA.R
                End If
 
             End If
-            DeleteScriptFile()
-            DeleteResultsFile()
 
          Catch ex As Exception
             Throw
+         Finally
+            ' Also after a failed read, so the next script does not run this dump again.
+            DeleteScriptFile()
+            DeleteResultsFile()
          End Try
 
          Return bReturn
