@@ -122,6 +122,7 @@ Partial Friend Class UICommandInterpreter
                         ' below catches it and the command fails.
                         RGraph.TextPointSize = CByte(G_R_POINTSIZE)
                         RGraph.SetFillColour = G_R_DEFAULTFILLCOLOUR
+                        RGraph.SetLineColour = G_R_DEFAULTLINECOLOUR
                         ' Cmd_Rgraphsettings only ever stores one of these three values.
                         Select Case G_R_FILETYPE
                             Case "png"
@@ -382,6 +383,7 @@ Partial Friend Class UICommandInterpreter
                         RGraph.HeightInPixels = G_R_GRAPHICPIXELSY
                         RGraph.TextPointSize = CByte(G_R_POINTSIZE)
                         RGraph.SetFillColour = G_R_DEFAULTFILLCOLOUR
+                        RGraph.SetLineColour = G_R_DEFAULTLINECOLOUR
                         Select Case G_R_FILETYPE
                             Case "png"
                                 RGraph.OutputFileType = R_SimpleGraph.RGraphFileType.png
