@@ -144,4 +144,68 @@ Public Class RCommandTests
         Assert.InRange(System.Math.Sqrt(points.Average(Function(p) p(1) ^ 2)), 2.9, 3.1)
         Assert.InRange(points.Average(Function(p) p(0) * p(1)) / 9, -0.05, 0.05)
     End Sub
+
+    ''' <summary>A new folder that is both working folders of the interpreter.</summary>
+    Private Function WorkingFolder(name As String) As String
+        Dim folder As String = Path.Combine(program.WorkFolder, name & "-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(folder)
+        program.Submit("setwd(all=""" & folder & """);")
+        Return folder
+    End Function
+
+    <Fact>
+    Public Sub IntegerRunsFromRsDumpAreReadInBothDirections()
+        Dim folder As String = WorkingFolder("runs")
+        program.Submit("r(m <- matrix(12:1, nrow=3));")
+        Assert.Contains("Writing complete", program.SubmitLicensed("r.writedatatoraster(rmatrix=""m"", out=""m.img"", llx=0, lly=0, cellsize=1, pixeltype=""double"");"))
+        program.SubmitLicensed("export.asciigrid(in=""m.img"", out=""m.asc"");")
+        Assert.Equal({"12 11 10", "9 8 7", "6 5 4", "3 2 1"}, File.ReadAllLines(Path.Combine(folder, "m.asc")).Skip(6))
+        program.Submit("down <- r.eval(6:1);")
+        Assert.Contains("<td width=30%>down</td><td>c(6, 5, 4, 3, 2, 1)</td>", program.Submit("ls();"))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedReadLeavesNothingForTheNextRCommandToRun()
+        Assert.ThrowsAny(Of Exception)(Sub() program.Submit("julian(date=r.eval(c(1.5, NA)));"))
+        Dim log As String = program.Submit("r(2 + 3);")
+        Assert.Contains("[1] 5", log)
+        Assert.DoesNotContain("c(1.5, NA)", log)
+    End Sub
+
+    <Fact>
+    Public Sub RTextValuesComeBackWithoutRsQuotes()
+        program.Submit("r(d <- ""2010-03-02"");")
+        Assert.Contains("is Julian day 61<", program.Submit("julian(date=r.eval(d));"))
+        program.Submit("v <- r.eval(c(""one"", ""two""));")
+        Assert.Contains("<td width=30%>v</td><td>c(""one"", ""two"")</td>", program.Submit("ls();"))
+    End Sub
+
+    <Fact>
+    Public Sub RSampleDrawsAfreshAfterAnRStatementThatDrew()
+        Dim folder As String = WorkingFolder("resample")
+        WriteShapefile(Path.Combine(folder, "units.shp"), Enumerable.Range(0, 40).Select(Function(i) "POINT(" & i & " 0)").ToArray())
+        program.Submit("r(u <- runif(1));")
+        program.SubmitLicensed("r.sample(in=""units.shp"", n=10, field=""S1"");")
+        program.SubmitLicensed("r.sample(in=""units.shp"", n=10, field=""S2"");")
+        Dim rows = ReadAttributes(Path.Combine(folder, "units.shp"))
+        Assert.NotEqual(rows.Select(Function(r) Convert.ToDouble(r("S1"))), rows.Select(Function(r) Convert.ToDouble(r("S2"))))
+    End Sub
+
+    <Fact>
+    Public Sub GraphLineColourIsTheOneSet()
+        WriteShapefile(Path.Combine(WorkingFolder("linecol"), "pts.shp"), {"POINT(0 0)", "POINT(1 1)", "POINT(2 4)"}, New Dictionary(Of String, Object()) From {{"X", {0.0, 1.0, 2.0}}, {"Y", {0.0, 1.0, 4.0}}})
+        program.Submit("r.graphsettings(linecol=""red"");")
+        Dim log As String
+        Try
+            log = program.SubmitLicensed("r.plotxy(in=""pts.shp"", xfield=""X"", yfield=""Y"");")
+        Finally
+            program.OnUi(Sub() Initialization.G_R_DEFAULTLINECOLOUR = "green4")
+        End Try
+        Dim folder As String = Nothing
+        program.OnUi(Sub() folder = program.Form.OutputWriter.OutputFolder.Replace("\", "/"))
+        Using image As New System.Drawing.Bitmap(Path.Combine(folder, Text.RegularExpressions.Regex.Match(log, "src=""([^""]+)""").Groups(1).Value))
+            ' The points are drawn in the line colour (antialiased): some pixels are red, none would be with green4.
+            Assert.Contains(Enumerable.Range(0, image.Width * image.Height).Select(Function(k) image.GetPixel(k Mod image.Width, k \ image.Width)), Function(c) c.R > 200 AndAlso c.G < 80 AndAlso c.B < 80)
+        End Using
+    End Sub
 End Class
