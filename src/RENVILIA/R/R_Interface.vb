@@ -477,6 +477,17 @@ Namespace RENVILIA.R
          End Try
 
       End Function
+      '------------------------------------------------------------------------------------------------------------------
+      ' ExpandIntegerRun()   Writes out a run of integers as dump prints it, "a:b" (counting down when b < a), as c(a, ..., b)
+      '------------------------------------------------------------------------------------------------------------------
+      Private Function ExpandIntegerRun(ByVal m As System.Text.RegularExpressions.Match) As String
+         Dim istart As Integer = CInt(m.Groups(1).Value), iend As Integer = CInt(m.Groups(2).Value)
+         Dim vt(System.Math.Abs(iend - istart)) As String
+         For I As Integer = 0 To vt.GetUpperBound(0)
+            vt(I) = CStr(istart + I * System.Math.Sign(iend - istart))
+         Next
+         Return "c(" & String.Join(", ", vt) & ")"
+      End Function
 
 #End Region    'Private methods
 
@@ -637,10 +648,11 @@ Namespace RENVILIA.R
          Try
             ' Run the command and all those before it in the session
             WriteLineToRScript(sCmd)
-            ' Saving the whole workspace after the command is what lets later scripts see the
-            ' objects it created. Evaluate_String, the vector evaluators and GetSymbol never save,
-            ' so anything they assign lasts only for their own run.
-            WriteLineToRScript("save.image(""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
+            ' Saving the workspace after the command is what lets later scripts see the objects it
+            ' created. Evaluate_String, the vector evaluators and GetSymbol never save, so anything
+            ' they assign lasts only for their own run. .Random.seed is left out: loaded back into
+            ' every later script, it would make their random draws repeat.
+            WriteLineToRScript("save(list=setdiff(ls(all.names=TRUE), "".Random.seed""), file=""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
             _LastOutput = ""
             If RunRScript() Then
                ' Set only after a successful run, so a failed first command leaves later scripts
@@ -668,7 +680,7 @@ Namespace RENVILIA.R
          Try
             ' Run the command and all those before it in the session
             WriteLineToRScript(sCmd)
-            WriteLineToRScript("save.image(""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
+            WriteLineToRScript("save(list=setdiff(ls(all.names=TRUE), "".Random.seed""), file=""" & sWD.Replace("\", "\\") & "\\userdata.RData"",compress=F)")
             If RunRScript() Then
                bLoadPreviousSession = True
             End If
@@ -867,9 +879,9 @@ Namespace RENVILIA.R
                      sResults = sResults.Substring(0, sResults.Length - 1)
                      sValues = Split(sResults, ",")
 
-                     ' Character vector
+                     ' Character vector (without the quotes R prints around each value)
                      If Not IsNumeric(sValues(0)) Then
-                        Result = sValues
+                        Result = sValues.Select(Function(v) v.Trim().Trim(""""c)).ToArray()
                         bReturn = True
 
                      ElseIf sResults.Contains(".") Or bForceDouble Then
@@ -903,6 +915,9 @@ Namespace RENVILIA.R
                         bReturn = False
 
                      Else
+                        ' R 4.x dumps runs of integers as "a:b", in the values and in the dim
+                        ' ("structure(1:12, dim = 3:4)"): each is written out as c(...) first.
+                        sResults = System.Text.RegularExpressions.Regex.Replace(sResults, "(-?\d+):(-?\d+)", AddressOf ExpandIntegerRun)
                         ' Skips the 12 characters of "structure(c(": "structure(c(1, 2, 3, 4),
                         ' .Dim = c(2L, 2L))" becomes "1, 2, 3, 4), .Dim = c(2L, 2L))".
                         sResults = sResults.Substring(12)
@@ -974,13 +989,13 @@ Namespace RENVILIA.R
                      ' Short vector
                   ElseIf sResults.Contains(":") Then
                      ' dump writes a run of integers as "from:to", with both ends included. "3:7"
-                     ' gives 3, 4, 5, 6, 7, which is 7 - 3 + 1 = 5 items.
+                     ' gives 3, 4, 5, 6, 7, which is 7 - 3 + 1 = 5 items; "6:1" counts down.
                      Dim istart As Integer = CInt(sResults.Substring(0, sResults.IndexOf(":")))
                      Dim iend As Integer = CInt(sResults.Substring(sResults.IndexOf(":") + 1))
                      Dim vt() As Integer
-                     vt = New Integer(iend - istart) {}
+                     vt = New Integer(System.Math.Abs(iend - istart)) {}
                      For I As Integer = 0 To vt.GetUpperBound(0)
-                        vt(I) = I + istart
+                        vt(I) = istart + I * System.Math.Sign(iend - istart)
                      Next
                      Result = vt
                      bReturn = True
@@ -998,8 +1013,8 @@ Namespace RENVILIA.R
 
                      ' Everything else (such as single strings, etc.)
                   Else
-                     ' A single string keeps the quotes R printed around it.
-                     Result = sResults.Trim()
+                     ' A single string loses the quotes R printed around it.
+                     Result = sResults.Trim().Trim(""""c)
                      bReturn = True
                   End If
 
@@ -1010,11 +1025,13 @@ Namespace RENVILIA.R
                End If
 
             End If
-            DeleteScriptFile()
-            DeleteResultsFile()
 
          Catch ex As Exception
             Throw
+         Finally
+            ' Also after a failed read, so the next script does not run this dump again.
+            DeleteScriptFile()
+            DeleteResultsFile()
          End Try
 
          Return bReturn
