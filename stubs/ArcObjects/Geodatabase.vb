@@ -1063,7 +1063,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend NextOID As Integer
         Friend OIDBase As Integer
         Friend Dirty As Boolean
-        Friend RowsRemoved As Boolean
         Private Stamp As String
 
         Private Shared ReadOnly Held As New Dictionary(Of String, HeldTable)
@@ -1197,7 +1196,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             TableFields.Items.Add(NewOIDField())
             ReadFile()
             Dirty = False
-            RowsRemoved = False
             Stamp = CurrentStamp()
         End Sub
 
@@ -1227,13 +1225,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Finally
                 System.IO.Directory.Delete(scratch, True)
             End Try
-            If RowsRemoved Then
-                For i As Integer = 0 To Rows.Count - 1
-                    Rows(i).OID = OIDBase + i
-                Next
-                NextOID = OIDBase + Rows.Count
-                RowsRemoved = False
-            End If
             Dirty = False
             Stamp = CurrentStamp()
         End Sub
@@ -1327,7 +1318,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             If r Is Nothing OrElse r.Deleted Then Return
             r.Deleted = True
             Rows.Remove(r)
-            RowsRemoved = True
             Dirty = True
         End Sub
 

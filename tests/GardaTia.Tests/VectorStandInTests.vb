@@ -131,6 +131,19 @@ Public Class VectorStandInTests
     End Sub
 
     <Fact>
+    Public Sub FeatureIDsStayWhileTheProgramEditsSoEverySquareTheLineCrossesIsCut()
+        Dim shp = Path.Combine(folder, "sq.shp")
+        ShapefileData.WriteShapefile(shp, {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((10 0, 10 10, 20 10, 20 0, 10 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"},
+                                     New Dictionary(Of String, Object()) From {{"PID", New Object() {1, 2, 3}}})
+        ShapefileData.WriteShapefile(Path.Combine(folder, "cut.shp"), {"LINESTRING(-5 5, 35 5)"})
+
+        program.SubmitLicensed("geom.splitpolysbylines(in=""sq.shp"", line=""cut.shp"", update=TRUE);")
+
+        Assert.Equal({50.0, 50.0, 50.0, 50.0, 50.0, 50.0}, ShapefileData.ReadGeometries(shp).Select(Function(g) Math.Round(g.Area, 9)))
+        Assert.Equal({1.0, 1.0, 2.0, 2.0, 3.0, 3.0}, ShapefileData.ReadAttributes(shp).Select(Function(r) Convert.ToDouble(r("PID"))).OrderBy(Function(v) v))
+    End Sub
+
+    <Fact>
     Public Sub AMissingInputDatasetIsReported()
         Dim log = program.SubmitLicensed("uniquevalues(in=""nothere.shp"", field=""CODE"");")
         Assert.Contains("The specified data source does not exist. Cannot open: " & folder & "\nothere.shp", log)
