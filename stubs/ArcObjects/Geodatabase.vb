@@ -1855,7 +1855,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                     Case esriFieldType.esriFieldTypeSingle
                         result.Add(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfFloatField(f.FName, f.FLength, f.FScale))
                     Case esriFieldType.esriFieldTypeDouble
-                        result.Add(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfNumericDoubleField(f.FName, f.FLength, f.FScale))
+                        result.Add(New DbfDoubleField(f.FName, f.FLength, f.FScale))
                     Case esriFieldType.esriFieldTypeString
                         result.Add(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfCharacterField(f.FName, Math.Max(1, f.FLength)))
                     Case esriFieldType.esriFieldTypeDate
@@ -1864,6 +1864,19 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
             Return result
         End Function
+
+        ''' <summary>A double field (N): a number too wide for the field is written in E-notation within its width.</summary>
+        Friend Class DbfDoubleField
+            Inherits NetTopologySuite.IO.Esri.Dbf.Fields.DbfNumericDoubleField
+            Friend Sub New(name As String, length As Integer, scale As Integer)
+                MyBase.New(name, length, scale)
+            End Sub
+            Protected Overrides Function NumberToString(number As Double) As String
+                Dim s = number.ToString("0." & New String("#"c, NumericScale), Globalization.CultureInfo.InvariantCulture)
+                If If(s.Contains("."), s.IndexOf("."c) + 1, s.Length) <= Length Then Return MyBase.NumberToString(number)
+                Return number.ToString("e" & (Length - 8), Globalization.CultureInfo.InvariantCulture)
+            End Function
+        End Class
 
         Friend Sub SetValues(target As NetTopologySuite.IO.Esri.Dbf.Fields.DbfFieldCollection, fields As Fields, r As HeldRow)
             ' With no field of its own, the shapefile writer adds a placeholder (Id), left empty.

@@ -144,6 +144,15 @@ Public Class VectorStandInTests
     End Sub
 
     <Fact>
+    Public Sub ANumberTooWideForItsDbfFieldIsWrittenInENotation()
+        Dim shp = WriteSites()
+
+        program.SubmitLicensed("addcodedfield(in=""sites.shp"", field=""BIG"", type=""DOUBLE"", repeat=c(1.5, -1e300));")
+
+        Assert.Equal({1.5, -1.0E+300, 1.5, -1.0E+300}, ShapefileData.ReadAttributes(shp).Select(Function(r) CDbl(r("BIG"))))
+    End Sub
+
+    <Fact>
     Public Sub AMissingInputDatasetIsReported()
         Dim log = program.SubmitLicensed("uniquevalues(in=""nothere.shp"", field=""CODE"");")
         Assert.Contains("The specified data source does not exist. Cannot open: " & folder & "\nothere.shp", log)
