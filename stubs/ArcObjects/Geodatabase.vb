@@ -1482,6 +1482,16 @@ Namespace ESRI.ArcGIS.Geodatabase
                     w.Write()
                 Next
             End Using
+            ' With no records the writer leaves the headers' file length at 0: an empty file is its
+            ' header, 50 16-bit words.
+            If Rows.Count = 0 Then
+                For Each ext In {".shp", ".shx"}
+                    Using f As New System.IO.FileStream(targetBase & ext, System.IO.FileMode.Open)
+                        f.Position = 24
+                        f.Write(New Byte() {0, 0, 0, 50}, 0, 4)
+                    End Using
+                Next
+            End If
         End Sub
 
         ''' <summary>A shape as the shapefile's writer takes it; a missing or empty shape as a null shape.</summary>

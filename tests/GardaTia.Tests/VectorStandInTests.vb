@@ -153,6 +153,21 @@ Public Class VectorStandInTests
     End Sub
 
     <Fact>
+    Public Sub AnEmptyShapefileHeaderGivesTheLengthOfItsHeader()
+        WriteSites()
+
+        program.SubmitLicensed("copyfeaturedataset(in=""sites.shp"", out=""none.shp"", where=""CODE = 9"");")
+
+        ' The file length field (bytes 24-27, big-endian, in 16-bit words) of the 100-byte files.
+        For Each ext In {".shp", ".shx"}
+            Dim bytes = File.ReadAllBytes(Path.Combine(folder, "none" & ext))
+            Assert.Equal(100, bytes.Length)
+            Assert.Equal(New Byte() {0, 0, 0, 50}, bytes.Skip(24).Take(4))
+        Next
+        Assert.Empty(ShapefileData.ReadGeometries(Path.Combine(folder, "none.shp")))
+    End Sub
+
+    <Fact>
     Public Sub AMissingInputDatasetIsReported()
         Dim log = program.SubmitLicensed("uniquevalues(in=""nothere.shp"", field=""CODE"");")
         Assert.Contains("The specified data source does not exist. Cannot open: " & folder & "\nothere.shp", log)
