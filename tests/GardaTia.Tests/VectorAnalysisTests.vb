@@ -291,6 +291,22 @@ Public Class VectorAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub RipleysKWeightsAPointNearTheBoundaryByTheShareOfItsCircleInside()
+        ' Three points 1 from two edges of a 10 x 10 square. At distance t each pair counts with
+        ' the weight pi t^2 over the part of the circle inside: by hand K = 44.44, 90.29, 116.70.
+        Shapes("plot", {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))"}, Col("PID", 1))
+        Shapes("trees", {"POINT(1 1)", "POINT(2 1)", "POINT(1 2)"})
+        Directory.CreateDirectory(Path.Combine(folder, "rk"))
+
+        program.SubmitLicensed("ripleysk(in=""trees.shp"", poly=""plot.shp"", uidfield=""PID"", scale=c(1, 3, 1), iters=1, out=""rk"");")
+
+        Dim k = File.ReadAllLines(Path.Combine(folder, "rk", "RipleysK.csv"))(1).Split(","c).Skip(1).Select(Function(v) CDbl(v)).ToArray()
+        Assert.Equal(44.444, k(0), 2)
+        Assert.InRange(k(1), 90.29 - 0.3, 90.29 + 0.3)
+        Assert.InRange(k(2), 116.7 - 0.3, 116.7 + 0.3)
+    End Sub
+
+    <Fact>
     Public Sub ShiftRotateTurnsClockwiseAboutThePivotThenShifts()
         Shapes("sq", {SquareA})
 

@@ -647,7 +647,7 @@ Namespace RENVILIA.AOAnalysis
                     BufferArea = CType(pTopo.Intersect(pPoly, ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometry2Dimension), ESRI.ArcGIS.Geometry.IPolygon)
 
                     pArea = CType(BufferArea, ESRI.ArcGIS.Geometry.IArea)
-                    Weights(k, i) = PolyArea / pArea.Area
+                    Weights(k, i) = CType(Buffer, ESRI.ArcGIS.Geometry.IArea).Area / pArea.Area
                 Next
                 System.Windows.Forms.Application.DoEvents()
             Next
