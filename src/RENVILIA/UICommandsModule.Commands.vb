@@ -1056,7 +1056,7 @@ Partial Module UICommandsModule
 
         AddCommandDefinition("geom.difference", "Erase polygons from features", "Vector analysis", _
             "Erases the clip polygons from the input features, editing the input itself: features wholly inside a clip polygon are deleted.", _
-            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_FEATURE, "The input feature data source (edited)."), _
+            NewCommandParameter("in", GME_PARAMETER_TYPE.TYPE_POLYGON, "The input polygon data source (edited)."), _
             NewCommandParameter("clip", GME_PARAMETER_TYPE.TYPE_POLYGON, "The polygons to erase."), _
             NewCommandParameter("singlepart", GME_PARAMETER_TYPE.TYPE_BOOLEAN, "Write each remaining piece as its own feature (default FALSE).", IsOptional:=True))
 

@@ -307,6 +307,17 @@ Public Class VectorAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub DifferenceRefusesLinesBeforeEditingThem()
+        Shapes("roads", {"LINESTRING(6 1, 8 1)", "LINESTRING(0 5, 20 5)"})
+        Shapes("lake", {"POLYGON((5 -5, 5 15, 15 15, 15 -5, 5 -5))"})
+
+        Dim log = program.SubmitLicensed("geom.difference(in=""roads.shp"", clip=""lake.shp"");")
+
+        Assert.Contains("The specified feature data source could not be found.", log)
+        Assert.Equal({2.0, 20.0}, Geometries("roads").Select(Function(x) x.Length))
+    End Sub
+
+    <Fact>
     Public Sub ShiftRotateTurnsClockwiseAboutThePivotThenShifts()
         Shapes("sq", {SquareA})
 

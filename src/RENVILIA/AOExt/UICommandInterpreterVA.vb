@@ -358,7 +358,7 @@ Partial Friend Class UICommandInterpreter
             For i = 0 To Parameters.GetUpperBound(0)
                 Select Case Parameters(i)
                     Case "in"
-                        FCI = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), esriGeometryType.esriGeometryAny, True, True)
+                        FCI = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), esriGeometryType.esriGeometryPolygon, True, True)
                         If FCI Is Nothing OrElse FCI.FeatureClass Is Nothing Then
                             G_ERROR = True
                             MsgLog.AddMessage("The specified feature data source could not be found.", SEMessageType.mtError)
