@@ -354,6 +354,18 @@ Public Class ConversionGenerationTests
     End Sub
 
     <Fact>
+    Public Sub GenRegionSamplePlotsKeepsOnlyPlotsOverTheSelectedPolygons()
+        Dim folder As String = WorkingFolder("regionwhere")
+        WriteShapefile(Path.Combine(folder, "region.shp"), {"POLYGON((1 1, 1 19, 19 19, 19 1, 1 1))", "POLYGON((31 1, 31 9, 39 9, 39 1, 31 1))"},
+                       New Dictionary(Of String, Object()) From {{"CODE", Column(1, 2)}})
+
+        Dim log As String = program.SubmitLicensed("genregionsampleplots(in=""region.shp"", out=""plots.shp"", plotsize=10, snap=10, where=""CODE = 1"");")
+
+        Assert.Contains("4 sample plots written.", log)
+        Assert.Equal(New Envelope(0, 20, 0, 20), New GeometryCollection(ReadGeometries(Path.Combine(folder, "plots.shp")).ToArray()).EnvelopeInternal)
+    End Sub
+
+    <Fact>
     Public Sub MergeSamplePlotsMergesAPoorPlotIntoItsNeighbourInTheZone()
         Dim folder As String = WorkingFolder("mergeplots")
         WriteShapefile(Path.Combine(folder, "plots.shp"),

@@ -332,6 +332,7 @@ Namespace RENVILIA.AOAnalysis
                     sFilt = New SpatialFilter
                     sFilt.GeometryField = FCIOut.FeatureClass.ShapeFieldName
                     sFilt.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
+                    sFilt.WhereClause = FCIOverlap.WhereClause
                 End If
 
                 ' Passing True requests a buffered insert cursor. This is why the explicit Flush
