@@ -459,6 +459,20 @@ Public Class ConversionGenerationTests
         Assert.Equal({1.0, 1.0, 0.0, 0.0}, Values(ReadAttributes(Path.Combine(folder, "plots.shp")), "PICKED"))
     End Sub
 
+    <Fact>
+    Public Sub ZonalPlotSelectionWithoutReplacementUsesAZoneForOnePlotTypeOnly()
+        Dim folder As String = WorkingFolder("plotnoreplace")
+        WriteShapefile(Path.Combine(folder, "plots.shp"),
+                       {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((10 0, 10 10, 20 10, 20 0, 10 0))", "POLYGON((0 10, 0 20, 10 20, 10 10, 0 10))", "POLYGON((10 10, 10 20, 20 20, 20 10, 10 10))"},
+                       New Dictionary(Of String, Object()) From {{"PlotID", Column(1, 2, 3, 4)}, {"ZoneID", Column(1, 1, 1, 1)}, {"PTYPE", Column(1, 1, 2, 2)}})
+
+        Dim log As String = program.SubmitLicensed("zonalplotselection(in=""plots.shp"", field=""PTYPE"", outfield=""PICKED"", nzones=1, nplots=2, replacement=FALSE);")
+
+        ' The one zone holds two plots of each type: the type drawn first takes it, the other finds none left.
+        Assert.Contains("Number of eligable zones: 0", log)
+        Assert.Equal(2.0, Values(ReadAttributes(Path.Combine(folder, "plots.shp")), "PICKED").Sum())
+    End Sub
+
 #End Region
 
 #Region "R statistics"

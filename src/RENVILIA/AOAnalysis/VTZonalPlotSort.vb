@@ -168,6 +168,7 @@ Namespace RENVILIA.AOAnalysis
 				ReleaseCOMObject(pFCurs)
 
 
+				uidtUsedZones = New UTUIDTracker
 				For i = 0 To UBound(slPTs)
 					' Dividing by the type count plus one keeps the bar below 100 here. For
 					' example, 3 types report 25, 50 and 75.
@@ -268,8 +269,7 @@ Namespace RENVILIA.AOAnalysis
 						
 						uidtZones = New UTUIDTracker
 						For j = 0 To UBound(ilResult)
-							' This branch never consults uidtUsedZones.
-							If ilResult(j) >= NP Then
+							If ilResult(j) >= NP And uidtUsedZones.IsUIDListed(CInt(slZones(j))) = False Then
 								uidtZones.Add(CInt(slZones(j)))
 							End If
 						Next
@@ -290,6 +290,7 @@ Namespace RENVILIA.AOAnalysis
 						End If
 						
 						For j = 0 To uidtSelectedZone.Count - 1
+							uidtUsedZones.Add(uidtSelectedZone.GetValue(j))
 							uidtPlots = New UTUIDTracker
 							For k = 0 To iFCount - 1
 								If S(k, 0) = uidtSelectedZone.GetValue(j) Then
