@@ -1063,7 +1063,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend NextOID As Integer
         Friend OIDBase As Integer
         Friend Dirty As Boolean
-        Friend RowsRemoved As Boolean
         Private Stamp As String
 
         Private Shared ReadOnly Held As New Dictionary(Of String, HeldTable)
@@ -1197,7 +1196,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             TableFields.Items.Add(NewOIDField())
             ReadFile()
             Dirty = False
-            RowsRemoved = False
             Stamp = CurrentStamp()
         End Sub
 
@@ -1227,13 +1225,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Finally
                 System.IO.Directory.Delete(scratch, True)
             End Try
-            If RowsRemoved Then
-                For i As Integer = 0 To Rows.Count - 1
-                    Rows(i).OID = OIDBase + i
-                Next
-                NextOID = OIDBase + Rows.Count
-                RowsRemoved = False
-            End If
             Dirty = False
             Stamp = CurrentStamp()
         End Sub
@@ -1327,7 +1318,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             If r Is Nothing OrElse r.Deleted Then Return
             r.Deleted = True
             Rows.Remove(r)
-            RowsRemoved = True
             Dirty = True
         End Sub
 
@@ -1492,6 +1482,16 @@ Namespace ESRI.ArcGIS.Geodatabase
                     w.Write()
                 Next
             End Using
+            ' With no records the writer leaves the headers' file length at 0: an empty file is its
+            ' header, 50 16-bit words.
+            If Rows.Count = 0 Then
+                For Each ext In {".shp", ".shx"}
+                    Using f As New System.IO.FileStream(targetBase & ext, System.IO.FileMode.Open)
+                        f.Position = 24
+                        f.Write(New Byte() {0, 0, 0, 50}, 0, 4)
+                    End Using
+                Next
+            End If
         End Sub
 
         ''' <summary>A shape as the shapefile's writer takes it; a missing or empty shape as a null shape.</summary>
@@ -1865,7 +1865,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                     Case esriFieldType.esriFieldTypeSingle
                         result.Add(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfFloatField(f.FName, f.FLength, f.FScale))
                     Case esriFieldType.esriFieldTypeDouble
-                        result.Add(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfNumericDoubleField(f.FName, f.FLength, f.FScale))
+                        result.Add(New DbfDoubleField(f.FName, f.FLength, f.FScale))
                     Case esriFieldType.esriFieldTypeString
                         result.Add(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfCharacterField(f.FName, Math.Max(1, f.FLength)))
                     Case esriFieldType.esriFieldTypeDate
@@ -1874,6 +1874,19 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
             Return result
         End Function
+
+        ''' <summary>A double field (N): a number too wide for the field is written in E-notation within its width.</summary>
+        Friend Class DbfDoubleField
+            Inherits NetTopologySuite.IO.Esri.Dbf.Fields.DbfNumericDoubleField
+            Friend Sub New(name As String, length As Integer, scale As Integer)
+                MyBase.New(name, length, scale)
+            End Sub
+            Protected Overrides Function NumberToString(number As Double) As String
+                Dim s = number.ToString("0." & New String("#"c, NumericScale), Globalization.CultureInfo.InvariantCulture)
+                If If(s.Contains("."), s.IndexOf("."c) + 1, s.Length) <= Length Then Return MyBase.NumberToString(number)
+                Return number.ToString("e" & (Length - 8), Globalization.CultureInfo.InvariantCulture)
+            End Function
+        End Class
 
         Friend Sub SetValues(target As NetTopologySuite.IO.Esri.Dbf.Fields.DbfFieldCollection, fields As Fields, r As HeldRow)
             ' With no field of its own, the shapefile writer adds a placeholder (Id), left empty.

@@ -354,6 +354,18 @@ Public Class ConversionGenerationTests
     End Sub
 
     <Fact>
+    Public Sub GenRegionSamplePlotsKeepsOnlyPlotsOverTheSelectedPolygons()
+        Dim folder As String = WorkingFolder("regionwhere")
+        WriteShapefile(Path.Combine(folder, "region.shp"), {"POLYGON((1 1, 1 19, 19 19, 19 1, 1 1))", "POLYGON((31 1, 31 9, 39 9, 39 1, 31 1))"},
+                       New Dictionary(Of String, Object()) From {{"CODE", Column(1, 2)}})
+
+        Dim log As String = program.SubmitLicensed("genregionsampleplots(in=""region.shp"", out=""plots.shp"", plotsize=10, snap=10, where=""CODE = 1"");")
+
+        Assert.Contains("4 sample plots written.", log)
+        Assert.Equal(New Envelope(0, 20, 0, 20), New GeometryCollection(ReadGeometries(Path.Combine(folder, "plots.shp")).ToArray()).EnvelopeInternal)
+    End Sub
+
+    <Fact>
     Public Sub MergeSamplePlotsMergesAPoorPlotIntoItsNeighbourInTheZone()
         Dim folder As String = WorkingFolder("mergeplots")
         WriteShapefile(Path.Combine(folder, "plots.shp"),
@@ -445,6 +457,20 @@ Public Class ConversionGenerationTests
         Assert.Contains("Plot type: 1<br>Number of eligable zones: 1", log)
         Assert.Contains("Plot type: 2<br>Number of eligable zones: 0", log)
         Assert.Equal({1.0, 1.0, 0.0, 0.0}, Values(ReadAttributes(Path.Combine(folder, "plots.shp")), "PICKED"))
+    End Sub
+
+    <Fact>
+    Public Sub ZonalPlotSelectionWithoutReplacementUsesAZoneForOnePlotTypeOnly()
+        Dim folder As String = WorkingFolder("plotnoreplace")
+        WriteShapefile(Path.Combine(folder, "plots.shp"),
+                       {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((10 0, 10 10, 20 10, 20 0, 10 0))", "POLYGON((0 10, 0 20, 10 20, 10 10, 0 10))", "POLYGON((10 10, 10 20, 20 20, 20 10, 10 10))"},
+                       New Dictionary(Of String, Object()) From {{"PlotID", Column(1, 2, 3, 4)}, {"ZoneID", Column(1, 1, 1, 1)}, {"PTYPE", Column(1, 1, 2, 2)}})
+
+        Dim log As String = program.SubmitLicensed("zonalplotselection(in=""plots.shp"", field=""PTYPE"", outfield=""PICKED"", nzones=1, nplots=2, replacement=FALSE);")
+
+        ' The one zone holds two plots of each type: the type drawn first takes it, the other finds none left.
+        Assert.Contains("Number of eligable zones: 0", log)
+        Assert.Equal(2.0, Values(ReadAttributes(Path.Combine(folder, "plots.shp")), "PICKED").Sum())
     End Sub
 
 #End Region

@@ -131,6 +131,43 @@ Public Class VectorStandInTests
     End Sub
 
     <Fact>
+    Public Sub FeatureIDsStayWhileTheProgramEditsSoEverySquareTheLineCrossesIsCut()
+        Dim shp = Path.Combine(folder, "sq.shp")
+        ShapefileData.WriteShapefile(shp, {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((10 0, 10 10, 20 10, 20 0, 10 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"},
+                                     New Dictionary(Of String, Object()) From {{"PID", New Object() {1, 2, 3}}})
+        ShapefileData.WriteShapefile(Path.Combine(folder, "cut.shp"), {"LINESTRING(-5 5, 35 5)"})
+
+        program.SubmitLicensed("geom.splitpolysbylines(in=""sq.shp"", line=""cut.shp"", update=TRUE);")
+
+        Assert.Equal({50.0, 50.0, 50.0, 50.0, 50.0, 50.0}, ShapefileData.ReadGeometries(shp).Select(Function(g) Math.Round(g.Area, 9)))
+        Assert.Equal({1.0, 1.0, 2.0, 2.0, 3.0, 3.0}, ShapefileData.ReadAttributes(shp).Select(Function(r) Convert.ToDouble(r("PID"))).OrderBy(Function(v) v))
+    End Sub
+
+    <Fact>
+    Public Sub ANumberTooWideForItsDbfFieldIsWrittenInENotation()
+        Dim shp = WriteSites()
+
+        program.SubmitLicensed("addcodedfield(in=""sites.shp"", field=""BIG"", type=""DOUBLE"", repeat=c(1.5, -1e300));")
+
+        Assert.Equal({1.5, -1.0E+300, 1.5, -1.0E+300}, ShapefileData.ReadAttributes(shp).Select(Function(r) CDbl(r("BIG"))))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyShapefileHeaderGivesTheLengthOfItsHeader()
+        WriteSites()
+
+        program.SubmitLicensed("copyfeaturedataset(in=""sites.shp"", out=""none.shp"", where=""CODE = 9"");")
+
+        ' The file length field (bytes 24-27, big-endian, in 16-bit words) of the 100-byte files.
+        For Each ext In {".shp", ".shx"}
+            Dim bytes = File.ReadAllBytes(Path.Combine(folder, "none" & ext))
+            Assert.Equal(100, bytes.Length)
+            Assert.Equal(New Byte() {0, 0, 0, 50}, bytes.Skip(24).Take(4))
+        Next
+        Assert.Empty(ShapefileData.ReadGeometries(Path.Combine(folder, "none.shp")))
+    End Sub
+
+    <Fact>
     Public Sub AMissingInputDatasetIsReported()
         Dim log = program.SubmitLicensed("uniquevalues(in=""nothere.shp"", field=""CODE"");")
         Assert.Contains("The specified data source does not exist. Cannot open: " & folder & "\nothere.shp", log)
