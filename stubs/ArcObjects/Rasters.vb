@@ -619,8 +619,15 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Set
         End Property
 
+        ''' <summary>A block holding the band's NoData value (0 without one): cells of a new raster that a tool leaves unset stay NoData when it is written.</summary>
         Public Function CreatePixelBlock(size As IPnt) As IPixelBlock Implements IRawPixels.CreatePixelBlock
-            Return New PixelBlock(CInt(size.X), CInt(size.Y), Cells.PT)
+            Dim pb As New PixelBlock(CInt(size.X), CInt(size.Y), Cells.PT)
+            For x As Integer = 0 To pb.W - 1
+                For y As Integer = 0 To pb.H - 1
+                    pb.Data(x, y) = If(Cells.HasND(Band), Cells.ND(Band), 0)
+                Next
+            Next
+            Return pb
         End Function
         ''' <summary>Fills the block from the cells below its top-left corner (column X, row Y): values as the block's pixel type; NoData cells and cells outside the raster masked 0 and given the NoData value (0 without one).</summary>
         Public Sub Read(pTL As IPnt, pixelblock As IPixelBlock) Implements IRawPixels.Read

@@ -230,14 +230,29 @@ Public Class RasterTests1
         Assert.Contains("Combined raster written", log)
         Assert.Equal({"1 2", "3 4"}, Export("comb.img").Skip(6))
         ' The attribute table beside the raster: each code, its cell count and the class of each input.
+        Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=2,Count=1,RASTER1=1,RASTER2=6", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, VatRows("comb.img"))
+    End Sub
+
+    ''' <summary>The rows of a raster's attribute table (x.img.vat.dbf), each as Field=value pairs.</summary>
+    Private Function VatRows(raster As String) As List(Of String)
         Dim rows As New List(Of String)
-        Using dbf As New NetTopologySuite.IO.Esri.Dbf.DbfReader(Path.Combine(folder, "comb.img.vat.dbf"), Nothing)
+        Using dbf As New NetTopologySuite.IO.Esri.Dbf.DbfReader(Path.Combine(folder, raster & ".vat.dbf"), Nothing)
             Dim fields = dbf.Fields.ToList()
             Dim deleted As Boolean
             While dbf.Read(deleted)
                 rows.Add(String.Join(",", fields.Select(Function(f) f.Name & "=" & Convert.ToString(f.Value, Globalization.CultureInfo.InvariantCulture))))
             End While
         End Using
-        Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=2,Count=1,RASTER1=1,RASTER2=6", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, rows)
+        Return rows
+    End Function
+
+    <Fact>
+    Public Sub RasterCombineThematicLeavesNoDataWhereAnInputHasNone()
+        Import("na.img", "ncols 2|nrows 2|xllcorner 0|yllcorner 0|cellsize 1|NODATA_value -9999", {"1 -9999", "2 2"})
+        Import("nb.img", "ncols 2|nrows 2|xllcorner 0|yllcorner 0|cellsize 1", {"5 6", "5 6"})
+        Dim log = program.SubmitLicensed("raster.combinethematic(in=""na.img"", in2=""nb.img"", out=""ncomb.img"");")
+        Assert.Contains("Combined raster written", log)
+        Assert.Equal({"NODATA_value -32768", "1 -32768", "3 4"}, Export("ncomb.img").Skip(5))
+        Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, VatRows("ncomb.img"))
     End Sub
 End Class
