@@ -158,6 +158,17 @@ Public Class RasterTests1
     End Sub
 
     <Fact>
+    Public Sub ClipRasterEdgesOnCellBoundariesTakeNoCellBeyond()
+        Import("e5.img", "ncols 5|nrows 5|xllcorner 1000|yllcorner 1000|cellsize 10", Enumerable.Range(0, 5).Select(Function(r) String.Join(" ", Enumerable.Range(r * 5 + 1, 5))).ToArray())
+        program.SubmitLicensed("clipraster(in=""e5.img"", out=""ce5.img"", extent=c(1010, 1040, 1010, 1040));")
+        Assert.Equal({"ncols 3", "nrows 3", "xllcorner 1010", "yllcorner 1010", "cellsize 10", "NODATA_value -2147483648", "7 8 9", "12 13 14", "17 18 19"}, Export("ce5.img"))
+        ' A polygon on the raster's own outline clips it to itself.
+        ShapefileData.WriteShapefile(Path.Combine(folder, "whole.shp"), {"POLYGON((1000 1000, 1000 1050, 1050 1050, 1050 1000, 1000 1000))"})
+        program.SubmitLicensed("clipraster(in=""e5.img"", out=""cw5.img"", clip=""whole.shp"", toextent=TRUE);")
+        Assert.Equal({"ncols 5", "nrows 5", "xllcorner 1000", "yllcorner 1000"}, Export("cw5.img").Take(4))
+    End Sub
+
+    <Fact>
     Public Sub ReclassifyRecodesRangesAndLeavesTheRestNoData()
         Import("rc.img", "ncols 4|nrows 2|xllcorner 0|yllcorner 0|cellsize 1|NODATA_value -9999", {"1 5 9 3", "10 -9999 15 4"})
         File.WriteAllLines(Path.Combine(folder, "recode.txt"), {"0 4 10", "5, 9, 20", "10 10 NODATA"})

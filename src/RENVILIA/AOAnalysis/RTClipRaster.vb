@@ -181,9 +181,9 @@ Namespace RENVILIA.AOAnalysis
                 ' 123 and x 157: i = 2, j = 5, w becomes 120, x becomes 160, and there are 4
                 ' columns. Clamping keeps every operand non-negative.
                 i = Int((w - RR.XMin) / RR.CellSizeX) 'left
-                j = Int((x - RR.XMin) / RR.CellSizeX) 'right (inclusive)
+                j = System.Math.Ceiling((x - RR.XMin) / RR.CellSizeX) - 1 'right (inclusive)
                 k = Int((RR.YMax - z) / RR.CellSizeY) 'top
-                l = Int((RR.YMax - y) / RR.CellSizeY) 'bottom (inclusive)
+                l = System.Math.Ceiling((RR.YMax - y) / RR.CellSizeY) - 1 'bottom (inclusive)
                 w = RR.XMin + i * RR.CellSizeX
                 x = RR.XMin + (j + 1) * RR.CellSizeX
                 y = RR.YMax - (l + 1) * RR.CellSizeY
@@ -385,11 +385,11 @@ Namespace RENVILIA.AOAnalysis
                             If z > RR.YMax Then z = RR.YMax
 
                             i = Int((w - RR.XMin) / RR.CellSizeX) 'left
-                            j = Int((x - RR.XMin) / RR.CellSizeX) 'right (inclusive)
+                            j = System.Math.Ceiling((x - RR.XMin) / RR.CellSizeX) - 1 'right (inclusive)
                             k = Int((RR.YMax - z) / RR.CellSizeY) 'top
-                            l = Int((RR.YMax - y) / RR.CellSizeY) 'bottom (inclusive)
-                            ' An extent clipped to the raster's right or bottom edge floors one
-                            ' past the last column or row, which is stepped back.
+                            l = System.Math.Ceiling((RR.YMax - y) / RR.CellSizeY) - 1 'bottom (inclusive)
+                            ' A last column or row that rounding puts past the raster's edge is
+                            ' stepped back.
                             If j > RR.Columns - 1 Then j = RR.Columns - 1
                             If l > RR.Rows - 1 Then l = RR.Rows - 1
                             w = RR.XMin + i * RR.CellSizeX
@@ -740,9 +740,9 @@ Namespace RENVILIA.AOAnalysis
                 ' Fix truncates toward zero. After clamping the operands are non-negative, so this
                 ' matches Int in ClipToFCI.
                 iBR = Fix((dBR - RR.XMin) / RR.CellSizeX) 'left
-                iBL = Fix((dBL - RR.XMin) / RR.CellSizeX) 'right (inclusive)
+                iBL = System.Math.Ceiling((dBL - RR.XMin) / RR.CellSizeX) - 1 'right (inclusive)
                 iBT = Fix((RR.YMax - dBB) / RR.CellSizeY) 'top
-                iBB = Fix((RR.YMax - dBT) / RR.CellSizeY) 'bottom (inclusive)
+                iBB = System.Math.Ceiling((RR.YMax - dBT) / RR.CellSizeY) - 1 'bottom (inclusive)
                 dBR = RR.XMin + iBR * RR.CellSizeX
                 dBL = RR.XMin + (iBL + 1) * RR.CellSizeX
                 dBT = RR.YMax - (iBB + 1) * RR.CellSizeY
