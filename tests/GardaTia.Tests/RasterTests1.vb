@@ -266,4 +266,12 @@ Public Class RasterTests1
         Assert.Equal({"NODATA_value -32768", "1 -32768", "3 4"}, Export("ncomb.img").Skip(5))
         Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, VatRows("ncomb.img"))
     End Sub
+
+    <Fact>
+    Public Sub RegionGroupWithFourNeighboursJoinsSideNeighboursAndLeavesNoDataOut()
+        Import("r4.img", "ncols 4|nrows 3|xllcorner 0|yllcorner 0|cellsize 1|NODATA_value -9999", {"1 2 2 1", "2 2 -9999 1", "-9999 2 1 1"})
+        Dim log = program.SubmitLicensed("regiongroup(in=""r4.img"", out=""rg4.img"", eightneighbours=FALSE);")
+        Assert.Contains("3 regions found.", log)
+        Assert.Equal({"1 2 2 3", "2 2 -32768 3", "-32768 2 3 3"}, Export("rg4.img").Skip(6))
+    End Sub
 End Class

@@ -1723,9 +1723,7 @@ Namespace RENVILIA.AOAnalysis
 
                             lInc = 1
 
-                            ' In this mode a cell counts as data when GetVal returns a value
-                            ' rather than Nothing; the no-data mask is not read.
-                            If iPBr.GetVal(0, x, y) IsNot Nothing Then
+                            If iPBr.GetNoDataMaskVal(0, x, y) = 1 Then
 
                                 lCellVal = iPBr.GetVal(0, x, y)
 
@@ -1771,6 +1769,10 @@ Namespace RENVILIA.AOAnalysis
 
                                             IDC.Add(Out(x, y - 1))
 
+                                        End If
+
+                                        If Out(x + 1, y) > 0 AndAlso lCellVal = iPBr.GetVal(0, x + 1, y) Then
+                                            IDC.Add(Out(x + 1, y))
                                         End If
 
                                     End If
@@ -1988,7 +1990,7 @@ Namespace RENVILIA.AOAnalysis
                                 ' perform if the cell is not no data
                                 ' - - - - - - - - - - 
 
-                                If iPBr.GetVal(0, x, y) IsNot Nothing Then
+                                If iPBr.GetNoDataMaskVal(0, x, y) = 1 Then
 
                                     lCellVal = iPBr.GetVal(0, x, y)
 
@@ -2262,7 +2264,7 @@ Namespace RENVILIA.AOAnalysis
 
                             lInc = 1
 
-                            If iPBr.GetVal(0, x, y) IsNot Nothing Then
+                            If iPBr.GetNoDataMaskVal(0, x, y) = 1 Then
 
                                 lCellVal = iPBr.GetVal(0, x, y)
 
@@ -2495,7 +2497,7 @@ Namespace RENVILIA.AOAnalysis
 
                         lInc = 1
 
-                        If iPBr.GetVal(0, x, y) IsNot Nothing Then
+                        If iPBr.GetNoDataMaskVal(0, x, y) = 1 Then
 
                             lCellVal = iPBr.GetVal(0, x, y)
 
@@ -2517,6 +2519,10 @@ Namespace RENVILIA.AOAnalysis
 
                                     IDC.Add(Out(x, y - 1))
 
+                                End If
+
+                                If Out(x + 1, y) > 0 AndAlso lCellVal = iPBr.GetVal(0, x + 1, y) Then
+                                    IDC.Add(Out(x + 1, y))
                                 End If
 
                                 If IDC.Count = 0 Then
@@ -2622,7 +2628,7 @@ Namespace RENVILIA.AOAnalysis
 
                             lInc = 1
 
-                            If iPBr.GetVal(0, x, y) IsNot Nothing Then
+                            If iPBr.GetNoDataMaskVal(0, x, y) = 1 Then
 
                                 lCellVal = iPBr.GetVal(0, x, y)
 
@@ -2648,6 +2654,10 @@ Namespace RENVILIA.AOAnalysis
 
                                         IDC.Add(Out(x, y - 1))
 
+                                    End If
+
+                                    If Out(x + 1, y) > 0 AndAlso lCellVal = iPBr.GetVal(0, x + 1, y) Then
+                                        IDC.Add(Out(x + 1, y))
                                     End If
 
                                     If IDC.Count = 0 Then
@@ -2758,7 +2768,7 @@ Namespace RENVILIA.AOAnalysis
                         lInc = 1
 
                         ' The bottom-right cell makes no claims, so lInc stays 1.
-                        If iPBr.GetVal(0, x, y) IsNot Nothing Then
+                        If iPBr.GetNoDataMaskVal(0, x, y) = 1 Then
 
                             lCellVal = iPBr.GetVal(0, x, y)
 
