@@ -3,7 +3,7 @@
 ''' raster.create), their cells read back through export.asciigrid: import.asciigrid,
 ''' export.asciigrid, raster.create, list.raster, import.hadisst, r.writedatatoraster, clipraster,
 ''' reclassify, raster.shift, juliaset, reproject.raster, convert.polygonstoraster,
-''' raster.mergepolygons, raster.combinethematic.
+''' raster.mergepolygons, raster.combinethematic, regiongroup, generalizeregions.
 ''' </summary>
 <Collection("program")>
 Public Class RasterTests1
@@ -273,5 +273,14 @@ Public Class RasterTests1
         Dim log = program.SubmitLicensed("regiongroup(in=""r4.img"", out=""rg4.img"", eightneighbours=FALSE);")
         Assert.Contains("3 regions found.", log)
         Assert.Equal({"1 2 2 3", "2 2 -32768 3", "-32768 2 3 3"}, Export("rg4.img").Skip(6))
+    End Sub
+
+    <Fact>
+    Public Sub GeneralizeRegionsMergesRegionsOfTwoCellsBelowTheMinimum()
+        Import("ring.img", "ncols 4|nrows 3|xllcorner 0|yllcorner 0|cellsize 1", {"1 1 1 1", "1 2 2 1", "1 1 1 1"})
+        program.SubmitLicensed("regiongroup(in=""ring.img"", out=""rgring.img"");")
+        Dim log = program.SubmitLicensed("generalizeregions(in=""rgring.img"", table=""rgring.dbf"", out=""genring.img"", mincells=3);")
+        Assert.Contains("2 cells merged into larger regions.", log)
+        Assert.Equal({"1 1 1 1", "1 1 1 1", "1 1 1 1"}, Export("genring.img").Skip(6))
     End Sub
 End Class

@@ -457,9 +457,11 @@ Namespace RENVILIA.AOAnalysis
                         End If
                     Next
 
-                    ' When a pass merges nothing, the loop stops with small regions left, and the
-                    ' output is written as it stands.
-                    If pN = 0 Then
+                    ' A pass that merges nothing before tC reaches the minimum cell count (as when
+                    ' no region has as few as tC cells) is followed by the next. Once tC has
+                    ' reached it, the loop stops with small regions left, and the output is written
+                    ' as it stands.
+                    If pN = 0 AndAlso tC >= MinCellCnt Then
                         '= shouldn't happen - really a fail safe
                         MsgLog.AddMessage("Unable to merge further regions even though 1 or more regions below the threshold still exist. This can arise in some datasets and is probably not an indication of a problem, but it is advisable to inspect the output carefully to verify this.", SEMessageType.mtWarning)
                         Exit Do
