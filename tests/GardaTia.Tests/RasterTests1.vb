@@ -3,7 +3,7 @@
 ''' raster.create), their cells read back through export.asciigrid: import.asciigrid,
 ''' export.asciigrid, raster.create, list.raster, import.hadisst, r.writedatatoraster, clipraster,
 ''' reclassify, raster.shift, juliaset, reproject.raster, convert.polygonstoraster,
-''' raster.mergepolygons, raster.combinethematic.
+''' raster.mergepolygons, raster.combinethematic, regiongroup, generalizeregions.
 ''' </summary>
 <Collection("program")>
 Public Class RasterTests1
@@ -158,6 +158,17 @@ Public Class RasterTests1
     End Sub
 
     <Fact>
+    Public Sub ClipRasterEdgesOnCellBoundariesTakeNoCellBeyond()
+        Import("e5.img", "ncols 5|nrows 5|xllcorner 1000|yllcorner 1000|cellsize 10", Enumerable.Range(0, 5).Select(Function(r) String.Join(" ", Enumerable.Range(r * 5 + 1, 5))).ToArray())
+        program.SubmitLicensed("clipraster(in=""e5.img"", out=""ce5.img"", extent=c(1010, 1040, 1010, 1040));")
+        Assert.Equal({"ncols 3", "nrows 3", "xllcorner 1010", "yllcorner 1010", "cellsize 10", "NODATA_value -2147483648", "7 8 9", "12 13 14", "17 18 19"}, Export("ce5.img"))
+        ' A polygon on the raster's own outline clips it to itself.
+        ShapefileData.WriteShapefile(Path.Combine(folder, "whole.shp"), {"POLYGON((1000 1000, 1000 1050, 1050 1050, 1050 1000, 1000 1000))"})
+        program.SubmitLicensed("clipraster(in=""e5.img"", out=""cw5.img"", clip=""whole.shp"", toextent=TRUE);")
+        Assert.Equal({"ncols 5", "nrows 5", "xllcorner 1000", "yllcorner 1000"}, Export("cw5.img").Take(4))
+    End Sub
+
+    <Fact>
     Public Sub ReclassifyRecodesRangesAndLeavesTheRestNoData()
         Import("rc.img", "ncols 4|nrows 2|xllcorner 0|yllcorner 0|cellsize 1|NODATA_value -9999", {"1 5 9 3", "10 -9999 15 4"})
         File.WriteAllLines(Path.Combine(folder, "recode.txt"), {"0 4 10", "5, 9, 20", "10 10 NODATA"})
@@ -230,14 +241,46 @@ Public Class RasterTests1
         Assert.Contains("Combined raster written", log)
         Assert.Equal({"1 2", "3 4"}, Export("comb.img").Skip(6))
         ' The attribute table beside the raster: each code, its cell count and the class of each input.
+        Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=2,Count=1,RASTER1=1,RASTER2=6", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, VatRows("comb.img"))
+    End Sub
+
+    ''' <summary>The rows of a raster's attribute table (x.img.vat.dbf), each as Field=value pairs.</summary>
+    Private Function VatRows(raster As String) As List(Of String)
         Dim rows As New List(Of String)
-        Using dbf As New NetTopologySuite.IO.Esri.Dbf.DbfReader(Path.Combine(folder, "comb.img.vat.dbf"), Nothing)
+        Using dbf As New NetTopologySuite.IO.Esri.Dbf.DbfReader(Path.Combine(folder, raster & ".vat.dbf"), Nothing)
             Dim fields = dbf.Fields.ToList()
             Dim deleted As Boolean
             While dbf.Read(deleted)
                 rows.Add(String.Join(",", fields.Select(Function(f) f.Name & "=" & Convert.ToString(f.Value, Globalization.CultureInfo.InvariantCulture))))
             End While
         End Using
-        Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=2,Count=1,RASTER1=1,RASTER2=6", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, rows)
+        Return rows
+    End Function
+
+    <Fact>
+    Public Sub RasterCombineThematicLeavesNoDataWhereAnInputHasNone()
+        Import("na.img", "ncols 2|nrows 2|xllcorner 0|yllcorner 0|cellsize 1|NODATA_value -9999", {"1 -9999", "2 2"})
+        Import("nb.img", "ncols 2|nrows 2|xllcorner 0|yllcorner 0|cellsize 1", {"5 6", "5 6"})
+        Dim log = program.SubmitLicensed("raster.combinethematic(in=""na.img"", in2=""nb.img"", out=""ncomb.img"");")
+        Assert.Contains("Combined raster written", log)
+        Assert.Equal({"NODATA_value -32768", "1 -32768", "3 4"}, Export("ncomb.img").Skip(5))
+        Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, VatRows("ncomb.img"))
+    End Sub
+
+    <Fact>
+    Public Sub RegionGroupWithFourNeighboursJoinsSideNeighboursAndLeavesNoDataOut()
+        Import("r4.img", "ncols 4|nrows 3|xllcorner 0|yllcorner 0|cellsize 1|NODATA_value -9999", {"1 2 2 1", "2 2 -9999 1", "-9999 2 1 1"})
+        Dim log = program.SubmitLicensed("regiongroup(in=""r4.img"", out=""rg4.img"", eightneighbours=FALSE);")
+        Assert.Contains("3 regions found.", log)
+        Assert.Equal({"1 2 2 3", "2 2 -32768 3", "-32768 2 3 3"}, Export("rg4.img").Skip(6))
+    End Sub
+
+    <Fact>
+    Public Sub GeneralizeRegionsMergesRegionsOfTwoCellsBelowTheMinimum()
+        Import("ring.img", "ncols 4|nrows 3|xllcorner 0|yllcorner 0|cellsize 1", {"1 1 1 1", "1 2 2 1", "1 1 1 1"})
+        program.SubmitLicensed("regiongroup(in=""ring.img"", out=""rgring.img"");")
+        Dim log = program.SubmitLicensed("generalizeregions(in=""rgring.img"", table=""rgring.dbf"", out=""genring.img"", mincells=3);")
+        Assert.Contains("2 cells merged into larger regions.", log)
+        Assert.Equal({"1 1 1 1", "1 1 1 1", "1 1 1 1"}, Export("genring.img").Skip(6))
     End Sub
 End Class
