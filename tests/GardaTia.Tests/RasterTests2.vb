@@ -179,6 +179,20 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub IsectLineRstTakesAVerticalLineToTheBottomEdgeCellByCellInOrder()
+        Dim folder As String = WorkingFolder("isectlinerst-vertical")
+        WriteRaster(folder, "g", "10", "20", "30")
+        WriteShapefile(Path.Combine(folder, "lines.shp"), {"LINESTRING(5 30, 5 0)"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1}}})
+
+        program.SubmitLicensed("isectlinerst(in=""lines.shp"", raster=""g.img"");")
+
+        ' Down the column: 10 units in each of 10, 20 and 30.
+        Dim row = ReadAttributes(Path.Combine(folder, "lines.shp"))(0)
+        Assert.Equal({20.0, 10.0, 30.0, 10.0, 30.0}, {"LWM", "MIN", "MAX", "BEG", "END"}.Select(Function(f) Convert.ToDouble(row(f))))
+    End Sub
+
+    <Fact>
     Public Sub IsectPolyRstWritesTheStatisticsOfTheCellsInEachPolygon()
         Dim folder As String = WorkingFolder("isectpolyrst")
         WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")

@@ -971,7 +971,7 @@ Friend Class RTRasterReader
             If dLineXMin = dXMax Then
                 lMinCol = lMinCol - 1
             End If
-            If dLineYMin = dYMin Then
+            If dLineYMax = dYMin Then
                 lMinRow = lMinRow - 1
             End If
 
@@ -1013,9 +1013,9 @@ Friend Class RTRasterReader
             pBlock.PixelType(0) = pReadRstPixelType
             pRawP.Read(pBlockTLC, CType(pBlock, IPixelBlock))
 
-            ' Vertical line case. The entries are stored as the top partial cell, then the bottom
-            ' partial cell, then each full cell between them with length dCellSizeY. No NoData
-            ' mask is consulted in this case.
+            ' Vertical line case. The entries are stored as the top partial cell, then each full
+            ' cell between with length dCellSizeY, then the bottom partial cell. No NoData mask is
+            ' consulted in this case.
             If dLineXMax = dLineXMin Then
                 If lRowCnt = 1 Then
                     dDist = dLineYMax - dLineYMin
@@ -1046,6 +1046,18 @@ Friend Class RTRasterReader
                     dValues(lCnt) = CDbl(pBlock.GetVal(0, 0, 0))
                     lCnt += 1
 
+                    If lMaxRow - lMinRow > 1 Then
+                        For i = 1 To lMaxRow - lMinRow - 1
+                            If lCnt > dLengths.GetUpperBound(0) Then
+                                ReDim Preserve dLengths(dLengths.GetUpperBound(0) + 100)
+                                ReDim Preserve dValues(dValues.GetUpperBound(0) + 100)
+                            End If
+                            dLengths(lCnt) = dCellSizeY
+                            dValues(lCnt) = CDbl(pBlock.GetVal(0, 0, i))
+                            lCnt += 1
+                        Next
+                    End If
+
                     dDist = dYMax - lMaxRow * dCellSizeY - dLineYMin
                     If dDist < 0 Then
                         MsgLog.AddMessage("An unexpected degeneracy has been encountered when intersecting a line with a raster. Please email me (support@raster-tools.example) with a small sample of data I can use to replicate this problem and I will resolve it.", SEMessageType.mtError)
@@ -1059,18 +1071,6 @@ Friend Class RTRasterReader
                     dLengths(lCnt) = dDist
                     dValues(lCnt) = CDbl(pBlock.GetVal(0, 0, lMaxRow - lMinRow))
                     lCnt += 1
-
-                    If lMaxRow - lMinRow > 1 Then
-                        For i = 1 To lMaxRow - lMinRow - 1
-                            If lCnt > dLengths.GetUpperBound(0) Then
-                                ReDim Preserve dLengths(dLengths.GetUpperBound(0) + 100)
-                                ReDim Preserve dValues(dValues.GetUpperBound(0) + 100)
-                            End If
-                            dLengths(lCnt) = dCellSizeY
-                            dValues(lCnt) = CDbl(pBlock.GetVal(0, 0, i))
-                            lCnt += 1
-                        Next
-                    End If
                 End If
             ElseIf dLineYMin = dLineYMax Then
                 If lColCnt = 1 Then
@@ -1097,6 +1097,18 @@ Friend Class RTRasterReader
                     dValues(lCnt) = CDbl(pBlock.GetVal(0, 0, 0))
                     lCnt += 1
 
+                    If lMaxCol - lMinCol > 1 Then
+                        For i = 1 To lMaxCol - lMinCol - 1
+                            If lCnt > dLengths.GetUpperBound(0) Then
+                                ReDim Preserve dLengths(dLengths.GetUpperBound(0) + 100)
+                                ReDim Preserve dValues(dValues.GetUpperBound(0) + 100)
+                            End If
+                            dLengths(lCnt) = dCellSizeX
+                            dValues(lCnt) = CDbl(pBlock.GetVal(0, i, 0))
+                            lCnt += 1
+                        Next
+                    End If
+
                     dDist = dLineXMax - (dXMin + lMaxCol * dCellSizeX)
                     If dDist < 0 Then
                         MsgLog.AddMessage("An unexpected degeneracy has been encountered when intersecting a line with a raster. Please email me (support@raster-tools.example) with a small sample of data I can use to replicate this problem and I will resolve it.", SEMessageType.mtError)
@@ -1110,18 +1122,6 @@ Friend Class RTRasterReader
                     dLengths(lCnt) = dDist
                     dValues(lCnt) = CDbl(pBlock.GetVal(0, lMaxCol - lMinCol, 0))
                     lCnt += 1
-
-                    If lMaxCol - lMinCol > 1 Then
-                        For i = 1 To lMaxCol - lMinCol - 1
-                            If lCnt > dLengths.GetUpperBound(0) Then
-                                ReDim Preserve dLengths(dLengths.GetUpperBound(0) + 100)
-                                ReDim Preserve dValues(dValues.GetUpperBound(0) + 100)
-                            End If
-                            dLengths(lCnt) = dCellSizeX
-                            dValues(lCnt) = CDbl(pBlock.GetVal(0, i, 0))
-                            lCnt += 1
-                        Next
-                    End If
                 End If
             Else
                 If pTPnt.X < pFPnt.X Then
