@@ -150,6 +150,19 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub KdeWithAUniformKernelWritesADensityThatIntegratesToOne()
+        Dim folder As String = WorkingFolder("kde-uniform")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(10 10)", "POINT(30 15)", "POINT(60 40)"})
+        File.WriteAllText(Path.Combine(folder, "pts.prj"), Prj)
+
+        program.SubmitLicensed("kde(in=""pts.shp"", out=""kde.img"", cellsize=1, bandwidth=c(20, 20, 0), kernel=""UNIFORM"");")
+
+        ' Each point spreads over the disc of radius 20; the cells of 1 x 1 sum to the whole.
+        Dim volume As Double = ReadRaster(folder, "kde.img").SelectMany(Function(r) r).Where(Function(v) v > 0).Sum() / 1000000.0
+        Assert.InRange(volume, 0.98, 1.02)
+    End Sub
+
+    <Fact>
     Public Sub IsectPntRstWritesTheCellValueUnderEachPoint()
         Dim folder As String = WorkingFolder("isectpntrst")
         WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")

@@ -14,8 +14,7 @@ Friend Class RTKDE
     ''' <summary>
     ''' HX and HY hold the x and y variances (the diagonal of the bandwidth matrix), and HXY holds
     ''' their covariance. The Gaussian kernel uses their square roots as standard deviations. The
-    ''' quartic kernel uses HX as its radius. The uniform kernel compares squared distance against
-    ''' HX.
+    ''' quartic and uniform kernels use HX as their radius.
     ''' </summary>
     Private HX As Double
     Private HY As Double
@@ -524,10 +523,10 @@ Friend Class RTKDE
                         EYMin = EYMin - KThreshY - (CellY)
                         EYMax = EYMax + KThreshY + (CellY)
                     ElseIf KERNEL = SE_KERNEL_TYPE.UNIFORM Then
-                        ' For the uniform kernel the reach is the square root of HX, because the
-                        ' cell test compares squared distance with HX.
-                        KThreshX = HX ^ 0.5
-                        KThreshY = HX ^ 0.5
+                        ' For the uniform kernel HX also serves as the radius, which matches dEx =
+                        ' HX * HX below.
+                        KThreshX = HX
+                        KThreshY = HX
                         EXMin = EXMin - KThreshX - (CellX)
                         EXMax = EXMax + KThreshX + (CellX)
                         EYMin = EYMin - KThreshY - (CellY)
@@ -631,8 +630,8 @@ Friend Class RTKDE
                             End If
 
                             ' The uniform kernel is compared against squared distance, so cells
-                            ' with d^2 < HX get the constant value.
-                            dEx = HX
+                            ' with d^2 < HX^2 get the constant value.
+                            dEx = HX * HX
                     End Select
 
 
@@ -859,7 +858,7 @@ Friend Class RTKDE
                             Else
                                 AOCal = 1 / (Math.PI * dWeightSum * HX * HX)
                             End If
-                            dEx = HX
+                            dEx = HX * HX
                     End Select
 
                     ' Without exclusion the raster is filled strip by strip. Each cell sums the
@@ -1154,7 +1153,7 @@ Friend Class RTKDE
                     dAO = 1 / (Math.PI * dWeightSum * HX * HX)
                 End If
 
-                dEx = HX
+                dEx = HX * HX
         End Select
 
         ' This uses the same kernels and constants as the unexcluded raster path, summed over
