@@ -305,6 +305,28 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub GridSpreadLetsAnActiveCellSpreadAtEveryStep()
+        Dim folder As String = WorkingFolder("gridspread-everystep")
+        ' The one event lands on the bottom right cell; the spread runs left along the bottom row.
+        WriteRaster(folder, "p", String.Join(" ", Enumerable.Repeat("0", 41)), String.Join(" ", Enumerable.Repeat("1", 41)))
+        WriteRaster(folder, "s", String.Join(" ", Enumerable.Repeat("-9999", 41)), String.Join(" ", Enumerable.Repeat("-9999", 40)) & " 1")
+        Directory.CreateDirectory(Path.Combine(folder, "runs"))
+
+        ' binary=FALSE draws 1/erate events a step, binary=TRUE erate: one in 10000 either way.
+        For Each run In {"binary=FALSE, erate=10000", "binary=TRUE, erate=0.0001"}
+            Dim prefix As String = If(run.Contains("TRUE"), "bin", "run")
+            Dim log As String = program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=50, " & run & ", eventduration=100, force=TRUE, spreadconstant=0.5, outfolder=""runs"", prefix=""" & prefix & """);")
+
+            Assert.Contains("Simulation complete.", log)
+            ' Each cell catches from the last one at any later step, so some waits are even (a
+            ' third of them); a cell spreading every other step gives odd waits only.
+            Dim steps = {0}.Concat(File.ReadAllLines(Path.Combine(folder, "runs", prefix & "_rawdata.csv")).Skip(1).
+                Select(Function(l) l.Split(","c)).Where(Function(r) r(6) = "1").Select(Function(r) CInt(r(1)))).ToArray()
+            Assert.Contains(Enumerable.Range(1, steps.Length - 1), Function(k) (steps(k) - steps(k - 1)) Mod 2 = 0)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ContourWritesAClosedLineAroundAPeakAtEachLevel()
         Dim folder As String = WorkingFolder("contour")
         WriteRaster(folder, "g", "1 1 1", "1 9 1", "1 1 1")

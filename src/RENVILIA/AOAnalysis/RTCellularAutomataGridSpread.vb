@@ -435,6 +435,7 @@ Friend Class RTCellularAutomataGridSpread
                             For j = ActiveColMin To ActiveColMax
                                 'if the cell is alive (presumably just in the current time period)...
                                 aBornTimes(i, j, aCurr) = aBornTimes(i, j, aPrev)
+                                aAlive(i, j, aCurr) = aAlive(i, j, aPrev)
                                 ' Born time 0 means never active, -1 means expired, and a positive
                                 ' value is the step of activation. Only never-active cells can
                                 ' catch, so expired cells never reactivate. dSpread > 0 also

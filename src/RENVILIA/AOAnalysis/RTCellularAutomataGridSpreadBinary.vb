@@ -316,6 +316,7 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
                     InformProgress(CInt(Int(TimeStep * 100 / SimulationDuration)))
                     nTotalNewEvents = 0
                     nTotalNewExpires = 0
+                    nNewSpreads = 0
                     nSpread = CInt(RSEvents.NextValue)
 
                     'use FORCE event if necessary and we're at the beginning 
@@ -347,8 +348,8 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
                         ' ends the run with False.
                         Do While nSpread <> 0
                             'get a random row/col and check it
-                            iMainLoopIterand = G_MASTER_RANDOM.Next(0, Rows - 1)
-                            iterand = G_MASTER_RANDOM.Next(0, Cols - 1)
+                            iMainLoopIterand = G_MASTER_RANDOM.Next(0, Rows)
+                            iterand = G_MASTER_RANDOM.Next(0, Cols)
                             If SusceptibilityArray(iMainLoopIterand, iterand) <> -1 Then
 
                                 ' The draw succeeds with probability equal to the cell
@@ -383,6 +384,7 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
                             For iterand = Me.ActiveColMin To Me.ActiveColMax
                                 'let's calculate what the current state of the cell should be for the next time step based on states of cell and adjacent cells in the current time step (i.e.CurrentTimeStepIndex) 
                                 Events(iMainLoopIterand, iterand, NextTimeStepIndex) = Events(iMainLoopIterand, iterand, CurrentTimeStepIndex) 'by default, initialize current state of cell to its state at the next time step; we will override this initialization as we find out more details about this cell
+                                EventsDataBufferA(iMainLoopIterand, iterand, NextTimeStepIndex) = EventsDataBufferA(iMainLoopIterand, iterand, CurrentTimeStepIndex)
                                 'run the spreading rule only for cells which are not active
                                 If Events(iMainLoopIterand, iterand, CurrentTimeStepIndex) = 0 AndAlso SpreadProbArray(iMainLoopIterand, iterand) > 0 Then
                                     'next, calculate the sg value for this center cell (i1,j1) by summing the values of all adjacent cells; the value of the sg or total count of events for the eight adjacent cells can be from 0-8
@@ -494,6 +496,7 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
                                         Events(iMainLoopIterand, iterand, NextTimeStepIndex) = TimeStep
                                         EventsDataBufferA(iMainLoopIterand, iterand, NextTimeStepIndex) = 1
                                         nTotalNewSpreads = nTotalNewSpreads + 1
+                                        nNewSpreads = nNewSpreads + 1
                                         nTotalNewEvents = nTotalNewEvents + 1
                                         UpdateActiveLimits(iMainLoopIterand, iterand)
 
