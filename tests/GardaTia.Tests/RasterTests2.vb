@@ -290,6 +290,20 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub RasterProfileOfAColumnPairsEachValueWithItsCellsY()
+        Dim folder As String = WorkingFolder("rasterprofile-column")
+        WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
+
+        program.SubmitLicensed("raster.profile(in=""g.img"", column=1, out=""profile.RData"");")
+
+        ' Down the first column: 1 at y 25, 4 at y 15, 7 at y 5.
+        Dim psi As New ProcessStartInfo("Rscript", "-e ""load('" & Path.Combine(folder, "profile.RData") & "'); cat(rasterprofile[,1], rasterprofile[,2], rasterprofile[,3])""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using r As Process = Process.Start(psi)
+            Assert.Equal("5 5 5 25 15 5 1 4 7", r.StandardOutput.ReadToEnd().Trim())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GridSpreadWithCertainSpreadActivatesTheWholeGrid()
         Dim folder As String = WorkingFolder("gridspread")
         WriteRaster(folder, "p", "1 1 1", "1 1 1", "1 1 1")

@@ -121,11 +121,12 @@ Namespace RENVILIA.AOAnalysis
                     Next
                 Else
                     RPX(0, 0) = RR.XMin + (RR.CellSizeX / 2) + c * RR.CellSizeX
-                    ' A column profile starts at YMin and its y values increase with i.
-                    RPX(0, 1) = RR.YMin + (RR.CellSizeX / 2)
+                    ' A column profile starts at the top row, where its values are read from,
+                    ' and its y values decrease with i.
+                    RPX(0, 1) = RR.YMax - (RR.CellSizeX / 2)
                     For i = 1 To iNumCells - 1
                         RPX(i, 0) = RPX(0, 0)
-                        RPX(i, 1) = RPX(0, 1) + i * RR.CellSizeY
+                        RPX(i, 1) = RPX(0, 1) - i * RR.CellSizeY
                     Next
                 End If
 
