@@ -341,6 +341,28 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub Hbrsf1WritesTheSamplesIntoTheOutputFolderAndNeedsAnInputThatExists()
+        Dim folder As String = WorkingFolder("hbrsf1")
+        Directory.CreateDirectory(Path.Combine(folder, "out"))
+        program.Submit("setwd(in=""" & folder & """, out=""" & Path.Combine(folder, "out") & """);")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(100 100)", "POINT(200 100)"})
+
+        Dim log As String = program.SubmitLicensed("hbrsf1(in=""pts.shp"", out=""samples.shp"", buffers=c(10), n=3);")
+
+        Assert.Contains("Processing complete.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "samples.shp")))
+        ' The two points as used (1), then three samples within 10 of them.
+        Assert.Equal({1.0, 1.0, 0.0, 0.0, 0.0}, Values(ReadAttributes(Path.Combine(folder, "out", "samples.shp")), "USED"))
+        Dim points = ReadGeometries(Path.Combine(folder, "pts.shp"))
+        Assert.All(ReadGeometries(Path.Combine(folder, "out", "samples.shp")).Skip(2), Sub(p) Assert.True(points.Min(Function(q) q.Distance(p)) <= 10))
+
+        log = program.SubmitLicensed("hbrsf1(in=""missing.shp"", out=""samples2.shp"");")
+
+        Assert.Contains("Could not open input polygon data source.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "missing.shp")))
+    End Sub
+
+    <Fact>
     Public Sub ContourWritesAClosedLineAroundAPeakAtEachLevel()
         Dim folder As String = WorkingFolder("contour")
         WriteRaster(folder, "g", "1 1 1", "1 9 1", "1 1 1")

@@ -432,7 +432,7 @@ Partial Friend Class UICommandInterpreter
         For i = 0 To Parameters.GetUpperBound(0)
             Select Case Parameters(i)
                 Case "in"
-                    oInputFC = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, False, True)
+                    oInputFC = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, True, True)
                     ' A failure here stops reading the remaining arguments, and G_ERROR skips the
                     ' run.
                     If oInputFC Is Nothing OrElse oInputFC.FeatureClass Is Nothing Then
@@ -441,7 +441,7 @@ Partial Friend Class UICommandInterpreter
                         Exit For
                     End If
                 Case "out"
-                    oOutputFC = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, False, True)
+                    oOutputFC = UICommandUtilities.GetFeatureClassInterface(MsgLog, Arguments(i), ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, False, False)
                     If oOutputFC Is Nothing OrElse oOutputFC.FeatureClass Is Nothing Then
                         G_ERROR = True
                         MsgLog.AddMessage("Could not open output polygon data source.", SEMessageType.mtError)
