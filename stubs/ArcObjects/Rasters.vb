@@ -926,19 +926,22 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
             If transformType = esriGeoTransTypeEnum.esriGeoTransPolyOrder0 Then
                 a = {t.Average(Function(p) p.X) - s.Average(Function(p) p.X), 1, 0, t.Average(Function(p) p.Y) - s.Average(Function(p) p.Y), 0, 1}
             Else
-                ' Normal equations of x' = a0 + a1 x + a2 y and y' = a3 + a4 x + a5 y.
+                ' Normal equations of x' = a0 + a1 x + a2 y and y' = a3 + a4 x + a5 y, on coordinates
+                ' centred on their means (large coordinates would swamp the sums); a0 and a3 are then
+                ' carried back from the means.
+                Dim sx = s.Average(Function(p) p.X), sy = s.Average(Function(p) p.Y), tx = t.Average(Function(p) p.X), ty = t.Average(Function(p) p.Y)
                 Dim m(2, 2) As Double, bx(2), by(2) As Double
                 For i As Integer = 0 To n - 1
-                    Dim v = {1.0, s(i).X, s(i).Y}
+                    Dim v = {1.0, s(i).X - sx, s(i).Y - sy}
                     For r As Integer = 0 To 2
                         For c As Integer = 0 To 2
                             m(r, c) += v(r) * v(c)
                         Next
-                        bx(r) += v(r) * t(i).X : by(r) += v(r) * t(i).Y
+                        bx(r) += v(r) * (t(i).X - tx) : by(r) += v(r) * (t(i).Y - ty)
                     Next
                 Next
                 Dim ax = Solve3(m, bx), ay = Solve3(m, by)
-                a = {ax(0), ax(1), ax(2), ay(0), ay(1), ay(2)}
+                a = {tx + ax(0) - ax(1) * sx - ax(2) * sy, ax(1), ax(2), ty + ay(0) - ay(1) * sx - ay(2) * sy, ay(1), ay(2)}
             End If
             DirectCast(ipRaster, Raster).Warp = a
         End Sub

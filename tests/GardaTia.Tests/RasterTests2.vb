@@ -263,6 +263,42 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub ImportHdfAsterRectifiesEachCellOntoItsPlaceOnTheGround()
+        Dim folder As String = WorkingFolder("hdfaster-rectified")
+        ' A 6 x 8 scene of 15 m cells at 45° N on the zone's central meridian, band 1 numbering
+        ' the cells 1 to 48. The corners (upper left, upper right, lower left, lower right) are
+        ' the places of the corner cells, those to the right and below one cell beyond.
+        Dim lat = {45.0005, 45.0005, 45.0005 - 90 / 111132.0, 45.0005 - 90 / 111132.0}, lon = {14.9992, 14.9992 + 120 / 78847.0, 14.9992, 14.9992 + 120 / 78847.0}
+        Dim inv = Globalization.CultureInfo.InvariantCulture
+        File.WriteAllLines(Path.Combine(folder, "vnir.txt"),
+            {"netcdf vnir {", "dimensions:", vbTab & "ImageLine:VNIR_Swath = 6 ;", vbTab & "ImagePixel:VNIR_Swath = 8 ;", "    ""OBJECT = SCENEFOURCORNERS\n"","}.
+            Concat(Enumerable.Range(0, 4).Select(Function(k) "    ""VALUE = (" & lat(k).ToString("R", inv) & ", " & lon(k).ToString("R", inv) & ")\n"",")).
+            Concat({"    ""OBJECT = UTMZONECODE1\n"",", "    ""VALUE = 33\n"",", "data:"}).
+            Concat({"Band1", "Band2", "Band3N"}.SelectMany(Function(b) {" " & b & " =", "  " & String.Join(", ", Enumerable.Range(1, 48)) & " ;"})))
+        File.WriteAllLines(Path.Combine(folder, "swir.txt"),
+            {"data:"}.Concat(Enumerable.Range(4, 6).SelectMany(Function(b) {" Band" & b & " =", "  " & String.Join(", ", Enumerable.Repeat(b, 12)) & " ;"})))
+
+        program.SubmitLicensed("import.hdfaster(in=c(""vnir.txt"", ""swir.txt""), out=""aster.img"");")
+        program.SubmitLicensed("export.asciigrid(in=""asterr.img"", out=""asterr.asc"");")
+
+        ' Each cell's place: its share of the way across and down between the corners, in UTM 33N.
+        Dim utm = New ProjNet.CoordinateSystems.Transformations.CoordinateTransformationFactory().CreateFromCoordinateSystems(
+            ProjNet.CoordinateSystems.GeographicCoordinateSystem.WGS84, ProjNet.CoordinateSystems.ProjectedCoordinateSystem.WGS84_UTM(33, True)).MathTransform
+        Dim corners = Enumerable.Range(0, 4).Select(Function(k) utm.Transform({lon(k), lat(k)})).ToArray()
+        Dim grid = File.ReadAllLines(Path.Combine(folder, "asterr.asc"))
+        Dim h = grid.Take(5).Select(Function(l) Double.Parse(l.Split(" "c)(1), inv)).ToArray()
+        Dim cells As New List(Of String)
+        For r As Integer = 0 To 5
+            For c As Integer = 0 To 7
+                Dim w = {(1 - c / 8) * (1 - r / 6), c / 8 * (1 - r / 6), (1 - c / 8) * r / 6, c / 8 * r / 6}
+                Dim x = Enumerable.Range(0, 4).Sum(Function(k) w(k) * corners(k)(0)), y = Enumerable.Range(0, 4).Sum(Function(k) w(k) * corners(k)(1))
+                cells.Add(grid(6 + CInt(Math.Floor((h(3) + h(1) * h(4) - y) / h(4)))).Split(" "c)(CInt(Math.Floor((x - h(2)) / h(4)))))
+            Next
+        Next
+        Assert.Equal(Enumerable.Range(1, 48).Select(Function(v) v.ToString()), cells)
+    End Sub
+
+    <Fact>
     Public Sub ImportHdfAsterReportsAMissingInputFileAsAnError()
         Dim folder As String = WorkingFolder("hdfaster")
         File.WriteAllText(Path.Combine(folder, "b4to9.txt"), "")
