@@ -150,6 +150,19 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub KdeWithAUniformKernelWritesADensityThatIntegratesToOne()
+        Dim folder As String = WorkingFolder("kde-uniform")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(10 10)", "POINT(30 15)", "POINT(60 40)"})
+        File.WriteAllText(Path.Combine(folder, "pts.prj"), Prj)
+
+        program.SubmitLicensed("kde(in=""pts.shp"", out=""kde.img"", cellsize=1, bandwidth=c(20, 20, 0), kernel=""UNIFORM"");")
+
+        ' Each point spreads over the disc of radius 20; the cells of 1 x 1 sum to the whole.
+        Dim volume As Double = ReadRaster(folder, "kde.img").SelectMany(Function(r) r).Where(Function(v) v > 0).Sum() / 1000000.0
+        Assert.InRange(volume, 0.98, 1.02)
+    End Sub
+
+    <Fact>
     Public Sub IsectPntRstWritesTheCellValueUnderEachPoint()
         Dim folder As String = WorkingFolder("isectpntrst")
         WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
@@ -176,6 +189,20 @@ Public Class RasterTests2
         Dim row = ReadAttributes(Path.Combine(folder, "lines.shp"))(0)
         Assert.Equal(20.0, Convert.ToDouble(row("LWM")), 6)
         Assert.Equal({10.0, 30.0, 10.0}, {"MIN", "MAX", "BEG"}.Select(Function(f) Convert.ToDouble(row(f))))
+    End Sub
+
+    <Fact>
+    Public Sub IsectLineRstTakesAVerticalLineToTheBottomEdgeCellByCellInOrder()
+        Dim folder As String = WorkingFolder("isectlinerst-vertical")
+        WriteRaster(folder, "g", "10", "20", "30")
+        WriteShapefile(Path.Combine(folder, "lines.shp"), {"LINESTRING(5 30, 5 0)"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1}}})
+
+        program.SubmitLicensed("isectlinerst(in=""lines.shp"", raster=""g.img"");")
+
+        ' Down the column: 10 units in each of 10, 20 and 30.
+        Dim row = ReadAttributes(Path.Combine(folder, "lines.shp"))(0)
+        Assert.Equal({20.0, 10.0, 30.0, 10.0, 30.0}, {"LWM", "MIN", "MAX", "BEG", "END"}.Select(Function(f) Convert.ToDouble(row(f))))
     End Sub
 
     <Fact>
@@ -236,6 +263,42 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub ImportHdfAsterRectifiesEachCellOntoItsPlaceOnTheGround()
+        Dim folder As String = WorkingFolder("hdfaster-rectified")
+        ' A 6 x 8 scene of 15 m cells at 45° N on the zone's central meridian, band 1 numbering
+        ' the cells 1 to 48. The corners (upper left, upper right, lower left, lower right) are
+        ' the places of the corner cells, those to the right and below one cell beyond.
+        Dim lat = {45.0005, 45.0005, 45.0005 - 90 / 111132.0, 45.0005 - 90 / 111132.0}, lon = {14.9992, 14.9992 + 120 / 78847.0, 14.9992, 14.9992 + 120 / 78847.0}
+        Dim inv = Globalization.CultureInfo.InvariantCulture
+        File.WriteAllLines(Path.Combine(folder, "vnir.txt"),
+            {"netcdf vnir {", "dimensions:", vbTab & "ImageLine:VNIR_Swath = 6 ;", vbTab & "ImagePixel:VNIR_Swath = 8 ;", "    ""OBJECT = SCENEFOURCORNERS\n"","}.
+            Concat(Enumerable.Range(0, 4).Select(Function(k) "    ""VALUE = (" & lat(k).ToString("R", inv) & ", " & lon(k).ToString("R", inv) & ")\n"",")).
+            Concat({"    ""OBJECT = UTMZONECODE1\n"",", "    ""VALUE = 33\n"",", "data:"}).
+            Concat({"Band1", "Band2", "Band3N"}.SelectMany(Function(b) {" " & b & " =", "  " & String.Join(", ", Enumerable.Range(1, 48)) & " ;"})))
+        File.WriteAllLines(Path.Combine(folder, "swir.txt"),
+            {"data:"}.Concat(Enumerable.Range(4, 6).SelectMany(Function(b) {" Band" & b & " =", "  " & String.Join(", ", Enumerable.Repeat(b, 12)) & " ;"})))
+
+        program.SubmitLicensed("import.hdfaster(in=c(""vnir.txt"", ""swir.txt""), out=""aster.img"");")
+        program.SubmitLicensed("export.asciigrid(in=""asterr.img"", out=""asterr.asc"");")
+
+        ' Each cell's place: its share of the way across and down between the corners, in UTM 33N.
+        Dim utm = New ProjNet.CoordinateSystems.Transformations.CoordinateTransformationFactory().CreateFromCoordinateSystems(
+            ProjNet.CoordinateSystems.GeographicCoordinateSystem.WGS84, ProjNet.CoordinateSystems.ProjectedCoordinateSystem.WGS84_UTM(33, True)).MathTransform
+        Dim corners = Enumerable.Range(0, 4).Select(Function(k) utm.Transform({lon(k), lat(k)})).ToArray()
+        Dim grid = File.ReadAllLines(Path.Combine(folder, "asterr.asc"))
+        Dim h = grid.Take(5).Select(Function(l) Double.Parse(l.Split(" "c)(1), inv)).ToArray()
+        Dim cells As New List(Of String)
+        For r As Integer = 0 To 5
+            For c As Integer = 0 To 7
+                Dim w = {(1 - c / 8) * (1 - r / 6), c / 8 * (1 - r / 6), (1 - c / 8) * r / 6, c / 8 * r / 6}
+                Dim x = Enumerable.Range(0, 4).Sum(Function(k) w(k) * corners(k)(0)), y = Enumerable.Range(0, 4).Sum(Function(k) w(k) * corners(k)(1))
+                cells.Add(grid(6 + CInt(Math.Floor((h(3) + h(1) * h(4) - y) / h(4)))).Split(" "c)(CInt(Math.Floor((x - h(2)) / h(4)))))
+            Next
+        Next
+        Assert.Equal(Enumerable.Range(1, 48).Select(Function(v) v.ToString()), cells)
+    End Sub
+
+    <Fact>
     Public Sub ImportHdfAsterReportsAMissingInputFileAsAnError()
         Dim folder As String = WorkingFolder("hdfaster")
         File.WriteAllText(Path.Combine(folder, "b4to9.txt"), "")
@@ -263,6 +326,20 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub RasterProfileOfAColumnPairsEachValueWithItsCellsY()
+        Dim folder As String = WorkingFolder("rasterprofile-column")
+        WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
+
+        program.SubmitLicensed("raster.profile(in=""g.img"", column=1, out=""profile.RData"");")
+
+        ' Down the first column: 1 at y 25, 4 at y 15, 7 at y 5.
+        Dim psi As New ProcessStartInfo("Rscript", "-e ""load('" & Path.Combine(folder, "profile.RData") & "'); cat(rasterprofile[,1], rasterprofile[,2], rasterprofile[,3])""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using r As Process = Process.Start(psi)
+            Assert.Equal("5 5 5 25 15 5 1 4 7", r.StandardOutput.ReadToEnd().Trim())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GridSpreadWithCertainSpreadActivatesTheWholeGrid()
         Dim folder As String = WorkingFolder("gridspread")
         WriteRaster(folder, "p", "1 1 1", "1 1 1", "1 1 1")
@@ -275,6 +352,50 @@ Public Class RasterTests2
         ' Every cell lies within two cells of the first events, so by step 4 all are active (2).
         Assert.Equal({New Double() {2, 2, 2}, New Double() {2, 2, 2}, New Double() {2, 2, 2}}, ReadRaster(folder, "runs\runi1t4.img"))
         Assert.Equal(5, File.ReadAllLines(Path.Combine(folder, "runs", "run_rawdata.csv")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub GridSpreadLetsAnActiveCellSpreadAtEveryStep()
+        Dim folder As String = WorkingFolder("gridspread-everystep")
+        ' The one event lands on the bottom right cell; the spread runs left along the bottom row.
+        WriteRaster(folder, "p", String.Join(" ", Enumerable.Repeat("0", 41)), String.Join(" ", Enumerable.Repeat("1", 41)))
+        WriteRaster(folder, "s", String.Join(" ", Enumerable.Repeat("-9999", 41)), String.Join(" ", Enumerable.Repeat("-9999", 40)) & " 1")
+        Directory.CreateDirectory(Path.Combine(folder, "runs"))
+
+        ' binary=FALSE draws 1/erate events a step, binary=TRUE erate: one in 10000 either way.
+        For Each run In {"binary=FALSE, erate=10000", "binary=TRUE, erate=0.0001"}
+            Dim prefix As String = If(run.Contains("TRUE"), "bin", "run")
+            Dim log As String = program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=50, " & run & ", eventduration=100, force=TRUE, spreadconstant=0.5, outfolder=""runs"", prefix=""" & prefix & """);")
+
+            Assert.Contains("Simulation complete.", log)
+            ' Each cell catches from the last one at any later step, so some waits are even (a
+            ' third of them); a cell spreading every other step gives odd waits only.
+            Dim steps = {0}.Concat(File.ReadAllLines(Path.Combine(folder, "runs", prefix & "_rawdata.csv")).Skip(1).
+                Select(Function(l) l.Split(","c)).Where(Function(r) r(6) = "1").Select(Function(r) CInt(r(1)))).ToArray()
+            Assert.Contains(Enumerable.Range(1, steps.Length - 1), Function(k) (steps(k) - steps(k - 1)) Mod 2 = 0)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Hbrsf1WritesTheSamplesIntoTheOutputFolderAndNeedsAnInputThatExists()
+        Dim folder As String = WorkingFolder("hbrsf1")
+        Directory.CreateDirectory(Path.Combine(folder, "out"))
+        program.Submit("setwd(in=""" & folder & """, out=""" & Path.Combine(folder, "out") & """);")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(100 100)", "POINT(200 100)"})
+
+        Dim log As String = program.SubmitLicensed("hbrsf1(in=""pts.shp"", out=""samples.shp"", buffers=c(10), n=3);")
+
+        Assert.Contains("Processing complete.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "samples.shp")))
+        ' The two points as used (1), then three samples within 10 of them.
+        Assert.Equal({1.0, 1.0, 0.0, 0.0, 0.0}, Values(ReadAttributes(Path.Combine(folder, "out", "samples.shp")), "USED"))
+        Dim points = ReadGeometries(Path.Combine(folder, "pts.shp"))
+        Assert.All(ReadGeometries(Path.Combine(folder, "out", "samples.shp")).Skip(2), Sub(p) Assert.True(points.Min(Function(q) q.Distance(p)) <= 10))
+
+        log = program.SubmitLicensed("hbrsf1(in=""missing.shp"", out=""samples2.shp"");")
+
+        Assert.Contains("Could not open input polygon data source.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "missing.shp")))
     End Sub
 
     <Fact>
