@@ -132,6 +132,18 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub LeastCostPathPassesNodesWithoutOutgoingEdges()
+        ' One-way edges 1>2 (2), 1>4, 4>3, 3>5 (1 each): nodes 2 and 5 have no outgoing edge, 6 none at all.
+        File.WriteAllLines(InFile("onodes.txt"), {"NID,X,Y", "1,0,0", "2,10,0", "3,20,0", "4,10,10", "5,30,0", "6,50,50"})
+        File.WriteAllLines(InFile("oedges.txt"), {"EID,FROM,TO,W,TWOWAY", "1,1,2,2,F", "2,1,4,1,F", "3,4,3,1,F", "4,3,5,1,F"})
+        Assert.Contains("4 edges added to graph", program.SubmitLicensed("graph.generate(nodefile=""onodes.txt"", edgefile=""oedges.txt"", distanceweighted=FALSE, out=""oneway.xml"");"))
+        Dim log = program.SubmitLicensed("graph.leastcostpath(in=""../out/oneway.xml"", source=1, target=5);")
+        Assert.Contains("Path cost: 3", log)
+        Assert.Contains("Path nodes: 1, 4, 3, 5", log)
+        Assert.DoesNotContain("Path cost", program.SubmitLicensed("graph.leastcostpath(in=""../out/oneway.xml"", source=6, target=2);"))
+    End Sub
+
+    <Fact>
     Public Sub MinimumSpanningTreeKeepsTheLightestEdges()
         WriteSquareGraph()
         Dim log = program.SubmitLicensed("graph.minimumspanningtree(in=""../out/square.xml"", outpoints=""mstnodes.shp"", outlines=""mst.shp"");")

@@ -298,16 +298,21 @@ Namespace RENVILIA.Graphs
             ReDim LUTEdgesF(NodeCnt - 1)
             ReDim LUTEdgesT(NodeCnt - 1)
             iCnt = 0 'reinitialize
-            For ii = 0 To EdgeCnt - 2 'for every row
-                If EdgeNIDF(ii) <> iCnt Then 'if node changes in sort order (DO NOT CHANGE TO ZERO BASED LOOP)
+            For ii = 0 To EdgeCnt - 1 'for every row
+                Do While EdgeNIDF(ii) <> iCnt 'while node changes in sort order
                     ' Each change of from-node closes the previous node's range at ii-1 and opens
-                    ' the next node's range at ii.
+                    ' the next node's range at ii; a node without edges gets the empty range ii
+                    ' to ii-1.
                     LUTEdgesT(iCnt) = ii - 1 'set previous ToPtr value
                     iCnt = iCnt + 1 'increment one node
                     LUTEdgesF(iCnt) = ii 'set new current FromPtr value
-                End If
+                Loop
             Next ii
-            LUTEdgesT(NodeCnt - 1) = EdgeCnt - 1 'set final ToPtr value
+            LUTEdgesT(iCnt) = EdgeCnt - 1 'set final ToPtr value
+            For iCnt = iCnt + 1 To NodeCnt - 1 'nodes after the last row have no edges
+                LUTEdgesF(iCnt) = EdgeCnt
+                LUTEdgesT(iCnt) = EdgeCnt - 1
+            Next iCnt
 
         Catch ex As Exception
             G_ERROR = True
