@@ -156,6 +156,14 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub MinimumSpanningTreeOfAVisibilityGraphJoinsEveryNode()
+        ShapefileData.WriteShapefile(InFile("blocks.shp"), {"POLYGON((1 1, 2 9, 9 11, 11 2, 1 1))", "POLYGON((21 3, 23 12, 31 9, 28 1, 21 3))"})
+        Assert.Contains("8 nodes added to graph", program.SubmitLicensed("graph.generatefdcore(in=""blocks.shp"", out=""vis.xml"");"))
+        Assert.Contains("7 edges in minimum spanning tree", program.SubmitLicensed("graph.minimumspanningtree(in=""../out/vis.xml"", outpoints=""mstnodes.shp"", outlines=""mst.shp"");"))
+        Assert.Equal(7, ShapefileData.ReadAttributes(OutFile("mst.shp")).Select(Function(r) CInt(r("EDGEID"))).Distinct().Count())
+    End Sub
+
+    <Fact>
     Public Sub MeshCoversTheExtentWithEquilateralTriangles()
         ShapefileData.WriteShapefile(InFile("area.shp"), {"POLYGON((0 0, 0 30, 20 30, 20 0, 0 0))"})
         Dim log = program.SubmitLicensed("graph.genmesh(in=""area.shp"", edgelength=10, outpoints=""meshpts.shp"", outlines=""mesh.shp"");")

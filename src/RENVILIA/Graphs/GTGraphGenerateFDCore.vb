@@ -276,7 +276,7 @@ Friend Class GTGraphGenerateFDCore
                             ' Every edge added here has weight 1.
                             UID = CInt(UT.GetID(XYV(k, 0), XYV(k, 1)))
                             If UID >= 0 AndAlso iLastNode <> UID Then
-                                GD.AddEdge(iEdgeID, iLastNode, UID, 1, True, True)
+                                If GD.AddEdge(iEdgeID, iLastNode, UID, 1, True, True) Then iEdgeID += 1
                                 If bWriteOutput Then
                                     PT2 = New PointClass
                                     PT2.PutCoords(XYV(k, 0), XYV(k, 1))
