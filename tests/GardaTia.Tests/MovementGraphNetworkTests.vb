@@ -193,6 +193,19 @@ Public Class MovementGraphNetworkTests
         Assert.Contains(edges, Function(e) e.Coordinates.First().Equals2D(New NetTopologySuite.Geometries.Coordinate(11, 2)) AndAlso e.Coordinates.Last().Equals2D(New NetTopologySuite.Geometries.Coordinate(21, 3)))
     End Sub
 
+    <Fact>
+    Public Sub VisibilityGraphFinishesWithBarrierEdgesInARow()
+        ShapefileData.WriteShapefile(InFile("row.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"})
+        Dim run = Threading.Tasks.Task.Run(Function() program.SubmitLicensed("graph.generatefdcore(in=""row.shp"", out=""row.xml"", outnodes=""rownodes.shp"", outedges=""rowedges.shp"");"))
+        Assert.True(run.Wait(TimeSpan.FromMinutes(1)), "graph.generatefdcore did not finish")
+        Dim squares = ShapefileData.ReadGeometries(InFile("row.shp"))
+        Dim edges = ShapefileData.ReadGeometries(OutFile("rowedges.shp"))
+        Assert.All(edges, Sub(e) Assert.All(squares, Sub(b) Assert.True(e.Relate(b, "F********"), e.ToString())))
+        ' The vertices along the squares' bottom and top sides see each other past the gap.
+        Dim pairs = edges.Select(Function(e) String.Join("-", e.Coordinates.Select(Function(c) c.X & " " & c.Y).OrderBy(Function(c) c))).ToList()
+        Assert.Subset(pairs.ToHashSet(), New HashSet(Of String) From {"0 0-20 0", "0 0-30 0", "10 0-30 0", "0 10-20 10", "0 10-30 10", "10 10-30 10"})
+    End Sub
+
     Private Const Utm30N As String = "PROJCS[""WGS_1984_UTM_Zone_30N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-3.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]"
 
     ''' <summary>

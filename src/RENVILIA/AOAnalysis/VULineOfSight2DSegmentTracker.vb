@@ -156,7 +156,10 @@ Friend Class VULineOfSight2DSegmentTracker
                     'Do nothing, when the other vertex is the source have a 0 'Angf'
                 Else
                     SegInt.IntersectSegments(CX, CY, NX, NY, FX(i), FY(i), TX(i), TY(i))
-                    If SegInt.bHasIntersection Then
+                    ' Only hits beyond the point just reached count: a barrier along the ray is
+                    ' not hit (collinear segments do not intersect), and a nearer hit would send
+                    ' the sweep back.
+                    If SegInt.bHasIntersection AndAlso DistanceBetweenCoords(CX, CY, SegInt.PointX, SegInt.PointY) > DistanceBetweenCoords(CX, CY, LastX, LastY) Then
                         If Not bHasClosest Then
                             ClosestIndex = i
                             ClosestX = SegInt.PointX
