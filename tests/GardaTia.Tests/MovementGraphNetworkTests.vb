@@ -194,6 +194,16 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub MeshWritesEveryRowOfNodes()
+        ShapefileData.WriteShapefile(InFile("strip.shp"), {"POLYGON((0 0, 0 9, 26 9, 26 0, 0 0))"})
+        program.SubmitLicensed("graph.genmesh(in=""strip.shp"", edgelength=5, outpoints=""strippts.shp"", outlines=""striplines.shp"");")
+        ' Three rows of 6 nodes, 4.33 apart from y = 9 down to y = 0.34.
+        Dim pts = ShapefileData.ReadGeometries(OutFile("strippts.shp"))
+        Assert.Equal({6, 6, 6}, pts.GroupBy(Function(p) System.Math.Round(p.Coordinate.Y, 6)).OrderByDescending(Function(g) g.Key).Select(Function(g) g.Count()))
+        Assert.Equal(9 - 10 * System.Math.Cos(System.Math.PI / 6), pts.Min(Function(p) p.Coordinate.Y), 6)
+    End Sub
+
+    <Fact>
     Public Sub VisibilityGraphFinishesWithBarrierEdgesInARow()
         ShapefileData.WriteShapefile(InFile("row.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"})
         Dim run = Threading.Tasks.Task.Run(Function() program.SubmitLicensed("graph.generatefdcore(in=""row.shp"", out=""row.xml"", outnodes=""rownodes.shp"", outedges=""rowedges.shp"");"))

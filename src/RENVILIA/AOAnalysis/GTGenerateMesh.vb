@@ -232,8 +232,8 @@ Namespace RENVILIA.AOAnalysis
                         Next
                     End If
 
-                    ' Nodes are written only in even strips, and each even strip writes both of
-                    ' its rows (2 * NCols points). Odd strips reuse those rows.
+                    ' Each even strip writes both of its rows (2 * NCols points). Odd strips
+                    ' reuse those rows, and an odd last strip writes its lower row too.
                     If y Mod 2 = 0 Then 'for all even rows
                         For x = 0 To NCols - 1
                             If Flag1(x) Then
@@ -253,7 +253,8 @@ Namespace RENVILIA.AOAnalysis
 
                             End If
                         Next
-
+                    End If
+                    If y Mod 2 = 0 Or y = NRows - 1 Then
                         For x = 0 To NCols - 1
                             If Flag2(x) Then
                                 Dim pPtTemp As New Point
