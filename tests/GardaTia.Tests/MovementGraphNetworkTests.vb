@@ -67,6 +67,17 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub SimpleCrwLinesCarryTheStepTheyDraw()
+        ShapefileData.WriteShapefile(InFile("starts.shp"), {"POINT(0 0)"}, New Dictionary(Of String, Object()) From {{"ANIMAL", New Object() {7}}})
+        program.SubmitLicensed("movement.simplecrw(in=""starts.shp"", uidfield=""ANIMAL"", out=""walk.shp"", outlines=""steps.shp"", steps=4, iters=2, tadistr=c(uniform, -90, 90), sldistr=c(uniform, 5, 15));")
+        Dim lines = ShapefileData.ReadGeometries(OutFile("steps.shp"))
+        Dim lengths = ShapefileData.ReadAttributes(OutFile("steps.shp")).Select(Function(r) CDbl(r("STEPLENGTH"))).ToList()
+        ' The generator blanks its last row, so the last line of each path carries -999.
+        Assert.Equal({4, 8}, Enumerable.Range(0, 8).Where(Function(i) lengths(i) = -999).Select(Function(i) i + 1))
+        Assert.All(Enumerable.Range(0, 8).Where(Function(i) lengths(i) <> -999), Sub(i) Assert.Equal(lines(i).Length, lengths(i), 6))
+    End Sub
+
+    <Fact>
     Public Sub SsfSamplesDrawStepsFromEachObservedLocation()
         WritePath("obs.shp", 0, 0, 0, 10, 0, 20, 10, 20)
         Dim log = program.SubmitLicensed("movement.ssfsamples(in=""obs.shp"", uidfield=""UID"", orderfield=""ORDER"", out=""samples.shp"", n=3, tadistr=c(uniform, 90, 90), sldistr=c(uniform, 5, 5), includeobserved=TRUE);")

@@ -369,8 +369,8 @@ Friend Class MMRandomWalks
 
                       If OutLines Then
                         ' A path of n rows yields n - 1 segments. Segment j runs from row j to row
-                        ' j + 1 and carries the turn angle, step length and bearing of row j, so
-                        ' its STEP matches the point at the segment's start.
+                        ' j + 1 and carries the turn angle, step length and bearing of row j + 1,
+                        ' the step that draws it; its STEP matches the point at the segment's start.
                         For j = 0 To sVals.GetUpperBound(0) - 1
                           pLine = New PolylineClass
                           pFP = New PointClass
@@ -386,9 +386,9 @@ Friend Class MMRandomWalks
                           FBOutL.Value(OIDIdxL) = FLatest.Value(IDIdx)
                           FBOutL.Value(ITIdxL) = i
                           FBOutL.Value(STIdxL) = j + 1
-                          FBOutL.Value(TIdxL) = sVals(j, 2)
-                          FBOutL.Value(SIdxL) = sVals(j, 3)
-                          FBOutL.Value(BIdxL) = sVals(j, 4)
+                          FBOutL.Value(TIdxL) = sVals(j + 1, 2)
+                          FBOutL.Value(SIdxL) = sVals(j + 1, 3)
+                          FBOutL.Value(BIdxL) = sVals(j + 1, 4)
                           FCursOutL.InsertFeature(FBOutL)
                           l += 1
                           If l = 500 Then
@@ -726,9 +726,9 @@ Friend Class MMRandomWalks
                           FBOutL.Value(OIDIdxL) = FLatest.Value(IDIdx)
                           FBOutL.Value(ITIdxL) = i
                           FBOutL.Value(STIdxL) = j + 1
-                          FBOutL.Value(TIdxL) = sVals(j, 2)
-                          FBOutL.Value(SIdxL) = sVals(j, 3)
-                          FBOutL.Value(BIdxL) = sVals(j, 4)
+                          FBOutL.Value(TIdxL) = sVals(j + 1, 2)
+                          FBOutL.Value(SIdxL) = sVals(j + 1, 3)
+                          FBOutL.Value(BIdxL) = sVals(j + 1, 4)
                           FCursOutL.InsertFeature(FBOutL)
                           l += 1
                           If l = 500 Then
@@ -972,9 +972,9 @@ Friend Class MMRandomWalks
                           FBOutL.Value(OIDIdxL) = FLatest.Value(IDIdx)
                           FBOutL.Value(ITIdxL) = i
                           FBOutL.Value(STIdxL) = j + 1
-                          FBOutL.Value(TIdxL) = sVals(j, 2)
-                          FBOutL.Value(SIdxL) = sVals(j, 3)
-                          FBOutL.Value(BIdxL) = sVals(j, 4)
+                          FBOutL.Value(TIdxL) = sVals(j + 1, 2)
+                          FBOutL.Value(SIdxL) = sVals(j + 1, 3)
+                          FBOutL.Value(BIdxL) = sVals(j + 1, 4)
                           FCursOutL.InsertFeature(FBOutL)
                           l += 1
                           If l = 500 Then
