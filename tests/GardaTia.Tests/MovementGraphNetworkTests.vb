@@ -115,6 +115,14 @@ Public Class MovementGraphNetworkTests
         Assert.Equal({"5 5", "20 5", "105 5"}, ShapefileData.ReadGeometries(OutFile("pnodes.shp")).Select(Function(g) g.Coordinate.X & " " & g.Coordinate.Y))
     End Sub
 
+    <Fact>
+    Public Sub GraphFromPolygonsNumbersItsEdgesAndLinks()
+        ShapefileData.WriteShapefile(InFile("patches.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((15 0, 15 10, 25 10, 25 0, 15 0))", "POLYGON((30 0, 30 10, 40 10, 40 0, 30 0))"}, New Dictionary(Of String, Object()) From {{"PID", New Object() {1, 2, 3}}})
+        Assert.Contains("2 edges written.", program.SubmitLicensed("graph.createfrompolygons(in=""patches.shp"", uidfield=""PID"", threshold=10, out=""pedges.shp"", outlinks=""links.shp"", outnodes=""pnodes.shp"", nodefile=""pnodes.txt"", edgefile=""pedges.txt"");"))
+        Assert.Equal({1, 2}, ShapefileData.ReadAttributes(OutFile("pedges.shp")).Select(Function(r) CInt(r("EDGEUID"))))
+        Assert.Equal({1, 2}, ShapefileData.ReadAttributes(OutFile("links.shp")).Select(Function(r) CInt(r("EDGEUID"))))
+    End Sub
+
     ''' <summary>A square 1-2-3-4 of side 10 with the diagonal 1-3, edge weights in W, written as square.xml.</summary>
     Private Sub WriteSquareGraph()
         ShapefileData.WriteShapefile(InFile("gnodes.shp"), {"POINT(0 0)", "POINT(10 0)", "POINT(10 10)", "POINT(0 10)"}, New Dictionary(Of String, Object()) From {{"NID", New Object() {1, 2, 3, 4}}})

@@ -534,6 +534,7 @@ Friend Class GTNodeConnection
                                                                         pNode.NodeY(iNeighbourIndex))
 
                                     pFeatureBuff.Shape = pLine
+                                    pFeatureBuff.Value(iEdgeUID) = iUIDCode
                                     ' 06042006 Now the link is directed!
                                     pFeatureBuff.Value(iIDFrom) = pNode.NodeEID(i)
                                     ' The coordinates of the neighbour come from its internal node
@@ -558,6 +559,7 @@ Friend Class GTNodeConnection
                                     pLine.FromPoint = pPntFrom
                                     pLine.ToPoint = pPntTo
                                     pFeatureOutPntFeatureBuffer.Shape = pLine
+                                    pFeatureOutPntFeatureBuffer.Value(iEdgeUIDLink) = iUIDCode
                                     pFeatureOutPntFeatureBuffer.Value(iFromNodeLink) = pNode.NodeEID(i)
                                     pFeatureOutPntFeatureBuffer.Value(iToNodeLink) = pNode.NodeEID(iNeighbourIndex)
                                     pFeatureOutPntFeatureBuffer.Value(iLengthLink) = dEdgeLength
