@@ -284,6 +284,15 @@ Public Class MovementGraphNetworkTests
         Assert.All(rows, Sub(r) Assert.Equal(1.0, CDbl(r("DIST1")), 6))
     End Sub
 
+    <Fact>
+    Public Sub NetworkGrowWithAMissingUidFieldAnswersTheToolsMessage()
+        WriteNetwork()
+        ShapefileData.WriteShapefile(InFile("sources.shp"), {"POINT(50 -1)"}, New Dictionary(Of String, Object()) From {{"SID", New Object() {1}}})
+        Dim log = program.SubmitLicensed("network.grow(in=""sources.shp"", uidfield=""NOSUCH"", network=""net.gdb!transport!streets"", impedance=""Minutes"", maxcost=1, out=""grow"");")
+        Assert.Contains("Source point UID field not found.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "out", "grow", "NTGROW_1.shp")))
+    End Sub
+
     ''' <summary>
     ''' habitat.img: 10 by 10 cells of 10 over 0..100, 0 west of x = 50 and 1 east of it; a
     ''' boundary square over the same extent; a start point at (55, 50).

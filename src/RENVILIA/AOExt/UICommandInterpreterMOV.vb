@@ -1060,13 +1060,13 @@ Partial Friend Class UICommandInterpreter
             GR.SetOutputFolder(sOut)
             GR.SetInputSourcePoints(FCI, sUID)
             GR.EstablishNASettings(pFDS, sNDS, sImpedance, bOneWay, bHierarchy, dMaxCost)
-            N = GR.ProcessSourcePoints()
-            GR.Close()
 
             For i = 0 To GR.MsgLog.MessageCount - 1
                 MsgLog.AddMessage(GR.MsgLog.MessageText(i), GR.MsgLog.MessageType(i))
                 If GR.MsgLog.MessageType(i) = SEMessageType.mtError Then G_ERROR = True
             Next
+            If Not G_ERROR Then N = GR.ProcessSourcePoints()
+            GR.Close()
             If Not G_ERROR Then MsgLog.AddMessage(N & " source points processed.", SEMessageType.mtMessage)
 
         Catch ex As Exception
