@@ -67,6 +67,17 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub SimpleCrwLinesCarryTheStepTheyDraw()
+        ShapefileData.WriteShapefile(InFile("starts.shp"), {"POINT(0 0)"}, New Dictionary(Of String, Object()) From {{"ANIMAL", New Object() {7}}})
+        program.SubmitLicensed("movement.simplecrw(in=""starts.shp"", uidfield=""ANIMAL"", out=""walk.shp"", outlines=""steps.shp"", steps=4, iters=2, tadistr=c(uniform, -90, 90), sldistr=c(uniform, 5, 15));")
+        Dim lines = ShapefileData.ReadGeometries(OutFile("steps.shp"))
+        Dim lengths = ShapefileData.ReadAttributes(OutFile("steps.shp")).Select(Function(r) CDbl(r("STEPLENGTH"))).ToList()
+        ' The generator blanks its last row, so the last line of each path carries -999.
+        Assert.Equal({4, 8}, Enumerable.Range(0, 8).Where(Function(i) lengths(i) = -999).Select(Function(i) i + 1))
+        Assert.All(Enumerable.Range(0, 8).Where(Function(i) lengths(i) <> -999), Sub(i) Assert.Equal(lines(i).Length, lengths(i), 6))
+    End Sub
+
+    <Fact>
     Public Sub SsfSamplesDrawStepsFromEachObservedLocation()
         WritePath("obs.shp", 0, 0, 0, 10, 0, 20, 10, 20)
         Dim log = program.SubmitLicensed("movement.ssfsamples(in=""obs.shp"", uidfield=""UID"", orderfield=""ORDER"", out=""samples.shp"", n=3, tadistr=c(uniform, 90, 90), sldistr=c(uniform, 5, 5), includeobserved=TRUE);")
@@ -104,6 +115,14 @@ Public Class MovementGraphNetworkTests
         Assert.Equal({"5 5", "20 5", "105 5"}, ShapefileData.ReadGeometries(OutFile("pnodes.shp")).Select(Function(g) g.Coordinate.X & " " & g.Coordinate.Y))
     End Sub
 
+    <Fact>
+    Public Sub GraphFromPolygonsNumbersItsEdgesAndLinks()
+        ShapefileData.WriteShapefile(InFile("patches.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((15 0, 15 10, 25 10, 25 0, 15 0))", "POLYGON((30 0, 30 10, 40 10, 40 0, 30 0))"}, New Dictionary(Of String, Object()) From {{"PID", New Object() {1, 2, 3}}})
+        Assert.Contains("2 edges written.", program.SubmitLicensed("graph.createfrompolygons(in=""patches.shp"", uidfield=""PID"", threshold=10, out=""pedges.shp"", outlinks=""links.shp"", outnodes=""pnodes.shp"", nodefile=""pnodes.txt"", edgefile=""pedges.txt"");"))
+        Assert.Equal({1, 2}, ShapefileData.ReadAttributes(OutFile("pedges.shp")).Select(Function(r) CInt(r("EDGEUID"))))
+        Assert.Equal({1, 2}, ShapefileData.ReadAttributes(OutFile("links.shp")).Select(Function(r) CInt(r("EDGEUID"))))
+    End Sub
+
     ''' <summary>A square 1-2-3-4 of side 10 with the diagonal 1-3, edge weights in W, written as square.xml.</summary>
     Private Sub WriteSquareGraph()
         ShapefileData.WriteShapefile(InFile("gnodes.shp"), {"POINT(0 0)", "POINT(10 0)", "POINT(10 10)", "POINT(0 10)"}, New Dictionary(Of String, Object()) From {{"NID", New Object() {1, 2, 3, 4}}})
@@ -132,6 +151,18 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub LeastCostPathPassesNodesWithoutOutgoingEdges()
+        ' One-way edges 1>2 (2), 1>4, 4>3, 3>5 (1 each): nodes 2 and 5 have no outgoing edge, 6 none at all.
+        File.WriteAllLines(InFile("onodes.txt"), {"NID,X,Y", "1,0,0", "2,10,0", "3,20,0", "4,10,10", "5,30,0", "6,50,50"})
+        File.WriteAllLines(InFile("oedges.txt"), {"EID,FROM,TO,W,TWOWAY", "1,1,2,2,F", "2,1,4,1,F", "3,4,3,1,F", "4,3,5,1,F"})
+        Assert.Contains("4 edges added to graph", program.SubmitLicensed("graph.generate(nodefile=""onodes.txt"", edgefile=""oedges.txt"", distanceweighted=FALSE, out=""oneway.xml"");"))
+        Dim log = program.SubmitLicensed("graph.leastcostpath(in=""../out/oneway.xml"", source=1, target=5);")
+        Assert.Contains("Path cost: 3", log)
+        Assert.Contains("Path nodes: 1, 4, 3, 5", log)
+        Assert.DoesNotContain("Path cost", program.SubmitLicensed("graph.leastcostpath(in=""../out/oneway.xml"", source=6, target=2);"))
+    End Sub
+
+    <Fact>
     Public Sub MinimumSpanningTreeKeepsTheLightestEdges()
         WriteSquareGraph()
         Dim log = program.SubmitLicensed("graph.minimumspanningtree(in=""../out/square.xml"", outpoints=""mstnodes.shp"", outlines=""mst.shp"");")
@@ -141,6 +172,14 @@ Public Class MovementGraphNetworkTests
         Assert.Equal({1, 2}, ids.Take(2))
         Assert.Contains(ids(2), {3, 4})
         Assert.Equal(4, ShapefileData.ReadGeometries(OutFile("mstnodes.shp")).Count)
+    End Sub
+
+    <Fact>
+    Public Sub MinimumSpanningTreeOfAVisibilityGraphJoinsEveryNode()
+        ShapefileData.WriteShapefile(InFile("blocks.shp"), {"POLYGON((1 1, 2 9, 9 11, 11 2, 1 1))", "POLYGON((21 3, 23 12, 31 9, 28 1, 21 3))"})
+        Assert.Contains("8 nodes added to graph", program.SubmitLicensed("graph.generatefdcore(in=""blocks.shp"", out=""vis.xml"");"))
+        Assert.Contains("7 edges in minimum spanning tree", program.SubmitLicensed("graph.minimumspanningtree(in=""../out/vis.xml"", outpoints=""mstnodes.shp"", outlines=""mst.shp"");"))
+        Assert.Equal(7, ShapefileData.ReadAttributes(OutFile("mst.shp")).Select(Function(r) CInt(r("EDGEID"))).Distinct().Count())
     End Sub
 
     <Fact>
@@ -171,6 +210,29 @@ Public Class MovementGraphNetworkTests
                               Assert.All(blocks, Sub(b) Assert.True(e.Relate(b, "F********"), e.ToString()))
                           End Sub)
         Assert.Contains(edges, Function(e) e.Coordinates.First().Equals2D(New NetTopologySuite.Geometries.Coordinate(11, 2)) AndAlso e.Coordinates.Last().Equals2D(New NetTopologySuite.Geometries.Coordinate(21, 3)))
+    End Sub
+
+    <Fact>
+    Public Sub MeshWritesEveryRowOfNodes()
+        ShapefileData.WriteShapefile(InFile("strip.shp"), {"POLYGON((0 0, 0 9, 26 9, 26 0, 0 0))"})
+        program.SubmitLicensed("graph.genmesh(in=""strip.shp"", edgelength=5, outpoints=""strippts.shp"", outlines=""striplines.shp"");")
+        ' Three rows of 6 nodes, 4.33 apart from y = 9 down to y = 0.34.
+        Dim pts = ShapefileData.ReadGeometries(OutFile("strippts.shp"))
+        Assert.Equal({6, 6, 6}, pts.GroupBy(Function(p) System.Math.Round(p.Coordinate.Y, 6)).OrderByDescending(Function(g) g.Key).Select(Function(g) g.Count()))
+        Assert.Equal(9 - 10 * System.Math.Cos(System.Math.PI / 6), pts.Min(Function(p) p.Coordinate.Y), 6)
+    End Sub
+
+    <Fact>
+    Public Sub VisibilityGraphFinishesWithBarrierEdgesInARow()
+        ShapefileData.WriteShapefile(InFile("row.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"})
+        Dim run = Threading.Tasks.Task.Run(Function() program.SubmitLicensed("graph.generatefdcore(in=""row.shp"", out=""row.xml"", outnodes=""rownodes.shp"", outedges=""rowedges.shp"");"))
+        Assert.True(run.Wait(TimeSpan.FromMinutes(1)), "graph.generatefdcore did not finish")
+        Dim squares = ShapefileData.ReadGeometries(InFile("row.shp"))
+        Dim edges = ShapefileData.ReadGeometries(OutFile("rowedges.shp"))
+        Assert.All(edges, Sub(e) Assert.All(squares, Sub(b) Assert.True(e.Relate(b, "F********"), e.ToString())))
+        ' The vertices along the squares' bottom and top sides see each other past the gap.
+        Dim pairs = edges.Select(Function(e) String.Join("-", e.Coordinates.Select(Function(c) c.X & " " & c.Y).OrderBy(Function(c) c))).ToList()
+        Assert.Subset(pairs.ToHashSet(), New HashSet(Of String) From {"0 0-20 0", "0 0-30 0", "10 0-30 0", "0 10-20 10", "0 10-30 10", "10 10-30 10"})
     End Sub
 
     Private Const Utm30N As String = "PROJCS[""WGS_1984_UTM_Zone_30N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-3.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]"
@@ -220,6 +282,15 @@ Public Class MovementGraphNetworkTests
         Assert.Equal(1.0, rows.Max(Function(r) CDbl(r("CUMTO"))), 6)
         Assert.Equal(0.0, rows.Min(Function(r) CDbl(r("CUMFROM"))), 6)
         Assert.All(rows, Sub(r) Assert.Equal(1.0, CDbl(r("DIST1")), 6))
+    End Sub
+
+    <Fact>
+    Public Sub NetworkGrowWithAMissingUidFieldAnswersTheToolsMessage()
+        WriteNetwork()
+        ShapefileData.WriteShapefile(InFile("sources.shp"), {"POINT(50 -1)"}, New Dictionary(Of String, Object()) From {{"SID", New Object() {1}}})
+        Dim log = program.SubmitLicensed("network.grow(in=""sources.shp"", uidfield=""NOSUCH"", network=""net.gdb!transport!streets"", impedance=""Minutes"", maxcost=1, out=""grow"");")
+        Assert.Contains("Source point UID field not found.", log)
+        Assert.False(File.Exists(Path.Combine(folder, "out", "grow", "NTGROW_1.shp")))
     End Sub
 
     ''' <summary>
