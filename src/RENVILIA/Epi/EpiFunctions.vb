@@ -87,6 +87,7 @@ Namespace RENVILIA.Epi
                                 a = x(i - 1)
                                 c = x(i)
                                 b = (c - a) / 10
+                                Exit For
                             End If
                         Next
                     Loop
