@@ -52,8 +52,8 @@ Partial Friend Class EpiSimController
         ' The header row is built only from the first iteration's time grid. Every iteration uses
         ' the same dDur and dStep, so all rows share those columns.
         If i = 0 Then 'Set the time series...
-          SimTime = pSim.SimulationTimeSeriesT : stg = "TIME"
-          For K = 0 To SimTime.GetUpperBound(0) : stg &= ",T" & SimTime(K) : Next K
+          SimTime = pSim.SimulationTimeSeriesT : stg = "T" & SimTime(0)
+          For K = 1 To SimTime.GetUpperBound(0) : stg &= ",T" & SimTime(K) : Next K
           pSSW.WriteLine(stg) : pERSW.WriteLine(stg) : pISSW.WriteLine(stg)
           pNSW.WriteLine(stg) : pPersSW.WriteLine(stg)
         End If

@@ -340,14 +340,14 @@ Namespace RENVILIA.Epi
                     ISim = ISim + Simul.Calculate2()
 
                     ' The header row is built once from the first run's time axis, prefixed with
-                    ' T. Times 0 and 0.5 give "TIME,T0,T0.5". All five raw files share this
+                    ' T. Times 0 and 0.5 give "T0,T0.5". All five raw files share this
                     ' header.
                     If Iter = 0 Then
                         SimTime = Simul.SimulationTimeSeriesT
 
                         'add these lines 8/18/2015
-                        sData = "TIME"
-                        For t As Integer = 0 To SimTime.GetUpperBound(0)
+                        sData = "T" & SimTime(0)
+                        For t As Integer = 1 To SimTime.GetUpperBound(0)
                             sData = sData & ",T" & SimTime(t)
                         Next
                         fSout.WriteLine(sData)

@@ -110,8 +110,8 @@ Namespace RENVILIA.Epi
                     'Only get simulated times needed to generate graph iter 1 only
                     If i = 0 Then
                         SimTime = ValvatecB.SimulationTimeSeriesT
-                        sHdr = "TIME"
-                        For j = 0 To SimTime.GetUpperBound(0)
+                        sHdr = "T" & SimTime(0)
+                        For j = 1 To SimTime.GetUpperBound(0)
                             sHdr &= ",T" & SimTime(j)
                         Next 'j
                         SusWriterB.WriteLine(sHdr)

@@ -287,11 +287,11 @@ Partial Friend Class EpiSimController
                 Evnts = Evnts + MySim.Calculate2()
                 ' The header comes from the first run's time points alone. Every run here uses the
                 ' same dDur and dStep. A series of 0, 0.5 and 1 gives the header
-                ' "TIME,T0,T0.5,T1".
+                ' "T0,T0.5,T1", one name per value of a row.
                 If I = 0 Then
                     SimTime = MySim.SimulationTimeSeriesT
-                    sOut = "TIME"
-                    For M = 0 To SimTime.GetUpperBound(0)
+                    sOut = "T" & SimTime(0)
+                    For M = 1 To SimTime.GetUpperBound(0)
                         sOut = sOut & ",T" & SimTime(M)
                     Next
                     'Write the header for the raw files and for the
@@ -695,8 +695,8 @@ Partial Friend Class EpiSimController
                 If I = 0 Then
                     SimTime = MySim.SimulationTimeSeriesT
 
-                    sOut = "TIME"
-                    For M = 0 To SimTime.GetUpperBound(0)
+                    sOut = "T" & SimTime(0)
+                    For M = 1 To SimTime.GetUpperBound(0)
                         sOut = sOut & ",T" & SimTime(M)
                     Next
                     'Write the header for the raw files and for the
