@@ -567,6 +567,11 @@ SkipReminder:       'increment event counter
 
                 Loop
 
+                If bWriteDebug = True Then
+                    DebugSW.Close()
+                    DebugFS.Close()
+                End If
+
                 Calculate = lEvents
 
             Catch ex As Exception
