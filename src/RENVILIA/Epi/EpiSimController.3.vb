@@ -639,9 +639,10 @@ Namespace RENVILIA.Epi
 
             ' The grid has Int((Max - Min) / Intvl) + 1 points. Min 1, Max 3 and step 0.5 give 5
             ' values: 1, 1.5, 2, 2.5 and 3. Int truncates, so Max is included only when the range
-            ' divides evenly by the step.
-            Dim Beta_tmp(Int((MaxBeta - MinBeta) / BetaIntvl)) As Double
-            Dim Kappa_tmp(Int((MaxKappa - MinKappa) / KappaIntvl)) As Double
+            ' divides evenly by the step; the quotient is rounded to 9 decimals first, so that
+            ' (0.6 - 0.2) / 0.2 = 1.9999... still counts as 2.
+            Dim Beta_tmp(Int(System.Math.Round((MaxBeta - MinBeta) / BetaIntvl, 9))) As Double
+            Dim Kappa_tmp(Int(System.Math.Round((MaxKappa - MinKappa) / KappaIntvl, 9))) As Double
 
             For j = 0 To Beta_tmp.GetUpperBound(0)
                 ' Each value is computed from its index rather than by adding the step repeatedly,
@@ -664,7 +665,7 @@ Namespace RENVILIA.Epi
                 StatusMessage = "Simulating grid..."
                 For k = 0 To Kappa_tmp.GetUpperBound(0)
                     ' Progress advances once per kappa row, not per run.
-                    InformProgress(CType(((k * 100) / Kappa_tmp.GetUpperBound(0)), Integer))
+                    InformProgress(CType((((k + 1) * 100) / (Kappa_tmp.GetUpperBound(0) + 1)), Integer))
                     For i = 0 To Beta_tmp.GetUpperBound(0)
                         ' The event total is reset for each grid cell, so each cell averages only
                         ' its own runs.

@@ -11,12 +11,12 @@ Namespace RENVILIA.Epi
         ''' </summary>
         Friend Function RunSpSEIRThesis1_R0Grid(ByVal Birth As Double, ByVal Death As Double, ByVal Expos As Double, ByVal Infec As Double, ByVal ExternalInfection As Double, ByVal GroupSizes() As Integer, ByVal PopCnt As Integer, ByVal VStages As Integer, ByVal KappaIntvl As Double, ByVal BetaIntvl As Double, ByVal MinBeta As Double, ByVal MaxBeta As Double, ByVal MinKappa As Double, ByVal MaxKappa As Double, ByVal r0limit As Double) As Integer
             'Loop through various values of beta and kappa
-            Dim Beta(Int((MaxBeta - MinBeta) / BetaIntvl)) As Double
+            Dim Beta(Int(System.Math.Round((MaxBeta - MinBeta) / BetaIntvl, 9))) As Double
             For iBeta = 0 To Beta.GetUpperBound(0)
                 Beta(iBeta) = MinBeta + (iBeta * BetaIntvl)
             Next
             Dim r As Integer
-            Dim Kappa(Int((MaxKappa - MinKappa) / KappaIntvl)) As Double
+            Dim Kappa(Int(System.Math.Round((MaxKappa - MinKappa) / KappaIntvl, 9))) As Double
             For iKappa = 0 To Kappa.GetUpperBound(0)
                 Kappa(iKappa) = MinKappa + (iKappa * KappaIntvl)
             Next
@@ -30,7 +30,7 @@ Namespace RENVILIA.Epi
             Try
                 StatusMessage = "Simulating grid..."
                 For i = 0 To Kappa.GetUpperBound(0)
-                    InformProgress((i * 100) / Kappa.GetUpperBound(0))
+                    InformProgress(((i + 1) * 100) / (Kappa.GetUpperBound(0) + 1))
                     For j = 0 To Beta.GetUpperBound(0)
                         R0Tmp = 0
                         ReDim TransCnt(Iters - 1)
