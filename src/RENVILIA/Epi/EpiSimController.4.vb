@@ -112,8 +112,8 @@ Partial Friend Class EpiSimController
                         End If
 
                         ReDim TransCnt(Iters - 1)
-                        ' Slots run from 0 to nS+1, so every transmission count returned must fall
-                        ' in that range.
+                        ' Slot 1 + n holds outbreak size n, as in the later stages, so every
+                        ' transmission count returned must fall in 0..nS.
                         ReDim TotalCntBySize(nS + 1)
                         For j = 0 To Iters - 1
                             TempSEIIVHI = New EpiStochSimSEIIVHI
@@ -128,7 +128,7 @@ Partial Friend Class EpiSimController
                             dTime = dTime + TempSEIIVHI.Calculate(CurHIModel, CurTransModel)
 
                             TransCnt(j) = TempSEIIVHI.SimulationTransmissionCount
-                            TotalCntBySize(TransCnt(j)) = TotalCntBySize(TransCnt(j)) + 1
+                            TotalCntBySize(TransCnt(j) + 1) = TotalCntBySize(TransCnt(j) + 1) + 1
 
                         Next
                         'End of attempts
@@ -137,14 +137,6 @@ Partial Friend Class EpiSimController
                             ' This turns each count into the fraction of the Iters runs that ended
                             ' at that outbreak size.
                             TotalCntBySize(j) = TotalCntBySize(j) / Iters
-                        Next
-
-                        'For ProbOneCase method
-                        For j = 0 To nS + 1
-                            ' This scales every size relative to size 1, which then becomes 1. If
-                            ' no run gave size 1, the divisor is zero, the fit becomes NaN or
-                            ' infinite, and the comparison below rejects the candidate.
-                            TotalCntBySize(j) = TotalCntBySize(j) / TotalCntBySize(1)
                         Next
 
 

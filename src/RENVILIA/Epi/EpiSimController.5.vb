@@ -145,8 +145,8 @@ Namespace RENVILIA.Epi
                             ' model in 1..4 in any case.
                             If ParamP = 5 Then ParamP = 4
 
-                            ' Both arrays are cleared for each candidate. HITrips has one slot per
-                            ' outbreak size from 0 to nS+1.
+                            ' Both arrays are cleared for each candidate. HITrips has slots 0 to
+                            ' nS+1; slot 0 stays empty.
                             ReDim TransCnt(Iters - 1)
                             ReDim HITrips(nS + 1)
 
@@ -163,9 +163,9 @@ Namespace RENVILIA.Epi
 
                                 '---get total transmissions
                                 TransCnt(i) = cEpiStochSimSEIIVHI.SimulationTransmissionCount
-                                ' Here the count is used directly as the index, so it must lie in
-                                ' 0..nS+1.
-                                HITrips(TransCnt(i)) = HITrips(TransCnt(i)) + 1
+                                ' Slot 1 + n holds outbreak size n, as in the later stages, so
+                                ' the count must lie in 0..nS.
+                                HITrips(TransCnt(i) + 1) = HITrips(TransCnt(i) + 1) + 1
                             Next i
 
                             '---calculate percentage
@@ -173,11 +173,6 @@ Namespace RENVILIA.Epi
                                 ' Converts counts to fractions of Iters. For example, 250 of 1000
                                 ' runs gives 0.25.
                                 HITrips(i) = HITrips(i) / Iters
-                            Next
-
-                            '---normalize outbreak distribution by the second value.
-                            For i = 0 To nS + 1
-                                HITrips(i) = HITrips(i) / HITrips(1)
                             Next
 
                             '---sum of squared distances between the observed and simulated outbreak distributions.
