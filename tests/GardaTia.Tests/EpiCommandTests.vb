@@ -106,6 +106,14 @@ Public Class EpiCommandTests
     End Sub
 
     <Fact>
+    Public Sub Seir2ClosesItsDebugFileAfterEachRun()
+        Run("epi.stochsimseir2(out=""" & Out("d") & """, iterations=2, debug=""" & Out("debug.txt") & """, nr=0, " & SEI & ");")
+        Dim debug = IO.File.ReadAllLines(Out("debug.txt"))
+        Assert.Equal("PARAMETERS AND INITIAL CONDITIONS", debug(0))
+        Assert.Contains("Start S: 30", debug)
+    End Sub
+
+    <Fact>
     Public Sub SeirWritesNumberedRunRowsToTheRawFolder()
         Run("epi.stochsimseir(out=""" & Out("seir") & """, iterations=3, duration=10, timestep=1, nr=0, " & SEI & ");")
         Dim raw = Rows(Out("seir_raw") & "/rawsuscb.csv")
@@ -121,6 +129,18 @@ Public Class EpiCommandTests
         Dim susc = Rows(Out("sir") & "/susc.csv")
         Assert.Equal(11, susc.Length)
         Assert.All(susc, Sub(r) Assert.InRange(Num(r(4)), 0, 30))
+    End Sub
+
+    <Theory>
+    <InlineData("epi.stochsimvalvatec1", "")>
+    <InlineData("epi.stochsimvalvatec2", "exposslow=0.1, propslow=0.3, ")>
+    <InlineData("epi.stochsimvalvatec3", "propcarrier=0.2, ")>
+    <InlineData("epi.stochsimvalvatec4", "propimmune=0.2, ")>
+    <InlineData("epi.stochsimsir", "")>
+    Public Sub StreamedRawFilesHaveOneHeaderNamePerValue(command As String, args As String)
+        Run(command & "(out=""" & Out("w") & """, iterations=2, duration=10, timestep=1, " & args & SEI & ");")
+        Assert.Equal("T0,T1,T2,T3,T4,T5,T6,T7,T8,T9,T10", Header(Out("w_raw") & "/rawsuscb.csv"))
+        Assert.All(Rows(Out("w_raw") & "/rawsuscb.csv"), Sub(r) Assert.Equal(11, r.Length))
     End Sub
 
     <Fact>
@@ -167,6 +187,18 @@ Public Class EpiCommandTests
         Assert.Equal(4, script(2).Split(","c).Length)
     End Sub
 
+    <Theory>
+    <InlineData("epi.stochsimseiivhi_r0grid", "infectioushi=0.2, phi=0.1, himodel=1, ns=30, ni=1")>
+    <InlineData("epi.stochsimspseirthesis1_r0grid", "groupsizes=c(10,10,10,10,10,10)")>
+    Public Sub R0GridsRunEveryBetaUpToTheMaximumForOneKappa(command As String, args As String)
+        ' (0.6 - 0.2) / 0.2 is 1.9999... in floating point.
+        Run(command & "(out=""" & Out("r0") & """, iterations=2, " & args & ", minbeta=0.2, maxbeta=0.6, betainterval=0.2, minkappa=0.5, maxkappa=0.5, kappainterval=0.25, r0limit=100, birth=0, death=0.01, exposure=0.5, infectious=0.3);")
+        Dim script = IO.File.ReadAllLines(Out("r0") & "/r0matrix.r")
+        Assert.Equal("kappa <- c(0.5)", script(0))
+        Assert.Equal("beta <- c(0.2, 0.4, 0.6)", script(1))
+        Assert.Equal(3, script(2).Split(","c).Length)
+    End Sub
+
     <Fact>
     Public Sub StartOfOutbreakWritesTheDeathTimesOfEachRun()
         Run("epi.simstartofoutbreak(out=""" & Out("soo") & """, iterations=4, deaths=3, " & SEI & ");")
@@ -177,6 +209,17 @@ Public Class EpiCommandTests
         Assert.All(times.SelectMany(Function(r) r.Skip(4)).Where(Function(s) s <> "NA"), Sub(s) Assert.True(Num(s) >= 0))
         Dim awpmo = Rows(Out("soo") & "/awpmo.csv")
         Assert.All(awpmo.SelectMany(Function(r) r.Skip(2)).Where(Function(s) s <> "NA"), Sub(s) Assert.InRange(Num(s), 0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub StartOfOutbreakProbabilityIsOneLessInverseROfTheHostsStillInfected()
+        ' No susceptibles and no other deaths: each event is the death of one of the 4 infectious
+        ' hosts, leaving 3, 2 and 1. R = beta N / gamma = 0.3 x 4 / 1 = 1.2.
+        Run("epi.simstartofoutbreak(out=""" & Out("pmo") & """, iterations=1, deaths=3, ns=0, ni=4, birth=0, death=0, exposure=0.5, infectious=1, beta=0.3);")
+        Dim prd = Rows(Out("pmo") & "/awpmo.csv")(0)
+        For k As Integer = 1 To 3
+            Assert.InRange(Num(prd(1 + k)), 1 - (1 / 1.2) ^ (4 - k) - 0.002, 1 - (1 / 1.2) ^ (4 - k) + 0.002)
+        Next
     End Sub
 
     <Fact>
@@ -254,6 +297,23 @@ Public Class EpiCommandTests
             ' RHO, the third column, stays within its prior.
             Assert.All(particles, Sub(r) Assert.InRange(Num(r(2)), 0.2, 0.8))
         Next
+    End Sub
+
+    <Theory>
+    <InlineData("epi.stochsimseiivhismc", "beta=0, mineps=0, maxeps=1, keps=0.1, minnt=1, maxnt=20, knt=1")>
+    <InlineData("epi.stochsimseiivhismc_2", "transmodel=1, minbeta=0, maxbeta=0, kbeta=0.01")>
+    Public Sub SeiivhiSmcFirstStageFitsTheOutbreakSizesAsTheLaterStages(command As String, args As String)
+        ' Beta 0: no run transmits, so size 0 (slot 1) has density 1 and the fit is
+        ' 0.5^2 + 0.2^2 + 0.1^2 + 0.1^2 + 0.05^2 + 0.05^2 = 0.315.
+        program.Submit("setparameter(maxattempts=20);")
+        Try
+            Run(command & "(out=""" & Out("z") & """, particles=2, " & SMC.Replace("epsilon=c(1000000, 1000000)", "epsilon=1") & ", " & args & ");")
+        Finally
+            program.Submit("setparameter(maxattempts=1000000);")
+        End Try
+        Dim fits = Rows(Out("z") & "/s_initialsample.csv").Select(Function(r) Num(r.Last())).ToArray()
+        Assert.Equal(2, fits.Length)
+        Assert.All(fits, Sub(f) Assert.Equal(0.315, f, 9))
     End Sub
 
     ' One group structure (6 groups of 48 hosts), every case detected; one particle (the fit is made in R).
