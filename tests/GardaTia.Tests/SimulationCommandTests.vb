@@ -79,4 +79,30 @@ Public Class SimulationCommandTests
         Next
         Assert.True(File.Exists(Path.Combine(folder, "debug.csv")))
     End Sub
+
+    ''' <summary>
+    ''' A folder with three patches, a size column for each of 6 time steps, and the infection seen
+    ''' at p1 in steps 1 and 2 and at p2 in step 3.
+    ''' </summary>
+    Private Function PatchOccFolder(name As String) As String
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, name)).FullName
+        File.WriteAllLines(Path.Combine(folder, "patches.csv"), {"PID,NAME,X,Y,A,B,DISTE,S1,S2,S3,S4,S5,S6", "1,p1,0,0,0,0,1.5,5,5,5,5,5,5", "2,p2,1,0,0,0,2.5,5,5,5,5,5,5", "3,p3,0,1,0,0,3.5,5,5,5,5,5,5"})
+        File.WriteAllLines(Path.Combine(folder, "occ.csv"), {"TIME,NAME", "1,p1", "2,p1", "3,p2"})
+        Return folder
+    End Function
+
+    ''' <summary>Types a patch-occupancy command on that folder's files: 6 time steps, every infection seen.</summary>
+    Private Function PatchOcc(command As String, folder As String, args As String) As String
+        Return program.Submit(command & "(out=""" & folder & """, prefix=""po"", inpop=""" & Path.Combine(folder, "patches.csv") & """, inocc=""" & Path.Combine(folder, "occ.csv") & """, timesteps=6, rho=1, " & args & ");")
+    End Function
+
+    <Fact>
+    Public Sub PatchOcc1ReadsASizeColumnForEveryTimeStep()
+        Dim folder As String = PatchOccFolder("patchocc-sizes")
+        ' A trickle rate tau of 100 infects every patch at every step: SIMPREV is 3 x 6.
+        PatchOcc("epi.stochsimpatchocc1", folder, "iterations=2, coeff=c(100)")
+        Dim runs As String()() = Rows(Path.Combine(folder, "po_ABC.csv"))
+        Assert.Equal(2, runs.Length)
+        Assert.All(runs, Sub(r) Assert.Equal("18", r(19).Trim()))
+    End Sub
 End Class

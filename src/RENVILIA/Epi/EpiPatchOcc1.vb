@@ -239,10 +239,10 @@ Namespace RENVILIA.Epi
                         ' Column 0 is the ID, 1 the name, 2 and 3 the coordinates and 6 the value
                         ' for DistE. Columns 4 and 5 are not read.
                         DistE(i) = CDbl(sVals(6))
-                        ' Column 7 fills time index 1, so Size(i, 0) stays zero. Each further
-                        ' column moves one step later.
+                        ' Column 7 fills time index 0. Each further column moves one step
+                        ' later.
                         For t = 7 To sVals.GetUpperBound(0)
-                            Size(i, t - 6) = CDbl(sVals(t))
+                            Size(i, t - 7) = CDbl(sVals(t))
                         Next
                     Next
 
@@ -319,8 +319,8 @@ Namespace RENVILIA.Epi
         End Sub
 
         ''' <summary>
-        ''' Same as SetPopulationData but reads no occupancy file. Here column 7 fills time index 0,
-        ''' and more than nt size columns raise an exception.
+        ''' Same as SetPopulationData but reads no occupancy file. More than nt size columns raise
+        ''' an exception.
         ''' </summary>
         Friend Sub SetPopulationData2(ByVal FilePopulation As String, _
             ByVal TimeSteps As Integer)
