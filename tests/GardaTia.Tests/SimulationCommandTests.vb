@@ -105,4 +105,18 @@ Public Class SimulationCommandTests
         Assert.Equal(2, runs.Length)
         Assert.All(runs, Sub(r) Assert.Equal("18", r(19).Trim()))
     End Sub
+
+    <Theory>
+    <InlineData("epi.stochsimpatchocc1smc4")>
+    <InlineData("epi.stochsimpatchocc1smc5")>
+    Public Sub PatchOccSmc4And5WriteTheWeightAndTauInTheirColumns(command As String)
+        Dim folder As String = PatchOccFolder("patchocc-" & command)
+        ' Tau is the constant 0.7, and each of the two first-stage particles weighs 1/2.
+        PatchOcc(command, folder, "particles=2, epsilon=c(100), coeff=c(0.7), minbeta=0.1, maxbeta=0.5")
+        For Each name In {"po_initialsample.csv", "po_stage1_particles.csv"}
+            Dim lines As String() = File.ReadAllLines(Path.Combine(folder, name))
+            Assert.Equal({"WEIGHT", "TAU"}, lines(0).Split(","c).Skip(11).Take(2).ToArray())
+            Assert.All(lines.Skip(1), Sub(l) Assert.Equal({"0.5", "0.7"}, l.Split(","c).Skip(11).Take(2).ToArray()))
+        Next
+    End Sub
 End Class

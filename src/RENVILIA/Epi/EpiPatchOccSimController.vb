@@ -1285,14 +1285,14 @@ Namespace RENVILIA.Epi
                             For fitIdx As Integer = 0 To FitMetricCount - 1
                                 OutputData &= "," & CStr(Epi.DistanceMetric(fitIdx + 1))
                             Next
-                            sw3.WriteLine(CStr(particleIndex3) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(dTau) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
+                            sw3.WriteLine(CStr(particleIndex3) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(dTau) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
                             If Epi.DistanceMetric(DMID) <= Epsilon(i) Then
                                 ParticleMatrix(0, particleIndex1, i) = dSimBeta
                                 ParticleMatrix(1, particleIndex1, i) = dSimDelta
                                 ParticleMatrix(2, particleIndex1, i) = dSimKappa
                                 ParticleMatrix(3, particleIndex1, i) = dSimPsi
                                 ParticleMatrix(4, particleIndex1, i) = dSimMu
-                                sw.WriteLine(CStr(particleIndex1) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(dTau) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
+                                sw.WriteLine(CStr(particleIndex1) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(dTau) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
                                 particleIndex2 = 0
                                 particleIndex1 += 1
                             End If
@@ -1554,14 +1554,14 @@ Namespace RENVILIA.Epi
                             For fitIdx As Integer = 0 To FitMetricCount - 1
                                 OutputData &= "," & CStr(Epi.DistanceMetric(fitIdx + 1))
                             Next
-                            sw3.WriteLine(CStr(particleIndex3) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(dTau) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
+                            sw3.WriteLine(CStr(particleIndex3) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(dTau) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
                             If Epi.DistanceMetric(DMID) <= Epsilon(i) Then
                                 ParticleMatrix(0, particleIndex1, i) = dSimBeta
                                 ParticleMatrix(1, particleIndex1, i) = dSimDelta
                                 ParticleMatrix(2, particleIndex1, i) = dSimKappa
                                 ParticleMatrix(3, particleIndex1, i) = dSimPsi
                                 ParticleMatrix(4, particleIndex1, i) = dSimMu
-                                sw.WriteLine(CStr(particleIndex1) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(dTau) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
+                                sw.WriteLine(CStr(particleIndex1) & "," & CStr(dSimBeta) & "," & CStr(dSimDelta) & "," & CStr(dSimKappa) & "," & CStr(dSimPsi) & "," & CStr(dSimMu) & "," & CStr(dSimPhi) & "," & CStr(dGamma1) & "," & CStr(dGamma2) & "," & CStr(dGamma3) & "," & CStr(dRho) & "," & CStr(ParticleWeights(particleIndex1, i)) & "," & CStr(dTau) & "," & CStr(Epi.SumOccupancyObserved) & "," & CStr(Epi.SumOccupancySimulated) & OutputData)
                                 particleIndex2 = 0
                                 particleIndex1 += 1
                             End If
