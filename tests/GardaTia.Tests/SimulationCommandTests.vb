@@ -119,4 +119,25 @@ Public Class SimulationCommandTests
             Assert.All(lines.Skip(1), Sub(l) Assert.Equal({"0.5", "0.7"}, l.Split(","c).Skip(11).Take(2).ToArray()))
         Next
     End Sub
+
+    <Fact>
+    Public Sub PatchOccFitsCompareObservedAndSimulatedOccupancyPerPatchAndPerStep()
+        Dim folder As String = PatchOccFolder("patchocc-fit")
+        Const PRIORS As String = "minbeta=0.1, maxbeta=0.5, mindelta=0, maxdelta=1, minkappa=0, maxkappa=1, minpsi=0, maxpsi=1, minmu=0, maxmu=1, coeff=c(0.1, 0.2)"
+        PatchOcc("epi.stochsimpatchocc1", folder, "iterations=4, writedata=TRUE, " & PRIORS)
+        ' FIT1 and FIT2 by hand from each run's simocc file: observed 2, 1, 0 per patch and 1, 1, 1,
+        ' 0, 0, 0 per step.
+        Dim perPatch As Integer() = {2, 1, 0}
+        Dim perStep As Integer() = {1, 1, 1, 0, 0, 0}
+        For Each r In Rows(Path.Combine(folder, "po_ABC.csv"))
+            Dim sim As Integer()() = File.ReadAllLines(Path.Combine(folder, "po_iter" & r(0) & "_simocc.csv")).Select(Function(l) l.Split(","c).Select(Function(v) CInt(v)).ToArray()).ToArray()
+            Dim fit1 As Integer = Enumerable.Range(0, 3).Sum(Function(p) (perPatch(p) - sim(p).Sum()) ^ 2)
+            Dim fit2 As Integer = Enumerable.Range(0, 6).Sum(Function(t) (perStep(t) - sim.Sum(Function(p) p(t))) ^ 2)
+            Assert.Equal({CStr(fit1), CStr(fit2)}, {r(12), r(13)})
+        Next
+        ' Epsilon 0 keeps only the runs that match the observed occupancy of every patch.
+        PatchOcc("epi.stochsimpatchocc1smc", folder, "particles=2, epsilon=c(0), " & PRIORS)
+        Assert.All(Rows(Path.Combine(folder, "po_stage1_particles.csv")), Sub(r) Assert.Equal("0", r(12)))
+        Assert.Contains(Rows(Path.Combine(folder, "po_initialsample.csv")), Function(r) r(12) <> "0")
+    End Sub
 End Class

@@ -19,8 +19,8 @@ Namespace RENVILIA.Epi
         Private PID() As Integer
         Private PName() As String
         Private PopLocs(,) As Double
-        Private Occ(,) As Byte
-        Private SimOcc(,) As Byte
+        Private Occ(,) As Integer
+        Private SimOcc(,) As Integer
         Private Size(,) As Double
         Private cm(,) As Double
         Private infm(,) As Double
@@ -393,11 +393,14 @@ Namespace RENVILIA.Epi
         ''' <summary>
         ''' One run for EpiPatchOccSimController with the values of the last SetParameters. D3 is
         ''' the one model that uses every parameter the controller samples (psi and the trickle
-        ''' term tau * exp(-mu * DistE)). The six FM slots are not filled, so DistanceMetric
-        ''' returns 0 for each.
+        ''' term tau * exp(-mu * DistE)). FM(0) and FM(1) take the sums of squares between observed
+        ''' and simulated occupancy summed per patch and per time step; the other four stay 0.
         ''' </summary>
         Friend Sub DoSimulation()
             Calculate("D3")
+            Dim SS As New BinaryArrayPairSumsOfSquares2(Occ, SimOcc)
+            FM(0) = SS.SumsOfSquaresRows
+            FM(1) = SS.SumsOfSquaresCols
         End Sub
 
         ''' <summary>
