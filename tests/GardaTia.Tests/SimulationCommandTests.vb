@@ -49,13 +49,13 @@ Public Class SimulationCommandTests
             Dim steps As String()() = Rows(series)
             Assert.Equal(12, steps.Length)
             For Each r In steps
-                ' A site's row is 0 where it had no event in the interval, else its village size plus
-                ' its seeds; NTOTAL is then the 75 + 4 animals of all villages (the village's own size
-                ' in a first interval without event).
+                ' A site's row is its village size plus its seeds, carried through the intervals
+                ' without an event; NTOTAL is then the 75 + 4 animals of all villages (the village's
+                ' own size until its first event).
                 Dim total As Integer = CInt(r(2)) + CInt(r(3)) + CInt(r(4))
                 Dim size As Integer = sizes(CInt(r(0)) - 1)
-                Assert.True(total = 0 OrElse (total >= size AndAlso total <= size + 2), series & ": " & String.Join(",", r))
-                Assert.Contains(r(5), {"0", CStr(size), "79"})
+                Assert.True(total >= size AndAlso total <= size + 2, series & ": " & String.Join(",", r))
+                Assert.Contains(r(5), {CStr(size), "79"})
             Next
         Next
         Assert.Equal(8, Directory.GetFiles(folder, "Sim*_iter*_timeseries.csv").Length)
@@ -78,6 +78,21 @@ Public Class SimulationCommandTests
             Assert.Equal(System.Math.Round(infected), infected, 6)
         Next
         Assert.True(File.Exists(Path.Combine(folder, "debug.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub SimRabies3CarriesTheStateThroughIntervalsWithoutEvents()
+        Dim folder As String = Path.Combine(program.WorkFolder, "rabies3")
+        ' No infection, births or natural deaths: the 30 susceptibles stay after the 2 infectious die.
+        Dim log As String = program.Submit("simrabies3(outfolder=""" & folder & """, outprefix=""rb"", iters=3, dur=20, rb=0, rd=0, rdd=1, rei=0.5, rse=0, nS=30, nE=0, nI=2, interval=1);")
+        Assert.Contains("Simulations complete.", log)
+        Dim steps As String()() = Rows(Path.Combine(folder, "rb_iter1_timeseries.csv"))
+        Assert.Equal(20, steps.Length)
+        Assert.All(steps, Sub(r) Assert.Equal("30", r(1)))
+        Assert.All(steps, Sub(r) Assert.InRange(CInt(r(4)), 30, 32))
+        ' MINS and MINN over the three runs.
+        Assert.All(Rows(Path.Combine(folder, "rb_summary.csv")), Sub(r) Assert.Equal("30", r(4)))
+        Assert.All(Rows(Path.Combine(folder, "rb_summary.csv")), Sub(r) Assert.InRange(CDbl(r(16)), 30.0, 32.0))
     End Sub
 
     ''' <summary>

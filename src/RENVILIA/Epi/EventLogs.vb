@@ -39,15 +39,16 @@ Namespace RENVILIA.Epi
 
             Try
                 Dim i, j As Integer
+                Dim bLogged(Cnt - 1) As Boolean
 
-                ' Arrays start at zero, so an interval with no events stays 0 in both modes. In
-                ' max mode a count only replaces the stored value when it is larger than it.
+                ' In max mode a count only replaces the stored value when it is larger than it.
                 If ReturnMaxValue = True Then
 
                     For i = 0 To PLog.TimeSeries.GetUpperBound(0)
                         ' An event at time 7.5 with timeintvl 2 falls in interval 3.
                         j = CInt(Int(PLog.TimeSeries(i) / timeintvl))
                         If j < Cnt Then
+                            bLogged(j) = True
                             If PLog.NSusceptible(i) > nS(j) Then nS(j) = CInt(PLog.NSusceptible(i))
                             If PLog.NExposed(i) > nE(j) Then nE(j) = CInt(PLog.NExposed(i))
                             If PLog.NInfected(i) > nI(j) Then nI(j) = CInt(PLog.NInfected(i))
@@ -65,6 +66,7 @@ Namespace RENVILIA.Epi
                     For i = 0 To PLog.TimeSeries.GetUpperBound(0)
                         j = CInt(Int(PLog.TimeSeries(i) / timeintvl))
                         If j < Cnt Then
+                            bLogged(j) = True
                             nS(j) = PLog.NSusceptible(i)
                             nE(j) = PLog.NExposed(i)
                             nI(j) = PLog.NInfected(i)
@@ -75,6 +77,13 @@ Namespace RENVILIA.Epi
                         End If
                     Next i
                 End If
+                ' An interval with no events carries the state of the interval before.
+                For j = 1 To Cnt - 1
+                    If Not bLogged(j) Then
+                        nS(j) = nS(j - 1) : nE(j) = nE(j - 1) : nI(j) = nI(j - 1)
+                        nR(j) = nR(j - 1) : nV(j) = nV(j - 1) : N(j) = N(j - 1)
+                    End If
+                Next j
             Catch ex As Exception
                 ' The error is shown and then swallowed, so the object is still created with
                 ' whatever intervals were filled before the failure.
@@ -435,6 +444,7 @@ Namespace RENVILIA.Epi
 
             Try
                 Dim i, j, k As Integer
+                Dim bLogged(NSites - 1, Cnt - 1) As Boolean
 
                 ' Interval 0 is seeded with the time-zero counts, so a site with no event in the
                 ' first interval still shows its starting state. In max mode these values act as a
@@ -463,12 +473,12 @@ Namespace RENVILIA.Epi
 
 
                     For j = 0 To ts.GetUpperBound(0)
-                        ' Each event updates only its own site's cell. A site's intervals with no
-                        ' event therefore stay 0, apart from the seeded interval 0. SiteIndex
-                        ' values must lie in 0 to NSites - 1.
+                        ' Each event updates only its own site's cell. SiteIndex values must lie
+                        ' in 0 to NSites - 1.
                         k = CInt(Int(ts(j) / timeintvl))
                         If k < Cnt Then
                             i = SiteIndex(j)
+                            bLogged(i, k) = True
                             If logS(j) > nS(i, k) Then nS(i, k) = logS(j)
                             If logE(j) > nE(i, k) Then nE(i, k) = logE(j)
                             If logI(j) > nI(i, k) Then nI(i, k) = logI(j)
@@ -492,6 +502,7 @@ Namespace RENVILIA.Epi
                         k = CInt(Int(ts(j) / timeintvl))
                         If k < Cnt Then
                             i = SiteIndex(j)
+                            bLogged(i, k) = True
                             nS(i, k) = logS(j)
                             nE(i, k) = logE(j)
                             nI(i, k) = logI(j)
@@ -499,6 +510,15 @@ Namespace RENVILIA.Epi
                         End If
                     Next
                 End If
+                ' A site's interval with no event carries the state of its interval before.
+                For i = 0 To NSites - 1
+                    For k = 1 To Cnt - 1
+                        If Not bLogged(i, k) Then
+                            nS(i, k) = nS(i, k - 1) : nE(i, k) = nE(i, k - 1)
+                            nI(i, k) = nI(i, k - 1) : N(i, k) = N(i, k - 1)
+                        End If
+                    Next k
+                Next i
 
             Catch ex As Exception
                 MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "Error")
