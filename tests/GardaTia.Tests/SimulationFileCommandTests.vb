@@ -106,6 +106,22 @@ Public Class SimulationFileCommandTests
         Assert.Equal(data.Length, File.ReadAllLines(Path.Combine(folder, "sp", "debug.csv")).Length)
     End Sub
 
+    <Fact>
+    Public Sub SpomRunsEachIterationFromTimeZeroWithTheSourcePatchSizes()
+        Dim folder As String = WorkIn("spom3")
+        WritePatches(Path.Combine(folder, "patches.shp"))
+        program.Submit("spom(in=""patches.shp"", uidfield=""ID"", sizefield=""SIZE"", occfield=""OCC"", out=""sp"", duration=3, alpha=20, iterations=3);")
+        ' Each run starts again at time 0, so the event times fall back twice.
+        Dim times As Double() = Rows(Path.Combine(folder, "sp", "occupancy.csv")).Select(Function(r) CDbl(r(0))).ToArray()
+        Assert.Equal(2, Enumerable.Range(1, times.Length - 1).Count(Function(k) times(k) < times(k - 1)))
+        ' At time 0 patches 1 and 2 (sizes 1 and 2) are occupied: an empty patch of size s at
+        ' distances d1, d2 from them is colonised at s * (1 exp(-d1 / 20) + 2 exp(-d2 / 20)).
+        Dim first As String() = File.ReadAllLines(Path.Combine(folder, "sp", "debug.csv"))(0).Split(","c)
+        Dim diagonal As Double = System.Math.Exp(-System.Math.Sqrt(200) / 20)
+        Assert.Equal(System.Math.Exp(-0.5) + 2 * diagonal, CDbl(first(7)), 9)
+        Assert.Equal(2 * (diagonal + 2 * System.Math.Exp(-0.5)), CDbl(first(9)), 9)
+    End Sub
+
     ''' <summary>A header line and ten data lines "i,vi".</summary>
     Private Function WriteLines(folder As String) As String()
         Dim lines As String() = {"id,value"}.Concat(Enumerable.Range(1, 10).Select(Function(i) i & ",v" & i)).ToArray()

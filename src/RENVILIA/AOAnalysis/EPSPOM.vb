@@ -184,6 +184,7 @@ Friend Class EPSPOM
 
             Dim uri As Double, sourceRates() As Double
             For Iter = 0 To Iters - 1
+                currTime = 0 : lTmp = 0
                 Do Until currTime > TT
                     ' The running total starts with the external rate, so after normalizing, the
                     ' share left over is the chance of colonization from outside.
@@ -203,7 +204,7 @@ Friend Class EPSPOM
                                     ' Each occupied patch j adds a share that decays with
                                     ' distance, so nearer occupied patches raise the colonization
                                     ' rate more.
-                                    myRate += (RxP(i, 2) ^ zeta_em) * DistanceFunction(distances(i, j))
+                                    myRate += (RxP(j, 2) ^ zeta_em) * DistanceFunction(distances(i, j))
                                 End If
                             Next j
                             sourceRates(i) = (crate * (RxP(i, 2) ^ zeta_im)) * myRate
