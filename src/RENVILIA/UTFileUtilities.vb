@@ -69,17 +69,17 @@ Namespace RENVILIA
                         ' which is left in sLine. A StartLine of 0 reads nothing here, and the
                         ' result then begins with an empty line.
                         sLine = sr.ReadLine()
-                        If sr.EndOfStream Then
+                        lLine = lLine + 1
+                        If sr.EndOfStream AndAlso lLine <> StartLine Then
                             sText = "End of file encountered before startline was reached"
                             bError = True
                             Exit Do
                         End If
-                        lLine = lLine + 1
                     Loop
 
                     If Not bError Then
                         sText = sLine & LineDelimiter
-                        Do While lLine <> EndLine
+                        Do While lLine <> EndLine AndAlso Not sr.EndOfStream
                             sLine = sr.ReadLine()
                             sText = sText & sLine & LineDelimiter
                             If sr.EndOfStream Then Exit Do

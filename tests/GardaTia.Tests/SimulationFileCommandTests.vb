@@ -145,6 +145,15 @@ Public Class SimulationFileCommandTests
     End Sub
 
     <Fact>
+    Public Sub ReadLinesReadsTheLastLineAsTheStartLine()
+        WriteLines(WorkIn("readlast"))
+        Dim log As String = program.Submit("file.readlines(in=""lines.txt"", startline=11);")
+        Assert.Contains("10,v10<br>", log)
+        Assert.DoesNotContain("10,v10<br><br>", log)
+        Assert.DoesNotContain("End of file", log)
+    End Sub
+
+    <Fact>
     Public Sub ExtractLinesCopiesTheRangeToANewFile()
         Dim folder As String = WorkIn("extractlines")
         Dim lines As String() = WriteLines(folder)
