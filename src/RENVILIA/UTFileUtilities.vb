@@ -408,23 +408,29 @@ Namespace RENVILIA
                                         lLine = lLine + 1
                                     Loop Until lLine >= CheckSplitLine
                                 Else
+                                    ' A part after the first starts with the matching line that
+                                    ' ended the part before.
+                                    If lCount > 1 Then
+                                        swOut.WriteLine(sLine)
+                                        lLine = lLine + 1
+                                    End If
                                     'Seek to split line
-                                    Do
+                                    Do While lLine < CheckSplitLine
                                         sLine = srIn.ReadLine()
                                         swOut.WriteLine(sLine)
                                         lLine = lLine + 1
-                                    Loop Until lLine >= CheckSplitLine
-                                    ' If the line at the split does not hold MatchString, lines
-                                    ' keep going to this file up to and including the next one
-                                    ' that starts with MatchString.
-                                    If sLine.IndexOf(MatchString) <= 0 Then
-                                        'Add more lines to the file until the string is matched
-                                        Do
-                                            sLine = srIn.ReadLine()
-                                            swOut.WriteLine(sLine)
-                                            lLine = lLine + 1
-                                        Loop Until sLine.StartsWith(MatchString)
-                                    End If
+                                    Loop
+                                    ' Lines keep going to this file up to the next one that
+                                    ' starts with MatchString, which is kept for the next part.
+                                    'Add more lines to the file until the string is matched
+                                    Do
+                                        sLine = srIn.ReadLine()
+                                        If sLine Is Nothing OrElse sLine.StartsWith(MatchString) Then Exit Do
+                                        swOut.WriteLine(sLine)
+                                        lLine = lLine + 1
+                                    Loop
+                                    ' The split stops at the end of the file.
+                                    If sLine Is Nothing Then Exit For
                                 End If
                             Catch ex As Exception
                                 ' In debug mode the error is shown and the loop moves on to the

@@ -173,6 +173,17 @@ Public Class SimulationFileCommandTests
     End Sub
 
     <Fact>
+    Public Sub SplitWithMatchStartsEachPartAtItsMatchingLine()
+        Dim folder As String = WorkIn("splitmatch")
+        File.WriteAllLines(Path.Combine(folder, "recs.txt"), {"head", "# a", "a1", "a2", "a3", "# b", "b1", "b2", "b3", "b4", "b5"})
+        program.Submit("file.split(in=""recs.txt"", out=""parts"", n=3, header=1, prefix=""p"", match=""#"");")
+        ' Part 1 runs past its 3 lines up to "# b"; part 2 then reaches the end of the file.
+        Assert.Equal({"head", "# a", "a1", "a2", "a3"}, File.ReadAllLines(Path.Combine(folder, "parts", "p1.txt")))
+        Assert.Equal({"head", "# b", "b1", "b2", "b3", "b4", "b5"}, File.ReadAllLines(Path.Combine(folder, "parts", "p2.txt")))
+        Assert.False(File.Exists(Path.Combine(folder, "parts", "p3.txt")))
+    End Sub
+
+    <Fact>
     Public Sub AppendKeepsOnlyTheFirstHeader()
         Dim folder As String = WorkIn("append")
         Dim lines As String() = WriteLines(folder)
