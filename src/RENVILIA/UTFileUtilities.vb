@@ -330,9 +330,9 @@ Namespace RENVILIA
         End Function
 
         ''' <summary>
-        ''' Splits the input into FileCount files in sFolder, each starting with the first HdrLines
-        ''' lines. The input path must contain a dot and FileCount must be at least 1. Returns True
-        ''' even if cancelled part way.
+        ''' Splits the input into FileCount files in sFolder (fewer when a MatchString part reaches
+        ''' the end of the file), each starting with the first HdrLines lines. The input path must
+        ''' contain a dot and FileCount must be at least 1. Returns True even if cancelled part way.
         ''' </summary>
         Friend Function Split(ByVal sFolder As String, ByVal sPrefix As String, ByVal FileCount As Integer, Optional ByVal HdrLines As Integer = 0, Optional ByVal MatchString As String = "") As Boolean
             Dim fsIn As System.IO.FileStream
