@@ -69,17 +69,17 @@ Namespace RENVILIA
                         ' which is left in sLine. A StartLine of 0 reads nothing here, and the
                         ' result then begins with an empty line.
                         sLine = sr.ReadLine()
-                        If sr.EndOfStream Then
+                        lLine = lLine + 1
+                        If sr.EndOfStream AndAlso lLine <> StartLine Then
                             sText = "End of file encountered before startline was reached"
                             bError = True
                             Exit Do
                         End If
-                        lLine = lLine + 1
                     Loop
 
                     If Not bError Then
                         sText = sLine & LineDelimiter
-                        Do While lLine <> EndLine
+                        Do While lLine <> EndLine AndAlso Not sr.EndOfStream
                             sLine = sr.ReadLine()
                             sText = sText & sLine & LineDelimiter
                             If sr.EndOfStream Then Exit Do
@@ -330,9 +330,9 @@ Namespace RENVILIA
         End Function
 
         ''' <summary>
-        ''' Splits the input into FileCount files in sFolder, each starting with the first HdrLines
-        ''' lines. The input path must contain a dot and FileCount must be at least 1. Returns True
-        ''' even if cancelled part way.
+        ''' Splits the input into FileCount files in sFolder (fewer when a MatchString part reaches
+        ''' the end of the file), each starting with the first HdrLines lines. The input path must
+        ''' contain a dot and FileCount must be at least 1. Returns True even if cancelled part way.
         ''' </summary>
         Friend Function Split(ByVal sFolder As String, ByVal sPrefix As String, ByVal FileCount As Integer, Optional ByVal HdrLines As Integer = 0, Optional ByVal MatchString As String = "") As Boolean
             Dim fsIn As System.IO.FileStream
@@ -408,23 +408,29 @@ Namespace RENVILIA
                                         lLine = lLine + 1
                                     Loop Until lLine >= CheckSplitLine
                                 Else
+                                    ' A part after the first starts with the matching line that
+                                    ' ended the part before.
+                                    If lCount > 1 Then
+                                        swOut.WriteLine(sLine)
+                                        lLine = lLine + 1
+                                    End If
                                     'Seek to split line
-                                    Do
+                                    Do While lLine < CheckSplitLine
                                         sLine = srIn.ReadLine()
                                         swOut.WriteLine(sLine)
                                         lLine = lLine + 1
-                                    Loop Until lLine >= CheckSplitLine
-                                    ' If the line at the split does not hold MatchString, lines
-                                    ' keep going to this file up to and including the next one
-                                    ' that starts with MatchString.
-                                    If sLine.IndexOf(MatchString) <= 0 Then
-                                        'Add more lines to the file until the string is matched
-                                        Do
-                                            sLine = srIn.ReadLine()
-                                            swOut.WriteLine(sLine)
-                                            lLine = lLine + 1
-                                        Loop Until sLine.StartsWith(MatchString)
-                                    End If
+                                    Loop
+                                    ' Lines keep going to this file up to the next one that
+                                    ' starts with MatchString, which is kept for the next part.
+                                    'Add more lines to the file until the string is matched
+                                    Do
+                                        sLine = srIn.ReadLine()
+                                        If sLine Is Nothing OrElse sLine.StartsWith(MatchString) Then Exit Do
+                                        swOut.WriteLine(sLine)
+                                        lLine = lLine + 1
+                                    Loop
+                                    ' The split stops at the end of the file.
+                                    If sLine Is Nothing Then Exit For
                                 End If
                             Catch ex As Exception
                                 ' In debug mode the error is shown and the loop moves on to the

@@ -49,13 +49,13 @@ Public Class SimulationCommandTests
             Dim steps As String()() = Rows(series)
             Assert.Equal(12, steps.Length)
             For Each r In steps
-                ' A site's row is 0 where it had no event in the interval, else its village size plus
-                ' its seeds; NTOTAL is then the 75 + 4 animals of all villages (the village's own size
-                ' in a first interval without event).
+                ' A site's row is its village size plus its seeds, carried through the intervals
+                ' without an event; NTOTAL is then the 75 + 4 animals of all villages (the village's
+                ' own size until its first event).
                 Dim total As Integer = CInt(r(2)) + CInt(r(3)) + CInt(r(4))
                 Dim size As Integer = sizes(CInt(r(0)) - 1)
-                Assert.True(total = 0 OrElse (total >= size AndAlso total <= size + 2), series & ": " & String.Join(",", r))
-                Assert.Contains(r(5), {"0", CStr(size), "79"})
+                Assert.True(total >= size AndAlso total <= size + 2, series & ": " & String.Join(",", r))
+                Assert.Contains(r(5), {CStr(size), "79"})
             Next
         Next
         Assert.Equal(8, Directory.GetFiles(folder, "Sim*_iter*_timeseries.csv").Length)
@@ -78,5 +78,81 @@ Public Class SimulationCommandTests
             Assert.Equal(System.Math.Round(infected), infected, 6)
         Next
         Assert.True(File.Exists(Path.Combine(folder, "debug.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub SimRabies3CarriesTheStateThroughIntervalsWithoutEvents()
+        Dim folder As String = Path.Combine(program.WorkFolder, "rabies3")
+        ' No infection, births or natural deaths: the 30 susceptibles stay after the 2 infectious die.
+        Dim log As String = program.Submit("simrabies3(outfolder=""" & folder & """, outprefix=""rb"", iters=3, dur=20, rb=0, rd=0, rdd=1, rei=0.5, rse=0, nS=30, nE=0, nI=2, interval=1);")
+        Assert.Contains("Simulations complete.", log)
+        Dim steps As String()() = Rows(Path.Combine(folder, "rb_iter1_timeseries.csv"))
+        Assert.Equal(20, steps.Length)
+        Assert.All(steps, Sub(r) Assert.Equal("30", r(1)))
+        Assert.All(steps, Sub(r) Assert.InRange(CInt(r(4)), 30, 32))
+        ' MINS and MINN over the three runs.
+        Assert.All(Rows(Path.Combine(folder, "rb_summary.csv")), Sub(r) Assert.Equal("30", r(4)))
+        Assert.All(Rows(Path.Combine(folder, "rb_summary.csv")), Sub(r) Assert.InRange(CDbl(r(16)), 30.0, 32.0))
+    End Sub
+
+    ''' <summary>
+    ''' A folder with three patches, a size column for each of 6 time steps, and the infection seen
+    ''' at p1 in steps 1 and 2 and at p2 in step 3.
+    ''' </summary>
+    Private Function PatchOccFolder(name As String) As String
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, name)).FullName
+        File.WriteAllLines(Path.Combine(folder, "patches.csv"), {"PID,NAME,X,Y,A,B,DISTE,S1,S2,S3,S4,S5,S6", "1,p1,0,0,0,0,1.5,5,5,5,5,5,5", "2,p2,1,0,0,0,2.5,5,5,5,5,5,5", "3,p3,0,1,0,0,3.5,5,5,5,5,5,5"})
+        File.WriteAllLines(Path.Combine(folder, "occ.csv"), {"TIME,NAME", "1,p1", "2,p1", "3,p2"})
+        Return folder
+    End Function
+
+    ''' <summary>Types a patch-occupancy command on that folder's files: 6 time steps, every infection seen.</summary>
+    Private Function PatchOcc(command As String, folder As String, args As String) As String
+        Return program.Submit(command & "(out=""" & folder & """, prefix=""po"", inpop=""" & Path.Combine(folder, "patches.csv") & """, inocc=""" & Path.Combine(folder, "occ.csv") & """, timesteps=6, rho=1, " & args & ");")
+    End Function
+
+    <Fact>
+    Public Sub PatchOcc1ReadsASizeColumnForEveryTimeStep()
+        Dim folder As String = PatchOccFolder("patchocc-sizes")
+        ' A trickle rate tau of 100 infects every patch at every step: SIMPREV is 3 x 6.
+        PatchOcc("epi.stochsimpatchocc1", folder, "iterations=2, coeff=c(100)")
+        Dim runs As String()() = Rows(Path.Combine(folder, "po_ABC.csv"))
+        Assert.Equal(2, runs.Length)
+        Assert.All(runs, Sub(r) Assert.Equal("18", r(19).Trim()))
+    End Sub
+
+    <Theory>
+    <InlineData("epi.stochsimpatchocc1smc4")>
+    <InlineData("epi.stochsimpatchocc1smc5")>
+    Public Sub PatchOccSmc4And5WriteTheWeightAndTauInTheirColumns(command As String)
+        Dim folder As String = PatchOccFolder("patchocc-" & command)
+        ' Tau is the constant 0.7, and each of the two first-stage particles weighs 1/2.
+        PatchOcc(command, folder, "particles=2, epsilon=c(100), coeff=c(0.7), minbeta=0.1, maxbeta=0.5")
+        For Each name In {"po_initialsample.csv", "po_stage1_particles.csv"}
+            Dim lines As String() = File.ReadAllLines(Path.Combine(folder, name))
+            Assert.Equal({"WEIGHT", "TAU"}, lines(0).Split(","c).Skip(11).Take(2).ToArray())
+            Assert.All(lines.Skip(1), Sub(l) Assert.Equal({"0.5", "0.7"}, l.Split(","c).Skip(11).Take(2).ToArray()))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub PatchOccFitsCompareObservedAndSimulatedOccupancyPerPatchAndPerStep()
+        Dim folder As String = PatchOccFolder("patchocc-fit")
+        Const PRIORS As String = "minbeta=0.1, maxbeta=0.5, mindelta=0, maxdelta=1, minkappa=0, maxkappa=1, minpsi=0, maxpsi=1, minmu=0, maxmu=1, coeff=c(0.1, 0.2)"
+        PatchOcc("epi.stochsimpatchocc1", folder, "iterations=4, writedata=TRUE, " & PRIORS)
+        ' FIT1 and FIT2 by hand from each run's simocc file: observed 2, 1, 0 per patch and 1, 1, 1,
+        ' 0, 0, 0 per step.
+        Dim perPatch As Integer() = {2, 1, 0}
+        Dim perStep As Integer() = {1, 1, 1, 0, 0, 0}
+        For Each r In Rows(Path.Combine(folder, "po_ABC.csv"))
+            Dim sim As Integer()() = File.ReadAllLines(Path.Combine(folder, "po_iter" & r(0) & "_simocc.csv")).Select(Function(l) l.Split(","c).Select(Function(v) CInt(v)).ToArray()).ToArray()
+            Dim fit1 As Integer = Enumerable.Range(0, 3).Sum(Function(p) (perPatch(p) - sim(p).Sum()) ^ 2)
+            Dim fit2 As Integer = Enumerable.Range(0, 6).Sum(Function(t) (perStep(t) - sim.Sum(Function(p) p(t))) ^ 2)
+            Assert.Equal({CStr(fit1), CStr(fit2)}, {r(12), r(13)})
+        Next
+        ' Epsilon 0 keeps only the runs that match the observed occupancy of every patch.
+        PatchOcc("epi.stochsimpatchocc1smc", folder, "particles=2, epsilon=c(0), " & PRIORS)
+        Assert.All(Rows(Path.Combine(folder, "po_stage1_particles.csv")), Sub(r) Assert.Equal("0", r(12)))
+        Assert.Contains(Rows(Path.Combine(folder, "po_initialsample.csv")), Function(r) r(12) <> "0")
     End Sub
 End Class

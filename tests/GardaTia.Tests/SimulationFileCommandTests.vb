@@ -106,6 +106,22 @@ Public Class SimulationFileCommandTests
         Assert.Equal(data.Length, File.ReadAllLines(Path.Combine(folder, "sp", "debug.csv")).Length)
     End Sub
 
+    <Fact>
+    Public Sub SpomRunsEachIterationFromTimeZeroWithTheSourcePatchSizes()
+        Dim folder As String = WorkIn("spom3")
+        WritePatches(Path.Combine(folder, "patches.shp"))
+        program.Submit("spom(in=""patches.shp"", uidfield=""ID"", sizefield=""SIZE"", occfield=""OCC"", out=""sp"", duration=3, alpha=20, iterations=3);")
+        ' Each run starts again at time 0, so the event times fall back twice.
+        Dim times As Double() = Rows(Path.Combine(folder, "sp", "occupancy.csv")).Select(Function(r) CDbl(r(0))).ToArray()
+        Assert.Equal(2, Enumerable.Range(1, times.Length - 1).Count(Function(k) times(k) < times(k - 1)))
+        ' At time 0 patches 1 and 2 (sizes 1 and 2) are occupied: an empty patch of size s at
+        ' distances d1, d2 from them is colonised at s * (1 exp(-d1 / 20) + 2 exp(-d2 / 20)).
+        Dim first As String() = File.ReadAllLines(Path.Combine(folder, "sp", "debug.csv"))(0).Split(","c)
+        Dim diagonal As Double = System.Math.Exp(-System.Math.Sqrt(200) / 20)
+        Assert.Equal(System.Math.Exp(-0.5) + 2 * diagonal, CDbl(first(7)), 9)
+        Assert.Equal(2 * (diagonal + 2 * System.Math.Exp(-0.5)), CDbl(first(9)), 9)
+    End Sub
+
     ''' <summary>A header line and ten data lines "i,vi".</summary>
     Private Function WriteLines(folder As String) As String()
         Dim lines As String() = {"id,value"}.Concat(Enumerable.Range(1, 10).Select(Function(i) i & ",v" & i)).ToArray()
@@ -129,6 +145,15 @@ Public Class SimulationFileCommandTests
     End Sub
 
     <Fact>
+    Public Sub ReadLinesReadsTheLastLineAsTheStartLine()
+        WriteLines(WorkIn("readlast"))
+        Dim log As String = program.Submit("file.readlines(in=""lines.txt"", startline=11);")
+        Assert.Contains("10,v10<br>", log)
+        Assert.DoesNotContain("10,v10<br><br>", log)
+        Assert.DoesNotContain("End of file", log)
+    End Sub
+
+    <Fact>
     Public Sub ExtractLinesCopiesTheRangeToANewFile()
         Dim folder As String = WorkIn("extractlines")
         Dim lines As String() = WriteLines(folder)
@@ -145,6 +170,17 @@ Public Class SimulationFileCommandTests
         Dim p2 As String() = File.ReadAllLines(Path.Combine(folder, "parts", "p2.txt"))
         Assert.Equal(lines.Take(1).Concat(lines.Skip(1).Take(5)).ToArray(), p1)
         Assert.Equal(lines.Take(1).Concat(lines.Skip(6)).ToArray(), p2)
+    End Sub
+
+    <Fact>
+    Public Sub SplitWithMatchStartsEachPartAtItsMatchingLine()
+        Dim folder As String = WorkIn("splitmatch")
+        File.WriteAllLines(Path.Combine(folder, "recs.txt"), {"head", "# a", "a1", "a2", "a3", "# b", "b1", "b2", "b3", "b4", "b5"})
+        program.Submit("file.split(in=""recs.txt"", out=""parts"", n=3, header=1, prefix=""p"", match=""#"");")
+        ' Part 1 runs past its 3 lines up to "# b"; part 2 then reaches the end of the file.
+        Assert.Equal({"head", "# a", "a1", "a2", "a3"}, File.ReadAllLines(Path.Combine(folder, "parts", "p1.txt")))
+        Assert.Equal({"head", "# b", "b1", "b2", "b3", "b4", "b5"}, File.ReadAllLines(Path.Combine(folder, "parts", "p2.txt")))
+        Assert.False(File.Exists(Path.Combine(folder, "parts", "p3.txt")))
     End Sub
 
     <Fact>
