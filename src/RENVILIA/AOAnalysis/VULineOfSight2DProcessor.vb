@@ -341,10 +341,11 @@ Friend Class VULineOfSight2DProcessor
                             ToY = SI.PointY
                         End If
 
-                        If FromAngle < EndAngle Or FromIntoVertex Then
+                        If (FromAngle < EndAngle AndAlso (ToX <> ST.TX(T) OrElse ToY <> ST.TY(T))) Or FromIntoVertex Then
                             ' this segment ends before, or within, the previous sweep
                             ' line, and/or is out of order, so repeat this loop for
-                            ' this segment, 
+                            ' this segment, unless the outline is already on it: a segment
+                            ' along the ray can end a rounding step below its start bearing.
                             I = I - 1
                             FromIntoVertex = False
                         Else
