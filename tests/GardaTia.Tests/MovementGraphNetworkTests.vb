@@ -235,6 +235,27 @@ Public Class MovementGraphNetworkTests
         Assert.Subset(pairs.ToHashSet(), New HashSet(Of String) From {"0 0-20 0", "0 0-30 0", "10 0-30 0", "0 10-20 10", "0 10-30 10", "10 10-30 10"})
     End Sub
 
+    <Fact>
+    Public Sub VisibilityGraphFinishesWithRotatedBarrierEdgesInARow()
+        ' The same row turned 30 degrees either way (150 about the origin), corners left unrounded.
+        For Each deg In {30.0, 150.0}
+            Dim a = deg * System.Math.PI / 180
+            Dim r = Function(x As Double, y As Double) New Double() {x * System.Math.Cos(a) - y * System.Math.Sin(a), x * System.Math.Sin(a) + y * System.Math.Cos(a)}
+            Dim square = Function(x0 As Double) "POLYGON((" & String.Join(", ", {r(x0, 0), r(x0, 10), r(x0 + 10, 10), r(x0 + 10, 0), r(x0, 0)}.Select(Function(c) c(0).ToString("R", Globalization.CultureInfo.InvariantCulture) & " " & c(1).ToString("R", Globalization.CultureInfo.InvariantCulture))) & "))"
+            ShapefileData.WriteShapefile(InFile("rot.shp"), {square(0), square(20)})
+            Dim run = Threading.Tasks.Task.Run(Function() program.SubmitLicensed("graph.generatefdcore(in=""rot.shp"", out=""rot.xml"", outnodes=""rotnodes" & deg & ".shp"", outedges=""rotedges" & deg & ".shp"");"))
+            Assert.True(run.Wait(TimeSpan.FromMinutes(1)), "graph.generatefdcore did not finish at " & deg)
+            Dim squares = ShapefileData.ReadGeometries(InFile("rot.shp"))
+            Dim edges = ShapefileData.ReadGeometries(OutFile("rotedges" & deg & ".shp"))
+            ' No edge enters a square further than rounding does along its sides.
+            Assert.All(edges, Sub(e) Assert.All(squares, Sub(b) Assert.False(e.Intersects(b.Buffer(-0.000001)), e.ToString())))
+            ' As unturned, the vertices along the bottom and top sides see each other past the gap.
+            Dim pairs = edges.Select(Function(e) String.Join("-", e.Coordinates.Select(Function(c) c.X & " " & c.Y).OrderBy(Function(c) c))).ToHashSet()
+            Dim pair = Function(x1 As Double, x2 As Double, y As Double) String.Join("-", {r(x1, y), r(x2, y)}.Select(Function(c) c(0) & " " & c(1)).OrderBy(Function(c) c))
+            Assert.Subset(pairs, New HashSet(Of String) From {pair(0, 20, 0), pair(0, 30, 0), pair(10, 30, 0), pair(0, 20, 10), pair(0, 30, 10), pair(10, 30, 10)})
+        Next
+    End Sub
+
     Private Const Utm30N As String = "PROJCS[""WGS_1984_UTM_Zone_30N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0],PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-3.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]"
 
     ''' <summary>

@@ -136,9 +136,9 @@ Friend Class VULineOfSight2DSegmentTracker
         Dim NX As Double = CX + dRadius * Math.Sin(Ang2)
         Dim NY As Double = CY + dRadius * Math.Cos(Ang2)
         For i = 0 To SegCnt - 1
-            ' This skips the segment that ends at the point just reached, so the sweep does not
-            ' hit the vertex it came from.
-            If Not (LastX = TX(i) And LastY = TY(i)) Then
+            ' This skips the segments that end or start at the point just reached, so the sweep
+            ' does not hit the vertex it came from, nor (by rounding) a segment along the ray.
+            If Not (LastX = TX(i) And LastY = TY(i)) And Not (LastX = FX(i) And LastY = FY(i)) Then
                 If CX = FX(i) And CY = FY(i) Then
                     'This is when the source is on a vertex but not on the vertex of the last segment added
                     If Ang2 = AngleF(i) Then
