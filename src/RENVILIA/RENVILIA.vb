@@ -399,8 +399,8 @@ Namespace RENVILIA
         Friend Sub ChangeValue(ByVal UID As Integer, ByVal Value As Double)
             Dim bBefore As Boolean = False : Dim bAfter As Boolean = False
             Dim i As Integer, j As Integer, jStop As Integer
-            ' With one or no entries, the call returns without changing anything.
-            If ValCnt > 1 Then
+            ' With no entries, the call returns without changing anything.
+            If ValCnt > 0 Then
                 For i = 0 To ValCnt - 1
                     ' Only the first entry with this UID is handled. An unknown UID leaves the
                     ' arrays unchanged.

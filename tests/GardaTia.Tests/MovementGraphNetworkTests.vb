@@ -163,6 +163,17 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub LeastCostPathLowersTheCostOfTheOnlyNodeQueued()
+        ' 8 is queued at 13 from 21; through 3 it costs 11 while it is the only node queued.
+        File.WriteAllLines(InFile("lnodes.txt"), {"NID,X,Y", "21,0,0", "3,10,0", "8,20,0", "40,30,0"})
+        File.WriteAllLines(InFile("ledges.txt"), {"EID,FROM,TO,W,TWOWAY", "1,21,3,4,F", "2,3,8,7,F", "3,8,40,2,F", "4,21,8,13,F"})
+        program.SubmitLicensed("graph.generate(nodefile=""lnodes.txt"", edgefile=""ledges.txt"", distanceweighted=FALSE, out=""lower.xml"");")
+        Dim log = program.SubmitLicensed("graph.leastcostpath(in=""../out/lower.xml"", source=21, target=40);")
+        Assert.Contains("Path cost: 13", log)
+        Assert.Contains("Path nodes: 21, 3, 8, 40", log)
+    End Sub
+
+    <Fact>
     Public Sub MinimumSpanningTreeKeepsTheLightestEdges()
         WriteSquareGraph()
         Dim log = program.SubmitLicensed("graph.minimumspanningtree(in=""../out/square.xml"", outpoints=""mstnodes.shp"", outlines=""mst.shp"");")
