@@ -330,17 +330,19 @@ Namespace RENVILIA
         End Function
 
         ''' <summary>
-        ''' Splits the input into FileCount files in sFolder (fewer when a MatchString part reaches
-        ''' the end of the file), each starting with the first HdrLines lines. The input path must
-        ''' contain a dot and FileCount must be at least 1. Returns True even if cancelled part way.
+        ''' Splits the input into FileCount files in sFolder (fewer when the lines run out first),
+        ''' each starting with the first HdrLines lines, and sets FileCount to the number written.
+        ''' The input path must contain a dot and FileCount must be at least 1. Returns True even if
+        ''' cancelled part way.
         ''' </summary>
-        Friend Function Split(ByVal sFolder As String, ByVal sPrefix As String, ByVal FileCount As Integer, Optional ByVal HdrLines As Integer = 0, Optional ByVal MatchString As String = "") As Boolean
+        Friend Function Split(ByVal sFolder As String, ByVal sPrefix As String, ByRef FileCount As Integer, Optional ByVal HdrLines As Integer = 0, Optional ByVal MatchString As String = "") As Boolean
             Dim fsIn As System.IO.FileStream
             Dim fsOut As System.IO.FileStream
             Dim srIn As System.IO.StreamReader
             Dim swOut As System.IO.StreamWriter
             Dim lLine As Long = 0
             Dim lCount As Integer = 0
+            Dim iWritten As Integer = 0
             Dim TotalLines As Long = 0
             Dim lSplitLine As Long = 0
             Dim CheckSplitLine As Long = 0
@@ -386,11 +388,13 @@ Namespace RENVILIA
                     lSplitLine = (TotalLines - HdrLines) / FileCount
                     Try
                         For lCount = 1 To FileCount
+                            If lLine >= TotalLines Then Exit For
                             ' Output names take the input's extension including the dot, so for
                             ' pts.csv, prefix part and lCount 2 this gives part2.csv. CreateNew
                             ' throws if that file exists.
                             fsOut = New System.IO.FileStream(sFolder & "\" & sPrefix & lCount & sPath.Substring(sPath.LastIndexOf(".")), System.IO.FileMode.CreateNew)
                             swOut = New System.IO.StreamWriter(fsOut)
+                            iWritten += 1
                             If HdrLines > 0 Then
                                 swOut.WriteLine(sHeader)
                             End If
@@ -399,8 +403,9 @@ Namespace RENVILIA
                             ' 25, and 10 into 4 gives 2.5, stored as 2. Each file stops once the
                             ' running line count reaches its multiple of that size.
                             CheckSplitLine = lCount * lSplitLine + HdrLines
-                            ' The last part takes every line left, so none is dropped by the rounding.
-                            If lCount = FileCount Then CheckSplitLine = TotalLines
+                            ' The last part takes every line left, so none is dropped by the rounding,
+                            ' and no part reads past the end.
+                            If lCount = FileCount OrElse CheckSplitLine > TotalLines Then CheckSplitLine = TotalLines
                             Try
                                 If MatchString = "" Then
                                     Do
@@ -451,6 +456,7 @@ Namespace RENVILIA
                                 Exit For
                             End If
                         Next lCount
+                        FileCount = iWritten
                         Split = True
                     Catch ex As Exception
                         G_ERROR = True

@@ -120,6 +120,10 @@ Public Class SimulationFileCommandTests
         Dim diagonal As Double = System.Math.Exp(-System.Math.Sqrt(200) / 20)
         Assert.Equal(System.Math.Exp(-0.5) + 2 * diagonal, CDbl(first(7)), 9)
         Assert.Equal(2 * (diagonal + 2 * System.Math.Exp(-0.5)), CDbl(first(9)), 9)
+        ' Every run starts from the OCC occupancy, so its first rates are those of the first run.
+        Dim starts = File.ReadAllLines(Path.Combine(folder, "sp", "debug.csv")).Select(Function(l) l.Split(","c)).Where(Function(r) r(0) = "0").ToArray()
+        Assert.Equal(3, starts.Length)
+        Assert.All(starts, Sub(r) Assert.Equal(first, r))
     End Sub
 
     ''' <summary>A header line and ten data lines "i,vi".</summary>
@@ -176,11 +180,23 @@ Public Class SimulationFileCommandTests
     Public Sub SplitWithMatchStartsEachPartAtItsMatchingLine()
         Dim folder As String = WorkIn("splitmatch")
         File.WriteAllLines(Path.Combine(folder, "recs.txt"), {"head", "# a", "a1", "a2", "a3", "# b", "b1", "b2", "b3", "b4", "b5"})
-        program.Submit("file.split(in=""recs.txt"", out=""parts"", n=3, header=1, prefix=""p"", match=""#"");")
+        Assert.Contains("2 files written", program.Submit("file.split(in=""recs.txt"", out=""parts"", n=3, header=1, prefix=""p"", match=""#"");"))
         ' Part 1 runs past its 3 lines up to "# b"; part 2 then reaches the end of the file.
         Assert.Equal({"head", "# a", "a1", "a2", "a3"}, File.ReadAllLines(Path.Combine(folder, "parts", "p1.txt")))
         Assert.Equal({"head", "# b", "b1", "b2", "b3", "b4", "b5"}, File.ReadAllLines(Path.Combine(folder, "parts", "p2.txt")))
         Assert.False(File.Exists(Path.Combine(folder, "parts", "p3.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SplitWritesOnlyThePartsTheLinesFill()
+        Dim folder As String = WorkIn("splitround")
+        Dim lines As String() = Enumerable.Range(1, 9).Select(Function(i) "l" & i).ToArray()
+        File.WriteAllLines(Path.Combine(folder, "nine.txt"), lines)
+        ' Parts of 9 / 6 lines, rounded to 2: five parts hold the nine lines and nothing more.
+        Assert.Contains("5 files written", program.Submit("file.split(in=""nine.txt"", out=""parts"", n=6, prefix=""p"");"))
+        Dim parts As String() = Directory.GetFiles(Path.Combine(folder, "parts")).OrderBy(Function(f) f).ToArray()
+        Assert.Equal(5, parts.Length)
+        Assert.Equal(lines, parts.SelectMany(Function(f) File.ReadAllLines(f)))
     End Sub
 
     <Fact>

@@ -106,7 +106,7 @@ Friend Class EPSPOM
 
             Dim EventOccurred, bOccupied As Boolean
             Dim i, j, Iter, sf, st, N As Integer
-            Dim lAfterEvent As Boolean()
+            Dim lAfterEvent, lInitial As Boolean()
             Dim lSum, lTotal, lTmp As Integer
             Dim fs1, fs2 As FileStream
             Dim RxP(,), Y As Double
@@ -158,6 +158,7 @@ Friend Class EPSPOM
             ' Features without a shape are skipped, so N can end up below FeatureCount and the
             ' trailing array slots stay unused.
             N = i
+            lInitial = CType(lAfterEvent.Clone(), Boolean())
 
             sTxt = "TIME"
             For i = 0 To N - 1
@@ -184,7 +185,7 @@ Friend Class EPSPOM
 
             Dim uri As Double, sourceRates() As Double
             For Iter = 0 To Iters - 1
-                currTime = 0 : lTmp = 0
+                currTime = 0 : lTmp = 0 : lAfterEvent = CType(lInitial.Clone(), Boolean())
                 Do Until currTime > TT
                     ' The running total starts with the external rate, so after normalizing, the
                     ' share left over is the chance of colonization from outside.
