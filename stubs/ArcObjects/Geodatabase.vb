@@ -1795,10 +1795,10 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Class
 
     ''' <summary>
-    ''' How fields are held in a dBASE file, as ArcGIS maps them: text (C, its length), short
-    ''' integer (N 4), long integer (N 9), float (F 13.11), double (N 19.11), date (D); read back,
-    ''' N/F without decimals are short up to 4 digits, long up to 9 and double beyond. Names are cut
-    ''' to 10 characters.
+    ''' How fields are held in a dBASE file: text (C, its length), short integer (N 4), long
+    ''' integer (N 11, wide enough for any 32-bit integer), float (F 13.11), double (N 19.11), date
+    ''' (D); read back, N/F without decimals are short up to 4 digits, long up to 11 and double
+    ''' beyond. Names are cut to 10 characters.
     ''' </summary>
     Friend Module DbfFields
 
@@ -1812,7 +1812,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Case Else
                     r.FPrecision = f.Length
                     If f.NumericScale = 0 Then
-                        r.FType = If(f.Length <= 4, esriFieldType.esriFieldTypeSmallInteger, If(f.Length <= 9, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble))
+                        r.FType = If(f.Length <= 4, esriFieldType.esriFieldTypeSmallInteger, If(f.Length <= 11, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble))
                     Else
                         r.FType = If(f.FieldType = NetTopologySuite.IO.Esri.Dbf.DbfType.Float AndAlso f.Length <= 13, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble)
                     End If
@@ -1832,7 +1832,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Case esriFieldType.esriFieldTypeSmallInteger
                     r.FLength = If(precision > 0 AndAlso precision <= 4, precision, 4)
                 Case esriFieldType.esriFieldTypeInteger
-                    r.FLength = If(precision > 0 AndAlso precision <= 9, precision, 9)
+                    r.FLength = If(precision > 0 AndAlso precision <= 11, precision, 11)
                     If r.FLength <= 4 Then r.FType = esriFieldType.esriFieldTypeSmallInteger
                 Case esriFieldType.esriFieldTypeSingle
                     r.FLength = 13 : r.FScale = 11

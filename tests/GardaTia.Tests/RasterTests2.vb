@@ -206,6 +206,20 @@ Public Class RasterTests2
     End Sub
 
     <Fact>
+    Public Sub IsectLineRstKeepsTheOrderOfAVerticalLineDrawnUpward()
+        Dim folder As String = WorkingFolder("isectlinerst-upward")
+        WriteRaster(folder, "g", "10", "20", "30")
+        WriteShapefile(Path.Combine(folder, "lines.shp"), {"LINESTRING(5 0, 5 30)"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1}}})
+
+        program.SubmitLicensed("isectlinerst(in=""lines.shp"", raster=""g.img"");")
+
+        ' Up the column: it begins in the bottom cell.
+        Dim row = ReadAttributes(Path.Combine(folder, "lines.shp"))(0)
+        Assert.Equal({30.0, 10.0}, {"BEG", "END"}.Select(Function(f) Convert.ToDouble(row(f))))
+    End Sub
+
+    <Fact>
     Public Sub IsectPolyRstWritesTheStatisticsOfTheCellsInEachPolygon()
         Dim folder As String = WorkingFolder("isectpolyrst")
         WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
@@ -218,6 +232,20 @@ Public Class RasterTests2
         ' The two left columns: 1, 2, 4, 5, 7, 8.
         Dim row = ReadAttributes(Path.Combine(folder, "polys.shp"))(0)
         Assert.Equal({4.5, 1.0, 8.0, 6.0, 27.0}, {"MN", "MIN", "MAX", "CNT", "SUM"}.Select(Function(f) Convert.ToDouble(row(f))))
+    End Sub
+
+    <Fact>
+    Public Sub IsectPolyRstWritesEveryRowWhenAPolygonCoversNoCell()
+        Dim folder As String = WorkingFolder("isectpolyrst-off")
+        WriteRaster(folder, "g", "1 2 3", "4 5 6", "7 8 9")
+        WriteShapefile(Path.Combine(folder, "polys.shp"), {"POLYGON((100 100, 100 110, 110 110, 110 100, 100 100))", "POLYGON((0 0, 0 30, 20 30, 20 0, 0 0))"},
+                       New Dictionary(Of String, Object()) From {{"ID", {1, 2}}})
+
+        program.SubmitLicensed("isectpolyrst(in=""polys.shp"", raster=""g.img"");")
+
+        ' The polygon off the raster keeps the "no cells" mark; the other has its six cells.
+        Assert.Equal({CDbl(Integer.MinValue), 6.0}, Values(ReadAttributes(Path.Combine(folder, "polys.shp")), "CNT"))
+        Assert.Equal(27.0, Values(ReadAttributes(Path.Combine(folder, "polys.shp")), "SUM")(1))
     End Sub
 
     <Fact>
@@ -373,6 +401,41 @@ Public Class RasterTests2
             Dim steps = {0}.Concat(File.ReadAllLines(Path.Combine(folder, "runs", prefix & "_rawdata.csv")).Skip(1).
                 Select(Function(l) l.Split(","c)).Where(Function(r) r(6) = "1").Select(Function(r) CInt(r(1)))).ToArray()
             Assert.Contains(Enumerable.Range(1, steps.Length - 1), Function(k) (steps(k) - steps(k - 1)) Mod 2 = 0)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GridSpreadKeepsTheRandomEventsOfEveryStep()
+        Dim folder As String = WorkingFolder("gridspread-events")
+        Dim ones As String = String.Join(" ", Enumerable.Repeat("1", 10))
+        WriteRaster(folder, "p", Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("0", 10)), 10).ToArray())
+        WriteRaster(folder, "s", Enumerable.Repeat(ones, 10).ToArray())
+        Directory.CreateDirectory(Path.Combine(folder, "runs"))
+
+        ' No spread: about ten events a step land on the grid and stay active (2).
+        For Each run In {"binary=FALSE, erate=0.1", "binary=TRUE, erate=10"}
+            Dim prefix As String = If(run.Contains("TRUE"), "bin", "run")
+            Assert.Contains("Simulation complete.", program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=3, " & run & ", eventduration=100, force=TRUE, spreadconstant=0, writefrequency=1, outfolder=""runs"", prefix=""" & prefix & """);"))
+
+            Dim active = Function(t As Integer) ReadRaster(folder, "runs\" & prefix & "i1t" & t & ".img").Sum(Function(r) r.Count(Function(v) v = 2))
+            Assert.True(active(3) > active(1), run & ": the events after step 1 were lost")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GridSpreadKeepsExpiredCellsExpiredOnceNoneIsActive()
+        Dim folder As String = WorkingFolder("gridspread-expired")
+        WriteRaster(folder, "p", Enumerable.Repeat("0 0 0 0 0", 5).ToArray())
+        WriteRaster(folder, "s", Enumerable.Repeat("1 1 1 1 1", 5).ToArray())
+        Directory.CreateDirectory(Path.Combine(folder, "runs"))
+
+        ' One forced event at step 1, active for one step: from step 2 on it is expired (3).
+        For Each run In {"binary=FALSE, erate=10000", "binary=TRUE, erate=0.0001"}
+            Dim prefix As String = If(run.Contains("TRUE"), "bin", "run")
+            Assert.Contains("Simulation complete.", program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=3, " & run & ", eventduration=1, force=TRUE, spreadconstant=0, outfolder=""runs"", prefix=""" & prefix & """);"))
+
+            Dim cells = ReadRaster(folder, "runs\" & prefix & "i1t3.img").SelectMany(Function(r) r).ToArray()
+            Assert.Equal({1.0, 3.0}, cells.Distinct().OrderBy(Function(v) v))
         Next
     End Sub
 

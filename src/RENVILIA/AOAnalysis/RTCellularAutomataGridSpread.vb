@@ -384,6 +384,17 @@ Friend Class RTCellularAutomataGridSpread
 
                     iTotalEvents += iCells 'record this total because we need this info for end summary
 
+                    ' The previous step is carried into the current one first, so the events
+                    ' placed below stand, and expired cells stay expired once none is growing.
+                    If ActiveRowMin >= 0 Then
+                        For i = ActiveRowMin To ActiveRowMax
+                            For j = ActiveColMin To ActiveColMax
+                                aBornTimes(i, j, aCurr) = aBornTimes(i, j, aPrev)
+                                aAlive(i, j, aCurr) = aAlive(i, j, aPrev)
+                            Next j
+                        Next i
+                    End If
+
                     'if no new events, no need to loop to find them
                     If iCells > 0 Then
                         'we found at least one new event at this time step
@@ -433,14 +444,11 @@ Friend Class RTCellularAutomataGridSpread
                     If iGrowingCells > 0 Then
                         For i = ActiveRowMin To ActiveRowMax
                             For j = ActiveColMin To ActiveColMax
-                                'if the cell is alive (presumably just in the current time period)...
-                                aBornTimes(i, j, aCurr) = aBornTimes(i, j, aPrev)
-                                aAlive(i, j, aCurr) = aAlive(i, j, aPrev)
                                 ' Born time 0 means never active, -1 means expired, and a positive
                                 ' value is the step of activation. Only never-active cells can
                                 ' catch, so expired cells never reactivate. dSpread > 0 also
                                 ' excludes NoData (-1) and zero-spread cells.
-                                If aBornTimes(i, j, aPrev) = 0 AndAlso dSpread(i, j) > 0 Then 'cell has been dead 
+                                If aBornTimes(i, j, aCurr) = 0 AndAlso dSpread(i, j) > 0 Then 'cell has been dead 
                                     'Decide if a dead cell should become active, based on spreading
                                     'now, changed, decide whether the cell becomes active based on probablity. maybe subject to contagion rules.
                                     'but there may be no cells before the event even starts.

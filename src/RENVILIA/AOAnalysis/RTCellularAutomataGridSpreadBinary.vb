@@ -336,6 +336,16 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
                     End If
 
                     nEvents = nEvents + nSpread
+                    ' The current step is carried into the next one first, so the events placed
+                    ' below stand, and expired cells stay expired once none is active.
+                    If Me.ActiveRowMin >= 0 Then
+                        For iMainLoopIterand = Me.ActiveRowMin To Me.ActiveRowMax
+                            For iterand = Me.ActiveColMin To Me.ActiveColMax
+                                Events(iMainLoopIterand, iterand, NextTimeStepIndex) = Events(iMainLoopIterand, iterand, CurrentTimeStepIndex)
+                                EventsDataBufferA(iMainLoopIterand, iterand, NextTimeStepIndex) = EventsDataBufferA(iMainLoopIterand, iterand, CurrentTimeStepIndex)
+                            Next
+                        Next
+                    End If
                     'check if we need to create any events by trying to find a random cell which isn't on the NoEvents list
                     If nSpread > 0 Then
                         'have to make sure we places as many events as we have to
@@ -383,10 +393,8 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
                             ' spread value only gates the cell; the draw itself uses the constant.
                             For iterand = Me.ActiveColMin To Me.ActiveColMax
                                 'let's calculate what the current state of the cell should be for the next time step based on states of cell and adjacent cells in the current time step (i.e.CurrentTimeStepIndex) 
-                                Events(iMainLoopIterand, iterand, NextTimeStepIndex) = Events(iMainLoopIterand, iterand, CurrentTimeStepIndex) 'by default, initialize current state of cell to its state at the next time step; we will override this initialization as we find out more details about this cell
-                                EventsDataBufferA(iMainLoopIterand, iterand, NextTimeStepIndex) = EventsDataBufferA(iMainLoopIterand, iterand, CurrentTimeStepIndex)
                                 'run the spreading rule only for cells which are not active
-                                If Events(iMainLoopIterand, iterand, CurrentTimeStepIndex) = 0 AndAlso SpreadProbArray(iMainLoopIterand, iterand) > 0 Then
+                                If Events(iMainLoopIterand, iterand, NextTimeStepIndex) = 0 AndAlso SpreadProbArray(iMainLoopIterand, iterand) > 0 Then
                                     'next, calculate the sg value for this center cell (i1,j1) by summing the values of all adjacent cells; the value of the sg or total count of events for the eight adjacent cells can be from 0-8
                                     
                                     If Me.bCoreOnly Then

@@ -953,9 +953,9 @@ Friend Class RTRasterReader
             ' number of entries actually used.
             ReDim dLengths(100)
             ReDim dValues(100)
-            ' All walking goes from the left end to the right end. bReverse makes the final copy
-            ' restore the order from pFPnt to pTPnt.
-            If pTPnt.X < pFPnt.X Then
+            ' All walking goes from the left end to the right end, and down a vertical line.
+            ' bReverse makes the final copy restore the order from pFPnt to pTPnt.
+            If pTPnt.X < pFPnt.X OrElse (pTPnt.X = pFPnt.X AndAlso pTPnt.Y > pFPnt.Y) Then
                 bReverse = True
             End If
 
@@ -1311,8 +1311,8 @@ Friend Class RTRasterReader
                 Return Nothing
             End If
 
-            ' Row i holds one cell crossing. When the input ran right to left, the rows are
-            ' written backwards so that row 0 is always at pFPnt.
+            ' Row i holds one cell crossing. When the input ran right to left, or up a vertical
+            ' line, the rows are written backwards so that row 0 is always at pFPnt.
             ReDim dResults(lCnt - 1, 1)
             If bReverse Then
                 For i = 0 To lCnt - 1
