@@ -283,4 +283,13 @@ Public Class RasterTests1
         Assert.Contains("2 cells merged into larger regions.", log)
         Assert.Equal({"1 1 1 1", "1 1 1 1", "1 1 1 1"}, Export("genring.img").Skip(6))
     End Sub
+
+    <Fact>
+    Public Sub GeneralizeRegionsLeavesRegionsOfTheMinimumSizeAlone()
+        Import("hook.img", "ncols 5|nrows 3|xllcorner 0|yllcorner 0|cellsize 1", {"1 1 1 1 1", "1 2 1 3 3", "1 1 1 1 3"})
+        program.SubmitLicensed("regiongroup(in=""hook.img"", out=""rghook.img"");")
+        Dim log = program.SubmitLicensed("generalizeregions(in=""rghook.img"", table=""rghook.dbf"", out=""genhook.img"", mincells=3);")
+        Assert.Contains("1 cells merged into larger regions.", log)
+        Assert.Equal({"1 1 1 1 1", "1 1 1 3 3", "1 1 1 1 3"}, Export("genhook.img").Skip(6))
+    End Sub
 End Class

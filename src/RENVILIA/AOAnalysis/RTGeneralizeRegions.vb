@@ -471,7 +471,7 @@ Namespace RENVILIA.AOAnalysis
                     For i = 0 To maxRegionID
                         ' Only unmerged roots that still hold cells are counted, and the passes
                         ' continue until this count reaches zero.
-                        If RGT(i, 1) <= MinCellCnt AndAlso RGT(i, 2) = i AndAlso RGT(i, 1) > 0 Then
+                        If RGT(i, 1) < MinCellCnt AndAlso RGT(i, 2) = i AndAlso RGT(i, 1) > 0 Then
                             M = M + 1
                         End If
                     Next
