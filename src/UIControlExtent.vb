@@ -118,7 +118,7 @@ Public Class UIControlExtent
             End If
 
             'update current folder
-            If dSelectedFile.LastIndexOf("\") > -1 Then G_GUI_CURRENTFOLDER = dSelectedFile.Substring(0, dSelectedFile.LastIndexOf("\"))
+            G_GUI_CURRENTFOLDER = System.IO.Path.GetDirectoryName(dSelectedFile)
 
             'update file list
             Select Case pGxDataset.Type
@@ -179,9 +179,8 @@ Public Class UIControlExtent
                 dSelectedFile = pGxDataset.DatasetName.WorkspaceName.PathName & pGxDataset.DatasetName.Name
             End If
 
-            ' The current folder is the part of the path before the last backslash; a path without
-            ' one leaves it unchanged.
-            If dSelectedFile.LastIndexOf("\") > -1 Then G_GUI_CURRENTFOLDER = dSelectedFile.Substring(0, dSelectedFile.LastIndexOf("\"))
+            ' The current folder is the folder of the dataset's path.
+            G_GUI_CURRENTFOLDER = System.IO.Path.GetDirectoryName(dSelectedFile)
 
             'update file list
             Select Case pGxDataset.Type

@@ -83,11 +83,8 @@ Public Class UIControlFile
             ' since this one was built.
             OpenFileDialog1.InitialDirectory = G_GUI_CURRENTFOLDER
             If OpenFileDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                ' The folder is the text before the last backslash, so "C:\data\a.shp" gives
-                ' "C:\data". A name without a backslash leaves the folder unchanged.
-                If OpenFileDialog1.FileName.LastIndexOf("\") > -1 Then
-                    G_GUI_CURRENTFOLDER = OpenFileDialog1.FileName.Substring(0, OpenFileDialog1.FileName.LastIndexOf("\"))
-                End If
+                ' The folder of the chosen name, so "/data/a.shp" gives "/data".
+                G_GUI_CURRENTFOLDER = System.IO.Path.GetDirectoryName(OpenFileDialog1.FileName)
                 RecentFilesList_Add(OpenFileDialog1.FileName)
                 ' The list is rebuilt after the add so that the chosen file appears among the
                 ' items.
@@ -105,9 +102,7 @@ Public Class UIControlFile
         Else
             SaveFileDialog1.InitialDirectory = G_GUI_CURRENTFOLDER
             If SaveFileDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                If SaveFileDialog1.FileName.LastIndexOf("\") > -1 Then
-                    G_GUI_CURRENTFOLDER = SaveFileDialog1.FileName.Substring(0, SaveFileDialog1.FileName.LastIndexOf("\"))
-                End If
+                G_GUI_CURRENTFOLDER = System.IO.Path.GetDirectoryName(SaveFileDialog1.FileName)
                 RecentFilesList_Add(SaveFileDialog1.FileName)
                 ComboBoxFile.Items.Clear()
                 For i As Integer = 0 To G_GUI_RECENTFILELIST.GetUpperBound(0)
