@@ -65,16 +65,16 @@ Public Class FrmGMEGUI
             ' without throwing.
             txtCmd.Clear()
             ListViewHistory.Items.Add(CommandText)
+
+        Catch ex As Exception
+            ShowErrorMessage(ex)
+        Finally
             ' The cancel flag is cleared after the run so the next command does not start
             ' cancelled.
             If G_CANCEL_ALL_PROCESSING Then
                 G_CANCEL_ALL_PROCESSING = False
                 ToolStripStatusLabel2.Visible = False
             End If
-
-        Catch ex As Exception
-            ShowErrorMessage(ex)
-        Finally
             bProcessStarted = False
         End Try
 
