@@ -245,11 +245,17 @@ Namespace RENVILIA.AOAnalysis
                     System.Windows.Forms.Application.DoEvents()
                     ' A cancel returns 0. The Finally block still releases the cursors and resets
                     ' progress.
-                    If G_CANCEL_ALL_PROCESSING Then Clip = 0 : Exit Function
+                    If G_CANCEL_ALL_PROCESSING Then
+                        pInsCur.Flush()
+                        FCIOut.StopLoadOnlyMode()
+                        FCIOut.StopEditing()
+                        Clip = 0 : Exit Function
+                    End If
 
                     iFeatureCounter += 1
 
                     ReleaseCOMObject(pSearchFeat)
+                    ReleaseCOMObject(pUpdateCur)
                 Next
 
                 pInsCur.Flush()
@@ -418,6 +424,8 @@ Namespace RENVILIA.AOAnalysis
                                     pPolygonPartGeom = pGeomCol.Next
                                 Loop
                             End If
+                        ElseIf pFeaturePolyGeom.IsEmpty Then
+                            pFeat.Delete()
                         Else
                             pFeat.Shape = pFeaturePolyGeom
                             pFeat.Store()
