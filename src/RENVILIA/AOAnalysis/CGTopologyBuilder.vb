@@ -87,17 +87,18 @@ Namespace RENVILIA.AOAnalysis
 			Dim nPoly As Integer, tcPoly As Integer
 			Dim tNode As CGNodeIC, tArray() As Integer
 			Dim PT As IPoint = Nothing : Dim PtC As IPointCollection = Nothing, Poly2 As IPolygon = Nothing
+			Dim Editing As Boolean = False, LoadOnly As Boolean = False
 
 			Try
 				'get the index of the polygon id in the output feature class
 				PID = FCI.FeatureClass.FindField("POLYID")
-				If PID = -1 Then PID = AddNewField("EDGE1", FCI, esriFieldType.esriFieldTypeInteger, 0, 0)
+				If PID = -1 Then PID = AddNewField("POLYID", FCI, esriFieldType.esriFieldTypeInteger, 0, 0)
 
 				'set the FCI into edit mode
-				FCI.StartEditing()
+				FCI.StartEditing() : Editing = True
 				' Load-only mode and the buffered insert cursor from Insert(True) are for bulk
 				' loading. Rows are only certain to be written once Flush is called.
-				FCI.StartLoadOnlyMode()
+				FCI.StartLoadOnlyMode() : LoadOnly = True
 
 				'get the cursor to write features and create the feature buffer
 				PFC = FCI.FeatureClass.Insert(True) : PFB = FCI.FeatureClass.CreateFeatureBuffer
@@ -119,9 +120,11 @@ Namespace RENVILIA.AOAnalysis
 					PFC.InsertFeature(PFB)
 				Next nPoly
 				'flush the buffers and set back into non-edit mode
-				PFC.Flush() : FCI.StopLoadOnlyMode() : FCI.StopEditing()
+				PFC.Flush() : FCI.StopLoadOnlyMode() : LoadOnly = False : FCI.StopEditing() : Editing = False
 			Catch f As Exception
 				ShowErrorMessage(f)
+				If LoadOnly Then FCI.StopLoadOnlyMode()
+				If Editing Then FCI.StopEditing()
 			Finally
 				' COM objects are released on every path, including after an error.
 				ReleaseCOMObject(PFB) : ReleaseCOMObject(PFC)
