@@ -633,6 +633,7 @@ Namespace RENVILIA.AOAnalysis
       ' row 0 again.
       ReDim DataArray(4)
       ReDim DataType(4)
+      ReDim ColName(4)
       ColCnt = 0
       Cnt = 0
     End Sub
