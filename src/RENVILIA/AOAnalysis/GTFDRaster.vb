@@ -292,8 +292,12 @@ Namespace RENVILIA.AOAnalysis
                                     Next t
 
                                     ' If no visible vertex matches a graph node, this stays
-                                    ' Double.MaxValue.
-                                    DISTFD = FDISTMIN
+                                    ' Double.MaxValue and the cell takes NoData.
+                                    If FDISTMIN = Double.MaxValue Then
+                                        DISTFD = RW.NoDataValue
+                                    Else
+                                        DISTFD = FDISTMIN
+                                    End If
                                 End If
                             End If
 
@@ -324,6 +328,7 @@ Namespace RENVILIA.AOAnalysis
 
                 'Finished
                 vBlock = Nothing
+                If G_CANCEL_ALL_PROCESSING Then Return False
                 RW.ComputeStatsAndHistogram(True)
                 Return True
 
