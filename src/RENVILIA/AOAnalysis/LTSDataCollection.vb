@@ -159,6 +159,12 @@ Friend Class LTSDataCollection
 
     End Sub
 
+    Private Sub ProjectToOutput(ByVal pGeom As IGeometry, ByVal pFC As IFeatureClass)
+        If pSR Is Nothing Then Return
+        pGeom.SpatialReference = pSR
+        pGeom.Project(CType(pFC, IGeoDataset).SpatialReference)
+    End Sub
+
     ''' <summary>
     ''' Generates the point feature type of output
     ''' </summary>
@@ -189,6 +195,7 @@ Friend Class LTSDataCollection
         Dim I As Integer                        'Primary loop iterator
         Dim J As Integer                        'Secondary loop iterator
         Dim FLDd As Integer                     'Date field index
+        Dim bEditing As Boolean = False         'Edit session open
         Dim I_ID As Integer                     'ID field index
         Dim I_collector As Integer = 0          'Insert record per collector
         Dim FM As UTFieldManager                'Field manager
@@ -225,6 +232,7 @@ Friend Class LTSDataCollection
             ' in reverse order after the last flush.
             FCI.StartEditing()
             FCI.StartLoadOnlyMode()
+            bEditing = True
             ' The insert cursor is buffered, so features stay in memory until Flush. This is why
             ' flushing every 500 inserts and after each agent is needed.
             FeatCur = FCI.FeatureClass.Insert(True)
@@ -241,6 +249,7 @@ Friend Class LTSDataCollection
                         Dim pPoint As IPoint = New PointClass
                         pPoint.X = TP.ItemX(J)
                         pPoint.Y = TP.ItemY(J)
+                        ProjectToOutput(pPoint, FCI.FeatureClass)
                         FeatBuf.Shape = pPoint
 
                         'Set fields
@@ -270,6 +279,7 @@ Friend Class LTSDataCollection
             FeatCur.Flush()
             FCI.StopLoadOnlyMode()
             FCI.StopEditing()
+            bEditing = False
 
         Catch ex As Exception
             G_ERROR = True
@@ -279,6 +289,10 @@ Friend Class LTSDataCollection
             ' Runs on both success and error, so the cursor and buffer are always released.
             ReleaseCOMObject(FeatBuf)
             ReleaseCOMObject(FeatCur)
+            If bEditing Then
+                FCI.StopLoadOnlyMode()
+                FCI.StopEditing()
+            End If
             StatusMessage = ""
             InformProgress(0)
         End Try
@@ -318,6 +332,7 @@ Friend Class LTSDataCollection
         Dim I As Integer                        'Primary loop iterator
         Dim J As Integer                        'Secondary loop iterator
         Dim I_ID As Integer                     'ID field index
+        Dim bEditing As Boolean = False         'Edit session open
         Dim I_collector As Integer = 0          'Insert record per collector
         Dim FM As UTFieldManager                'Field manager
         Dim TP As UTLocationTimeSeriesData      'Time series data
@@ -347,6 +362,7 @@ Friend Class LTSDataCollection
             StatusMessage = "Converting..."
             FCI.StartEditing()
             FCI.StartLoadOnlyMode()
+            bEditing = True
             FeatCur = FCI.FeatureClass.Insert(True)
             FeatBuf = FCI.FeatureClass.CreateFeatureBuffer
 
@@ -376,6 +392,7 @@ Friend Class LTSDataCollection
                             PointTo.Y = TP.ItemY(J + 1)
                             pPolyline.FromPoint = PointFrom
                             pPolyline.ToPoint = PointTo
+                            ProjectToOutput(pPolyline, FCI.FeatureClass)
                             FeatBuf.Shape = pPolyline
 
                             ' Segments carry only the agent ID; the date is written only in point
@@ -404,6 +421,7 @@ Friend Class LTSDataCollection
                             pPoint.Y = TP.ItemY(J)
                             pPC.AddPoint(pPoint)
                         Next J
+                        ProjectToOutput(pPolyline, FCI.FeatureClass)
                         FeatBuf.Shape = pPolyline
 
                         'Set fields
@@ -421,6 +439,7 @@ Friend Class LTSDataCollection
             FeatCur.Flush()
             FCI.StopLoadOnlyMode()
             FCI.StopEditing()
+            bEditing = False
 
         Catch ex As Exception
             G_ERROR = True
@@ -429,6 +448,10 @@ Friend Class LTSDataCollection
         Finally
             ReleaseCOMObject(FeatBuf)
             ReleaseCOMObject(FeatCur)
+            If bEditing Then
+                FCI.StopLoadOnlyMode()
+                FCI.StopEditing()
+            End If
             StatusMessage = ""
             InformProgress(0)
         End Try
