@@ -596,7 +596,7 @@ GetNewSample:
                         End Select
                     Else
                         linkvalue = 0
-                        Exit For
+                        Continue For
                     End If
                     sampleset(currentsample, 5) = linkvalue
                 Next currentsample
