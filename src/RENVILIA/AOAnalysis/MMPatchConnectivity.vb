@@ -202,6 +202,7 @@ Namespace RENVILIA.AOAnalysis
                         j = CType(F1.Value(iUIDFld), Integer)
                         ' k is reused here as the per-patch walk counter. The matrices were
                         ' already sized from the feature count.
+                        Ctr += 1
                         k = 0
                         IB = False
 
@@ -209,10 +210,12 @@ Namespace RENVILIA.AOAnalysis
                         Do
                             ' Update the progress bar
                             k += 1
-                            InformProgress((Int((k * 100) / UB)))
+                            InformProgress((Int(((Ctr * Iters + k) * 100) / UB)))
 
                             ' Each walk starts within the bounds.
                             IB = False
+                            TB = False
+                            n = 0
 
                             ' Start at a random point within the current patch.
                             Pt = TrPt.GetRandomPointInPolygon(Pgn)
@@ -227,7 +230,7 @@ Namespace RENVILIA.AOAnalysis
                             ' No step limit applies. This loop ends only by leaving the extent or
                             ' by landing in a patch other than the source.
                             Do
-                                dTA = AddRadians(dTA, RNT.NextValue)
+                                If TAIsRadians Then dTA = AddRadians(dTA, RNT.NextValue) Else dTA = AddRadians(dTA, RNT.NextValue * System.Math.PI / 180)
                                 Pt = GetPointFromRadians(X(0), X(1), dTA, RNS.NextValue)
                                 Dx += 1
 
@@ -240,7 +243,7 @@ Namespace RENVILIA.AOAnalysis
 
                                 ' TB alternates on each step that lands inside the source patch.
                                 ' One landing stores the step number in n, the next resets n to 0.
-                                ' TB is not reset between walks.
+                                ' TB and n are reset at the start of each walk.
                                 If relOp2.Contains(CType(Pt, IGeometry)) Then
                                     ' The current point lies within the source
                                     ' polygon.
@@ -263,6 +266,7 @@ Namespace RENVILIA.AOAnalysis
                                     If F2 Is Nothing Then
                                         ' The point lies in no patch, so the walk keeps stepping.
                                         ReleaseCOMObject(FCur2)
+                                        FCur2 = Nothing
                                     Else
                                         ' Iterate the number of times for the
                                         ' matrix entry.
@@ -271,6 +275,7 @@ Namespace RENVILIA.AOAnalysis
                                         ' 12 with n = 4 adds 8.
                                         nxRn(CType(F2.Value(iUIDFld) - 1, Integer), j - 1) += (Dx - n)
                                         ReleaseCOMObject(FCur2)
+                                        FCur2 = Nothing
                                         Exit Do
                                     End If
                                 End If
@@ -303,6 +308,7 @@ Namespace RENVILIA.AOAnalysis
                 ' Insure that memory/COM objects are released after the loop is
                 ' otherwise exited.
                 ReleaseCOMObject(FCur1)
+                If FCur2 IsNot Nothing Then ReleaseCOMObject(FCur2)
 
                 StatusMessage = ""
                 InformProgress(0)
