@@ -173,6 +173,8 @@ Friend Class MMRandomWalks
     Dim UID As Integer
     Dim Total As Integer
     Dim NumPath As Long = 0
+    Dim bEdit As Boolean = False
+    Dim bEditL As Boolean = False
 
     ' StepsConstant and StepsField clear each other, so only the one set last is in effect. With
     ' neither set, Steps is 0 and fails the Steps < 1 test.
@@ -198,12 +200,13 @@ Friend Class MMRandomWalks
     End If
     ' Errors recorded by the setters (100 for an unsupported input shape type, 200 for a
     ' non-polygon boundary) stop the run here, before any output is opened.
-    If ErrorCode > 0 Then Return (0)
+    If ErrorCode > 0 AndAlso ErrorCode <> 2000 Then Return (0)
 
     'Set up some variables we use through the method to their initial value
     FCursIn = Nothing
     FCursBnd = Nothing
     FCursOutL = Nothing
+    FCursOut = Nothing
     FBOutL = Nothing
     MgrOut = New UTFieldManager(MsgLog)
     Try
@@ -273,12 +276,14 @@ Friend Class MMRandomWalks
       ' Turn on edit operation and start load only
       FCIOut.StartEditing()
       FCIOut.StartLoadOnlyMode()
+      bEdit = True
 
       If OutLines Then
         FCursOutL = FCILine.FeatureClass.Insert(True) 'Get an insert cursor for the output polyline dataset
         FBOutL = FCILine.FeatureClass.CreateFeatureBuffer
         FCILine.StartEditing()
         FCILine.StartLoadOnlyMode()
+        bEditL = True
       End If
       ' Paths are simulated only for point input. With any other input shape no features are
       ' written and NumPath stays 0.
@@ -418,18 +423,30 @@ Friend Class MMRandomWalks
           If Initialization.G_CANCEL_ALL_PROCESSING Then Exit While
         End While
       End If
-      ' Reached when the loop ends normally or by cancelling. An exception goes to the Catch block
-      ' and skips these calls.
+      ' Reached when the loop ends normally or by cancelling. An exception goes to the Catch block,
+      ' which stops the sessions opened above.
       FCIOut.StopLoadOnlyMode()
       FCIOut.StopEditing()
+      bEdit = False
       If OutLines Then
         FCILine.StopLoadOnlyMode()
         FCILine.StopEditing()
+        bEditL = False
       End If
     Catch E As Exception
       Initialization.ShowErrorMessage(E)
+      If bEdit Then
+        FCIOut.StopLoadOnlyMode()
+        FCIOut.StopEditing()
+      End If
+      If bEditL Then
+        FCILine.StopLoadOnlyMode()
+        FCILine.StopEditing()
+      End If
       Return (NumPath)
     Finally
+      Initialization.ReleaseCOMObject(FCursOut)
+      Initialization.ReleaseCOMObject(FCursOutL)
       Initialization.ReleaseCOMObject(FCursIn)
       If bBnd Then Initialization.ReleaseCOMObject(FCursBnd)
       StatusMessage = ""
@@ -512,6 +529,7 @@ Friend Class MMRandomWalks
     ReDim RRResSPDF(10)
     ReDim Coef(10)
     ReDim Statistic(10)
+    Try
     While (Not sr.EndOfStream)
       ' Each model line is split on commas, and a line without a comma is ignored. A line whose
       ' first field is INTERCEPT, in any letter case, sets the intercept. Every other line needs
@@ -569,6 +587,10 @@ Friend Class MMRandomWalks
         End If
       End If
     End While
+    Finally
+      If Not sr Is Nothing Then sr.Close()
+      If Not fs Is Nothing Then fs.Close()
+    End Try
     sr.Close()
     sr = Nothing
     fs.Close()
@@ -577,12 +599,13 @@ Friend Class MMRandomWalks
     ReDim Preserve RRResSPDF(Idx - 1)
     ReDim Preserve Coef(Idx - 1)
     ReDim Preserve Statistic(Idx - 1)
-    If ErrorCode > 0 Then Return (0)
+    If ErrorCode > 0 AndAlso ErrorCode <> 2000 Then Return (0)
 
     'Set up some variables we use through the method to their initial value
     FCursIn = Nothing
     FCursBnd = Nothing
     FCursOutL = Nothing
+    FCursOut = Nothing
     FBOutL = Nothing
     sVals = Nothing
     MgrOut = New UTFieldManager(MsgLog)
@@ -762,8 +785,12 @@ Friend Class MMRandomWalks
       End If
     Catch E As Exception
       Initialization.ShowErrorMessage(E)
+      FCIOut.StopEditing()
+      If OutLines Then FCILine.StopEditing()
       Return (NumPath)
     Finally
+      Initialization.ReleaseCOMObject(FCursOut)
+      Initialization.ReleaseCOMObject(FCursOutL)
       Initialization.ReleaseCOMObject(FCursIn)
       If bBnd Then Initialization.ReleaseCOMObject(FCursBnd)
       StatusMessage = ""
@@ -825,12 +852,13 @@ Friend Class MMRandomWalks
       ErrorCode = 600
       Return (0)
     End If
-    If ErrorCode > 0 Then Return (0)
+    If ErrorCode > 0 AndAlso ErrorCode <> 2000 Then Return (0)
 
     'Set up some variables we use through the method to their initial value
     FCursIn = Nothing
     FCursBnd = Nothing
     FCursOutL = Nothing
+    FCursOut = Nothing
     FBOutL = Nothing
     sVals = Nothing
     MgrOut = New UTFieldManager(MsgLog)
@@ -1008,8 +1036,12 @@ Friend Class MMRandomWalks
       End If
     Catch E As Exception
       Initialization.ShowErrorMessage(E)
+      FCIOut.StopEditing()
+      If OutLines Then FCILine.StopEditing()
       Return (NumPath)
     Finally
+      Initialization.ReleaseCOMObject(FCursOut)
+      Initialization.ReleaseCOMObject(FCursOutL)
       Initialization.ReleaseCOMObject(FCursIn)
       If bBnd Then Initialization.ReleaseCOMObject(FCursBnd)
       StatusMessage = ""
