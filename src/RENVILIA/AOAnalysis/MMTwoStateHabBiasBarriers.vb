@@ -486,6 +486,8 @@ Namespace RENVILIA.AOAnalysis
             Dim PathCoord As Double(,)
             Dim FeatCount As Integer
             Dim iRecCount As Integer
+            Dim bOutEdit As Boolean = False, _
+                bLineEdit As Boolean = False
 
 
             Try
@@ -666,6 +668,7 @@ Namespace RENVILIA.AOAnalysis
                 ' Paired with StopLoadOnlyMode and StopEditing below, which are called in the
                 ' reverse order.
                 FCIOut.StartLoadOnlyMode()
+                bOutEdit = True
 
                 If OutLines Then
                     'STEP 2. Set the output step point feature cursor and output feature buffer
@@ -675,6 +678,7 @@ Namespace RENVILIA.AOAnalysis
                     ipL = FCILine.FeatureClass.CreateFeatureBuffer
                     FCILine.StartEditing()
                     FCILine.StartLoadOnlyMode()
+                    bLineEdit = True
                 End If
 
                 'Generate paths
@@ -787,12 +791,12 @@ Namespace RENVILIA.AOAnalysis
                                                     ipL.Value(fnLUID) = FeatIn.Value(FIDIn)
                                                     ipL.Value(fnLITER) = IterLoc
                                                     ipL.Value(fnLSTEP) = i + 1
-                                                    ' Each segment carries the turn angle, step length,
-                                                    ' bearing and state stored on its from point, and
-                                                    ' its LOCDATE is that point's time.
-                                                    ipL.Value(fnLTA) = PathCoord(i, 2)
-                                                    ipL.Value(fnLSL) = PathCoord(i, 3)
-                                                    ipL.Value(fnLBR) = PathCoord(i, 4)
+                                                    ' Each segment carries the turn angle, step length
+                                                    ' and bearing stored on its to point, the state of
+                                                    ' its from point, and its LOCDATE is that point's time.
+                                                    ipL.Value(fnLTA) = PathCoord(i + 1, 2)
+                                                    ipL.Value(fnLSL) = PathCoord(i + 1, 3)
+                                                    ipL.Value(fnLBR) = PathCoord(i + 1, 4)
                                                     ipL.Value(fnLState) = PathCoord(i, 5)
                                                     ipL.Value(fnLLD) = CoordDate(i)
                                                     'Insert recod
@@ -827,10 +831,12 @@ Namespace RENVILIA.AOAnalysis
                 End If
 
                 ' Reached only when no exception was thrown.
+                bOutEdit = False
                 FCIOut.StopLoadOnlyMode()
                 FCIOut.StopEditing()
 
                 If OutLines Then
+                    bLineEdit = False
                     FCILine.StopLoadOnlyMode()
                     FCILine.StopEditing()
                 End If
@@ -844,6 +850,16 @@ Namespace RENVILIA.AOAnalysis
             Finally
                 'Clean-up
                 ReleaseCOMObject(InCur)
+                ReleaseCOMObject(op)
+                ReleaseCOMObject(opL)
+                If bOutEdit Then
+                    FCIOut.StopLoadOnlyMode()
+                    FCIOut.StopEditing()
+                End If
+                If bLineEdit Then
+                    FCILine.StopLoadOnlyMode()
+                    FCILine.StopEditing()
+                End If
                 If bBnd Then
                     ReleaseCOMObject(Bnd)
                 End If
@@ -884,7 +900,7 @@ Namespace RENVILIA.AOAnalysis
             'Initialize variables
             '-----------------------------------------------
             ReDim Coords(Steps, 5)
-            ' dInitAng holds the last bearing taken in each state, indexed by the state value. A
+            ' dInitAng holds the last bearing taken in each state, indexed by the state value less one. A
             ' turn angle is applied to that state's previous heading, not simply to the heading of
             ' the last step.
             ReDim dInitAng(1)
@@ -937,7 +953,7 @@ Namespace RENVILIA.AOAnalysis
 
                 ' A start outside the boundary returns Nothing at once, without using any
                 ' attempts.
-                If Not rRelOp.Contains(RndPnt) Then
+                If rRelOp IsNot Nothing AndAlso Not rRelOp.Contains(RndPnt) Then
                     Return Nothing
                 End If
 
@@ -960,7 +976,7 @@ Namespace RENVILIA.AOAnalysis
                             End If
                             ' The new bearing is the state's previous bearing combined with the
                             ' drawn turn angle by AddRadians.
-                            Coords(i, 4) = AddRadians(dInitAng(CType(Coords(i - 1, 5), Integer)), Coords(i, 2))
+                            Coords(i, 4) = AddRadians(dInitAng(CType(Coords(i - 1, 5), Integer) - 1), Coords(i, 2))
                             ' The candidate is the previous point moved by the drawn step length
                             ' along the new bearing.
                             RndPnt = GetPointFromRadians(Coords(i - 1, 0), Coords(i - 1, 1), Coords(i, 4), Coords(i, 3))
@@ -968,7 +984,7 @@ Namespace RENVILIA.AOAnalysis
                             ' The checks run in a fixed order: boundary, grid NoData, bias draw,
                             ' barrier. NoData must be tested before the bias draw, because a large
                             ' positive NoDataValue would otherwise pass it.
-                            If rRelOp.Contains(RndPnt) Then
+                            If rRelOp Is Nothing OrElse rRelOp.Contains(RndPnt) Then
                                 'Inside analysis boundary
                                 j = CDbl(RRHabBias.GetCellValue(RndPnt.X, RndPnt.Y))
                                 ' This is an exact equality test against the reader's NoDataValue.
@@ -1005,9 +1021,9 @@ Namespace RENVILIA.AOAnalysis
                         Coords(i, 1) = RndPnt.Y
                         ' The accepted bearing becomes the heading memory for the state the step
                         ' was taken from.
-                        dInitAng(CType(Coords(i - 1, 5), Integer)) = Coords(i, 4)
+                        dInitAng(CType(Coords(i - 1, 5), Integer) - 1) = Coords(i, 4)
 
-                        If G_MASTER_RANDOM.NextDouble < 5 Then
+                        If G_MASTER_RANDOM.NextDouble < 0.5 Then
                             Coords(i, 5) = 1
                         Else
                             Coords(i, 5) = 2
@@ -1031,9 +1047,9 @@ Namespace RENVILIA.AOAnalysis
                                 Coords(i, 2) = ETADS2.NextValue
                                 Coords(i, 3) = ESLDS2.NextValue
                             End If
-                            Coords(i, 4) = AddDegrees(dInitAng(CType(Coords(i - 1, 5), Integer)), Coords(i, 2))
+                            Coords(i, 4) = AddDegrees(dInitAng(CType(Coords(i - 1, 5), Integer) - 1), Coords(i, 2))
                             RndPnt = GetPointFromBearing(Coords(i - 1, 0), Coords(i - 1, 1), Coords(i, 4), Coords(i, 3))
-                            If rRelOp.Contains(RndPnt) Then
+                            If rRelOp Is Nothing OrElse rRelOp.Contains(RndPnt) Then
                                 'Inside analysis boundary
                                 j = CDbl(RRHabBias.GetCellValue(RndPnt.X, RndPnt.Y))
                                 If j = RRHabBias.NoDataValue Then
@@ -1065,9 +1081,9 @@ Namespace RENVILIA.AOAnalysis
                         iFails = 0
                         Coords(i, 0) = RndPnt.X
                         Coords(i, 1) = RndPnt.Y
-                        dInitAng(CType(Coords(i - 1, 5), Integer)) = Coords(i, 4)
+                        dInitAng(CType(Coords(i - 1, 5), Integer) - 1) = Coords(i, 4)
 
-                        If G_MASTER_RANDOM.NextDouble < 5 Then
+                        If G_MASTER_RANDOM.NextDouble < 0.5 Then
                             Coords(i, 5) = 1
                         Else
                             Coords(i, 5) = 2
@@ -1076,8 +1092,7 @@ Namespace RENVILIA.AOAnalysis
                 End If
                 ' The last point's turn angle, step length and bearing are written as -999, the
                 ' marker also used for the start's turn angle; its coordinates and state are kept.
-                ' Line output never reads this row's attributes, since segments take theirs from
-                ' rows 0 to Steps - 1.
+                ' Line output reads this row for the final segment, which so carries -999 too.
                 Coords(Steps, 2) = -999
                 Coords(Steps, 3) = -999
                 Coords(Steps, 4) = -999
