@@ -11,6 +11,7 @@ Module ModTableTools
     ''' </summary>
     Public Function TableAddArea(ByVal pFC As IFeatureClass, Optional ByVal sFldName As String = "AREA", Optional ByVal dMultiplier As Double = 1.0) As Boolean
         TableAddArea = False
+        Dim pCursor As IFeatureCursor = Nothing
         Try
             ' A field of the same name but a different type is dropped and recreated, so its old
             ' values are lost.
@@ -27,7 +28,7 @@ Module ModTableTools
                 Dim pFeature As IFeature
                 ' Recycling cursor: NextFeature reuses one feature object, so each row must be
                 ' written with UpdateFeature before advancing.
-                Dim pCursor As IFeatureCursor = pFC.Update(Nothing, True)
+                pCursor = pFC.Update(Nothing, True)
                 pFeature = pCursor.NextFeature
                 While Not pFeature Is Nothing
                     ' The shape must support IArea; any other geometry throws, the loop stops, and
@@ -40,11 +41,14 @@ Module ModTableTools
                     pFeature = pCursor.NextFeature
                 End While
                 pFeature = Nothing
+                ReleaseCOMObject(pCursor)
                 pCursor = Nothing
                 TableAddArea = True
             End If
         Catch ex As Exception
             MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "Error")
+        Finally
+            If Not pCursor Is Nothing Then ReleaseCOMObject(pCursor)
         End Try
     End Function
 
@@ -54,6 +58,7 @@ Module ModTableTools
     ''' </summary>
     Friend Function TableAddPerim(ByVal pFC As IFeatureClass, Optional ByVal sFldName As String = "PERIMETER", Optional ByVal dMultiplier As Double = 1.0) As Boolean
         TableAddPerim = False
+        Dim pCursor As IFeatureCursor = Nothing
         Try
             Dim pLenFld As Long = FindOrCreateField(pFC, sFldName, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
             If pLenFld = -1 Then
@@ -64,7 +69,6 @@ Module ModTableTools
             Dim lFCount As Long = pFC.FeatureCount(Nothing)
             Dim pCurve As ESRI.ArcGIS.Geometry.ICurve
             Dim pFeature As IFeature
-            Dim pCursor As IFeatureCursor
             If lFCount = 0 Then
             Else
                 lFCount = 0
@@ -80,16 +84,18 @@ Module ModTableTools
                 End While
             End If
             pFeature = Nothing
-            pCursor = Nothing
             ' An empty class still counts as success here.
             TableAddPerim = True
         Catch ex As Exception
             MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "Error")
+        Finally
+            If Not pCursor Is Nothing Then ReleaseCOMObject(pCursor)
         End Try
 
     End Function
    Public Function TableAddXY(ByVal pFC As IFeatureClass, ByVal sXFld As String, ByVal sYFld As String, ByVal bReproject As Boolean, ByVal pOutSR As ESRI.ArcGIS.Geometry.ISpatialReference) As Boolean
         TableAddXY = False
+        Dim pFeatCursor As IFeatureCursor = Nothing
         Try
             Dim pXFld As Long = FindOrCreateField(pFC, sXFld, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
             Dim pYFld As Long = FindOrCreateField(pFC, sYFld, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
@@ -98,7 +104,6 @@ Module ModTableTools
                 Exit Function
             End If
             Dim pFeature As IFeature
-            Dim pFeatCursor As IFeatureCursor
             Dim pGeoDS As IGeoDataset = pFC
             Dim pGeo As IGeometry
             Dim pPt, pNewPt As IPoint
@@ -117,7 +122,7 @@ Module ModTableTools
                     If Not pFeature.Shape Is Nothing AndAlso Not pFeature.Shape.IsEmpty Then
                         ' Only point shapes cast to IPoint; other geometry types throw and end the
                         ' run with False.
-                        pPt = pFeature.Shape
+                        pPt = pFeature.ShapeCopy
 
                         If bReproject Then
                             pGeo = pPt
@@ -149,11 +154,14 @@ Module ModTableTools
             TableAddXY = True
         Catch ex As Exception
             MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "Error")
+        Finally
+            If Not pFeatCursor Is Nothing Then ReleaseCOMObject(pFeatCursor)
         End Try
 
     End Function
     Friend Function TableAddLength(ByVal pFC As IFeatureClass, Optional ByVal sFldName As String = "LENGTH", Optional ByVal dMultiplier As Double = 1.0) As Boolean
         TableAddLength = False
+        Dim pCursor As IFeatureCursor = Nothing
         Try
             Dim pLenFld As Long = FindOrCreateField(pFC, sFldName, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble)
             If pLenFld = -1 Then
@@ -166,7 +174,7 @@ Module ModTableTools
             Else
                 Dim pCurve As ESRI.ArcGIS.Geometry.ICurve
                 Dim pFeature As IFeature
-                Dim pCursor As IFeatureCursor = pFC.Update(Nothing, True)
+                pCursor = pFC.Update(Nothing, True)
                 pFeature = pCursor.NextFeature
                 While Not pFeature Is Nothing
                     pCurve = CType(pFeature.Shape, ESRI.ArcGIS.Geometry.ICurve)
@@ -179,6 +187,8 @@ Module ModTableTools
             TableAddLength = True
         Catch ex As Exception
             MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "Error")
+        Finally
+            If Not pCursor Is Nothing Then ReleaseCOMObject(pCursor)
         End Try
 
     End Function
@@ -209,6 +219,7 @@ Module ModTableTools
 
         Catch ex As Exception
             MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "Error")
+            Return -1
 
         End Try
 
