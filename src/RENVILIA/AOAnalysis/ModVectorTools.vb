@@ -181,6 +181,8 @@ Module ModVectorTools
                                                     ByVal sName As String, _
                                                     ByVal blnDelete As Boolean) As IFeatureClass
         Dim pFeatClass As IFeatureClass = Nothing
+        Dim pFeatCursor As IFeatureCursor = Nothing
+        Dim pFeatCursor2 As IFeatureCursor = Nothing
         Try
             If System.IO.File.Exists(sDir & "\" & sName & ".shp") Then
                 If blnDelete Then
@@ -208,10 +210,10 @@ Module ModVectorTools
                 ' Insert(True) buffers the inserts. The Flush every 500 features and the one after
                 ' the loop write them out; without the final Flush the last partial batch is not
                 ' written.
-                Dim pFeatCursor As IFeatureCursor = pFeatClass.Insert(True)
+                pFeatCursor = pFeatClass.Insert(True)
                 Dim pFeatBuff As IFeatureBuffer = pFeatClass.CreateFeatureBuffer
                 Dim pSelSet As IFeatureSelection = pFLayer
-                Dim pFeatCursor2 As IFeatureCursor = Nothing
+                pFeatCursor2 = Nothing
                 Dim pFields As IFields = pFC.Fields
                 pSelSet.SelectionSet.Search(Nothing, True, pFeatCursor2)
                 Dim pFeature As IFeature
@@ -241,7 +243,9 @@ Module ModVectorTools
                     pFeatCursor.Flush()
                 End If
                 pFeatBuff = Nothing
+                ReleaseCOMObject(pFeatCursor)
                 pFeatCursor = Nothing
+                ReleaseCOMObject(pFeatCursor2)
                 pFeatCursor2 = Nothing
                 pFields = Nothing
                 pSelSet = Nothing
@@ -249,6 +253,9 @@ Module ModVectorTools
             End If
         Catch ex As Exception
             MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "Error")
+        Finally
+            ReleaseCOMObject(pFeatCursor)
+            ReleaseCOMObject(pFeatCursor2)
         End Try
     End Function
 
@@ -735,6 +742,7 @@ Module ModVectorTools
         Dim pFCurs As IFeatureCursor = Nothing
         Dim pFeat As IFeature
         Dim [iF] As Integer = -1
+        Dim blnEditing As Boolean = False
         Try
             [iF] = FCI.FeatureClass.FindField(sFldName)
             If [iF] = -1 Then
@@ -748,6 +756,7 @@ Module ModVectorTools
             'Calc values
             pFCurs = FCI.GetUpdateCursor(Nothing)
             FCI.StartEditing()
+            blnEditing = True
             pFeat = pFCurs.NextFeature
             Do Until pFeat Is Nothing
                 pFeat.Value([iF]) = iUID
@@ -757,10 +766,14 @@ Module ModVectorTools
                 pFeat = pFCurs.NextFeature
             Loop
             FCI.StopEditing()
+            blnEditing = False
         Catch
             Throw
         Finally
             ReleaseCOMObject(pFCurs)
+            If blnEditing Then
+                FCI.StopEditing()
+            End If
         End Try
         Return [iF]
     End Function
@@ -860,6 +873,9 @@ Module ModVectorTools
         End If
         If X1 = X3 AndAlso Y1 = Y3 Then
             'A&C = same point, so the line doubles back on itself
+            If InDegrees = True Then
+                Return 180
+            End If
             Return System.Math.PI
         End If
         ' The dot product of the reversed legs (P1-P2)·(P2-P3) equals (P2-P1)·(P3-P2), so a
