@@ -76,7 +76,7 @@ Namespace RENVILIA.AOAnalysis
                     FILStop = FCIOut.FeatureClass.FindField("LSTOPID")
                     FIFULL = FCIOut.FeatureClass.FindField("FULLSOLN")
                     ' A missing shape field ends setup before the buffer and cursor are created,
-                    ' so bInsertCursor stays False and Close does nothing.
+                    ' so bInsertCursor stays False and Close only closes the log.
                     If FIShape = -1 Then
                         MsgLog.AddMessage("Shape field not found in output feature class.", SEMessageType.mtError)
                         ErrorCode = 20
@@ -175,6 +175,7 @@ Namespace RENVILIA.AOAnalysis
                     LoadTwoPoints()
                     'multiple solves with the same network requires creating a NAContext, but it is slow
                     'that's why a NAContext is created only once in EstablishNASettings function and reused here
+                    ErrorCode = 0
                     If Solve() Then
                         If ErrorCode > 0 Then
                             Return -1
@@ -379,6 +380,7 @@ Namespace RENVILIA.AOAnalysis
         End Function
         Friend Function WriteRouteOutput() As Double
             Dim dThisCost As Double = -1.0
+            Dim pCur As ICursor = Nothing
             Try
                 ' Returns -999 if the context has no Routes class; -1 if no route row exists or an
                 ' exception is caught.
@@ -386,11 +388,11 @@ Namespace RENVILIA.AOAnalysis
                 If pTbl Is Nothing Then
                     Return -999
                 Else
-                    Dim pCur As ICursor = pTbl.Search(Nothing, False)
+                    pCur = pTbl.Search(Nothing, False)
                     ' Two stops yield one route, so only the first row is read.
                     Dim pRow As IRow = pCur.NextRow
                     If Not (pRow Is Nothing) Then
-                        pFB.Shape = pRow.Value(FIShape)
+                        pFB.Shape = CType(pRow, IFeature).Shape
                         pFB.Value(FIREFID) = UID
                         pFB.Value(FIDist1) = dDist1
                         pFB.Value(FIDist2) = dDist2
@@ -412,10 +414,11 @@ Namespace RENVILIA.AOAnalysis
                             OFCnt = 0
                         End If
                     End If
-                    Initialization.ReleaseCOMObject(pCur)
                 End If
             Catch ex As Exception
                 Initialization.ShowErrorMessage(ex)
+            Finally
+                Initialization.ReleaseCOMObject(pCur)
             End Try
             Return dThisCost
         End Function
@@ -425,9 +428,13 @@ Namespace RENVILIA.AOAnalysis
                 pFCur.Flush()
                 Initialization.ReleaseCOMObject(pFB)
                 Initialization.ReleaseCOMObject(pFCur)
-                ' Closing the writer flushes log lines still buffered.
+            End If
+            ' Closing the writer flushes log lines still buffered.
+            If Not (SW Is Nothing) Then
                 SW.Close()
                 SW = Nothing
+            End If
+            If Not (FS Is Nothing) Then
                 FS.Close()
                 FS = Nothing
             End If
