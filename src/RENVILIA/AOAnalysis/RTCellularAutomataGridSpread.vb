@@ -242,7 +242,7 @@ Friend Class RTCellularAutomataGridSpread
     Private Function EvaluateSpread(ByVal cells As Integer, ByVal prob As Double) As Boolean
         'call R to evaluate the spread
         Dim i As Integer
-        Initialization.G_RI.EvaluateNoReturn("tmp <- rbinom(1, size=" & cells & ", prob=" & prob & ")")
+        Initialization.G_RI.EvaluateNoReturn("tmp <- rbinom(1, size=" & cells & ", prob=" & prob.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")")
         Initialization.G_RI.GetSymbol("tmp", i, False)
         If i >= 1 Then
             Return True
@@ -715,6 +715,7 @@ Friend Class RTCellularAutomataGridSpread
             G_ERROR = True
             If G_DEBUG Then
                 ShowErrorMessage(ex)
+                Return False
             Else
                 Throw
             End If
