@@ -351,6 +351,7 @@ Namespace RENVILIA.AOAnalysis
 
 
             Try
+                RW = Nothing
 
                 UIDIndex = FCI.FeatureClass.FindField(sUIDField)
                 If UIDIndex = -1 Then
@@ -480,6 +481,7 @@ Namespace RENVILIA.AOAnalysis
                             RW.ComputeStatsAndHistogram(True)
 
                             RW.ReleaseCOMObjects()
+                            RW = Nothing
                         End If
                     End If
 
@@ -493,6 +495,7 @@ Namespace RENVILIA.AOAnalysis
                     pFeat = pFC.NextFeature
                     System.Windows.Forms.Application.DoEvents()
                 Loop
+                ReleaseCOMObject(pFC)
                 pFC = Nothing
             Catch eErr As Exception
                 G_ERROR = True
@@ -506,6 +509,10 @@ Namespace RENVILIA.AOAnalysis
                 Me.InformProgress(0)
                 ReleaseCOMObject(pFeat)
                 ReleaseCOMObject(pFC)
+                If Not RW Is Nothing Then
+                    RW.ReleaseCOMObjects()
+                    RW = Nothing
+                End If
             End Try
 
             ' The result follows the global flags, so a debug-mode error that was shown but not
