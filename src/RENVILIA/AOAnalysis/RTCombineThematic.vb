@@ -194,7 +194,7 @@ Namespace RENVILIA.AOAnalysis
                 End If
 
                 'Obtains p_y2coord
-                y2coord = YMax - (CellSizeNew / 2)
+                y2coord = YMin + nRows * CellSizeNew - (CellSizeNew / 2)
 
                 StatusMessage = "Processing rasters..."
                 For row = 0 To nRows - 1
@@ -250,6 +250,12 @@ Namespace RENVILIA.AOAnalysis
                     Next
                     PBW.PixelData(0) = valuePB
                     RW.WriteWindowPixelBlock(PBW)
+                    ReleaseCOMObject(PBW)
+                    PBW = Nothing
+                    ReleaseCOMObject(PB1)
+                    PB1 = Nothing
+                    ReleaseCOMObject(PB2)
+                    PB2 = Nothing
 
                     y2coord = y2coord - CellSizeNew
 
