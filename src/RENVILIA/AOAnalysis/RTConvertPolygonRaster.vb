@@ -237,7 +237,7 @@ Friend Class RTConvertPolygonRaster
 
                 Dim nfldType As ESRI.ArcGIS.Geodatabase.rstPixelType
 
-                Select Case FCI.FeatureClass.Fields.Field(nFieldIndex).Type
+                Select Case If(bOutputSetToOnes, esriFieldType.esriFieldTypeSmallInteger, FCI.FeatureClass.Fields.Field(nFieldIndex).Type)
 
                     Case esriFieldType.esriFieldTypeDouble
 
@@ -271,7 +271,7 @@ Friend Class RTConvertPolygonRaster
 
                         ' Category codes are the list index plus one, so code 0 is never given to
                         ' a category.
-                        If (sUniqueValues.GetUpperBound(0) > 32767) Then
+                        If (sUniqueValues.GetUpperBound(0) > 32766) Then
                             MsgLog.AddMessage("The specified string field contains too many unique values (>32767) and cannot be converted to raster.", SEMessageType.mtError)
                             G_ERROR = True : Return False
                         End If
@@ -539,10 +539,15 @@ Friend Class RTConvertPolygonRaster
                                             If (PBI.GetNoDataMaskVal(0, nColumnIndexWindow, nRowIndexWindow) = 0) Then
                                                 pixVal(nColumnIndexWindow, nRowIndexWindow) = OFT.Value(nFieldIndex)
                                             Else
-                                                ' The \ operator divides as integers and drops the
-                                                ' fraction. A zero field value throws and ends the
-                                                ' run through the Catch block.
-                                                pixVal(nColumnIndexWindow, nRowIndexWindow) = pixVal(nColumnIndexWindow, nRowIndexWindow) \ OFT.Value(nFieldIndex)
+                                                ' Float and double cells keep the fraction. Other
+                                                ' cells use \, which divides as integers and drops
+                                                ' the fraction; there a zero field value throws and
+                                                ' ends the run through the Catch block.
+                                                If TypeOf pixVal(nColumnIndexWindow, nRowIndexWindow) Is Single OrElse TypeOf pixVal(nColumnIndexWindow, nRowIndexWindow) Is Double Then
+                                                    pixVal(nColumnIndexWindow, nRowIndexWindow) = pixVal(nColumnIndexWindow, nRowIndexWindow) / OFT.Value(nFieldIndex)
+                                                Else
+                                                    pixVal(nColumnIndexWindow, nRowIndexWindow) = pixVal(nColumnIndexWindow, nRowIndexWindow) \ OFT.Value(nFieldIndex)
+                                                End If
                                             End If
                                         End If
                                     Next
