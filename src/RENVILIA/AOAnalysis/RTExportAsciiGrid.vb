@@ -35,7 +35,7 @@ Friend Class RTExportAsciiGrid
     ''' </summary>
     Friend Function Export() As Boolean
         ' An error flagged earlier skips the export entirely.
-        If G_ERROR = True Then Return True
+        If G_ERROR = True Then Return False
         ' These branches set G_ERROR and reach the end without a Return, so the function returns
         ' False.
         If sOut = "" Then
@@ -48,12 +48,13 @@ Friend Class RTExportAsciiGrid
             MsgLog.AddMessage("The input raster data source has not been specified.", SEMessageType.mtError)
             G_ERROR = True
         Else
-            Dim pFS As FileStream
+            Dim pFS As FileStream = Nothing
+            Dim pSW As StreamWriter = Nothing
             Dim pPB As IPixelBlock3 = Nothing
             Dim lRowCount As Integer
             Try
                 pFS = New FileStream(sOut, FileMode.Create)
-                Dim pSW As New StreamWriter(pFS)
+                pSW = New StreamWriter(pFS)
                 Dim iRow, iCol, iWindow As Integer
                 Dim strDataLine As String = ""
                 Dim strWriteOutput As String = ""
@@ -109,6 +110,8 @@ Friend Class RTExportAsciiGrid
                     Throw
                 End If
             Finally
+                If pSW IsNot Nothing Then pSW.Close()
+                If pFS IsNot Nothing Then pFS.Close()
                 ReleaseCOMObject(pPB)
                 StatusMessage = ""
                 MyBase.InformProgress(0)
