@@ -62,6 +62,8 @@ Friend Class RTExtractEdge
         Dim lCount As Long = 0
         Dim pFC As IFeatureCursor = Nothing
         Dim pFB As IFeatureBuffer = Nothing
+        Dim bEditing As Boolean = False
+        Dim bLoadOnly As Boolean = False
         Try
             MyBase.StatusMessage = "Extracting edge..."
             MyBase.InformProgress(0)
@@ -90,7 +92,9 @@ Friend Class RTExtractEdge
             ' All inserts go through one buffered insert cursor in load-only mode, which is
             ' stopped again after the last window.
             FCIOut.StartEditing()
+            bEditing = True
             FCIOut.StartLoadOnlyMode()
+            bLoadOnly = True
             pFC = FCIOut.FeatureClass.Insert(True)
             pFB = FCIOut.FeatureClass.CreateFeatureBuffer()
             Dim f As Integer
@@ -159,7 +163,7 @@ Friend Class RTExtractEdge
 
                 ' bLine is False for the first window because no previous row has been stored yet.
                 If bLine = True Then
-                    y2 = RR.WindowYMax + RR.CellSizeY
+                    y2 = RR.WindowYMax
                     For c = 0 To RR.ReaderWindowSizeColumns - 1
                         j1 = RR.WindowXMin + c * RR.CellSizeX
                         j2 = j1 + RR.CellSizeX
@@ -253,9 +257,17 @@ Friend Class RTExtractEdge
             Next j
             pFC.Flush()
             FCIOut.StopLoadOnlyMode()
+            bLoadOnly = False
             FCIOut.StopEditing()
+            bEditing = False
         Catch Ex As Exception
             G_ERROR = True
+            If bLoadOnly = True Then
+                FCIOut.StopLoadOnlyMode()
+            End If
+            If bEditing = True Then
+                FCIOut.StopEditing()
+            End If
             ' With G_DEBUG the error is only shown, and the count reached so far is returned.
             If G_DEBUG = True Then
                 ShowErrorMessage(Ex)
