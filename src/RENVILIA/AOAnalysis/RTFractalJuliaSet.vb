@@ -64,7 +64,7 @@ Friend Class RTFractalJuliaSet
             Dim lCols As Integer = CInt((EXMax - EXMin) / Res)
             Dim lRows As Integer = CInt((EYMax - EYMin) / Res)
             Dim lTargetCount As Integer
-            If lRows * lCols > 100000000 Then
+            If CLng(lRows) * lCols > 100000000 Then
                 MsgLog.AddMessage("The specified resolution is too fine and results in a raster with over 100 million pixels. Please specify a larger resolution or a smaller extent.", SEMessageType.mtError)
                 Return False
             End If
