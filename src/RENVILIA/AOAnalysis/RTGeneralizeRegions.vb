@@ -69,6 +69,7 @@ Namespace RENVILIA.AOAnalysis
                         i = i + 1
                         pRGRow = pRGCur.NextRow
                     Loop
+                    ReleaseCOMObject(pRGCur)
                     pRGCur = Nothing
 
                     ' bBinary is true only when every CELLVAL is 0 or 1.
@@ -187,7 +188,7 @@ Namespace RENVILIA.AOAnalysis
 
                             ' Windows after the first also compare against the saved last row of
                             ' the previous window, so adjacencies across the window seam are seen.
-                            If Not outband = 0 Then
+                            If Not outband = 0 AndAlso r = 0 Then
                                 If pM(0) = True Then
                                     q(1) = Int32.MinValue
                                 Else
