@@ -162,7 +162,7 @@ Namespace RENVILIA.AOAnalysis
               InformProgress(CInt(Int(CDbl(CProg * 100) / CDbl(iCount))))
               System.Windows.Forms.Application.DoEvents()
               If (Not (Feature.Shape Is Nothing)) AndAlso (Not Feature.Shape.IsEmpty) Then
-                Geometry = Feature.Shape
+                Geometry = Feature.ShapeCopy
                 ' The projected geometry is used only for the lookup, and Feature.Shape is never
                 ' assigned.
                 ImportClass.ProjectGeometry(Geometry)
