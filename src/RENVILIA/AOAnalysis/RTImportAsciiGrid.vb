@@ -69,7 +69,7 @@ Friend Class RTImportAsciiGrid
     Friend Function Import() As Boolean
 
         ' An error already recorded in G_ERROR stops the import before any file is opened.
-        If G_ERROR Then Return True
+        If G_ERROR Then Return False
 
         If sOut = "" Then
             MsgLog.AddMessage("The output raster path has not been specified.", SEMessageType.mtError)
@@ -89,13 +89,12 @@ Friend Class RTImportAsciiGrid
         Dim bNoData As Boolean = False
         Dim pxPixelBlock As IPixelBlock3 = Nothing
         Dim iProgressCount As Integer
+        Dim fs As System.IO.FileStream = Nothing
+        Dim chlin As System.IO.StreamReader = Nothing
 
         Try
 
-            Dim fs As System.IO.FileStream = Nothing
-            Dim chlin As System.IO.StreamReader = Nothing
-
-            fs = New System.IO.FileStream(sIn, System.IO.FileMode.Open)
+            fs = New System.IO.FileStream(sIn, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
             chlin = New System.IO.StreamReader(fs)
             Dim sLookAheadLine As String = ""
             Dim sHeaderParameters As String = ""
@@ -234,6 +233,9 @@ Friend Class RTImportAsciiGrid
                     pxPixelType = rstPixelType.PT_FLOAT
                 Case "CHAR"
                     pxPixelType = rstPixelType.PT_CHAR
+                Case Else
+                    MsgLog.AddMessage("The output raster data type is not supported.", SEMessageType.mtError)
+                    G_ERROR = True : Return False
             End Select
 
             ' One band with square cells, since cellsize is used for both x and y. The origin is
@@ -269,7 +271,7 @@ Friend Class RTImportAsciiGrid
 
             RW.ResetWriterWindow()
             'read next line = first data line
-            If bNoData Then sLookAheadLine = chlin.ReadLine()
+            If bNoData Then sLookAheadLine = chlin.ReadLine().Trim()
 
             StatusMessage = "Importing ASCII grid..."
             Dim bPixelDataArray As Object = Nothing 'holds a temporary 2D array with pixel data
@@ -329,9 +331,9 @@ Friend Class RTImportAsciiGrid
                             iProgressCount += 1
                             If chlin.EndOfStream Then Exit For
                             sLookAheadLine = chlin.ReadLine().Trim()
-                            ' Exit For leaves only the row loop, so the partly filled block is
-                            ' still written and the next window is processed.
-                            If G_CANCEL_ALL_PROCESSING Then Exit For
+                            ' A cancel returns False straight away, so no further windows are
+                            ' written.
+                            If G_CANCEL_ALL_PROCESSING Then Return False
                             Application.DoEvents()
                         Next row
                         pxPixelBlock.PixelData(0) = bPixelDataArray
@@ -354,7 +356,7 @@ Friend Class RTImportAsciiGrid
                             iProgressCount += 1
                             If chlin.EndOfStream Then Exit For
                             sLookAheadLine = chlin.ReadLine().Trim()
-                            If G_CANCEL_ALL_PROCESSING Then Exit For
+                            If G_CANCEL_ALL_PROCESSING Then Return False
                             Application.DoEvents()
                         Next row
                         pxPixelBlock.PixelData(0) = bPixelDataArray
@@ -377,7 +379,7 @@ Friend Class RTImportAsciiGrid
                             iProgressCount += 1
                             If chlin.EndOfStream Then Exit For
                             sLookAheadLine = chlin.ReadLine().Trim()
-                            If G_CANCEL_ALL_PROCESSING Then Exit For
+                            If G_CANCEL_ALL_PROCESSING Then Return False
                             Application.DoEvents()
                         Next row
                         pxPixelBlock.PixelData(0) = bPixelDataArray
@@ -400,7 +402,7 @@ Friend Class RTImportAsciiGrid
                             iProgressCount += 1
                             If chlin.EndOfStream Then Exit For
                             sLookAheadLine = chlin.ReadLine().Trim()
-                            If G_CANCEL_ALL_PROCESSING Then Exit For
+                            If G_CANCEL_ALL_PROCESSING Then Return False
                             Application.DoEvents()
                         Next row
                         pxPixelBlock.PixelData(0) = bPixelDataArray
@@ -423,9 +425,12 @@ Friend Class RTImportAsciiGrid
             G_ERROR = True
             If G_DEBUG Then
                 ShowErrorMessage(err)
+                Return False
             Else : Throw
             End If
         Finally
+            If Not chlin Is Nothing Then chlin.Close()
+            If Not fs Is Nothing Then fs.Close()
             'Free writer COM interface
             If Not RW Is Nothing Then RW.ReleaseCOMObjects()
             ' Released on every path, including early returns and exceptions.
