@@ -74,9 +74,9 @@ Namespace RENVILIA.AOAnalysis
             Dim sLine As String = ""
             Dim i As Integer
             Try
-                FStreamReader11 = New FileStream(sFile1, FileMode.Open)
+                FStreamReader11 = New FileStream(sFile1, FileMode.Open, FileAccess.Read)
                 StrmReader1 = New StreamReader(FStreamReader11)
-                FStreamReader12 = New FileStream(sFile2, FileMode.Open)
+                FStreamReader12 = New FileStream(sFile2, FileMode.Open, FileAccess.Read)
                 StrmReader2 = New StreamReader(FStreamReader12)
 
                 Dim sSubStr As String = ""
