@@ -108,6 +108,7 @@ Namespace RENVILIA.AOAnalysis
       Dim dMinValue As Double
       Dim dMaxValue As Double
       Dim Pos As Double
+      Dim bEditing As Boolean = False
 
       Try
         If FCI Is Nothing Then
@@ -134,7 +135,7 @@ Namespace RENVILIA.AOAnalysis
         FieldManager.FeatureClassInterface = FCI
         If bThematic Then
 
-          UV = RR.GetUniqueValues(0)
+          UV = RR.GetUniqueValues(lBand)
           If UV Is Nothing Then
             MsgLog.AddMessage("Unable to obtain a list of unique values from the specified raster. Check that the format is fully supported and the source was correctly specified.", SEMessageType.mtError)
             Return 0
@@ -182,6 +183,7 @@ Namespace RENVILIA.AOAnalysis
 
         ' Run in "Load only" mode to prevent ArcMap obtaining a schema lock
         FCI.StartLoadOnlyMode()
+        bEditing = True
 
         Feature = FCursor.NextFeature()
         j = 1
@@ -228,7 +230,7 @@ Namespace RENVILIA.AOAnalysis
                 ' is that cell's value.
                 For k = 0 To SegColl.SegmentCount - 1
                   ' Get the line-area and values for this segment
-                  ILR = RR.IntersectLineRaster(SegColl.Segment(k).FromPoint, SegColl.Segment(k).ToPoint, 0)
+                  ILR = RR.IntersectLineRaster(SegColl.Segment(k).FromPoint, SegColl.Segment(k).ToPoint, lBand)
                   ' dStartDist takes the value of the first cell crossed by the first segment. It
                   ' stays Integer.MinValue when that segment returns no crossings.
                   If k = 0 Then
@@ -278,7 +280,7 @@ Namespace RENVILIA.AOAnalysis
                 dEndDist = Integer.MinValue
                 For k = 0 To SegColl.SegmentCount - 1
                   ' Get the line-area and values for this segment
-                  ILR = RR.IntersectLineRaster(SegColl.Segment(k).FromPoint, SegColl.Segment(k).ToPoint, 0)
+                  ILR = RR.IntersectLineRaster(SegColl.Segment(k).FromPoint, SegColl.Segment(k).ToPoint, lBand)
                   If k = 0 Then
                     If Not ILR Is Nothing Then
                       dStartDist = ILR(0, 1)
@@ -307,6 +309,7 @@ Namespace RENVILIA.AOAnalysis
                   dMinValue = Double.MinValue
                   dMaxValue = Double.MinValue
                   dTotalValue = Double.MinValue
+                  Pos = 1
                 Else
                   ' Mean = sum(value × length) / sum(length). Crossings of value 10 over 2 units
                   ' and value 20 over 3 units give (20 + 60) / 5 = 16, with minimum 10 and maximum
@@ -353,6 +356,7 @@ Namespace RENVILIA.AOAnalysis
 
         FCI.StopLoadOnlyMode()
         FCI.StopEditing()
+        bEditing = False
 
       Catch ex As System.Exception
         ' In debug mode the error is shown and swallowed, and the count so far is returned.
@@ -367,6 +371,10 @@ Namespace RENVILIA.AOAnalysis
         InformProgress(0)
         StatusMessage = ""
         ReleaseCOMObject(FCursor)
+        If bEditing Then
+          FCI.StopLoadOnlyMode()
+          FCI.StopEditing()
+        End If
       End Try
 
       Return j - 1
