@@ -189,6 +189,8 @@ Namespace RENVILIA.AOAnalysis
             Dim RC As Integer
             Dim j_UV As Integer
             Dim ErrMsg As Exception
+            Dim bEditing As Boolean = False
+            Dim bEditingTM As Boolean = False
 
             '### VARIABLE DEFINITIONS (end)
             '######################################################################
@@ -340,9 +342,10 @@ Namespace RENVILIA.AOAnalysis
                 'or standard fields if not thematic
                 If bThematic = True Then
 
-                    UV = RR.GetUniqueValues(0)
+                    UV = RR.GetUniqueValues(lBand)
                     If UV Is Nothing Then
                         MsgLog.AddMessage("Unable to obtain a list of unique values from the specified raster. Check that the format is fully supported and the source was correctly specified.", SEMessageType.mtError)
+                        G_ERROR = True
                         Return 0
                     End If
 
@@ -423,6 +426,7 @@ Namespace RENVILIA.AOAnalysis
                 ' Editing and load-only mode stay open for the whole loop and are closed after it
                 ' in reverse order.
                 FCI.StartLoadOnlyMode()
+                bEditing = True
 
                 If bTestMembership = True Then
                     'Set field pointers
@@ -443,6 +447,7 @@ Namespace RENVILIA.AOAnalysis
                     FMC = Nothing
                     FCITM.StartEditing()
                     FCITM.StartLoadOnlyMode()
+                    bEditingTM = True
                     ' Insert(True) requests a buffered insert cursor. It and the buffer are
                     ' released after the loop.
                     fbc = FCITM.FeatureClass.Insert(True)
@@ -528,7 +533,7 @@ Namespace RENVILIA.AOAnalysis
                             Else
 
                                 'Perform calculations since vector is within the raster domain
-                                sValues = ClipResults.GetPolygonCellValues(pPolygon, 0)
+                                sValues = ClipResults.GetPolygonCellValues(pPolygon, lBand)
                                 ' DoEvents lets a cancel request reach G_CANCEL_ALL_PROCESSING.
                                 ' The check below exits before UpdateFeature, so the current
                                 ' polygon's values and membership points are not written.
@@ -601,7 +606,7 @@ Namespace RENVILIA.AOAnalysis
                                         fFeature.Value(lList(j)) = i
                                     Else
                                         'Sort values and calc stats
-                                        Stats = New GardaTia.RENVILIA.Math.MAStatistics(sValues, bCalcMedQuantiles, 0.025)
+                                        Stats = New GardaTia.RENVILIA.Math.MAStatistics(sValues, bCalcMED Or bCalcQuantileLower Or bCalcQuantileUpper, 0.025)
 
                                         If bCalcMin = True Then fFeature.Value(lList(0)) = Stats.Mean
                                         If bCalcMinima = True Then fFeature.Value(lList(1)) = Stats.Minimum
@@ -660,12 +665,14 @@ Namespace RENVILIA.AOAnalysis
 
                 FCI.StopLoadOnlyMode()
                 FCI.StopEditing()
+                bEditing = False
 
                 If bTestMembership = True Then
                     FCITM.StopLoadOnlyMode()
                     FCITM.StopEditing()
                     ReleaseCOMObject(fb)
                     ReleaseCOMObject(fbc)
+                    bEditingTM = False
                 End If
 
             Catch ErrMsg
@@ -680,6 +687,16 @@ Namespace RENVILIA.AOAnalysis
                 ' status are always reset.
                 InformProgress(0)
                 StatusMessage = ""
+                If bEditing Then
+                    FCI.StopLoadOnlyMode()
+                    FCI.StopEditing()
+                End If
+                If bEditingTM Then
+                    FCITM.StopLoadOnlyMode()
+                    FCITM.StopEditing()
+                    ReleaseCOMObject(fb)
+                    ReleaseCOMObject(fbc)
+                End If
                 ReleaseCOMObject(fc)
             End Try
             Return d - 1
