@@ -68,6 +68,7 @@ Friend Class RTKDE
         ' An empty field name means unweighted input. Every point then gets weight 1.
         If sFldWeights = "" Then
             CC = New UTCoordinateCollection(False, 1000)
+            bWeights = False
         Else
             CC = New UTCoordinateCollection(True, 1000)
             bWeights = True
@@ -147,6 +148,8 @@ Friend Class RTKDE
     ''' <param name="Coords">The input locations represented as (,0) - x (,1) - y</param>
     ''' <remarks></remarks>
     Friend Sub SetInput(ByVal Coords(,) As Double)
+        CC = New UTCoordinateCollection(False, 1000)
+        bWeights = False
         CC.Clear()
         CC.AddCoordinates(Coords, Nothing)
     End Sub
@@ -158,10 +161,18 @@ Friend Class RTKDE
     ''' <param name="Weights"></param>
     ''' <remarks></remarks>
     Friend Sub SetInput(ByVal Coords(,) As Double, ByVal Weights() As Double)
-        ' Only the coordinates are replaced. bWeights and dWeightSum keep the values from any
-        ' earlier call.
+        ' The coordinates are replaced, and bWeights and dWeightSum are set from the supplied
+        ' weights.
+        CC = New UTCoordinateCollection(Not Weights Is Nothing, 1000)
         CC.Clear()
         CC.AddCoordinates(Coords, Weights)
+        bWeights = Not Weights Is Nothing
+        dWeightSum = 0
+        If bWeights Then
+            For Each w As Double In Weights
+                dWeightSum = dWeightSum + w
+            Next
+        End If
     End Sub
 
     ''' <summary>
@@ -533,6 +544,20 @@ Friend Class RTKDE
                         EYMax = EYMax + KThreshY + (CellY)
                     End If
 
+                Else
+                    ' An explicit extent is kept as given, but the kernel reach is still needed.
+                    SDX = HX ^ 0.5
+                    SDY = HY ^ 0.5
+                    If KERNEL = SE_KERNEL_TYPE.GAUSSIAN Then
+                        KThreshX = 4 * SDX
+                        KThreshY = 4 * SDY
+                    ElseIf KERNEL = SE_KERNEL_TYPE.QUARTIC Then
+                        KThreshX = HX
+                        KThreshY = HX
+                    ElseIf KERNEL = SE_KERNEL_TYPE.UNIFORM Then
+                        KThreshX = HX
+                        KThreshY = HX
+                    End If
                 End If
 
                 ' Edge inflation widens every side, and it also applies to an explicit extent.
@@ -791,6 +816,7 @@ Friend Class RTKDE
                         Else
                             AreaOf = (1 / Sum)
                         End If
+                        If Sum = 0 Then AreaOf = 0
 
 
                         For q = 0 To NRR - 1
@@ -839,7 +865,11 @@ Friend Class RTKDE
                                 ' Normalizing also divides by the point count. Without weights the
                                 ' surface then integrates to one times dMult. Unnormalized, it
                                 ' integrates to the number of points times dMult.
-                                AOCal = 1 / (2 * CC.Count * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
+                                If bWeights Then
+                                    AOCal = 1 / (2 * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
+                                Else
+                                    AOCal = 1 / (2 * CC.Count * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
+                                End If
                             Else
                                 AOCal = 1 / (2 * Math.PI * dWeightSum * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
                             End If
@@ -847,14 +877,14 @@ Friend Class RTKDE
                             dEx = 2 * (1 - (R ^ 2))
                         Case SE_KERNEL_TYPE.QUARTIC
                             If bNormalize Then
-                                AOCal = 3 / (CC.Count * dWeightSum * Math.PI * HX * HX)
+                                AOCal = 3 / (If(bWeights, 1, CC.Count) * dWeightSum * Math.PI * HX * HX)
                             Else
                                 AOCal = 3 / (Math.PI * dWeightSum * HX * HX)
                             End If
                             dEx = HX * HX
                         Case SE_KERNEL_TYPE.UNIFORM
                             If bNormalize Then
-                                AOCal = 1 / (CC.Count * dWeightSum * Math.PI * HX * HX)
+                                AOCal = 1 / (If(bWeights, 1, CC.Count) * dWeightSum * Math.PI * HX * HX)
                             Else
                                 AOCal = 1 / (Math.PI * dWeightSum * HX * HX)
                             End If
@@ -1027,7 +1057,7 @@ Friend Class RTKDE
                                     sd = YCen - (i * dN * CellY) - (q * CellY) - (CellY / 2)
                                     XCen = EXMin + CellX / 2
 
-                                    If bWeights Then
+                                    If bWeights AndAlso j < FCC.Count Then
                                         Wt = FCC.ItemWeight(j)
                                     End If
 
@@ -1125,12 +1155,14 @@ Friend Class RTKDE
             KThreshY = HX
         End If
 
+        If bWeights = False Then dWeightSum = 1
+
         Select Case KERNEL
             Case SE_KERNEL_TYPE.GAUSSIAN
                 R = HXY / (SDX * SDY)
 
                 If bNormalize Then
-                    dAO = 1 / (2 * CC.Count * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
+                    dAO = 1 / (2 * If(bWeights, 1, CC.Count) * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
                 Else
                     dAO = 1 / (2 * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
                 End If
@@ -1139,7 +1171,7 @@ Friend Class RTKDE
             Case SE_KERNEL_TYPE.QUARTIC
 
                 If bNormalize Then
-                    dAO = 3 / (CC.Count * dWeightSum * Math.PI * HX * HX)
+                    dAO = 3 / (If(bWeights, 1, CC.Count) * dWeightSum * Math.PI * HX * HX)
                 Else
                     dAO = 3 / (Math.PI * dWeightSum * HX * HX)
                 End If
@@ -1148,7 +1180,7 @@ Friend Class RTKDE
             Case SE_KERNEL_TYPE.UNIFORM
 
                 If bNormalize Then
-                    dAO = 1 / (CC.Count * dWeightSum * Math.PI * HX * HX)
+                    dAO = 1 / (If(bWeights, 1, CC.Count) * dWeightSum * Math.PI * HX * HX)
                 Else
                     dAO = 1 / (Math.PI * dWeightSum * HX * HX)
                 End If
@@ -1332,7 +1364,7 @@ Friend Class RTKDE
     Private Sub CalculatePolygonExclusionWindow(ByVal StartRow As Integer, ByVal EndRow As Integer, ByVal StartCol As Integer, ByVal EndCol As Integer, ByVal PKDEXMin As Double, ByVal PKDEYMax As Double)
         ' ReDim without Preserve discards the previous point's mask, so every cell starts as not
         ' excluded.
-        ReDim InsideExcl(RW.WriterWindowSizeRows - 1, RW.WriterWindowSizeColumns - 1)
+        ReDim InsideExcl(EndCol - StartCol, EndRow - StartRow)
 
         Dim bHorizontal As Boolean
         Dim C1 As Integer
@@ -1386,7 +1418,7 @@ Friend Class RTKDE
                     L = Int((pEnv.YMax - pPolygon.Envelope.YMin) / RW.CellSizeY + 0.5) - 1
 
                     If U < 0 Then U = 0
-                    If L > RW.WriterWindowSizeRows - 1 Then L = RW.WriterWindowSizeRows - 1
+                    If L > EndRow - StartRow Then L = EndRow - StartRow
 
                     pT = pPolygon
 
@@ -1428,7 +1460,7 @@ Friend Class RTKDE
                                             ' cell centre in the row is inside the polygon.
                                             If pCurve.Length = pPolyline.Length Then
                                                 'TOTAL inclusion
-                                                For C1 = 0 To RW.WriterWindowSizeColumns - 1
+                                                For C1 = 0 To EndCol - StartCol
                                                     InsideExcl(C1, i) = True
                                                 Next
                                             Else
