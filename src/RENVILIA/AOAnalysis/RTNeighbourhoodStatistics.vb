@@ -639,7 +639,7 @@ Namespace RENVILIA.AOAnalysis
                         If iWinTop < 0 Then iWinTop = 0
 
                         iWinBottom = iWinEndRow + iSearchRadius
-                        If iWinBottom > RR.Rows - 1 Then iWinBottom = RR.Rows
+                        If iWinBottom > RR.Rows - 1 Then iWinBottom = RR.Rows - 1
 
                         ' Offset of the first output row inside the read block. It is 0 for the
                         ' first block, where the halo is clipped, and iSearchRadius for the blocks
