@@ -151,7 +151,7 @@ Namespace RENVILIA.AOAnalysis
                         End If
 
                         ' treat all cells in row from left to right
-                        For i = 1 To RR.ReaderWindowCount - 2
+                        For i = 1 To RR.ReaderWindowSizeColumns - 2
                             ' no change
                             If CurCellVal(i) = PrevCellVal(i) And CurCellVal(i) = CurCellVal(i - 1) Then
                                 ' do nothing
@@ -182,27 +182,28 @@ Namespace RENVILIA.AOAnalysis
                         Next
 
                         ' end of row
-                        If CurCellVal(RR.ReaderWindowCount - 1) <> PrevCellVal(RR.ReaderWindowCount - 1) Then
-                            Poly(0) = TB.AddPolygon()
-                            TB.AddSegment(Poly(RR.ReaderWindowCount - 1), RR.ReaderWindowCount - 1, iY, RR.ReaderWindowCount, iY, PP(0), Poly(0), False)
-                            TB.AddSegment(PP(RR.ReaderWindowCount - 1), RR.ReaderWindowCount - 1, iY, RR.ReaderWindowCount, iY, PP(0), Poly(0), False)
+                        If CurCellVal(RR.ReaderWindowSizeColumns - 1) <> PrevCellVal(RR.ReaderWindowSizeColumns - 1) Then
+                            Poly(RR.ReaderWindowSizeColumns - 1) = TB.AddPolygon()
+                            TB.AddSegment(Poly(RR.ReaderWindowSizeColumns - 1), RR.ReaderWindowSizeColumns - 1, iY, RR.ReaderWindowSizeColumns, iY, PP(RR.ReaderWindowSizeColumns - 1), Poly(RR.ReaderWindowSizeColumns - 1), False)
+                            TB.AddSegment(PP(RR.ReaderWindowSizeColumns - 1), RR.ReaderWindowSizeColumns - 1, iY, RR.ReaderWindowSizeColumns, iY, PP(RR.ReaderWindowSizeColumns - 1), Poly(RR.ReaderWindowSizeColumns - 1), False)
                         Else
-                            Poly(RR.ReaderWindowCount - 1) = PP(RR.ReaderWindowCount - 1)
+                            Poly(RR.ReaderWindowSizeColumns - 1) = PP(RR.ReaderWindowSizeColumns - 1)
                         End If
 
                         ' east edge
-                        If CurCellVal(RR.ReaderWindowCount - 1) <> Integer.MinValue Then
-                            TB.AddSegment(Poly(0), RR.ReaderWindowCount, iY, RR.ReaderWindowCount, iY + 1, 1, Poly(0), False)
+                        If CurCellVal(RR.ReaderWindowSizeColumns - 1) <> Integer.MinValue Then
+                            TB.AddSegment(Poly(RR.ReaderWindowSizeColumns - 1), RR.ReaderWindowSizeColumns, iY, RR.ReaderWindowSizeColumns, iY + 1, 1, Poly(RR.ReaderWindowSizeColumns - 1), False)
                         End If
-                        ' Builder messages are copied into this log. Exit For leaves only the row
-                        ' loop of this window, so the next window is still read.
+                        ' Builder messages are copied into this log and processing stops.
                         If TB.MsgLog.MessageCount > 0 Then
                             For i1 = 0 To TB.MsgLog.MessageCount - 1
                                 MsgLog.AddMessage(TB.MsgLog.MessageText(i1), TB.MsgLog.MessageType(i1))
                             Next
                             bErrorCondition = True
-                            Exit For
+                            Return 0
                         End If
+                        Array.Copy(CurCellVal, PrevCellVal, CurCellVal.Length)
+                        Array.Copy(Poly, PP, Poly.Length)
                         ' iY counts rows across all windows, so y stays continuous from one window
                         ' to the next.
                         iY += 1
