@@ -84,12 +84,13 @@ Friend Class RTReclassify
         RCnt = RFrom.GetUpperBound(0)
         'find the highest new value
         For i As Integer = 0 To RNew.GetUpperBound(0) Step 1
-            ' Only the highest new value drives the pixel type. For example, a maximum of 40000
-            ' gives PT_LONG, while a minimum of -50000 has no effect.
+            ' Any new value outside the 16-bit range drives the pixel type. For example, a maximum
+            ' of 40000 or a minimum of -50000 gives PT_LONG; Double.MinValue (NoData) is ignored.
             If RNew(i) > dMaxNewValue Then dMaxNewValue = RNew(i)
+            If RNew(i) < -32768 AndAlso RNew(i) <> Double.MinValue Then rstPT = rstPixelType.PT_LONG
         Next
         'if the max value > 32K, then use 32 bit integer
-        If dMaxNewValue > 32768 Then rstPT = rstPixelType.PT_LONG
+        If dMaxNewValue > 32767 Then rstPT = rstPixelType.PT_LONG
     End Sub
     Friend Function Calculate() As Boolean
         If G_ERROR = True Then Return False
@@ -176,7 +177,7 @@ Friend Class RTReclassify
             StatusMessage = ""
             InformProgress(0)
         End Try
-        Return True
+        Return Not (G_ERROR OrElse G_CANCEL_ALL_PROCESSING)
     End Function
     ''' <summary>
     ''' Ranges are checked in order with inclusive ends, and the first match wins. For example,
