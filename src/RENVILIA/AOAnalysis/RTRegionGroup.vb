@@ -1749,7 +1749,7 @@ Namespace RENVILIA.AOAnalysis
 
                                         End If
 
-                                        If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                        If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
 
                                             ' - - - - - - - - - - 
                                             ' Northwest cell in group
@@ -1879,7 +1879,7 @@ Namespace RENVILIA.AOAnalysis
 
                                         End If
 
-                                        If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                        If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
 
                                             ' - - - - - - - - - - 
                                             ' Northwest cell in group
@@ -2017,13 +2017,13 @@ Namespace RENVILIA.AOAnalysis
 
                                             End If
 
-                                            If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                            If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
 
                                                 IDC.Add(Cnt(x + 1, 0))
 
                                             End If
 
-                                            If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                            If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
 
                                                 IDC.Add(Cnt(x - 1, 0))
 
@@ -2154,7 +2154,7 @@ Namespace RENVILIA.AOAnalysis
 
                                             End If
 
-                                            If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                            If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
 
                                                 ' - - - - - - - - - - 
                                                 ' Northwest cell in group
@@ -2164,7 +2164,7 @@ Namespace RENVILIA.AOAnalysis
 
                                             End If
 
-                                            If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                            If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
 
                                                 ' - - - - - - - - - - 
                                                 ' North cell in group
@@ -2292,7 +2292,7 @@ Namespace RENVILIA.AOAnalysis
 
                                         End If
 
-                                        If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                        If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
 
                                             ' - - - - - - - - - - 
                                             ' North(NW) cell in group
@@ -2403,7 +2403,7 @@ Namespace RENVILIA.AOAnalysis
 
                                         End If
 
-                                        If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                        If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
 
                                             ' - - - - - - - - - - 
                                             ' Northwest cell in group
@@ -2511,7 +2511,7 @@ Namespace RENVILIA.AOAnalysis
                                         IDC.Add(Cnt(x, 0))
                                     End If
 
-                                    If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                    If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
                                         IDC.Add(Cnt(x + 1, 0))
                                     End If
 
@@ -2575,7 +2575,7 @@ Namespace RENVILIA.AOAnalysis
                                         IDC.Add(Cnt(x, 0))
                                     End If
 
-                                    If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                    If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
                                         IDC.Add(Cnt(x + 1, 0))
                                     End If
 
@@ -2642,11 +2642,11 @@ Namespace RENVILIA.AOAnalysis
                                             IDC.Add(Cnt(x, 0))
                                         End If
 
-                                        If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                        If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
                                             IDC.Add(Cnt(x + 1, 0))
                                         End If
 
-                                        If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                        If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
                                             IDC.Add(Cnt(x - 1, 0))
                                         End If
 
@@ -2708,11 +2708,11 @@ Namespace RENVILIA.AOAnalysis
                                             IDC.Add(Cnt(x, 0))
                                         End If
 
-                                        If Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
+                                        If bEight AndAlso Cnt(x + 1, 0) > 0 AndAlso lCellVal = Cnt(x + 1, 1) Then
                                             IDC.Add(Cnt(x + 1, 0))
                                         End If
 
-                                        If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                        If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
                                             IDC.Add(Cnt(x - 1, 0))
                                         End If
 
@@ -2782,7 +2782,7 @@ Namespace RENVILIA.AOAnalysis
                                         IDC.Add(Cnt(x, 0))
                                     End If
 
-                                    If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                    If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
                                         IDC.Add(Cnt(x - 1, 0))
                                     End If
 
@@ -2835,7 +2835,7 @@ Namespace RENVILIA.AOAnalysis
                                         IDC.Add(Cnt(x, 0))
                                     End If
 
-                                    If Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
+                                    If bEight AndAlso Cnt(x - 1, 0) > 0 AndAlso lCellVal = Cnt(x - 1, 1) Then
                                         IDC.Add(Cnt(x - 1, 0))
                                     End If
 
