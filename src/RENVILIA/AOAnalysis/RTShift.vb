@@ -101,8 +101,8 @@ Friend Class RTShift
           ' following writer statement:
           RW.WriteWindowPixelBlock(PixelBlockWriter)
 
-          ' This leaves only the window loop; the remaining bands are still processed.
-          If G_CANCEL_ALL_PROCESSING Then Exit For
+          ' This stops all bands and reports the output as incomplete.
+          If G_CANCEL_ALL_PROCESSING Then Return False
           ' DoEvents keeps the form responsive and lets the cancel flag be set during the loop.
           System.Windows.Forms.Application.DoEvents()
         Next i
@@ -112,6 +112,7 @@ Friend Class RTShift
     Catch e_err As Exception
       G_ERROR = True
       If G_DEBUG Then ShowErrorMessage(e_err) Else Throw
+      Return False
     Finally
       ' Only the writer is released here; the input reader stays with the caller.
       If Not (RW Is Nothing) Then RW.ReleaseCOMObjects()
