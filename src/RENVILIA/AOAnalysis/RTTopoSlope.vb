@@ -89,6 +89,7 @@ Friend Class RTTopoSlope
             StatusMessage = "Topo.Slope..."
 
             'Open the writer dataset
+            RW = New RTRasterWriter(MsgLog)
             If sOut.ToLower.EndsWith(".img") Then
                 RW.OpenRasterDataset(sOut, rstPixelType.PT_DOUBLE, 1, RR.CellSizeX, RR.CellSizeY, RR.Rows, RR.Columns, RR.XMin, RR.YMin, RR.GetSpatialReference)
             Else
@@ -416,7 +417,7 @@ Friend Class RTTopoSlope
             InformProgress(0)
         End Try
 
-        Return False
+        Return Not G_ERROR
 CancelError:
         Exit Function
     End Function
