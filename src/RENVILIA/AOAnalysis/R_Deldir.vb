@@ -140,6 +140,7 @@ Namespace RENVILIA.AOAnalysis
 
                 cnt1 = 0
 
+                Try
                 f = c.NextFeature
                 Do While Not f Is Nothing
                     ' The shape is taken as IPoint, so the input must be a point feature class.
@@ -172,8 +173,10 @@ Namespace RENVILIA.AOAnalysis
                     ReleaseCOMObject(f)
                     f = c.NextFeature
                 Loop
-
-                ReleaseCOMObject(c)
+                Finally
+                    ReleaseCOMObject(f)
+                    ReleaseCOMObject(c)
+                End Try
 
                 ' Trim the arrays to the unique count so that R does not receive the unused
                 ' trailing zeros, which would act as extra points at (0,0).
@@ -199,7 +202,7 @@ Namespace RENVILIA.AOAnalysis
                 Application.DoEvents()
 
                 If bExtent Then
-                    If G_RI.EvaluateNoReturn("require(deldir);" & "tmpdd <- deldir(x, y, rw=c(" & CStr(BXMin) & ", " & CStr(BXMax) & ", " & CStr(BYMin) & ", " & CStr(BYMax) & "))") = False Then Exit Function
+                    If G_RI.EvaluateNoReturn("require(deldir);" & "tmpdd <- deldir(x, y, rw=c(" & BXMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", " & BXMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", " & BYMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", " & BYMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & "))") = False Then Exit Function
                 Else
                     If G_RI.EvaluateNoReturn("require(deldir);" & "tmpdd <- deldir(x, y)") = False Then Exit Function
                 End If
@@ -250,6 +253,11 @@ Namespace RENVILIA.AOAnalysis
 
                     Catch exc As Exception
                         G_ERROR = True
+                        Try
+                            FCIDel.StopLoadOnlyMode()
+                            FCIDel.StopEditing()
+                        Catch
+                        End Try
                         ' In debug mode the error is shown and execution carries on to the next
                         ' output. Otherwise it is rethrown to the outer handler.
                         If G_DEBUG Then ShowErrorMessage(exc) Else Throw
@@ -272,8 +280,11 @@ Namespace RENVILIA.AOAnalysis
                     ReDim dblExtent(0)
                     ' rw is read back from R rather than taken from SetExtent, because without a
                     ' custom extent deldir chooses the rectangle itself.
+                    Dim bPrevError As Boolean = G_ERROR
+                    G_ERROR = False
                     dblExtent = G_RI.Evaluate_VectorDouble("tmpdd$rw")
-                    If G_ERROR Then Exit Function
+                    If G_ERROR Then Return cntFeat
+                    G_ERROR = bPrevError
 
                     Try
 
@@ -358,6 +369,11 @@ Namespace RENVILIA.AOAnalysis
                         FCIDir.StopEditing()
                     Catch exc As Exception
                         G_ERROR = True
+                        Try
+                            FCIDir.StopLoadOnlyMode()
+                            FCIDir.StopEditing()
+                        Catch
+                        End Try
                         If G_DEBUG Then ShowErrorMessage(exc) Else Throw
                     Finally
                         ReleaseCOMObject(fBuff)
