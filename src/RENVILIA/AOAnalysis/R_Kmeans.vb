@@ -149,6 +149,8 @@ Namespace RENVILIA.AOAnalysis
             Dim oid As Integer
             Dim oids() As Integer
             Dim iClusterFld As Integer
+            Dim bEditing As Boolean = False
+            Dim bLoadOnly As Boolean = False
 
             Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor = Nothing
             Dim pFeature As ESRI.ArcGIS.Geodatabase.IRow = Nothing
@@ -244,8 +246,11 @@ Namespace RENVILIA.AOAnalysis
                 '
                 For e = 0 To (Me.NFlds - 1)
                     ' Each field becomes the R vector x0, x1, and so on. A failure here exits
-                    ' without setting ErrorCode.
-                    If (Not G_RI.SetSymbol("x" & CStr(e), vals(e), "")) Then Exit Sub
+                    ' with ErrorCode 8.
+                    If (Not G_RI.SetSymbol("x" & CStr(e), vals(e), "")) Then
+                        MsgLog.AddMessage("The clustering data could not be passed to R.", SEMessageType.mtError)
+                        Me.ErrorCode = 8 : Exit Sub
+                    End If
                 Next
 
                 'create full clustering data string
@@ -260,6 +265,8 @@ Namespace RENVILIA.AOAnalysis
                 ' can differ between runs.
                 If (Not G_RI.EvaluateNoReturn("kmdata <- cbind(" & str & ");" & _
                                               "km <- kmeans(kmdata, " & Me.NClusters & ", iter.max=" & Me.MaxIters & ")")) Then
+                    MsgLog.AddMessage("The k-means calculation could not be run in R.", SEMessageType.mtError)
+                    Me.ErrorCode = 8
                     Exit Sub
                 End If
                 Me.InformProgress(50)
@@ -345,7 +352,9 @@ Namespace RENVILIA.AOAnalysis
                 pCursor = CType(Me.FCIIn.GetUpdateCursor(Nothing), ESRI.ArcGIS.Geodatabase.ICursor)
                 ' All updates below run inside an edit session in load-only mode.
                 FCIIn.StartEditing()
+                bEditing = True
                 FCIIn.StartLoadOnlyMode()
+                bLoadOnly = True
 
                 If (Not G_CANCEL_ALL_PROCESSING) Then
                     pFeature = pCursor.NextRow()
@@ -378,7 +387,9 @@ Namespace RENVILIA.AOAnalysis
                         If (G_CANCEL_ALL_PROCESSING) Then Exit While
                     End While
                 End If
+                bLoadOnly = False
                 FCIIn.StopLoadOnlyMode()
+                bEditing = False
                 FCIIn.StopEditing()
 
             Catch ex As Exception
@@ -393,6 +404,8 @@ Namespace RENVILIA.AOAnalysis
             Finally
                 ' This releases the update cursor; the read cursor was released earlier.
                 ReleaseCOMObject(pCursor)
+                If (bLoadOnly) Then FCIIn.StopLoadOnlyMode()
+                If (bEditing) Then FCIIn.StopEditing()
                 Me.StatusMessage = ""
                 Me.InformProgress(0)
             End Try
