@@ -112,6 +112,7 @@ Namespace RENVILIA.AOAnalysis
             Dim feat As IFeature
 
             Dim poly As IPolygon
+            Dim bEditing, bLoadOnly As Boolean
 
             Try
                 ' Check the given output fields
@@ -144,7 +145,9 @@ Namespace RENVILIA.AOAnalysis
 
                 ' Start editing feature class
                 Call FCI.StartEditing()
+                bEditing = True
                 FCI.StartLoadOnlyMode()
+                bLoadOnly = True
 
                 fCursor = FCI.GetUpdateCursor(Nothing)
                 N = FCI.FeatureCount
@@ -202,7 +205,9 @@ Namespace RENVILIA.AOAnalysis
                         Exit Do
                     End If
                 Loop
+                bLoadOnly = False
                 FCI.StopLoadOnlyMode()
+                bEditing = False
                 Call FCI.StopEditing()
 
                 ' Can be below N when shapes were empty or the run was cancelled.
@@ -216,6 +221,8 @@ Namespace RENVILIA.AOAnalysis
                 End If
             Finally
                 ReleaseCOMObject(fCursor)
+                If bLoadOnly Then FCI.StopLoadOnlyMode()
+                If bEditing Then Call FCI.StopEditing()
 
                 StatusMessage = ""
                 InformProgress(0)
