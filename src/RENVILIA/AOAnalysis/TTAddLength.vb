@@ -88,6 +88,7 @@ Namespace RENVILIA.AOAnalysis
             Dim feat As IFeature
 
             Dim pl As IPolyline
+            Dim bEditing As Boolean = False
 
             Try
                 ' Check the given output fields
@@ -104,6 +105,7 @@ Namespace RENVILIA.AOAnalysis
 
                 ' Start editing feature class
                 Call FCI.StartEditing()
+                bEditing = True
                 FCI.StartLoadOnlyMode()
 
                 fCursor = FCI.GetUpdateCursor(Nothing)
@@ -146,11 +148,13 @@ Namespace RENVILIA.AOAnalysis
                     ' Cancelling only ends the loop; editing is still stopped and the count so far
                     ' is returned.
                     If G_CANCEL_ALL_PROCESSING = True Then
+                        ReleaseCOMObject(feat)
                         Exit Do
                     End If
                 Loop
                 FCI.StopLoadOnlyMode()
                 Call FCI.StopEditing()
+                bEditing = False
 
                 ' Can be below N when shapes were empty or the run was cancelled.
                 Return j
@@ -163,6 +167,10 @@ Namespace RENVILIA.AOAnalysis
                 End If
             Finally
                 ReleaseCOMObject(fCursor)
+                If bEditing Then
+                    FCI.StopLoadOnlyMode()
+                    Call FCI.StopEditing()
+                End If
 
                 StatusMessage = ""
                 InformProgress(0)
