@@ -133,6 +133,8 @@ Namespace RENVILIA.AOAnalysis
 
                 TI.StopEditing()
 
+                If (G_CANCEL_ALL_PROCESSING) Then Return False
+
                 ' The delete runs after StopEditing, outside the edit session.
                 TI.Table.DeleteField(TI.Table.Fields.Field(lInFld))
                 ' Success is judged by looking the name up again. If the field is still there, the
@@ -264,6 +266,7 @@ Namespace RENVILIA.AOAnalysis
             Dim iFldIDs As Integer() = Nothing, lNumFlds As Integer, i As Integer, j As Integer, lMinFld As Integer, lMaxFld As Integer
             Dim lMinPos As Integer, lMaxPos As Integer
             Dim iCnt As Integer, uCursor As ICursor = Nothing, uRow As IRow, sTmp As String
+            Dim bEditing As Boolean = False
 
             Dim sVname As String = ""
             sTmp = ""
@@ -358,6 +361,7 @@ Namespace RENVILIA.AOAnalysis
                 lNumRecs = TI.RowCount
                 uCursor = TI.GetUpdateCursor("")
                 TI.StartEditing()
+                bEditing = True
 
                 uRow = uCursor.NextRow
                 iCnt = 1
@@ -408,6 +412,7 @@ Namespace RENVILIA.AOAnalysis
                 ReleaseCOMObject(uCursor)
 
                 TI.StopEditing()
+                bEditing = False
 
                 Return True
 
@@ -416,6 +421,7 @@ Namespace RENVILIA.AOAnalysis
                 If (G_DEBUG) Then ShowErrorMessage(thrownException) Else Throw
             Finally
                 ReleaseCOMObject(uCursor)
+                If (bEditing) Then TI.StopEditing()
                 StatusMessage = ""
                 InformProgress(0)
             End Try
