@@ -107,6 +107,7 @@ Namespace RENVILIA.AOAnalysis
                 qf = New QueryFilterClass
 
                 While sr.EndOfStream = False
+                    If (G_CANCEL_ALL_PROCESSING) Then Exit While
 
                     ' Only lines with exactly one "->" are applied. Others are skipped without a
                     ' message. For example, "VALUE > 5 -> 2" selects with "VALUE > 5" and writes
@@ -141,6 +142,8 @@ Namespace RENVILIA.AOAnalysis
                 G_ERROR = True
                 If (G_DEBUG) Then ShowErrorMessage(thrownException) Else Throw
             Finally
+                If Not (sr Is Nothing) Then sr.Close()
+                If Not (fs Is Nothing) Then fs.Close()
                 ReleaseCOMObject(uCursor)
                 StatusMessage = ""
                 InformProgress(0)
