@@ -496,7 +496,7 @@ Namespace RENVILIA.AOAnalysis
             End If
 
             ' Any space rejects the name. Otherwise the first listed character found rejects it,
-            ' and any character not listed, including the underscore, is accepted.
+            ' as does a leading digit or any other character that is not a letter, digit or underscore.
             If Name.Contains(" ") = False Then
                 If Name.Contains(".") = True Then
                     bValid = False
@@ -554,6 +554,16 @@ Namespace RENVILIA.AOAnalysis
                     bValid = False
                     GoTo FINISH
                 End If
+                If Char.IsDigit(Name(0)) = True Then
+                    bValid = False
+                    GoTo FINISH
+                End If
+                For Each c As Char In Name
+                    If Not (Char.IsLetterOrDigit(c) OrElse c = "_"c) Then
+                        bValid = False
+                        GoTo FINISH
+                    End If
+                Next
             Else
                 bValid = False
             End If
@@ -571,7 +581,7 @@ FINISH:
                 Return bUseSelected
             End Get
             Set(ByVal Value As Boolean)
-                bUseSelected = False
+                bUseSelected = Value
                 If bUseSelected = True Then
                     UpdateFCnt()
                 End If
