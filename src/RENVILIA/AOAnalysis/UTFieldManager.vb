@@ -127,11 +127,11 @@ Namespace RENVILIA.AOAnalysis
             If lNewFldIndex = -1 Then
                 sNewFldName = Prefix
             Else
-                ' A Prefix longer than 12 characters is cut to its length minus 12 characters
-                ' before the suffix is added, and one of 12 or fewer is kept whole. For example,
+                ' A Prefix longer than 8 characters is cut to 8 characters before the suffix is
+                ' added, and one of 8 or fewer is kept whole. For example,
                 ' if POP is taken the result is POP_1, then POP_2.
-                iPreLength = Prefix.Length - 12
-                If iPreLength < 0 Then iPreLength = 0
+                iPreLength = 8
+                If Prefix.Length <= iPreLength Then iPreLength = 0
                 Do
                     If iPreLength > 0 Then
                         sNewFldName = Prefix.Substring(0, iPreLength)
@@ -144,15 +144,15 @@ Namespace RENVILIA.AOAnalysis
                         Exit Do
                     Else
                         iCount = iCount + 1
-                        ' Once the suffix reaches two digits, and again at three, one more
+                        ' Once the suffix reaches two digits, and again at three, one fewer
                         ' character of the base is kept.
                         If iCount = 10 Then
-                            iPreLength = Prefix.Length - 11
-                            If iPreLength < 0 Then iPreLength = 0
+                            iPreLength = 7
+                            If Prefix.Length <= iPreLength Then iPreLength = 0
                         End If
                         If iCount = 100 Then
-                            iPreLength = Prefix.Length - 10
-                            If iPreLength < 0 Then iPreLength = 0
+                            iPreLength = 6
+                            If Prefix.Length <= iPreLength Then iPreLength = 0
                         End If
                     End If
                 Loop
