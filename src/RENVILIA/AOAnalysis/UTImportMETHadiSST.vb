@@ -45,8 +45,8 @@ Namespace RENVILIA.AOAnalysis
             If Not Directory.Exists(sDir) Then Directory.CreateDirectory(sDir)
             If Not Directory.Exists(sDir) Then MsgLog.AddMessage("The output directory does not exist and could not be created.", SEMessageType.mtError) : Exit Function
 
-            Dim strmIn As FileStream
-            Dim strmRead As StreamReader
+            Dim strmIn As FileStream = Nothing
+            Dim strmRead As StreamReader = Nothing
             Dim sLine As String = ""
 
             Dim PB As ESRI.ArcGIS.DataSourcesRaster.IPixelBlock3 = Nothing
@@ -54,7 +54,7 @@ Namespace RENVILIA.AOAnalysis
                 Dim sFiles() As String = Directory.GetFiles(sInDir)
                 Dim i As Integer
                 For i = 0 To sFiles.GetUpperBound(0)
-                    strmIn = New FileStream(sFiles(i), FileMode.Open)
+                    strmIn = New FileStream(sFiles(i), FileMode.Open, FileAccess.Read)
                     strmRead = New StreamReader(strmIn)
 
                     While Not strmRead.EndOfStream
@@ -114,6 +114,8 @@ Namespace RENVILIA.AOAnalysis
                 End If
             Finally
                 ' Runs on every exit path, including the early return after G_ERROR.
+                If strmRead IsNot Nothing Then strmRead.Close()
+                If strmIn IsNot Nothing Then strmIn.Close()
                 Initialization.ReleaseCOMObject(PB)
             End Try
         End Function
