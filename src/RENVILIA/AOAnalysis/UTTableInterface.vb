@@ -113,7 +113,7 @@ Namespace RENVILIA.AOAnalysis
                                 pFWS = CType(pWS, IFeatureWorkspace)
                                 pWSEdit = CType(pFWS, IWorkspaceEdit)
                                 'Check to see if the table exists
-                                pEnumDSName = pWS.DatasetNames(esriDatasetType.esriDTFeatureClass)
+                                pEnumDSName = pWS.DatasetNames(esriDatasetType.esriDTTable)
                                 pDSName = pEnumDSName.Next
                                 Do Until pDSName Is Nothing
                                     If sName = pDSName.Name Then
@@ -130,7 +130,7 @@ Namespace RENVILIA.AOAnalysis
                                 pFWS = CType(pWS, IFeatureWorkspace)
                                 pWSEdit = CType(pFWS, IWorkspaceEdit)
                                 'Check to see if the table exists
-                                pEnumDSName = pWS.DatasetNames(esriDatasetType.esriDTFeatureClass)
+                                pEnumDSName = pWS.DatasetNames(esriDatasetType.esriDTTable)
                                 pDSName = pEnumDSName.Next
                                 Do Until pDSName Is Nothing
                                     If sName = pDSName.Name Then
@@ -278,14 +278,15 @@ Namespace RENVILIA.AOAnalysis
             End Function
 
             ''' <summary>
-            ''' Keeps pSAT so that selection-based counts and cursors can use it. pWSEdit is not set
-            ''' here, and StartEditing relies on it.
+            ''' Keeps pSAT so that selection-based counts and cursors can use it. pWSEdit is set
+            ''' from the table's workspace, which StartEditing relies on.
             ''' </summary>
             Friend Function OpenTable(ByVal StandAloneTable As IStandaloneTable, Optional ByVal OpenOnly As Boolean = False) As Integer
                 Try
                     pSAT = StandAloneTable
                     Table = pSAT.Table
                     RCnt = Table.RowCount(Nothing)
+                    pWSEdit = CType(CType(Table, IDataset).Workspace, IWorkspaceEdit)
                 Catch ex As Exception
                     G_ERROR = True
                     If G_DEBUG = True Then
@@ -377,6 +378,9 @@ Namespace RENVILIA.AOAnalysis
                     bSAT = False
                     bPGDB = False
                     bFileGDB = False
+                    bAccessDB = False
+                    bDBF = False
+                    bText = False
 
                     ' The path must contain a backslash or "/", otherwise Substring throws.
                     ' "C:\data\soils.dbf" gives sDir "C:\data" and sName "soils.dbf".
@@ -476,9 +480,9 @@ Namespace RENVILIA.AOAnalysis
                 If bFileGDB = True Then
                     If bLoadOnly = True Then
                         pFeatureClassLoad = CType(Table, IFeatureClassLoad)
-                        ' The lock is downgraded to shared before load-only mode is switched off.
-                        pSchLock.ChangeSchemaLock(esriSchemaLock.esriSharedSchemaLock)
+                        ' The lock is downgraded to shared after load-only mode is switched off.
                         pFeatureClassLoad.LoadOnlyMode = False
+                        pSchLock.ChangeSchemaLock(esriSchemaLock.esriSharedSchemaLock)
                         bLoadOnly = False
                     End If
                 End If
@@ -528,7 +532,12 @@ Namespace RENVILIA.AOAnalysis
                 'pSAT
                 'RCnt
                 GetCursor = Nothing
-                If bUseQF = False Then
+                Dim pCurQF As IQueryFilter = pQF
+                If WhereClause <> "" Then
+                    pCurQF = New QueryFilter
+                    pCurQF.WhereClause = WhereClause
+                End If
+                If bUseQF = False And WhereClause = "" Then
                     If bUseSelected And Not pSAT Is Nothing Then
                         Dim pSel As ITableSelection = CType(pSAT, ITableSelection)
                         pSel.SelectionSet.Search(Nothing, False, GetCursor)
@@ -538,8 +547,8 @@ Namespace RENVILIA.AOAnalysis
                         GetCursor = Table.Search(Nothing, False)
                     End If
                 Else
-                    RCnt = Table.RowCount(pQF)
-                    GetCursor = Table.Search(pQF, False)
+                    RCnt = Table.RowCount(pCurQF)
+                    GetCursor = Table.Search(pCurQF, False)
                 End If
             End Function
 
@@ -552,7 +561,12 @@ Namespace RENVILIA.AOAnalysis
                 'pSAT
                 'RCnt
                 GetUpdateCursor = Nothing
-                If bUseQF = False Then
+                Dim pCurQF As IQueryFilter = pQF
+                If WhereClause <> "" Then
+                    pCurQF = New QueryFilter
+                    pCurQF.WhereClause = WhereClause
+                End If
+                If bUseQF = False And WhereClause = "" Then
                     If bUseSelected And Not pSAT Is Nothing Then
                         Dim pSel As ITableSelection
                         Dim pSSet As ISelectionSet2
@@ -568,8 +582,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                 Else
                     ' RCnt is refreshed to the number of rows the cursor will cover.
-                    RCnt = Table.RowCount(pQF)
-                    GetUpdateCursor = Table.Update(pQF, False)
+                    RCnt = Table.RowCount(pCurQF)
+                    GetUpdateCursor = Table.Update(pCurQF, False)
                 End If
             End Function
 
