@@ -120,6 +120,8 @@ Friend Class VTBufferFeatures
         Dim pTmp As IPolygon
         Dim pTG As ITopologicalOperator
         Dim lFieldMap(,) As Integer
+        Dim bEditing As Boolean = False
+        Dim bLoadOnly As Boolean = False
         Try
 
             pInCur = FCI.GetFeatureCursor(Nothing)
@@ -157,7 +159,9 @@ Friend Class VTBufferFeatures
 
 
             FCIOut.StartEditing()
+            bEditing = True
             FCIOut.StartLoadOnlyMode()
+            bLoadOnly = True
             ' A buffered insert cursor holds rows in memory until Flush, so the final Flush below
             ' is what writes the last partial batch.
             pFeatCur = FCIOut.FeatureClass.Insert(True)
@@ -274,7 +278,9 @@ Friend Class VTBufferFeatures
             End While
             pFeatCur.Flush()
             FCIOut.StopLoadOnlyMode()
+            bLoadOnly = False
             FCIOut.StopEditing()
+            bEditing = False
             ' This can be less than the input count: empty shapes, empty buffers and skipped
             ' negative distances produce no row.
             Return lFCnt
@@ -286,6 +292,8 @@ Friend Class VTBufferFeatures
             ReleaseCOMObject(pFeatCur)
             ReleaseCOMObject(pFBuf)
             ReleaseCOMObject(pInCur)
+            If bLoadOnly Then FCIOut.StopLoadOnlyMode()
+            If bEditing Then FCIOut.StopEditing()
             StatusMessage = ""
             InformProgress(0)
         End Try
