@@ -165,6 +165,7 @@ Friend Class VTCalcSharedBorders
                                     ' neighbour's side, and with a larger dTol more of its outline
                                     ' is included.
                                     pGeom3 = pTopoOp.Intersect(pBndryLine, esriGeometryDimension.esriGeometry1Dimension)
+                                    If pGeom3.IsEmpty = False Then
                                     pLine = pGeom3
                                     pFBuf.Shape = pLine
                                     pFBuf.Value(lLenCode) = pLine.Length
@@ -174,6 +175,7 @@ Friend Class VTCalcSharedBorders
                                     pFeatCur.Flush()
                                     nCnt += 1
                                     nCount += 1
+                                    End If
                                 End If
                                 pFeat2 = pFCurTmp.NextFeature
                                 Application.DoEvents()
