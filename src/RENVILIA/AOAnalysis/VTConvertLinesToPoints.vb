@@ -45,6 +45,8 @@ Friend Class VTConvertLinesToPoints
         Dim pInFeat As ESRI.ArcGIS.Geodatabase.IFeature = Nothing
         Dim nCnt As Integer = 0
         Dim lCnt As Integer = 0
+        Dim bEditing As Boolean = False
+        Dim bLoadOnly As Boolean = False
         Try
             If FCIOut Is Nothing OrElse FCIOut.FeatureClass Is Nothing Then
                 ErrorCode = 1
@@ -75,12 +77,14 @@ Friend Class VTConvertLinesToPoints
             Dim pFldMgr As New UTFieldManager(MsgLog)
             pFldMgr.FeatureClassInterface = FCIOut
             ' The output UID field takes the input field's type, so values copy across unchanged.
-            lOutputIndex = pFldMgr.GetFieldIndex(sUIDFld, FCI.FeatureClass.Fields.Field(lFldIndex).Type, "", 30)
+            lOutputIndex = pFldMgr.GetFieldIndex(sUIDFld, FCI.FeatureClass.Fields.Field(lFldIndex).Type, "", FCI.FeatureClass.Fields.Field(lFldIndex).Length)
             Dim pConverter As New VUConvertGeometry
             pFeatCur2 = FCI.GetFeatureCursor(Nothing)
             lCnt = FCI.FeatureCount
             FCIOut.StartEditing()
+            bEditing = True
             FCIOut.StartLoadOnlyMode()
+            bLoadOnly = True
             pFeatCur = FCIOut.FeatureClass.Insert(True)
             pFeatBuf = FCIOut.FeatureClass.CreateFeatureBuffer
             pInFeat = pFeatCur2.NextFeature
@@ -118,7 +122,9 @@ Friend Class VTConvertLinesToPoints
             End While
             pConverter = Nothing
             pFeatCur.Flush()
+            bLoadOnly = False
             FCIOut.StopLoadOnlyMode()
+            bEditing = False
             FCIOut.StopEditing()
         Catch ex As System.Exception
             G_ERROR = True
@@ -128,6 +134,8 @@ Friend Class VTConvertLinesToPoints
             ReleaseCOMObject(pFeatBuf)
             ReleaseCOMObject(pFeatCur)
             ReleaseCOMObject(pFeatCur2)
+            If bLoadOnly Then FCIOut.StopLoadOnlyMode()
+            If bEditing Then FCIOut.StopEditing()
             StatusMessage = ""
             InformProgress(0)
         End Try
