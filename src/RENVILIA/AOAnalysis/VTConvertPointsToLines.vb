@@ -58,6 +58,7 @@ Friend Class VTConvertPointsToLines
         Dim pFeatCur2 As ESRI.ArcGIS.Geodatabase.IFeatureCursor = Nothing
         Dim nCnt As Integer = 0, nFldIndex As Integer, lOutputIndex As Integer
         Dim nFldIndex2 As Integer
+        Dim bEditing As Boolean = False, bLoadOnly As Boolean = False
         Try
             If FCIOut Is Nothing OrElse FCIOut.FeatureClass Is Nothing Then
                 ErrorCode = 1
@@ -89,9 +90,9 @@ Friend Class VTConvertPointsToLines
                 Return 0
             End If
 
-            ' Only string and geometry order fields are rejected; the values are read into a
+            ' Only string, date and geometry order fields are rejected; the values are read into a
             ' Double array for sorting.
-            If FCI.FeatureClass.Fields.Field(nFldIndex2).Type = esriFieldType.esriFieldTypeString Or FCI.FeatureClass.Fields.Field(nFldIndex2).Type = esriFieldType.esriFieldTypeGeometry Then
+            If FCI.FeatureClass.Fields.Field(nFldIndex2).Type = esriFieldType.esriFieldTypeString Or FCI.FeatureClass.Fields.Field(nFldIndex2).Type = esriFieldType.esriFieldTypeGeometry Or FCI.FeatureClass.Fields.Field(nFldIndex2).Type = esriFieldType.esriFieldTypeDate Then
                 MsgLog.AddMessage("The order field must be numeric.", SEMessageType.mtError)
                 Return 0
             End If
@@ -105,7 +106,9 @@ Friend Class VTConvertPointsToLines
             Dim dblArr() As Double, pQueryFilter As IQueryFilter
             pQueryFilter = New QueryFilter
             FCIOut.StartEditing()
+            bEditing = True
             FCIOut.StartLoadOnlyMode()
+            bLoadOnly = True
             pFeatCur = FCIOut.FeatureClass.Insert(True)
             pFeatBuf = FCIOut.FeatureClass.CreateFeatureBuffer
             ' One query per distinct UID value; each query's points form one output line or set of
@@ -136,7 +139,7 @@ Friend Class VTConvertPointsToLines
                     pInFeat = pFeatCur2.NextFeature
                     While Not pInFeat Is Nothing
                         If Not pInFeat.Shape Is Nothing Then
-                            If pInFeat.Shape.IsEmpty = False Then
+                            If pInFeat.Shape.IsEmpty = False AndAlso Not IsDBNull(pInFeat.Value(nFldIndex2)) Then
                                 ' ShapeCopy gives each array slot its own point rather than the
                                 ' feature's stored shape.
                                 pPntArr(lCntFeat) = pInFeat.ShapeCopy
@@ -150,6 +153,11 @@ Friend Class VTConvertPointsToLines
                     ' Sorts the order values ascending and moves the points with them. For
                     ' example, orders 3, 1, 2 place the points in the order 1, 2, 3. Points with
                     ' equal order values have no guaranteed order.
+                    If lCntFeat < lCount2 Then
+                        ReDim Preserve pPntArr(lCntFeat - 1)
+                        ReDim Preserve dblArr(lCntFeat - 1)
+                        lCount2 = lCntFeat
+                    End If
                     Array.Sort(dblArr, pPntArr)
                     If bSplit = True Then
                         Dim lTmp As Integer = 0
@@ -205,7 +213,9 @@ Friend Class VTConvertPointsToLines
             Next i
             pFeatCur.Flush()
             FCIOut.StopLoadOnlyMode()
+            bLoadOnly = False
             FCIOut.StopEditing()
+            bEditing = False
         Catch ex As System.Exception
             G_ERROR = True
             If G_DEBUG Then ShowErrorMessage(ex) Else Throw
@@ -213,6 +223,8 @@ Friend Class VTConvertPointsToLines
             ReleaseCOMObject(pInFeat)
             ReleaseCOMObject(pFeatBuf)
             ReleaseCOMObject(pFeatCur)
+            If bLoadOnly Then FCIOut.StopLoadOnlyMode()
+            If bEditing Then FCIOut.StopEditing()
             ReleaseCOMObject(pFeatCur2)
             StatusMessage = ""
             InformProgress(0)
