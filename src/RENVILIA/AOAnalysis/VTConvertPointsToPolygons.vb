@@ -64,6 +64,8 @@ Friend Class VTConvertPointsToPolygons
     Dim dsorter() As Double
     Dim p4 As IPolygon4
     Dim pPtColl As IPointCollection
+    Dim bEditing As Boolean = False
+    Dim bLoadOnly As Boolean = False
 
     ioinC = 0
     Try
@@ -100,8 +102,8 @@ Friend Class VTConvertPointsToPolygons
       End If
 
       ' Order values are read into a Double array used as the sort key. Only string and geometry
-      ' types are rejected here.
-      If FCI.FeatureClass.Fields.Field(iSortFld).Type = esriFieldType.esriFieldTypeString Or FCI.FeatureClass.Fields.Field(iSortFld).Type = esriFieldType.esriFieldTypeGeometry Then
+      ' types, and date types, are rejected here.
+      If FCI.FeatureClass.Fields.Field(iSortFld).Type = esriFieldType.esriFieldTypeString Or FCI.FeatureClass.Fields.Field(iSortFld).Type = esriFieldType.esriFieldTypeGeometry Or FCI.FeatureClass.Fields.Field(iSortFld).Type = esriFieldType.esriFieldTypeDate Then
         MsgLog.AddMessage("The order field must be numeric.", SEMessageType.mtError)
         Return 0
       End If
@@ -112,7 +114,9 @@ Friend Class VTConvertPointsToPolygons
       iCurrentField = pFieldManager.GetFieldIndex(sUIDFld, FCI.FeatureClass.Fields.Field(iUIDFld).Type, "", 30)
       pFilt = New QueryFilter
       FCIOut.StartEditing()
+      bEditing = True
       FCIOut.StartLoadOnlyMode()
+      bLoadOnly = True
       pFC2 = FCIOut.FeatureClass.Insert(True)
       pFeatBuf = FCIOut.FeatureClass.CreateFeatureBuffer
       sUIDValues = Utilities.VectorUniqueValues(FCI, sUIDFld, 0)
@@ -138,12 +142,12 @@ Friend Class VTConvertPointsToPolygons
         ReDim ptarray(iRecordCount - 1)
         ReDim dsorter(iRecordCount - 1)
 
-        ' j counts only features with a non-empty shape.
+        ' j counts only features with a non-empty shape and a non-null order value.
         j = 0
         pFeature = pFeatureCursor.NextFeature
         Do While pFeature Is Nothing = False
           If pFeature.Shape Is Nothing = False Then
-            If pFeature.Shape.IsEmpty = False Then
+            If pFeature.Shape.IsEmpty = False AndAlso Not IsDBNull(pFeature.Value(iSortFld)) Then
               ' ShapeCopy keeps the point usable after the feature is released below.
               ptarray(j) = pFeature.ShapeCopy
               dsorter(j) = pFeature.Value(iSortFld)
@@ -157,7 +161,8 @@ Friend Class VTConvertPointsToPolygons
         ' Sorts the points by their order values. For example, orders 3,1,2 become vertices in the
         ' order 1,2,3. Array.Sort is not stable, so equal order values may come out in either
         ' order.
-        Array.Sort(dsorter, ptarray)
+        iRecordCount = j
+        Array.Sort(dsorter, ptarray, 0, iRecordCount)
         p4 = New PolygonClass
         pPtColl = p4
         For j = 0 To iRecordCount - 1
@@ -189,7 +194,9 @@ NextPoly:
       Next s
       ' Buffered inserts must be flushed before load-only mode and editing end.
       pFC2.Flush()
+      bLoadOnly = False
       FCIOut.StopLoadOnlyMode()
+      bEditing = False
       FCIOut.StopEditing()
     Catch myex As Exception
       G_ERROR = True
@@ -199,6 +206,8 @@ NextPoly:
         Throw
       End If
     Finally
+      If bLoadOnly Then FCIOut.StopLoadOnlyMode()
+      If bEditing Then FCIOut.StopEditing()
       ReleaseCOMObject(pFeature)
       ReleaseCOMObject(pFeatBuf)
       ReleaseCOMObject(pFC2)
