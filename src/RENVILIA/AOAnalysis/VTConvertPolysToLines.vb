@@ -51,6 +51,8 @@ Friend Class VTConvertPolysToLines
     Dim pPline As IPolyline
     Dim pPoly As IPolygon
     Dim i As Integer
+    Dim bEditing As Boolean = False
+    Dim bLoadOnly As Boolean = False
 
     ioinC = 0
 
@@ -89,7 +91,9 @@ Friend Class VTConvertPolysToLines
       pFeatureCursor = FCI.GetFeatureCursor(Nothing)
       iFeatCount = FCI.FeatureCount
       FCIOut.StartEditing()
+      bEditing = True
       FCIOut.StartLoadOnlyMode()
+      bLoadOnly = True
       pFC2 = FCIOut.FeatureClass.Insert(True)
       pFeatBuf = FCIOut.FeatureClass.CreateFeatureBuffer
       pFeature = pFeatureCursor.NextFeature
@@ -128,7 +132,9 @@ Friend Class VTConvertPolysToLines
       pConversionUtility = Nothing
       pFC2.Flush()
       FCIOut.StopLoadOnlyMode()
+      bLoadOnly = False
       FCIOut.StopEditing()
+      bEditing = False
     Catch myex As Exception
       G_ERROR = True
       If G_DEBUG Then
@@ -141,6 +147,12 @@ Friend Class VTConvertPolysToLines
       ReleaseCOMObject(pFeatBuf)
       ReleaseCOMObject(pFC2)
       ReleaseCOMObject(pFeatureCursor)
+      If bLoadOnly Then
+        FCIOut.StopLoadOnlyMode()
+      End If
+      If bEditing Then
+        FCIOut.StopEditing()
+      End If
       StatusMessage = ""
       InformProgress(0)
     End Try
