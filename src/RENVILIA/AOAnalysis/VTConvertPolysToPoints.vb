@@ -52,6 +52,8 @@ Friend Class VTConvertPolysToPoints
     Dim iPtcount As Integer
     Dim pPtColl As IPointCollection
     Dim pPoly As IPolygon
+    Dim bEditing As Boolean = False
+    Dim bLoadOnly As Boolean = False
 
     ioinC = 0
     Try
@@ -87,7 +89,9 @@ Friend Class VTConvertPolysToPoints
       pFeatureCursor = FCI.GetFeatureCursor(Nothing)
       iFeatCount = FCI.FeatureCount
       FCIOut.StartEditing()
+      bEditing = True
       FCIOut.StartLoadOnlyMode()
+      bLoadOnly = True
       pFC2 = FCIOut.FeatureClass.Insert(True)
       pFeatBuf = FCIOut.FeatureClass.CreateFeatureBuffer
       pFeature = pFeatureCursor.NextFeature
@@ -134,7 +138,9 @@ Friend Class VTConvertPolysToPoints
 
       pConversionUtility = Nothing
       pFC2.Flush()
+      bLoadOnly = False
       FCIOut.StopLoadOnlyMode()
+      bEditing = False
       FCIOut.StopEditing()
 
     Catch myex As Exception
@@ -149,6 +155,14 @@ Friend Class VTConvertPolysToPoints
       ReleaseCOMObject(pFeatBuf)
       ReleaseCOMObject(pFC2)
       ReleaseCOMObject(pFeatureCursor)
+      If bLoadOnly Then
+        bLoadOnly = False
+        FCIOut.StopLoadOnlyMode()
+      End If
+      If bEditing Then
+        bEditing = False
+        FCIOut.StopEditing()
+      End If
       StatusMessage = ""
       InformProgress(0)
     End Try
