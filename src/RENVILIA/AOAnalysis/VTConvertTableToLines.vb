@@ -87,6 +87,8 @@ Friend Class VTConvertTableToLines
     Dim pFrom As IPoint
     Dim pTo As IPoint
     Dim i As Integer
+    Dim bEditing As Boolean = False
+    Dim bLoadOnly As Boolean = False
 
     ioinC = 0
     Try
@@ -154,7 +156,9 @@ Friend Class VTConvertTableToLines
       iRecordCount = TI.RowCount
 
       FCIOut.StartEditing()
+      bEditing = True
       FCIOut.StartLoadOnlyMode()
+      bLoadOnly = True
 
 
       pFeatCursor = FCIOut.FeatureClass.Insert(True)
@@ -199,7 +203,9 @@ Friend Class VTConvertTableToLines
         End If
       Loop
       pFeatCursor.Flush()
+      bLoadOnly = False
       FCIOut.StopLoadOnlyMode()
+      bEditing = False
       FCIOut.StopEditing()
 
     Catch myex As Exception
@@ -214,6 +220,14 @@ Friend Class VTConvertTableToLines
       ReleaseCOMObject(pFeatBuf)
       ReleaseCOMObject(pFeatCursor)
       ReleaseCOMObject(enumTable)
+      If bLoadOnly Then
+        bLoadOnly = False
+        FCIOut.StopLoadOnlyMode()
+      End If
+      If bEditing Then
+        bEditing = False
+        FCIOut.StopEditing()
+      End If
       StatusMessage = ""
       InformProgress(0)
     End Try
