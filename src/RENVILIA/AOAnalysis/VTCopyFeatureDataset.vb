@@ -56,6 +56,8 @@ Friend Class VTCopyFeatureDataset
     Dim i As Integer 'Counter of number of features copied
     Dim j As Integer 'Field map loop counter
     Dim p As Integer 'Counter used to flush every 500 features
+    Dim bEditing As Boolean = False
+    Dim bLoadOnly As Boolean = False
 
     iRecordCount = 0
     Try
@@ -93,7 +95,9 @@ Friend Class VTCopyFeatureDataset
       iRecordCount = FCI.FeatureCount
       i = 0
       FCIOut.StartEditing()
+      bEditing = True
       FCIOut.StartLoadOnlyMode()
+      bLoadOnly = True
       pFeatCursor2 = FCIOut.FeatureClass.Insert(True)
       pFeatBuf = FCIOut.FeatureClass.CreateFeatureBuffer
       pFeature = pFeatCursor.NextFeature
@@ -125,7 +129,9 @@ Friend Class VTCopyFeatureDataset
       Loop
       pFeatCursor2.Flush()
       FCIOut.StopLoadOnlyMode()
+      bLoadOnly = False
       FCIOut.StopEditing()
+      bEditing = False
 
     Catch myex As Exception
       G_ERROR = True
@@ -135,6 +141,12 @@ Friend Class VTCopyFeatureDataset
         Throw
       End If
     Finally
+      If bLoadOnly Then
+        FCIOut.StopLoadOnlyMode()
+      End If
+      If bEditing Then
+        FCIOut.StopEditing()
+      End If
       ReleaseCOMObject(pFeature)
       ReleaseCOMObject(pFeatBuf)
       ReleaseCOMObject(pFeatCursor2)
