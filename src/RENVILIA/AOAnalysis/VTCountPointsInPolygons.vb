@@ -57,6 +57,7 @@ Namespace RENVILIA.AOAnalysis
         Friend Function Calculate() As Integer
             Dim lCounter As Integer
             Dim pFtrCur As IFeatureCursor = Nothing
+            Dim pFtrCurPnt As IFeatureCursor = Nothing
             Try
                 If FCIP Is Nothing Then
                     ErrorCode = 1
@@ -114,7 +115,6 @@ Namespace RENVILIA.AOAnalysis
 
                 Dim dWTotal As Double = 0
                 Dim pFtr As IFeature
-                Dim pFtrCurPnt As IFeatureCursor = Nothing
                 pFtrCur = FCIP.GetUpdateCursor(Nothing)
                 Dim lFeatureCount As Integer = FCIP.FeatureCount
 
@@ -156,7 +156,9 @@ Namespace RENVILIA.AOAnalysis
                                         If Not pFtrP.Shape.IsEmpty Then
                                             ' Points with a null or empty shape add nothing to the
                                             ' sum, although they are included in lCount.
-                                            dWTotal += pFtrP.Value(lWeightFldIndex)
+                                            If Not IsDBNull(pFtrP.Value(lWeightFldIndex)) Then
+                                                dWTotal += pFtrP.Value(lWeightFldIndex)
+                                            End If
                                         End If
                                     End If
                                     ' Each point feature is released inside the loop so COM
@@ -165,6 +167,7 @@ Namespace RENVILIA.AOAnalysis
                                     pFtrP = pFtrCurPnt.NextFeature
                                 Loop
                                 ReleaseCOMObject(pFtrCurPnt)
+                                pFtrCurPnt = Nothing
                                 pFtr.Value(lFld) = dWTotal
                                 pFtrCur.UpdateFeature(pFtr)
                             Else
@@ -196,6 +199,7 @@ Namespace RENVILIA.AOAnalysis
             Finally
                 InformProgress(0)
                 StatusMessage = ""
+                ReleaseCOMObject(pFtrCurPnt)
                 ReleaseCOMObject(pFtrCur)
             End Try
             ' The counter starts at 1 and is incremented after each polygon. Example: 5 polygons
