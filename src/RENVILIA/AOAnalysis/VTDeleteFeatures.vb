@@ -43,6 +43,8 @@ Namespace RENVILIA.AOAnalysis
                 Return 0
             End If
             Dim pFtrCur As IFeatureCursor = Nothing
+            Dim bEditing As Boolean = False
+            Dim bLoadOnly As Boolean = False
             Try
                 ' The clause is set before the cursor is requested, so the cursor returns only
                 ' matching features.
@@ -50,7 +52,9 @@ Namespace RENVILIA.AOAnalysis
                 pFtrCur = FCI.GetFeatureCursor(Nothing)
                 Dim lFeatureCount As Integer = FCI.FeatureCount
                 FCI.StartEditing()
+                bEditing = True
                 FCI.StartLoadOnlyMode()
+                bLoadOnly = True
 
                 Dim lCounter As Integer
                 Dim pFtr As IFeature = pFtrCur.NextFeature
@@ -71,8 +75,11 @@ Namespace RENVILIA.AOAnalysis
                     If G_CANCEL_ALL_PROCESSING Then Exit Do
 
                 Loop
+                If Not pFtr Is Nothing Then ReleaseCOMObject(pFtr)
 
+                bLoadOnly = False
                 FCI.StopLoadOnlyMode()
+                bEditing = False
                 FCI.StopEditing()
                 ' Set only when the loop finishes, so the debug error path returns 0.
                 lRetVal = lCounter
@@ -84,6 +91,8 @@ Namespace RENVILIA.AOAnalysis
                     Throw
                 End If
             Finally
+                If bLoadOnly Then FCI.StopLoadOnlyMode()
+                If bEditing Then FCI.StopEditing()
                 ReleaseCOMObject(pFtrCur)
                 StatusMessage = ""
                 InformProgress(0)
