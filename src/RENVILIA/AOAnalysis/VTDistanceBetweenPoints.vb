@@ -190,6 +190,10 @@ Friend Class VTDistanceBetweenPoints
 
         Dim pFeature As IFeature = Nothing
         Dim pFeatureCursor As IFeatureCursor = Nothing
+        Dim ifStreamO As FileStream = Nothing
+        Dim jfStreamO As FileStream = Nothing
+        Dim ipOFile As StreamWriter = Nothing
+        Dim jpOFile As StreamWriter = Nothing
 
         ' FindField returns -1 when the field is absent.
         idxUID1 = FCI.FeatureClass.FindField(sUID)
@@ -219,10 +223,6 @@ Friend Class VTDistanceBetweenPoints
             Dim TotalCount As Integer, jTotalCount As Integer
             Dim iIDX As Integer, jIDX As Integer
             Dim iCount As Integer, jCount As Integer
-            Dim ifStreamO As FileStream
-            Dim jfStreamO As FileStream
-            Dim ipOFile As StreamWriter
-            Dim jpOFile As StreamWriter
             Dim sLine As String
             Dim sUID_ As String
 
@@ -346,6 +346,18 @@ Friend Class VTDistanceBetweenPoints
                 If jTotalCount = 0 Then
                     MsgLog.AddMessage("No points were returned from the second input feature source.", SEMessageType.mtError)
                     ReleaseCOMObject(pFeatureCursor)
+                    If bDM Then
+                        ipOFile.Close()
+                        ipOFile = Nothing
+                        ifStreamO = Nothing
+                        File.Delete(sOutputFile)
+                    End If
+                    If bNN Then
+                        jpOFile.Close()
+                        jpOFile = Nothing
+                        jfStreamO = Nothing
+                        File.Delete(sOutputFileNN)
+                    End If
                     Return 0
                 End If
 
@@ -802,6 +814,10 @@ Friend Class VTDistanceBetweenPoints
             ' This releases a feature or cursor left open if an exception interrupted reading.
             ReleaseCOMObject(pFeature)
             ReleaseCOMObject(pFeatureCursor)
+            If Not ipOFile Is Nothing Then ipOFile.Close()
+            If Not ifStreamO Is Nothing Then ifStreamO.Close()
+            If Not jpOFile Is Nothing Then jpOFile.Close()
+            If Not jfStreamO Is Nothing Then jfStreamO.Close()
 
             StatusMessage = ""
             InformProgress(0)
