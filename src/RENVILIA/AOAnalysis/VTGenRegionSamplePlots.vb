@@ -378,8 +378,8 @@ Namespace RENVILIA.AOAnalysis
                         ' Pending updates for this zone are written before moving to the next
                         ' zone.
                         pFeatCurOverlap.Flush()
-                        pFeatCurOverlap = Nothing
                         ReleaseCOMObject(pFeatCurOverlap)
+                        pFeatCurOverlap = Nothing
                         ReleaseCOMObject(pFeat2)
                         pFeat2 = pFeatCurZn.NextFeature
                     End While
@@ -898,8 +898,8 @@ NxtFeat:
 
                             'Begin walking through the features
                             pFeatCur = FCIZn.GetUpdateCursor(Nothing)
-                            FCIOut.StartEditing()
-                            FCIOut.StartLoadOnlyMode()
+                            FCIZn.StartEditing()
+                            FCIZn.StartLoadOnlyMode()
                             pFeat = pFeatCur.NextFeature
                             While Not pFeat Is Nothing
                                 If Not pFeat.Shape Is Nothing AndAlso Not pFeat.Shape.IsEmpty Then 'A null shape for a particular feature puts the whole routine in an infinite loop
@@ -974,6 +974,13 @@ NxtFeat2:
                         pRReader = Nothing
                     Catch ex As Exception
                         ReleaseCOMObject(pFeatCur)
+                        FCIOut.StopLoadOnlyMode()
+                        FCIOut.StopEditing()
+                        If bZones Then
+                            FCIZn.StopLoadOnlyMode()
+                            FCIZn.StopEditing()
+                        End If
+                        Throw
                     End Try
                     MsgLog.AddMessage("Obtained suitability data", SEMessageType.mtPlainText)
 
