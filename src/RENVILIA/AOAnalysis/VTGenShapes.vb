@@ -100,6 +100,7 @@ Friend Class VTGenShapes
         Dim lCnt As Int32
         Dim lFC As Integer
         Dim lCheck As Integer
+        Dim bEdit As Boolean = False
 
         pFeat = Nothing
         lCnt = 0
@@ -137,7 +138,7 @@ Friend Class VTGenShapes
                         MsgLog.AddMessage("Could not find the specified dimension field(s) in the table: " & sFldDim1 & ", " & sFldDim2, SEMessageType.mtError)
                         Calculate = 0
                         Exit Function
-                    ElseIf bDimFld = False And dDim1 <= 0 Then
+                    ElseIf bDimFld = False And (dDim1 <= 0 Or dDim2 <= 0) Then
                         MsgLog.AddMessage("The specified dimensions are not valid: " & CStr(dDim1) & ", " & CStr(dDim2), SEMessageType.mtError)
                         Calculate = 0
                         Exit Function
@@ -192,6 +193,7 @@ Friend Class VTGenShapes
             pFC = FCI.GetFeatureCursor(Nothing)
             lCount = FCI.FeatureCount
             FCIOut.StartEditing()
+            bEdit = True
             FCIOut.StartLoadOnlyMode()
             ' The insert cursor buffers rows, so nothing is written until Flush is called, every
             ' 500 inserts and once after the loop.
@@ -229,13 +231,13 @@ Friend Class VTGenShapes
                 ' features do not advance it.
                 InformProgress(Int(lCnt * 100 / lCount))
 
-                ' Features without a shape are skipped silently.
-                If pFeat.Shape Is Nothing = False Then
+                ' Features without a shape or with a null dimension value are skipped silently.
+                If pFeat.Shape Is Nothing = False AndAlso Not (bDimFld AndAlso HasNullDimension(pFeat, pFld1, pFld2)) Then
                     If bDimFld = True Then
                         pVG.Dimension1 = CDbl(pFeat.Value(pFld1))
                         ' In field mode, diamond, rectangle and ellipse read a second dimension,
                         ' and the other shapes keep the previous Dimension2.
-                        If ShapeCode >= 6 Or ShapeCode = 2 Then pVG.Dimension2 = CDbl(pFeat.Value(pFld2))
+                        If ShapeCode >= 6 Or (ShapeCode = 2 AndAlso pFld2 <> -1) Then pVG.Dimension2 = CDbl(pFeat.Value(pFld2))
                     End If
                     If bRotFld = True Then
                         pVG.RotationDegrees = CDbl(pFeat.Value(lFC))
@@ -280,10 +282,16 @@ Friend Class VTGenShapes
 
             FCIOut.StopLoadOnlyMode()
             FCIOut.StopEditing()
+            bEdit = False
 
 
         Catch pErr As Exception
             G_ERROR = True
+            If bEdit = True Then
+                bEdit = False
+                FCIOut.StopLoadOnlyMode()
+                FCIOut.StopEditing()
+            End If
             ' In debug mode the error is shown and the partial count is returned, and otherwise
             ' the exception propagates.
             If G_DEBUG = True Then
@@ -303,6 +311,12 @@ Friend Class VTGenShapes
 
         Return lCnt
 
+    End Function
+
+    Private Function HasNullDimension(ByVal pFeat As IFeature, ByVal pFld1 As Integer, ByVal pFld2 As Integer) As Boolean
+        If IsDBNull(pFeat.Value(pFld1)) Then Return True
+        If (ShapeCode >= 6 Or ShapeCode = 2) AndAlso pFld2 <> -1 Then Return IsDBNull(pFeat.Value(pFld2))
+        Return False
     End Function
 
 End Class
