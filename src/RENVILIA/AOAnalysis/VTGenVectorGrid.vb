@@ -166,9 +166,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                 End If
 
-                ' Overlap testing needs a reference feature class; without one it is switched off
-                ' even if TestOverlapFeatureClassInterface was set.
-                If RefFCI Is Nothing Then bTestOverlap = False
+                ' Overlap testing needs an overlap feature class; without one it is switched off.
+                If FCIOverlap Is Nothing Then bTestOverlap = False
 
                 Select Case Opt
                     Case 1
@@ -380,7 +379,7 @@ Namespace RENVILIA.AOAnalysis
                                     If (FCIOverlap.FeatureClass.FeatureCount(sFilt) > 0) Then bInsert = True Else bInsert = False
                                 End If
                                 If (bOffsetRows) Then
-                                    If (p1.X > MaxX) Then bInsert = False Else bInsert = True
+                                    bInsert = (p1.X <= MaxX) AndAlso (bInsert OrElse Not bTestOverlap)
                                 End If
                                 If (bInsert) Then
                                     fBuf.Shape = p1
