@@ -56,6 +56,7 @@ Friend Class VTGeomPolygonIntersections
         Dim pIGeometry As ESRI.ArcGIS.Geometry.IGeometry
         Dim pPolygon4() As ESRI.ArcGIS.Geometry.IPolygon4
         Dim pSpatFilter As ESRI.ArcGIS.Geodatabase.ISpatialFilter = Nothing
+        Dim bEditing As Boolean = False
         Try
             If FCI Is Nothing OrElse FCI.FeatureClass Is Nothing Then
                 Me.ErrorCode = 1
@@ -121,7 +122,7 @@ Friend Class VTGeomPolygonIntersections
                     pPolygon4(o).SimplifyPreserveFromTo()
                     ' UIDs are held as strings whatever the field type, and are written back into
                     ' REFUID and CLIPUID.
-                    sUIDArray(o) = CStr(pFeature.Value(FCindex))
+                    sUIDArray(o) = If(IsDBNull(pFeature.Value(FCindex)), Nothing, CStr(pFeature.Value(FCindex)))
                     o += 1
                     pFeature = pFC.NextFeature
                 Loop
@@ -132,6 +133,7 @@ Friend Class VTGeomPolygonIntersections
                 pFB = FCIOut.FeatureClass.CreateFeatureBuffer
                 FCIOut.StartEditing()
                 Me.FCIOut.StartLoadOnlyMode()
+                bEditing = True
                 Me.StatusMessage = "Intersecting geometries..."
                 Dim cnt As Integer = 0
                 ' Each unordered pair is tested once and no polygon is tested against itself. Five
@@ -181,6 +183,7 @@ Friend Class VTGeomPolygonIntersections
                 pInsertFC.Flush()
                 Me.FCIOut.StopLoadOnlyMode()
                 FCIOut.StopEditing()
+                bEditing = False
             End If
         Catch ex As System.Exception
             ' In debug mode the error is shown and the method returns normally. Otherwise it is
@@ -192,6 +195,14 @@ Friend Class VTGeomPolygonIntersections
                 Throw
             End If
         Finally
+            If bEditing Then
+                Try
+                    pInsertFC.Flush()
+                Finally
+                    Me.FCIOut.StopLoadOnlyMode()
+                    FCIOut.StopEditing()
+                End Try
+            End If
 
             ReleaseCOMObject(pFB)
             ReleaseCOMObject(pInsertFC)
