@@ -230,6 +230,7 @@ Friend Class VTGeomSplitPolysByLines
                             ReleaseCOMObject(pFeatlineCursor)
                         End If
                         ReleaseCOMObject(pFeatPoly)
+                        ReleaseCOMObject(pFeaturepolyCursor)
                     Next
                     Me.FCIP.StopEditing()
                     ' In-place mode returns here, with Count still holding the number of lines.
@@ -315,6 +316,7 @@ Friend Class VTGeomSplitPolysByLines
                                 Next
                             End If
                         End If
+                        ReleaseCOMObject(pFeatlineCursor)
                     Else
                         ' A polygon touched by no line is copied as it is.
                         pFB.Shape = pFeatPoly.ShapeCopy
