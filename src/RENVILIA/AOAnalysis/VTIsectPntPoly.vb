@@ -52,6 +52,8 @@ Namespace RENVILIA.AOAnalysis
             Dim iFldCount As Integer
             Dim jLoop As Integer
             Dim lCount As Integer
+            Dim bEditing As Boolean = False
+            Dim bLoadOnly As Boolean = False
             Try
                 'check for required information
                 If FCI Is Nothing Then
@@ -90,14 +92,14 @@ Namespace RENVILIA.AOAnalysis
                 Next
                 'add the fields to the point data source
                 For jLoop = 0 To iFldCount - 1
-                    ' Each field is created on the point layer with the polygon field's type; 30
-                    ' is passed as the length.
-                    iFldF1(jLoop) = pFieldMgr.GetFieldIndex(sFlds(jLoop), FCI2.FeatureClass.Fields.Field(iFldF2(jLoop)).Type, "", 30)
+                    ' Each field is created on the point layer with the polygon field's type and
+                    ' length.
+                    iFldF1(jLoop) = pFieldMgr.GetFieldIndex(sFlds(jLoop), FCI2.FeatureClass.Fields.Field(iFldF2(jLoop)).Type, "", FCI2.FeatureClass.Fields.Field(iFldF2(jLoop)).Length)
 
                 Next
 
                 For jLoop = 0 To iFldCount - 1
-                    iFldF1(jLoop) = pFieldMgr.GetFieldIndex(sFlds(jLoop), FCI2.FeatureClass.Fields.Field(iFldF2(jLoop)).Type, "", 30)
+                    iFldF1(jLoop) = pFieldMgr.GetFieldIndex(sFlds(jLoop), FCI2.FeatureClass.Fields.Field(iFldF2(jLoop)).Type, "", FCI2.FeatureClass.Fields.Field(iFldF2(jLoop)).Length)
                     ' A -1 index stops the run before any editing starts.
                     If iFldF1(jLoop) = -1 Then
                         MsgLog.AddMessage("A field could not be added to the point data source could not be found.", SEMessageType.mtError)
@@ -111,7 +113,9 @@ Namespace RENVILIA.AOAnalysis
                 lCountR = FCI.FeatureCount
                 'start an editing loop
                 FCI.StartEditing()
+                bEditing = True
                 FCI.StartLoadOnlyMode()
+                bLoadOnly = True
 
 
                 Dim pPtFeat As IFeature
@@ -147,6 +151,7 @@ Namespace RENVILIA.AOAnalysis
                     End If
                     ReleaseCOMObject(pPolyFeat)
                     ReleaseCOMObject(pCursor2)
+                    pCursor2 = Nothing
 
 Scipper:
                     'release the temporary objects
@@ -158,7 +163,9 @@ Scipper:
                 Loop
 
                 FCI.StopLoadOnlyMode()
+                bLoadOnly = False
                 FCI.StopEditing()
+                bEditing = False
 
             Catch ex As Exception
                 G_ERROR = True
@@ -171,6 +178,9 @@ Scipper:
             Finally
                 InformProgress(0)
                 StatusMessage = ""
+                If Not pCursor2 Is Nothing Then ReleaseCOMObject(pCursor2)
+                If bLoadOnly Then FCI.StopLoadOnlyMode()
+                If bEditing Then FCI.StopEditing()
                 ReleaseCOMObject(pCursor)
 
             End Try
