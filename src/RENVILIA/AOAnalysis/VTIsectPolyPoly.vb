@@ -111,6 +111,8 @@ Friend Class VTIsectPolyPoly
         Dim lTestString As String = ""
         Dim iTemp As Integer
         Dim bTemp As Boolean = False
+        Dim bEditing As Boolean = False
+        Dim bLoadOnly As Boolean = False
 
         Try
             If FCI Is Nothing Then
@@ -205,9 +207,11 @@ Friend Class VTIsectPolyPoly
             Dim lngCount As Integer
             lngCount = FCI.FeatureCount
             FCI.StartEditing()
+            bEditing = True
             ' Load-only mode is started inside the edit session and stopped before it at the end,
             ' in reverse order.
             FCI.StartLoadOnlyMode()
+            bLoadOnly = True
             Dim inFeature, interFeature As IFeature
             Dim inGeometry As IPolygon
             Dim interGeometry As IPolygon
@@ -292,6 +296,7 @@ Friend Class VTIsectPolyPoly
                             interFeature = interCursor.NextFeature
                         Loop
                         ReleaseCOMObject(interCursor)
+                        interCursor = Nothing
 
                         If bThematic = True Then
                             'update the table
@@ -369,7 +374,9 @@ Friend Class VTIsectPolyPoly
                 System.Windows.Forms.Application.DoEvents()
             Loop
             FCI.StopLoadOnlyMode()
+            bLoadOnly = False
             FCI.StopEditing()
+            bEditing = False
 
         Catch e As Exception
             G_ERROR = True
@@ -377,6 +384,9 @@ Friend Class VTIsectPolyPoly
         Finally
             InformProgress(0)
             StatusMessage = ""
+            If interCursor IsNot Nothing Then ReleaseCOMObject(interCursor)
+            If bLoadOnly = True Then FCI.StopLoadOnlyMode()
+            If bEditing = True Then FCI.StopEditing()
             ReleaseCOMObject(inFeatCursor)
         End Try
         ' lIntCnt starts at 1 and goes up for every zone read, including those skipped for an
