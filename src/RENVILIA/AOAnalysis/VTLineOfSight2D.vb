@@ -116,7 +116,7 @@ Namespace RENVILIA.AOAnalysis
             Dim nFeatures As Integer
             Dim nk As Integer
 
-            Dim pFeatureP As IFeature 'Agents' point feature
+            Dim pFeatureP As IFeature = Nothing 'Agents' point feature
             Dim pFeatureP2 As IFeature
             Dim pPolygonD As IPolygon4 = Nothing 'Shadow regions
             Dim pFeatureCursorBarriers As IFeatureCursor = Nothing 'Barrier feature cursor
@@ -125,6 +125,7 @@ Namespace RENVILIA.AOAnalysis
 
             Dim pFieldManagerV As UTFieldManager
             Dim nbarriers As Integer = 0
+            Dim bEditing As Boolean = False
             Dim nUIDindex As Integer
             Dim k, j, m As Integer
 
@@ -197,6 +198,7 @@ Namespace RENVILIA.AOAnalysis
                 pFeatureBufferCell = FCIOutV.FeatureClass.CreateFeatureBuffer
 
                 FCIOutV.StartEditing()
+                bEditing = True
 
                 ' Load-only mode defers spatial index upkeep until StopLoadOnlyMode, which makes
                 ' the bulk inserts faster.
@@ -241,10 +243,11 @@ Namespace RENVILIA.AOAnalysis
 
                             pFeatureCursorBarriers = FCIP.GetFeatureCursor(Nothing)
                             nbarriers = FCIP.FeatureCount
+                            nk = 0
                             pFeatureP2 = pFeatureCursorBarriers.NextFeature
                             Do Until pFeatureP2 Is Nothing
 
-                                ' nk counts every barrier read. When nbarriers is 0, the loop body
+                                ' nk counts the barriers read for the current point. When nbarriers is 0, the loop body
                                 ' never runs, so there is no division by zero.
                                 InformProgress(Int((nk * 100) / nbarriers))
 
@@ -335,9 +338,8 @@ Namespace RENVILIA.AOAnalysis
                                 nFeatures = nFeatures + 1
                                 ' Flushing every 500 buffered inserts limits how many rows the
                                 ' insert cursor holds in memory.
-                                If nFeatures > 500 Then
+                                If nFeatures Mod 500 = 0 Then
                                     pFeatureCursorVisibility.Flush()
-                                    nFeatures = 0
                                 End If
                             ElseIf bUnionVisible Then
                                 ' j counts the visibility polygons already combined, and the first
@@ -379,8 +381,8 @@ Namespace RENVILIA.AOAnalysis
                             End If
                         End If
                         ReleaseCOMObject(pFeatureP)
-                        nFeatures = nFeatures + 1
                         pFeatureP = pFeatureCursorS.NextFeature
+                        If G_CANCEL_ALL_PROCESSING Then Exit Do
                     Loop
                     ReleaseCOMObject(pFeatureCursorS)
 
@@ -394,6 +396,7 @@ Namespace RENVILIA.AOAnalysis
                                 pFeatureBufferCell.Value(nUIDindex) = nPolyID
                                 'Insert the new shapes into the new shape file
                                 pFeatureCursorVisibility.InsertFeature(pFeatureBufferCell)
+                                nFeatures = 1
                                 pFeatureCursorVisibility.Flush()
                             End If
                         End If
@@ -475,6 +478,7 @@ Namespace RENVILIA.AOAnalysis
                 FCIOutV.StopLoadOnlyMode()
 
                 FCIOutV.StopEditing()
+                bEditing = False
 
             Catch e As Exception
                 G_ERROR = True
@@ -484,9 +488,15 @@ Namespace RENVILIA.AOAnalysis
                     Throw
                 End If
             Finally
+                If bEditing Then
+                    FCIOutV.StopLoadOnlyMode()
+                    FCIOutV.StopEditing()
+                End If
                 ReleaseCOMObject(pFeatureBufferCell)
                 ReleaseCOMObject(pFeatureCursorVisibility)
                 ReleaseCOMObject(pFeatureCursorBarriers)
+                ReleaseCOMObject(pFeatureP)
+                ReleaseCOMObject(pFeatureCursorS)
                 StatusMessage = ""
                 InformProgress(0)
             End Try
