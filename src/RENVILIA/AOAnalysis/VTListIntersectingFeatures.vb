@@ -209,7 +209,7 @@ Friend Class VTListIntersectingFeatures
                         pSpFilter = New SpatialFilter
                         pSpFilter.GeometryField = FCI2.FeatureClass.ShapeFieldName  'Multiple layer case
                         pSpFilter.SpatialRel = pSpRel
-                        pSpFilter.Geometry = pInFeature.Shape
+                        pSpFilter.Geometry = pGeometry
 
                         Try
                             pFCursor = FCI2.FeatureClass.Search(pSpFilter, False)
