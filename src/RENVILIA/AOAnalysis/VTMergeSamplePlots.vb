@@ -204,7 +204,7 @@ Namespace RENVILIA.AOAnalysis
         ldf = AddNewField("TmpDelRec", FCIOP, esriFieldType.esriFieldTypeSmallInteger, 0, 0)
 
         ' Get plot list
-        QF.WhereClause = "ArSuitHab < " & dPMin
+        QF.WhereClause = "ArSuitHab < " & dPMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
         FC = FCIOP.FeatureClass.Search(QF, False)
         DF = FC.NextFeature
         Do Until DF Is Nothing
@@ -255,7 +255,7 @@ Namespace RENVILIA.AOAnalysis
                   If bZones Then nib = CInt(DF.Value(lnib))
                   ' The search cursor is dropped before the spatial search and the update cursors
                   ' below open on the same feature class.
-                  ReleaseCOMObject(DF) : FC = Nothing
+                  ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                   If bZones Then
                     ' With zones, only plots of the same zone are candidates, so plot merges never
                     ' cross zone boundaries. TmpDelRec = 0 keeps plots already absorbed from being
@@ -369,6 +369,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                     ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                   End If
+                Else
+                  ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                 End If
               End If
 
@@ -449,7 +451,7 @@ Namespace RENVILIA.AOAnalysis
                     ReleaseCOMObject(DF)
                     DF = FC.NextFeature
                   Loop
-                  ReleaseCOMObject(TO1) : ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
+                  TO1 = Nothing : ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
 
                   If nfrm = 0 Then ' No neighbor is found
                     QF.WhereClause = "FID = " & UIDT.GetValue(u)
@@ -504,6 +506,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                     ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                   End If
+                Else
+                  ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                 End If
               End If
 
@@ -724,6 +728,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                     ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                   End If
+                Else
+                  ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                 End If
               End If
 
@@ -771,7 +777,7 @@ Namespace RENVILIA.AOAnalysis
           End If
 
           ' Get zone list
-          QF.WhereClause = "ArSuitHab < " & dZMin
+          QF.WhereClause = "ArSuitHab < " & dZMin.ToString(System.Globalization.CultureInfo.InvariantCulture)
           FC = FCIOZ.FeatureClass.Search(QF, False)
           DF = FC.NextFeature
           Do Until DF Is Nothing
@@ -847,7 +853,7 @@ Namespace RENVILIA.AOAnalysis
                     ReleaseCOMObject(DF)
                     DF = FC.NextFeature
                   Loop
-                  TO1 = Nothing : DF = Nothing : FC = Nothing
+                  TO1 = Nothing : ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
 
                   If nfrm = 0 Then ' No neighbor is found
                     QF.WhereClause = "FID = " & UIDT.GetValue(u)
@@ -918,6 +924,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                     ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                   End If
+                Else
+                  ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                 End If
 
                 PZg = Nothing : PPg = Nothing : TO1 = Nothing
@@ -1050,6 +1058,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                     ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                   End If
+                Else
+                  ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                 End If
 
                 PZg = Nothing : PPg = Nothing : TO1 = Nothing
@@ -1256,6 +1266,8 @@ Namespace RENVILIA.AOAnalysis
                     End If
                     ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                   End If
+                Else
+                  ReleaseCOMObject(DF) : ReleaseCOMObject(FC)
                 End If
 
                 PZg = Nothing : PPg = Nothing : TO1 = Nothing
