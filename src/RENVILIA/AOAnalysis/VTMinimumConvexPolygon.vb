@@ -66,12 +66,14 @@ Friend Class VTMinimumConvexPolygon
     Dim lUIDFieldIndex As Integer
     Dim lOutUIDFieldIndex As Integer
     Dim oOutFieldMgr As UTFieldManager
+    Dim bEditing As Boolean = False
+    Dim bLoadOnly As Boolean = False
 
     oFeature = Nothing
     lReturnVal = 0
 
     Try
-      If sUIDFld <> "" Then
+      If sUIDFld <> "" AndAlso FCI IsNot Nothing AndAlso FCI.FeatureClass IsNot Nothing Then
         oOutFieldMgr = New UTFieldManager(MsgLog)
         oOutFieldMgr.FeatureClassInterface = FCIOut
         lUIDFieldIndex = -1
@@ -110,7 +112,9 @@ Friend Class VTMinimumConvexPolygon
       StatusMessage = "Processing..."
 
       FCIOut.StartEditing()
+      bEditing = True
       FCIOut.StartLoadOnlyMode()
+      bLoadOnly = True
 
       ' The insert cursor buffers rows, so they are written only on Flush.
       oOutCursor = FCIOut.FeatureClass.Insert(True)
@@ -141,7 +145,7 @@ Friend Class VTMinimumConvexPolygon
           End While
 
           oTopo = CType(oPtColl, ESRI.ArcGIS.Geometry.ITopologicalOperator)
-          oPolygon = oTopo.ConvexHull()
+          oPolygon = TryCast(oTopo.ConvexHull(), ESRI.ArcGIS.Geometry.IPolygon)
 
           If (oPolygon Is Nothing = False) AndAlso (oPolygon.IsEmpty = False) Then
             oOutFeatureBuffer.Shape = oPolygon
@@ -171,7 +175,7 @@ Friend Class VTMinimumConvexPolygon
               oFilter.WhereClause = sUIDFld & " = '" & Replace(vValues(lCounter), "'", "''") & "'"
             Else
               ' The layer's own filter is ANDed on, so each group keeps to the input selection.
-              oFilter.WhereClause = sUIDFld & " = '" & Replace(vValues(lCounter), "'", "''") & "' AND " & FCI.WhereClause
+              oFilter.WhereClause = sUIDFld & " = '" & Replace(vValues(lCounter), "'", "''") & "' AND (" & FCI.WhereClause & ")"
             End If
 
           Else
@@ -180,7 +184,7 @@ Friend Class VTMinimumConvexPolygon
               ' Numeric values are placed in the clause unquoted.
               oFilter.WhereClause = sUIDFld & " = " & vValues(lCounter)
             Else
-              oFilter.WhereClause = sUIDFld & " = " & vValues(lCounter) & " AND " & FCI.WhereClause
+              oFilter.WhereClause = sUIDFld & " = " & vValues(lCounter) & " AND (" & FCI.WhereClause & ")"
             End If
 
           End If
@@ -206,8 +210,8 @@ Friend Class VTMinimumConvexPolygon
           If lPointCount > 2 Then
 
             oTopo = CType(oPtColl, ESRI.ArcGIS.Geometry.ITopologicalOperator)
-            oPolygon = oTopo.ConvexHull()
-            oPolygon.SimplifyPreserveFromTo()
+            oPolygon = TryCast(oTopo.ConvexHull(), ESRI.ArcGIS.Geometry.IPolygon)
+            If oPolygon IsNot Nothing Then oPolygon.SimplifyPreserveFromTo()
 
             If (oPolygon Is Nothing = False) AndAlso (oPolygon.IsEmpty = False) Then
               oOutFeatureBuffer.Shape = oPolygon
@@ -241,7 +245,9 @@ Friend Class VTMinimumConvexPolygon
       oOutCursor.Flush()
 
       FCIOut.StopLoadOnlyMode()
+      bLoadOnly = False
       FCIOut.StopEditing()
+      bEditing = False
 
     Catch ex As System.Exception
       G_ERROR = True
@@ -255,6 +261,8 @@ Friend Class VTMinimumConvexPolygon
       ReleaseCOMObject(oOutFeatureBuffer)
       ReleaseCOMObject(oOutCursor)
       ReleaseCOMObject(oCursor)
+      If bLoadOnly Then FCIOut.StopLoadOnlyMode()
+      If bEditing Then FCIOut.StopEditing()
       StatusMessage = ""
       InformProgress(0)
     End Try
