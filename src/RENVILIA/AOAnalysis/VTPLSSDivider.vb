@@ -125,6 +125,8 @@ Namespace RENVILIA.AOAnalysis
 
             Dim bIsInnerRing As Boolean = False
             Dim bEmptyPoly As Boolean = False
+            Dim bEditing As Boolean = False
+            Dim bLoadOnly As Boolean = False
 
             Dim lFldMap(,) As Integer = Nothing
             Dim lFldUbound As Integer
@@ -165,7 +167,9 @@ Namespace RENVILIA.AOAnalysis
                 IFBuff = FCIOut.FeatureClass.CreateFeatureBuffer()
 
                 FCIOut.StartEditing()
+                bEditing = True
                 FCIOut.StartLoadOnlyMode()
+                bLoadOnly = True
 
                 IFeat = IFCur.NextFeature()
                 StatusMessage = "Dividing sections..."
@@ -424,7 +428,9 @@ Namespace RENVILIA.AOAnalysis
                 ' Load-only mode ends before the edit session, the reverse of the order in which
                 ' they were started.
                 FCIOut.StopLoadOnlyMode()
+                bLoadOnly = False
                 FCIOut.StopEditing()
+                bEditing = False
 
                 ' This counts sections divided, not features written, which is sixteen per
                 ' section. Skipped sections are not counted.
@@ -439,6 +445,8 @@ Namespace RENVILIA.AOAnalysis
                     Throw
                 End If
             Finally
+                If bLoadOnly Then FCIOut.StopLoadOnlyMode()
+                If bEditing Then FCIOut.StopEditing()
                 ReleaseCOMObject(IFCurs)
                 ReleaseCOMObject(IFBuff)
                 ReleaseCOMObject(IFCur)
@@ -613,12 +621,12 @@ Namespace RENVILIA.AOAnalysis
                             lMaxY = i
                         End If
                     Next
-                    ' The westmost vertex becomes lisY, the eastmost lingY, the southmost lisX and
-                    ' the northmost lingX.
+                    ' The westmost vertex becomes lisY, the eastmost lingY, the northmost lisX and
+                    ' the southmost lingX.
                     lisY = lMinX
                     lingY = lMaxX
-                    lisX = lMinY
-                    lingX = lMaxY
+                    lisX = lMaxY
+                    lingX = lMinY
                 End If
 
                 ' After both repairs the four corners must still be distinct; otherwise the
