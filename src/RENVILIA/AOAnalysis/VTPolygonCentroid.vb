@@ -93,6 +93,8 @@ Namespace RENVILIA.AOAnalysis
       Dim pFT As IFeatureCursor = Nothing
       Dim pFB As IFeatureBuffer = Nothing
       Dim pFCur As IFeatureCursor = Nothing
+      Dim bEditing As Boolean = False
+      Dim bLoadOnly As Boolean = False
 
       Try
         Dim Cntr2 As Integer
@@ -127,7 +129,9 @@ Namespace RENVILIA.AOAnalysis
         pFCur = FCIOut.FeatureClass.Insert(True)
         pFB = FCIOut.FeatureClass.CreateFeatureBuffer
         FCIOut.StartEditing()
+        bEditing = True
         FCIOut.StartLoadOnlyMode()
+        bLoadOnly = True
 
         pFeature = pFT.NextFeature()
         StatusMessage = "Calculating points..."
@@ -179,7 +183,9 @@ Namespace RENVILIA.AOAnalysis
 
         pFCur.Flush()
         FCIOut.StopLoadOnlyMode()
+        bLoadOnly = False
         FCIOut.StopEditing()
+        bEditing = False
         Return FeatureCnt
 
       Catch E As Exception
@@ -193,6 +199,8 @@ Namespace RENVILIA.AOAnalysis
 
       Finally
         ' This runs on every exit, including the early return for an empty input.
+        If bLoadOnly = True Then FCIOut.StopLoadOnlyMode()
+        If bEditing = True Then FCIOut.StopEditing()
         ReleaseCOMObject(pFCur)
         ReleaseCOMObject(pFB)
         ReleaseCOMObject(pFT)
