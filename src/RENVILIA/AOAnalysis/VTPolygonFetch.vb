@@ -57,6 +57,8 @@ Namespace RENVILIA.AOAnalysis
       Dim pFB As IFeatureBuffer = Nothing
       Dim pFCurInner As IFeatureCursor = Nothing
       Dim pFtr As IFeature = Nothing
+      Dim bEditing As Boolean = False
+      Dim bLoadOnly As Boolean = False
 
       Try
         If FCI Is Nothing = True Then
@@ -104,7 +106,9 @@ Namespace RENVILIA.AOAnalysis
         pFCurInner = FCIOut.FeatureClass.Insert(True)
         pFB = FCIOut.FeatureClass.CreateFeatureBuffer
         FCIOut.StartEditing()
+        bEditing = True
         FCIOut.StartLoadOnlyMode()
+        bLoadOnly = True
 
         cntr = 1
         Do Until pFtr Is Nothing
@@ -203,10 +207,14 @@ Namespace RENVILIA.AOAnalysis
 
         pFCurInner.Flush()
         FCIOut.StopLoadOnlyMode()
+        bLoadOnly = False
         FCIOut.StopEditing()
+        bEditing = False
 
       Catch E As Exception
         G_ERROR = True
+        If bLoadOnly = True Then FCIOut.StopLoadOnlyMode()
+        If bEditing = True Then FCIOut.StopEditing()
         If G_DEBUG = True Then
           Initialization.ShowErrorMessage(E)
         Else
