@@ -76,6 +76,8 @@ Namespace RENVILIA.AOAnalysis
       Dim iFrontID As Integer
       Dim iID As Integer
       Dim iGeomIdx As Integer
+      Dim bEditing As Boolean = False
+      Dim bLoadOnly As Boolean = False
 
       'intialize values
       polycnt = 0
@@ -124,7 +126,9 @@ Namespace RENVILIA.AOAnalysis
 
         'start editing the output feature class
         FCIOut.StartEditing()
+        bEditing = True
         FCIOut.StartLoadOnlyMode()
+        bLoadOnly = True
 
         pFCurIn = FCIPoly.GetFeatureCursor(Nothing)
         polycnt = FCIPoly.FeatureCount
@@ -218,7 +222,9 @@ Namespace RENVILIA.AOAnalysis
         Loop
         pFCurOut.Flush()
         FCIOut.StopLoadOnlyMode()
+        bLoadOnly = False
         FCIOut.StopEditing()
+        bEditing = False
 
 
       Catch E As Exception
@@ -235,6 +241,9 @@ Namespace RENVILIA.AOAnalysis
         ReleaseCOMObject(pFB)
         ReleaseCOMObject(pFCurOut)
         ReleaseCOMObject(pFCurIn)
+
+        If bLoadOnly = True Then FCIOut.StopLoadOnlyMode()
+        If bEditing = True Then FCIOut.StopEditing()
 
         StatusMessage = ""
         InformProgress(0)
