@@ -348,6 +348,10 @@ Friend Class VTRandomPoints
                                 ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                                 'Start accepting random points
                                 pRndPnt = GetRandomPointInPolygon(pPoly)
+                                If pRndPnt Is Nothing Then
+                                    MsgLog.AddMessage("Unable to generate a valid random point within an acceptable number of attempts (" & G_MAX_ATTEMPTS & ")", SEMessageType.mtError)
+                                    Exit Do
+                                End If
 
                                 ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                                 'Make sure the random point meets the minimum distance requirement
@@ -1125,6 +1129,12 @@ Friend Class VTRandomPoints
                                 End If
                             End If
 
+                        End If
+
+                    Else
+                        If nTriesCfg > G_MAX_ATTEMPTS Then
+                            MsgLog.AddMessage("Unable to generate a valid random point within an acceptable number of attempts (" & G_MAX_ATTEMPTS & ")", SEMessageType.mtError)
+                            Exit Do
                         End If
 
                     End If
