@@ -152,7 +152,7 @@ Friend Class VTRegularPointsInPolys : Inherits BTProgressMonitor
       End If
     Else
       If YDist <= 0 Then
-        MsgLog.AddMessage("The specified y-distance is not valud (" & CStr(XDist) & ").", SEMessageType.mtError)
+        MsgLog.AddMessage("The specified y-distance is not valud (" & CStr(YDist) & ").", SEMessageType.mtError)
         Return 0
       End If
     End If
@@ -225,8 +225,8 @@ Friend Class VTRegularPointsInPolys : Inherits BTProgressMonitor
           ThisPoly.SimplifyPreserveFromTo()
           sPolyIDInsert = CType(ThisFeat.Value(nUIDFld), String)
           'get parameter values
-          If bXFld Then XDist = CType(ThisFeat.Value(nXDistFld), Double)
-          If bYFld Then YDist = CType(ThisFeat.Value(nYDistFld), Double)
+          If bXFld Then XDist = If(IsDBNull(ThisFeat.Value(nXDistFld)), 0.0#, CType(ThisFeat.Value(nXDistFld), Double))
+          If bYFld Then YDist = If(IsDBNull(ThisFeat.Value(nYDistFld)), 0.0#, CType(ThisFeat.Value(nYDistFld), Double))
           ' The member distances are overwritten per polygon when fields are used, so a bad field
           ' value skips only that polygon.
           If XDist <= 0 OrElse YDist <= 0 Then
