@@ -129,6 +129,7 @@ Friend Class VTRotateShift : Inherits BTProgressMonitor
     Dim iU As Integer
     Dim i As Integer
     Dim CountCheck As Integer
+    Dim bEditing As Boolean = False
 
     Try
 
@@ -225,18 +226,19 @@ Friend Class VTRotateShift : Inherits BTProgressMonitor
       FBuf = FCIOut.FeatureClass.CreateFeatureBuffer()
       FCIOut.StartEditing()
       FCIOut.StartLoadOnlyMode()
+      bEditing = True
 
       i = 1
       Do Until ThisFeat Is Nothing
         Me.InformProgress(CInt(Int(i * 100 / iFeatCount)))
 
-        If ThisFeat.Shape.IsEmpty = False OrElse Not ThisFeat.Shape Is Nothing Then
+        If Not ThisFeat.Shape Is Nothing AndAlso ThisFeat.Shape.IsEmpty = False Then
 
           If bShiftFld Then
-            dShiftX = CType(ThisFeat.Value(LocX), Double)
-            dShiftY = CType(ThisFeat.Value(LocY), Double)
+            dShiftX = If(IsDBNull(ThisFeat.Value(LocX)), 0.0, CType(ThisFeat.Value(LocX), Double))
+            dShiftY = If(IsDBNull(ThisFeat.Value(LocY)), 0.0, CType(ThisFeat.Value(LocY), Double))
           End If
-          If bRotFld Then dRot = CType(ThisFeat.Value(LocRot), Double)
+          If bRotFld Then dRot = If(IsDBNull(ThisFeat.Value(LocRot)), 0.0, CType(ThisFeat.Value(LocRot), Double))
 
           '//create a transform copy
           Dim pGeo As IGeometry = ThisFeat.Shape
@@ -326,13 +328,15 @@ Friend Class VTRotateShift : Inherits BTProgressMonitor
 
       '//release the cursors
       FCurOut.Flush()
-      FCIOut.StopLoadOnlyMode()
-      FCIOut.StopEditing()
 
     Catch ex As Exception
       G_ERROR = True
       If G_DEBUG Then ShowErrorMessage(ex) Else Throw
     Finally
+      If bEditing Then
+        FCIOut.StopLoadOnlyMode()
+        FCIOut.StopEditing()
+      End If
       ReleaseCOMObject(FCur)
       ReleaseCOMObject(FBuf)
       ReleaseCOMObject(FCurOut)
