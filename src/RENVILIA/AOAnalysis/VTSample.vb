@@ -129,31 +129,6 @@ Namespace RENVILIA.AOAnalysis
             Dim ID As Integer
             Dim IDWeight As Integer
 
-            Dim OID As Integer = FCI.FeatureClass.FindField(sFld)
-            ' An existing output field is only replaced when OverWrite is set. Otherwise the run
-            ' stops and the earlier sample flags are kept.
-            If OID <> -1 Then
-                If bOverwrite Then
-                    FCI.FeatureClass.DeleteField(FCI.FeatureClass.Fields.Field(OID))
-                    OID = FCI.FeatureClass.FindField(sFld)
-                    ' FindField is checked again because the field can still be there after
-                    ' DeleteField, for example when the table is locked.
-                    If OID <> -1 Then 'The field has NOT been successfully deleted. Exit the process with an error message
-                        MsgLog.AddMessage("Could not delete the specified field when running the sample command. The table may be locked.", SEMessageType.mtError)
-                        Return 0
-                    End If
-                Else
-                    MsgLog.AddMessage("(overwrite protection): the sample field already exists. Delete this field or specify a different field or set overwrite=TRUE when running the sample command", SEMessageType.mtError)
-                    Return 0
-                End If
-            End If
-            ' The new field is a small integer; sampled features are set to 1 below.
-            OID = AddNewField(sFld, FCI, esriFieldType.esriFieldTypeSmallInteger, 0, 0)
-            If OID = -1 Then 'The field has NOT been successfully added. Exit the process with an error message
-                MsgLog.AddMessage("Could not add the specified field when running the sample command. The table may be locked.", SEMessageType.mtError)
-                Return 0
-            End If
-
             If bStrat Then
                 ID = FCI.FeatureClass.FindField(sStrat)
                 If ID = -1 Then
@@ -189,6 +164,33 @@ Namespace RENVILIA.AOAnalysis
                 End If
             End If
 
+            Dim OID As Integer = FCI.FeatureClass.FindField(sFld)
+            ' An existing output field is only replaced when OverWrite is set. Otherwise the run
+            ' stops and the earlier sample flags are kept.
+            If OID <> -1 Then
+                If bOverwrite Then
+                    FCI.FeatureClass.DeleteField(FCI.FeatureClass.Fields.Field(OID))
+                    OID = FCI.FeatureClass.FindField(sFld)
+                    ' FindField is checked again because the field can still be there after
+                    ' DeleteField, for example when the table is locked.
+                    If OID <> -1 Then 'The field has NOT been successfully deleted. Exit the process with an error message
+                        MsgLog.AddMessage("Could not delete the specified field when running the sample command. The table may be locked.", SEMessageType.mtError)
+                        Return 0
+                    End If
+                Else
+                    MsgLog.AddMessage("(overwrite protection): the sample field already exists. Delete this field or specify a different field or set overwrite=TRUE when running the sample command", SEMessageType.mtError)
+                    Return 0
+                End If
+            End If
+            ' The new field is a small integer; sampled features are set to 1 below.
+            OID = AddNewField(sFld, FCI, esriFieldType.esriFieldTypeSmallInteger, 0, 0)
+            If OID = -1 Then 'The field has NOT been successfully added. Exit the process with an error message
+                MsgLog.AddMessage("Could not add the specified field when running the sample command. The table may be locked.", SEMessageType.mtError)
+                Return 0
+            End If
+            ' Deleting the old output field can shift the weight field's index, so it is found again.
+            If bWeights Then IDWeight = FCI.FeatureClass.FindField(sWeightFld)
+
             Dim i As Integer
             Dim j As Integer
             Dim pFeature As IFeature = Nothing
@@ -207,6 +209,7 @@ Namespace RENVILIA.AOAnalysis
                     Dim Strata() As String = VectorUniqueValues(FCI, sStrat, 0)
                     Dim pQueryFilter As IQueryFilter = New QueryFilter
                     pQueryFilter.AddField(sStrat)
+                    pQueryFilter.AddField(sFld)
                     If bStrataLimit Then
                         ' Draws StrataLimit positions in the Strata array. Only those strata are
                         ' sampled, and features in the other strata are never set to 1. Nothing
@@ -552,6 +555,7 @@ CancelProcessing2:
                                     MsgLog.AddMessage(sList, SEMessageType.mtPlainText)
                                 End If
                                 Try
+                                    FCI.StartEditing()
                                     Dim pQueryFilter As IQueryFilter = New QueryFilter
                                     For i = 0 To Recs.GetUpperBound(0)
                                         InformProgress(CInt(i * 100 / Cnt))
@@ -580,6 +584,7 @@ CancelProcessing2:
                                 Finally
                                     ReleaseCOMObject(pFeatureCursor)
                                     ReleaseCOMObject(pFeature)
+                                    FCI.StopEditing()
                                     StatusMessage = ""
                                     InformProgress(0)
                                 End Try
