@@ -169,6 +169,8 @@ Friend Class VTSamplePerpPointsAlongLines
         Dim dLineDistTmp As Double
         Dim iPID As Integer
         Dim lOutFCT As Integer
+        Dim bEditing As Boolean = False
+        Dim bLoadOnly As Boolean = False
         Try
             StatusMessage = "Sampling..."
 
@@ -216,7 +218,9 @@ Friend Class VTSamplePerpPointsAlongLines
             SourceFeatCursor = FCI.GetFeatureCursor(Nothing)
             Dim FeatCount As Integer = FCI.FeatureCount
             FCIO.StartEditing()
+            bEditing = True
             FCIO.StartLoadOnlyMode()
+            bLoadOnly = True
             FeatureCursorOut = FCIO.FeatureClass.Insert(True)
             FeatureBuffer = FCIO.FeatureClass.CreateFeatureBuffer()
             lCounter = 1
@@ -429,7 +433,9 @@ Friend Class VTSamplePerpPointsAlongLines
             ' Flushes before leaving load-only mode and stopping the edit session.
             FeatureCursorOut.Flush()
             FCIO.StopLoadOnlyMode()
+            bLoadOnly = False
             FCIO.StopEditing()
+            bEditing = False
             Return lCounter - 1
         Catch e As Exception
             G_ERROR = True
@@ -442,6 +448,8 @@ Friend Class VTSamplePerpPointsAlongLines
             ReleaseCOMObject(SourceFeatCursor)
             ReleaseCOMObject(FeatureCursorOut)
             ReleaseCOMObject(SourceFeat)
+            If bLoadOnly Then FCIO.StopLoadOnlyMode()
+            If bEditing Then FCIO.StopEditing()
             StatusMessage = ""
             InformProgress(0)
         End Try
