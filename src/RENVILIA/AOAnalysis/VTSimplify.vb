@@ -55,6 +55,8 @@ Friend Class VTSimplify
         Dim FBuff As ESRI.ArcGIS.Geodatabase.IFeatureBuffer = Nothing
         Dim InCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor = Nothing
         FCurs = Nothing
+        Dim bEditing As Boolean = False
+        Dim bLoadOnly As Boolean = False
         Try
             If FCI Is Nothing Then
                 ErrorCode = 1
@@ -108,7 +110,9 @@ Friend Class VTSimplify
             FBuff = FCIOut.FeatureClass.CreateFeatureBuffer
 
             FCIOut.StartEditing()
+            bEditing = True
             FCIOut.StartLoadOnlyMode()
+            bLoadOnly = True
             Dim iFlushCount As Integer = 0
             iCount = 1
 
@@ -264,7 +268,9 @@ Friend Class VTSimplify
             End If
             InCursor.Flush()
             FCIOut.StopLoadOnlyMode()
+            bLoadOnly = False
             FCIOut.StopEditing()
+            bEditing = False
         Catch e As Exception
             G_ERROR = True
             If G_DEBUG = True Then
@@ -273,6 +279,8 @@ Friend Class VTSimplify
                 Throw
             End If
         Finally
+            If bLoadOnly Then FCIOut.StopLoadOnlyMode()
+            If bEditing Then FCIOut.StopEditing()
             ReleaseCOMObject(FCurs)
             ReleaseCOMObject(FBuff)
             ReleaseCOMObject(InCursor)
