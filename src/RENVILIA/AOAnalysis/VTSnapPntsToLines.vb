@@ -351,6 +351,8 @@ Namespace RENVILIA.AOAnalysis
                     iSnapFeat = iCurSnap.NextFeature
                     If iSnapFeat Is Nothing Then
                         MsgLog.AddMessage("Unable to obtain reference to snap feature (possible null geometry).", SEMessageType.mtError)
+                        FCIOut.StopLoadOnlyMode()
+                        FCIOut.StopEditing()
                         Return 0
                     End If
                     ' A copy of the shape, reused for every point in the loop.
@@ -358,6 +360,7 @@ Namespace RENVILIA.AOAnalysis
                     Do Until iFeat Is Nothing
 
                         'get geometry, extent, and set up spatial filter
+                        If Not iFeat.Shape Is Nothing Then
                         iPolySeed = iFeat.ShapeCopy
                         iProx = igeom
                         dDist = iProx.ReturnDistance(iPolySeed)
@@ -398,6 +401,7 @@ Namespace RENVILIA.AOAnalysis
                             iCurSearch.InsertFeature(iBuffer)
                             ifi = ifi + 1
                             iNewGeom = Nothing
+                        End If
                         End If
 
                         iPolySeed = Nothing
