@@ -123,6 +123,8 @@ Namespace RENVILIA.AOAnalysis
                     iFlds = CopyFCFieldsToNewFC(FCI, UTFCI)
                     If Not iFlds Is Nothing Then
                         IFldCount = iFlds.GetUpperBound(0)
+                    Else
+                        IFldCount = -1
                     End If
 
                     'now dump the data
@@ -164,6 +166,9 @@ Namespace RENVILIA.AOAnalysis
                         G_ERROR = True
                         If G_DEBUG Then
                             ShowErrorMessage(ex)
+                            ReleaseCOMObject(iCur)
+                            UTFCI.StopLoadOnlyMode()
+                            UTFCI.StopEditing()
                         Else
                             Throw
                         End If
