@@ -88,7 +88,9 @@ Namespace RENVILIA.AOAnalysis
             Dim iFeatCount As Integer
             Dim iFld As Integer
             Dim iFeat As IFeature
-            Dim iLineCur As IFeatureCursor
+            Dim iLineCur As IFeatureCursor = Nothing
+            Dim bEditing As Boolean = False
+            Dim bLoadOnly As Boolean = False
             Dim iLineFeat As IFeature
             Dim iPolyLine As IPolyline
             Dim iPoly As IPolygon
@@ -149,7 +151,9 @@ Namespace RENVILIA.AOAnalysis
                 'Setup values before iterating through the polygon feature source
                 dLength = 0
                 FCIP.StartEditing()
+                bEditing = True
                 FCIP.StartLoadOnlyMode()
+                bLoadOnly = True
                 ' An update cursor writes each total back into the polygon feature class in place.
                 iCur = FCIP.GetUpdateCursor(Nothing)
                 iFeatCount = FCIP.FeatureCount()
@@ -217,6 +221,7 @@ Namespace RENVILIA.AOAnalysis
                                 iLineFeat = iLineCur.NextFeature
                             Loop
                             ReleaseCOMObject(iLineCur)
+                            iLineCur = Nothing
 
                             'now assign the distance to the polygon (assuming that there was a successful result
                             iFeat.Value(iFld) = dLength
@@ -238,7 +243,9 @@ Namespace RENVILIA.AOAnalysis
 
                 'Shut down editing commands
                 FCIP.StopLoadOnlyMode()
+                bLoadOnly = False
                 FCIP.StopEditing()
+                bEditing = False
 
             Catch ex As System.Exception
                 G_ERROR = True
@@ -250,6 +257,9 @@ Namespace RENVILIA.AOAnalysis
             Finally
                 'set cursor to nothing
                 ReleaseCOMObject(iCur)
+                If Not iLineCur Is Nothing Then ReleaseCOMObject(iLineCur)
+                If bLoadOnly Then FCIP.StopLoadOnlyMode()
+                If bEditing Then FCIP.StopEditing()
                 StatusMessage = ""
                 InformProgress(0)
             End Try
