@@ -122,7 +122,7 @@ Friend Class VUGenSamplingShape
                     ' Simplified before rotating, so the rotation works on the finished ring.
                     pPoly.SimplifyPreserveFromTo()
                     'Rotate as needed
-                    If dR > 0 Then
+                    If dR <> 0 Then
                         Dim pTransPoly As ESRI.ArcGIS.Geometry.ITransform2D
                         pTransPoly = pPoly
                         pTransPoly.Rotate(pPnt, dR)
@@ -153,7 +153,7 @@ Friend Class VUGenSamplingShape
                     pPoly.Close()
                     pPoly.SimplifyPreserveFromTo()
                     'Rotate as needed
-                    If dR > 0 Then
+                    If dR <> 0 Then
                         pTransPoly = pPoly
                         pTransPoly.Rotate(pPnt, dR)
                     End If
@@ -198,7 +198,7 @@ Friend Class VUGenSamplingShape
                     pPoly.Close()
                     pPoly.SimplifyPreserveFromTo()
                     'Rotate as needed
-                    If dR > 0 Then
+                    If dR <> 0 Then
                         Dim pTransPoly As ESRI.ArcGIS.Geometry.ITransform2D
                         pTransPoly = pPoly
                         pTransPoly.Rotate(pPnt, dR)
@@ -229,7 +229,7 @@ Friend Class VUGenSamplingShape
                     pPoly.Close()
                     pPoly.SimplifyPreserveFromTo()
                     'Rotate as needed
-                    If dR > 0 Then
+                    If dR <> 0 Then
                         Dim pTransPoly As ESRI.ArcGIS.Geometry.ITransform2D
                         pTransPoly = pPoly
                         pTransPoly.Rotate(pPnt, dR)
@@ -261,7 +261,7 @@ Friend Class VUGenSamplingShape
                     pPoly.Close()
                     pPoly.SimplifyPreserveFromTo()
                     'Rotate as needed
-                    If dR > 0 Then
+                    If dR <> 0 Then
                         Dim pTransPoly As ESRI.ArcGIS.Geometry.ITransform2D
                         pTransPoly = pPoly
                         pTransPoly.Rotate(pPnt, dR)
@@ -296,7 +296,7 @@ Friend Class VUGenSamplingShape
                     pPoly.Close()
                     pPoly.SimplifyPreserveFromTo()
                     'Rotate as needed
-                    If dR > 0 Then
+                    If dR <> 0 Then
                         Dim pTransPoly As ESRI.ArcGIS.Geometry.ITransform2D
                         pTransPoly = pPoly
                         pTransPoly.Rotate(pPnt, dR)
