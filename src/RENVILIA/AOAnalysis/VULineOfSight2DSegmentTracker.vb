@@ -42,7 +42,7 @@ Friend Class VULineOfSight2DSegmentTracker
         ' result as an index.
         GetOrderedIndexAndIncrement = NextOrderedIndex
         NextOrderedIndex = NextOrderedIndex + 1
-        If NextOrderedIndex > SegCnt - 1 Then
+        If GetOrderedIndexAndIncrement > SegCnt - 1 Then
             Return -999
         End If
         GetOrderedIndexAndIncrement = Order(GetOrderedIndexAndIncrement)
@@ -196,6 +196,9 @@ Friend Class VULineOfSight2DSegmentTracker
         ReDim Order(N - 1)
         ReDim AngleF(N - 1)
         SegCnt = 0
+        bSourceOnVertex = False
+        SOVFromAngle = 0
+        SOVCrossesZero = False
     End Sub
     Friend Sub AddSegment(ByVal FromX As Double, ByVal FromY As Double, ByVal ToX As Double, ByVal ToY As Double)
         Dim i As Integer
@@ -322,7 +325,7 @@ Friend Class VULineOfSight2DSegmentTracker
             TX(SegCnt) = ToX
             TY(SegCnt) = ToY
             AngleF(SegCnt) = Bearing(CX, CY, FromX, FromY, False)
-            If Bearing(CX, CY, ToX, ToY, False) > AngleF(SegCnt) Then
+            If Bearing(CX, CY, ToX, ToY, False) < AngleF(SegCnt) Then
                 SOVCrossesZero = True
             End If
         End If
