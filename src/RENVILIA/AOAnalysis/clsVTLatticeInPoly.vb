@@ -91,6 +91,7 @@ Namespace RENVILIA.AOAnalysis
         Friend Function Calculate() As Integer
             Dim x, y As Double
             Dim lNewID, lFieldIndex, lUIDndx As Integer
+            Dim bEditing As Boolean = False
             Dim lGridX, lGridY As Integer
             Dim lXCount, lYCount As Integer
             Dim lCount, lCount2 As Integer
@@ -149,7 +150,7 @@ Namespace RENVILIA.AOAnalysis
                 lNewID = CreateHexes.GetFieldIndex("CIRCLEID", esriFieldType.esriFieldTypeInteger, "", 30)
                 ' The output UID field is requested with the same type as the source field, so the
                 ' copied value in the loop matches it.
-                lUIDndx = CreateHexes.GetFieldIndex(Me.UIDFld, Me.RefFCI.FeatureClass.Fields.Field(iRefPtIDIndex).Type, "", 30)
+                lUIDndx = CreateHexes.GetFieldIndex(Me.UIDFld, Me.RefFCI.FeatureClass.Fields.Field(iRefPtIDIndex).Type, "", Me.RefFCI.FeatureClass.Fields.Field(iRefPtIDIndex).Length)
 
 
                 'Check return values
@@ -168,6 +169,7 @@ Namespace RENVILIA.AOAnalysis
 
                 'Loop through reference features
                 Me.FCIOut.StartEditing()
+                bEditing = True
                 Me.FCIOut.StartLoadOnlyMode()
 
 
@@ -257,6 +259,7 @@ Namespace RENVILIA.AOAnalysis
 
                 Me.FCIOut.StopLoadOnlyMode()
                 Me.FCIOut.StopEditing()
+                bEditing = False
 
                 ' lGridY - 1 is the number of samples written. A cancelled run returns the count
                 ' so far, and every validation failure returns 0.
@@ -275,6 +278,10 @@ Namespace RENVILIA.AOAnalysis
                 ReleaseCOMObject(pFeatBuffer)
                 ReleaseCOMObject(pInFeatCursor)
                 ReleaseCOMObject(pFeatCursor)
+                If bEditing Then
+                    Me.FCIOut.StopLoadOnlyMode()
+                    Me.FCIOut.StopEditing()
+                End If
 
                 Me.StatusMessage = ""
                 Me.InformProgress(0)
@@ -357,6 +364,7 @@ Namespace RENVILIA.AOAnalysis
         Friend Function Calculate() As Integer
             Dim x, y As Double
             Dim lNewID, lFC, lUIDndx As Integer
+            Dim bEditing As Boolean = False
             Dim lGridX, lGridY As Integer
             Dim lXCount, lYCount As Integer
             Dim lCount, lCount2 As Integer
@@ -413,7 +421,7 @@ Namespace RENVILIA.AOAnalysis
                 End If
 
                 lNewID = CreateHexes.GetFieldIndex("HEXID", esriFieldType.esriFieldTypeInteger, "", 30)
-                lUIDndx = CreateHexes.GetFieldIndex(Me.UIDFld, Me.RefFCI.FeatureClass.Fields.Field(iRefPtIDIndex).Type, "", 30)
+                lUIDndx = CreateHexes.GetFieldIndex(Me.UIDFld, Me.RefFCI.FeatureClass.Fields.Field(iRefPtIDIndex).Type, "", Me.RefFCI.FeatureClass.Fields.Field(iRefPtIDIndex).Length)
 
                 'Check return values
                 lNewID = Me.FCIOut.FeatureClass.FindField("HEXID")
@@ -428,11 +436,13 @@ Namespace RENVILIA.AOAnalysis
                 VUGen.Dimension1 = dR
 
                 'Loop through reference features
+                If (bUseSelected = True) Then RefFCI.UseSelectedFeaturesOnly = True
                 pFeatCursor = RefFCI.GetFeatureCursor(Nothing)
                 lColumnCount = RefFCI.FeatureCount
                 pInFeatCursor = FCIOut.FeatureClass.Insert(True)
                 pFeatBuffer = FCIOut.FeatureClass.CreateFeatureBuffer
                 Me.FCIOut.StartEditing()
+                bEditing = True
                 Me.FCIOut.StartLoadOnlyMode()
 
                 pFeat = pFeatCursor.NextFeature()
@@ -496,6 +506,7 @@ Namespace RENVILIA.AOAnalysis
 
                 Me.FCIOut.StopLoadOnlyMode()
                 Me.FCIOut.StopEditing()
+                bEditing = False
 
                 Return (lGridY - 1)
 
@@ -510,6 +521,10 @@ Namespace RENVILIA.AOAnalysis
                 ReleaseCOMObject(pFeatBuffer)
                 ReleaseCOMObject(pInFeatCursor)
                 ReleaseCOMObject(pFeatCursor)
+                If bEditing Then
+                    Me.FCIOut.StopLoadOnlyMode()
+                    Me.FCIOut.StopEditing()
+                End If
 
                 Me.StatusMessage = ""
                 Me.InformProgress(0)
