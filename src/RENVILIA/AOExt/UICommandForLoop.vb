@@ -114,6 +114,7 @@ Friend Class UICommandForLoop
         Dim iCnt As Integer
 
         Try
+            ExecCnt = 0
 
             For lTemp = FromValue To ToValue
                 For i = 0 To CmdCnt - 1
@@ -158,6 +159,7 @@ Friend Class UICommandForLoop
 
                         If Cmds(i) <> "{" Then
                             'this is an error since the next line is not a starting brace.
+                            Throw New System.Exception("Expected ""{"" after the for loop header: " & nextCmd)
                         End If
 
                         iCnt = iCnt + 1
