@@ -173,6 +173,11 @@ Partial Friend Class UICommandInterpreter
 
             sim = Nothing 'clean it up
 
+            If G_ERROR = True Then
+                G_GUI_CMDFRM.ToolStripStatusLabel1.Text = ""
+                Exit Sub
+            End If
+
             G_GUI_CMDFRM.ToolStripStatusLabel1.Text = "Calculating statistics"
             G_GUI_CMDFRM.Refresh()
 
