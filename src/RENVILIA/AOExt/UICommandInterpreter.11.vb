@@ -93,7 +93,12 @@ Partial Class UICommandInterpreter
                         ' "D:\sim\run1\itersize.csv", and that sibling folder must already exist.
                         ' FileMode.Create overwrites, so several matching files in one subfolder
                         ' leave only the last one's output.
-                        out_fs = New IO.FileStream(files_raw(j).Substring(0, files_raw(j).LastIndexOf("_raw\")) & "\itersize.csv", IO.FileMode.Create)
+                        Try
+                            out_fs = New IO.FileStream(files_raw(j).Substring(0, files_raw(j).LastIndexOf("_raw\")) & "\itersize.csv", IO.FileMode.Create)
+                        Catch
+                            in_sr.Close()
+                            Throw
+                        End Try
                         Dim out_sw As New IO.StreamWriter(out_fs)
                         out_sw.WriteLine("ITER,SIZE")
                         Try
@@ -334,7 +339,7 @@ Partial Class UICommandInterpreter
                 ' "sumt <- matrix(0, nrow=2, ncol=3)" and then "sumt[1,] <- c(a,b,c)".
                 sBuf = "sumt[" & CStr(i + 1) & ",] <- c("
                 For execCnt = 0 To iIterations - 1
-                    sBuf = sBuf & CStr(tVector(i, execCnt)) & ","
+                    sBuf = sBuf & tVector(i, execCnt).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                 Next
                 ' Drops the trailing comma left after the last value.
                 sw.WriteLine(sBuf.Substring(0, sBuf.Length - 1) & ")")
@@ -346,7 +351,7 @@ Partial Class UICommandInterpreter
             For i = 0 To nEnvt - 1
                 sBuf = "sumv[" & CStr(i + 1) & ",] <- c("
                 For execCnt = 0 To iIterations - 1
-                    sBuf = sBuf & CStr(vVector(i, execCnt)) & ","
+                    sBuf = sBuf & vVector(i, execCnt).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                 Next
                 sw.WriteLine(sBuf.Substring(0, sBuf.Length - 1) & ")")
             Next
