@@ -27,6 +27,8 @@ Partial Friend Class UICommandInterpreter
             ParameterCnt = 0
             ' Empty brackets mean no parameters, and ParameterCnt stays zero.
             If s.EndsWith("()") Then
+                ReDim Parameters(-1)
+                ReDim Arguments(-1)
                 Exit Sub
             End If
             'dig out parameter calls and arguements
@@ -446,6 +448,7 @@ Partial Friend Class UICommandInterpreter
             i = 0
             ' The frame has one column per requested field and FeatureCount rows.
             oDF = New UTDataFrame(sFields.GetUpperBound(0) + 1, lTotalCount)
+            Dim iColCount As Integer = 0
             For i = 0 To iFieldIndeces.GetUpperBound(0)
                 Select Case inputTableClass.FeatureClass.Fields.Field(iFieldIndeces(i)).Type
                     Case esriFieldType.esriFieldTypeDate
@@ -465,8 +468,10 @@ Partial Friend Class UICommandInterpreter
                         oDF.AddColumn("string", inputTableClass.FeatureClass.Fields.Field(iFieldIndeces(i)).Name)
                     Case Else
                         'do not load, just increment to next column
+                        iFieldIndeces(i) = -1
                         Continue For
                 End Select
+                iColCount = iColCount + 1
             Next i
 
             j = 0
@@ -474,8 +479,12 @@ Partial Friend Class UICommandInterpreter
             ' of a row is added.
             oDF.ResetIndex()
             Do Until oRow Is Nothing
+                j = 0
                 For i = 0 To iFieldIndeces.GetUpperBound(0)
-                    oDF.AddValue(i, oRow.Value(iFieldIndeces(i)))
+                    If iFieldIndeces(i) <> -1 Then
+                        oDF.AddValue(j, oRow.Value(iFieldIndeces(i)))
+                        j = j + 1
+                    End If
                 Next i
                 oDF.IncrementIndex()
                 oRow = oCursor.NextRow
@@ -483,7 +492,7 @@ Partial Friend Class UICommandInterpreter
             MsgLog.AddMessage(oDF.GetStatus(), SEMessageType.mtPlainText)
 
             'WRITE DATA OUT TO R
-            For i = 0 To iFieldIndeces.GetUpperBound(0)
+            For i = 0 To iColCount - 1
                 ' One R symbol is written per column, named by GetName.
                 G_RI.SetSymbol(oDF.GetName(i), oDF.GetColumn(i), "")
             Next i
