@@ -173,15 +173,16 @@ Partial Friend Class UICommandInterpreter
             Dim intStartIndex As Integer = 0
             Dim blnFound As Boolean = False
             Dim intFeatureCount As Integer
-            Dim intUID As Integer
+            Dim intUID As Object
             Try
                 pCursor = CType(fci.GetUpdateCursor(Nothing), ICursor)
                 intFeatureCount = fci.FeatureCount
                 pRow = pCursor.NextRow
                 Do Until pRow Is Nothing
-                    ' UIDs are compared as Integer. A null UID value makes CInt throw, which ends
-                    ' the whole write through the Catch block.
-                    intUID = CInt(pRow.Value(intUIDFieldIndex))
+                    ' UIDs are compared as text when the R IDs are text, otherwise as Integer. A
+                    ' null UID value makes the conversion throw, which ends the whole write
+                    ' through the Catch block.
+                    If blnUIDIsText Then intUID = CStr(pRow.Value(intUIDFieldIndex)) Else intUID = CInt(pRow.Value(intUIDFieldIndex))
                     blnFound = False
                     ' The search starts just after the previous match, so when features come back
                     ' in the same order as the R vector each row matches on the first comparison.
