@@ -51,6 +51,10 @@ Partial Friend Class UICommandInterpreter
                 End Select
             Next
 
+            If FullCrossTable.FeatureClass Is Nothing Then
+                MsgLog.AddMessage("The input feature source has not been specified.", SEMessageType.mtError)
+                G_ERROR = True
+            End If
             If G_ERROR = True Then Exit Sub
 
             Try
@@ -251,6 +255,7 @@ Partial Friend Class UICommandInterpreter
     ''' </summary>
     Private Sub Cmd_convertunits()
         Dim AreaConversion As Boolean = False
+        Dim UnitsGiven As Boolean = False
         Dim BaseValue As Double
         Dim FromUnits, ToUnits, ToListUnits, BaseString, MessageString As String
         Dim i As Integer
@@ -277,6 +282,7 @@ Partial Friend Class UICommandInterpreter
                     ' target are needed. A single unit is rejected.
                     If Arguments(i).StartsWith("c(") Then
                         ParameterArray = UICommandUtilities.ParseParameterArray(MsgLog, Arguments(i), False)
+                        UnitsGiven = True
                     Else
                         MsgLog.AddMessage("Both the from and to units must be specified.", SEMessageType.mtError)
                         G_ERROR = True
@@ -288,6 +294,10 @@ Partial Friend Class UICommandInterpreter
             End Select
         Next
 
+        If UnitsGiven = False Then
+            MsgLog.AddMessage("Both the from and to units must be specified.", SEMessageType.mtError)
+            G_ERROR = True
+        End If
         If G_ERROR = True Then Exit Sub
 
         'Check the "from" units
@@ -602,6 +612,7 @@ Partial Friend Class UICommandInterpreter
             ' hold at least one element below.
             If MyArray Is Nothing OrElse MyArray.GetUpperBound(0) < 0 Then
                 MsgLog.AddMessage("Could not acquire unique values for the specified field.", SEMessageType.mtError)
+                G_ERROR = True
                 Exit Sub
             End If
 
