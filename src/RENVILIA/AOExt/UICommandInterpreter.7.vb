@@ -215,24 +215,6 @@ Partial Friend Class UICommandInterpreter
                             Case "SHORT" : PixelType = rstPixelType.PT_SHORT
                             Case "DOUBLE"
                                 PixelType = rstPixelType.PT_DOUBLE
-                                ' This check reads sOutput as it stands when PIXELTYPE is parsed.
-                                ' If OUT comes later on the command line, ".img" is added to an
-                                ' empty string and then overwritten, so the format switch only
-                                ' takes effect when OUT precedes PIXELTYPE. EndsWith is
-                                ' case-sensitive, so ".IMG" gets a second ".img" appended.
-                                If sOutput.EndsWith(".img") = False Then
-                                    ' The message is logged as an error, but G_ERROR is not set,
-                                    ' so the raster is still created under the adjusted name.
-                                    MsgLog.AddMessage("Double precision values are only supported by the IMG raster format. Attempting to change the format of the output automatically.", SEMessageType.mtError)
-                                    If sOutput.EndsWith(".tif") Then
-                                        'Automatically change tif to img
-                                        sOutput = sOutput.Substring(0, sOutput.Length - 3) & "img"
-                                    Else
-                                        'Automatically add img extension
-                                        sOutput &= ".img"
-
-                                    End If
-                                End If
 
                             Case "U1" : PixelType = rstPixelType.PT_U1
                             Case "U2" : PixelType = rstPixelType.PT_U2
@@ -261,12 +243,30 @@ Partial Friend Class UICommandInterpreter
                         Else
                             SpatialRefFact = New SpatialReferenceEnvironment
                             SR = SpatialRefFact.CreateESRISpatialReferenceFromPRJFile(sPrj)
-                            MsgLog.AddMessage("Set default spatial reference to " & G_SR.Name, SEMessageType.mtInformation)
+                            MsgLog.AddMessage("Set default spatial reference to " & SR.Name, SEMessageType.mtInformation)
                         End If
                     Case Else
                         MsgLog.AddMessage("An unexpected command argument was encountered: " & Parameters(i) & ". The tool will attempt to run anyway, but may not produce the output you intended it to. Please check the results carefully.", SEMessageType.mtWarning)
                 End Select
             Next
+
+            ' This check runs after all parameters are read, so OUT may come before or after
+            ' PIXELTYPE. EndsWith is case-sensitive, so ".IMG" gets a second ".img" appended.
+            If PixelType = rstPixelType.PT_DOUBLE AndAlso sOutput <> "" Then
+                If sOutput.EndsWith(".img") = False Then
+                    ' The message is logged as an error, but G_ERROR is not set,
+                    ' so the raster is still created under the adjusted name.
+                    MsgLog.AddMessage("Double precision values are only supported by the IMG raster format. Attempting to change the format of the output automatically.", SEMessageType.mtError)
+                    If sOutput.EndsWith(".tif") Then
+                        'Automatically change tif to img
+                        sOutput = sOutput.Substring(0, sOutput.Length - 3) & "img"
+                    Else
+                        'Automatically add img extension
+                        sOutput &= ".img"
+
+                    End If
+                End If
+            End If
 
             'Check for required values
             If dXMin = 0.0# And dXMax = 0.0# And dYMin = 0.0# And dYMax = 0.0# Then
@@ -283,6 +283,11 @@ Partial Friend Class UICommandInterpreter
             ' argument.
             If sPixelType = "" Then
                 MsgLog.AddMessage("The output pixel type has not been specified.", SEMessageType.mtError)
+                G_ERROR = True
+            End If
+
+            If dCellsize = 0.0# Then
+                MsgLog.AddMessage("The cell size has not been specified.", SEMessageType.mtError)
                 G_ERROR = True
             End If
 
@@ -491,6 +496,7 @@ Partial Friend Class UICommandInterpreter
                         UICommandUtilities.SetGlobalSpatialReference(FCInterface.SpatialReference, True)
                         MsgLog.AddMessage("Set default spatial reference to " & G_SR.Name, SEMessageType.mtInformation)
                     End If
+                    If Not FCInterface Is Nothing Then FCInterface.ReleaseCOMObjects()
                 Case "raster"
                     RasterIn = UICommandUtilities.GetRasterReader(MsgLog, Arguments(i), True)
                     If RasterIn Is Nothing Then
@@ -500,6 +506,7 @@ Partial Friend Class UICommandInterpreter
                         UICommandUtilities.SetGlobalSpatialReference(RasterIn.SpatialReference, True)
                         MsgLog.AddMessage("Set default spatial reference to " & G_SR.Name, SEMessageType.mtInformation)
                     End If
+                    If Not RasterIn Is Nothing Then RasterIn.ReleaseCOMObjects()
                 Case "prj"
                     sPrj = ""
                     'Need to ensure that prj file path specified is fully qualified
@@ -689,8 +696,6 @@ Partial Friend Class UICommandInterpreter
                 Else
                     MsgLog.AddMessage("No vector datasets located", SEMessageType.mtWarning)
                 End If
-
-                MsgLog.AddMessage(sValue, SEMessageType.mtPlainText)
 
                 If G_TIMER_ON = True Then
                     MsgLog.AddMessage(Timer.GetHTMLMessage, SEMessageType.mtPlainText)
