@@ -498,8 +498,8 @@ Partial Friend Class UICommandInterpreter
                     oInputFeature = oFeatureCursor.NextFeature()
                 End While
                 oInputFeature = Nothing
-                oFeatureCursor = Nothing
                 Initialization.ReleaseCOMObject(oFeatureCursor)
+                oFeatureCursor = Nothing
 
                 iSampID = Utilities.AddNewField("SAMPID", oOutputFC, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, 0, 0)
                 iBuffID = Utilities.AddNewField("BUFFID", oOutputFC, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, 0, 0)
@@ -571,7 +571,9 @@ Partial Friend Class UICommandInterpreter
                 Next i
 
                 oInputFeature = Nothing
+                Initialization.ReleaseCOMObject(oFeatureBuffer)
                 oFeatureBuffer = Nothing
+                Initialization.ReleaseCOMObject(oFeatureCursor)
                 oFeatureCursor = Nothing
 
                 MsgLog.AddMessage("Processing complete.", SEMessageType.mtMessage)
