@@ -66,6 +66,8 @@ Namespace RENVILIA.AOExt
                                 ' False.
                                 PRM_TIMESTEPUNIT = ""
                                 IsParsed = False
+                                G_ERROR = True
+                                MsgLog.AddMessage("Time step unit is not recognized.", SEMessageType.mtError)
                         End Select
                         If PRM_TIMESTEPUNIT <> "" Then IsParsed = True
                     Case "timestep"
@@ -124,6 +126,7 @@ Namespace RENVILIA.AOExt
                     ' FileMode.Create overwrites any existing summary.csv in the output directory.
                     Dim fp As New IO.FileStream(PRM_OUTDIR & "\summary.csv", IO.FileMode.Create)
                     Dim sw As New IO.StreamWriter(fp)
+                    Try
                     ' The first column is headed with the unique ID field's own name.
                     sw.WriteLine(PRM_UIDFIELD & "," & "TIME" & "," & "PNTCNT" & "," & "DENSITY")
                     Dim TagIndex As Integer
@@ -206,10 +209,12 @@ Namespace RENVILIA.AOExt
                         ' fails.
                         sw.Flush()
                     Next
+                    Finally
                     sw.Close()
                     sw = Nothing
                     fp.Close()
                     fp = Nothing
+                    End Try
                 End If
 
                 MsgLog.AddMessage("Processing complete.", SEMessageType.mtMessage)
