@@ -146,6 +146,7 @@ Partial Friend Class UICommandInterpreter
                         ' On failure this leaves early. Finally still releases the interface.
                         If Not GardaTia.RENVILIA.AOAnalysis.ModVectorTools.GetDataArrays2DFromFCI(FCI, nXFld, nYFld, dX, dY, False) Then
                             MsgLog.AddMessage("A problem was encountered while acquiring the data from the feature data source", SEMessageType.mtError)
+                            G_ERROR = True
                             Return
                         End If
                         RGraph.SetXData(dX, -9999)
