@@ -70,6 +70,11 @@ Partial Friend Class UICommandInterpreter
                 G_ERROR = True
             End If
 
+            If TableInt.Table Is Nothing Then
+                MsgLog.AddMessage("The input table has not been specified.", SEMessageType.mtError)
+                G_ERROR = True
+            End If
+
             ' Existing files are refused. FileMode.CreateNew below also throws if the file appears
             ' after this check.
             If File.Exists(sFile) Then
@@ -80,6 +85,7 @@ Partial Friend Class UICommandInterpreter
             If Not G_ERROR Then
 
                 curCursor = Nothing : currRow = Nothing
+                strmWriter = Nothing : strmOutput = Nothing
 
                 Dim sLine As String = ""
 
@@ -193,7 +199,9 @@ Partial Friend Class UICommandInterpreter
                     End If
 
                 Finally
-                    ' The cursor and row are released even when writing throws.
+                    ' The writer, stream, cursor and row are released even when writing throws.
+                    If strmWriter IsNot Nothing Then strmWriter.Close()
+                    If strmOutput IsNot Nothing Then strmOutput.Close()
                     ReleaseCOMObject(currRow)
                     ReleaseCOMObject(curCursor)
                 End Try
