@@ -71,6 +71,11 @@ Public Class ConversionGenerationTests
         Assert.Equal({"5,5 0,0 10,0", "20,0 20,10"}, ReadGeometries(Path.Combine(folder, "tracks.shp")).Select(AddressOf XY))
         Assert.Equal({1.0, 2.0}, Values(ReadAttributes(Path.Combine(folder, "tracks.shp")), "TRACK"))
         Assert.Equal({"5,5 0,0", "0,0 10,0", "20,0 20,10"}, ReadGeometries(Path.Combine(folder, "steps.shp")).Select(AddressOf XY))
+        ' A point without a shape is left out of its line.
+        WriteShapefile(Path.Combine(folder, "gaps.shp"), {"POINT(0 0)", "POINT EMPTY", "POINT(10 0)"},
+                       New Dictionary(Of String, Object()) From {{"TRACK", Column(1, 1, 1)}, {"SEQ", Column(1, 2, 3)}})
+        program.SubmitLicensed("convert.pointstolines(in=""gaps.shp"", out=""gapped.shp"", uidfield=""TRACK"", orderfield=""SEQ"");")
+        Assert.Equal({"0,0 10,0"}, ReadGeometries(Path.Combine(folder, "gapped.shp")).Select(AddressOf XY))
     End Sub
 
     <Fact>
@@ -188,6 +193,15 @@ Public Class ConversionGenerationTests
         Dim pts = ReadGeometries(Path.Combine(folder, "rnd.shp"))
         Assert.Equal(25, pts.Count)
         Assert.All(pts, Sub(p) Assert.True(p.Coordinate.X > 5 And p.Coordinate.X < 10 And p.Coordinate.Y > 0 And p.Coordinate.Y < 10, XY(p)))
+        ' Points in a polygon that cannot keep their distance stop after the allowed attempts.
+        program.Submit("setparameter(maxattempts=50);")
+        Try
+            log = program.SubmitLicensed("genrandompnts(in=""ponds.shp"", out=""crowd.shp"", n=5, mindist=100);")
+        Finally
+            program.Submit("setparameter(maxattempts=1000000);")
+        End Try
+        Assert.Contains("Unable to generate a valid random point within an acceptable number of attempts (50)", log)
+        Assert.Single(ReadGeometries(Path.Combine(folder, "crowd.shp")))
     End Sub
 
     <Fact>
@@ -257,6 +271,10 @@ Public Class ConversionGenerationTests
         Assert.Equal({40.0, 40.0}, plots.Select(Function(g) g.Area))
         Assert.Equal(New Envelope(-5, 5, -2, 2), plots(0).EnvelopeInternal)
         Assert.Equal({0.0, 1.0}, Values(ReadAttributes(Path.Combine(folder, "plots.shp")), "Ref_FID"))
+        ' A negative (clockwise) rotation turns the shape as well.
+        program.SubmitLicensed("genshapes(in=""pts.shp"", out=""turned.shp"", shape=""rectangle"", dim1=5, dim2=2, rotation=-90);")
+        Dim turned = ReadGeometries(Path.Combine(folder, "turned.shp"))(0).EnvelopeInternal
+        Assert.Equal({-2.0, 2.0, -5.0, 5.0}, {turned.MinX, turned.MaxX, turned.MinY, turned.MaxY}.Select(Function(v) Math.Round(v, 6)))
     End Sub
 
     <Fact>

@@ -46,6 +46,10 @@ Public Class MovementGraphNetworkTests
         Assert.Equal({5.0, 6.0, 6.0, -999.0}, rows.Select(Function(r) CDbl(r("SL"))))
         Assert.Equal({36.87, 0.0, 90.0, -999.0}, rows.Select(Function(r) System.Math.Round(CDbl(r("BR")), 2)))
         Assert.Equal({-999.0, -36.87, 90.0, -999.0}, rows.Select(Function(r) System.Math.Round(CDbl(r("TA")), 2)))
+        ' A path that doubles back on itself turns by 180 degrees.
+        WritePath("back.shp", 0, 0, 0, 5, 0, 0)
+        program.SubmitLicensed("movement.pathmetrics(in=""back.shp"", uidfield=""UID"", orderfield=""ORDER"", groupfield=""GRP"", turnanglefield=""TA"");")
+        Assert.Equal({-999.0, 180.0, -999.0}, ShapefileData.ReadAttributes(InFile("back.shp")).Select(Function(r) CDbl(r("TA"))))
     End Sub
 
     <Fact>

@@ -192,6 +192,27 @@ Public Class RCommandTests
     End Sub
 
     <Fact>
+    Public Sub RSampleKeepsTheOldFlagsOnABadWeightFieldAndWeightsByTheNamedField()
+        Dim folder As String = WorkingFolder("weighted")
+        WriteShapefile(Path.Combine(folder, "units.shp"), {"POINT(0 0)", "POINT(1 0)", "POINT(2 0)", "POINT(3 0)"}, New Dictionary(Of String, Object()) From {{"PICK", {1, 1, 0, 0}}, {"W", {0.0, 0.0, 1.0, 1.0}}})
+        Assert.Contains("The specified weight field could not be found.", program.SubmitLicensed("r.sample(in=""units.shp"", n=2, field=""PICK"", weightfield=""NONE"", overwrite=TRUE);"))
+        Assert.Equal({1.0, 1.0, 0.0, 0.0}, ReadAttributes(Path.Combine(folder, "units.shp")).Select(Function(r) Convert.ToDouble(r("PICK"))))
+        ' PICK comes before W, so replacing it moves W: only the two features weighted 1 can be drawn.
+        Assert.Contains("2 features sampled.", program.SubmitLicensed("r.sample(in=""units.shp"", n=2, field=""PICK"", weightfield=""W"", overwrite=TRUE);"))
+        Assert.Equal({0.0, 0.0, 1.0, 1.0}, ReadAttributes(Path.Combine(folder, "units.shp")).Select(Function(r) Convert.ToDouble(r("PICK"))))
+    End Sub
+
+    <Fact>
+    Public Sub RWriteDataToFieldMatchesTextIDs()
+        Dim folder As String = WorkingFolder("textuid")
+        WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(0 0)", "POINT(1 1)"}, New Dictionary(Of String, Object()) From {{"CODE", {"b", "a"}}})
+        program.Submit("r(ids <- c(""a"", ""b""));")
+        program.Submit("r(vals <- c(1.5, 2.5));")
+        Assert.Contains("Writing complete", program.SubmitLicensed("r.writedatatofield(out=""pts.shp"", uidfield=""CODE"", datafield=""VAL"", fieldtype=""DOUBLE"", ruid=""ids"", rvector=""vals"");"))
+        Assert.Equal({2.5, 1.5}, ReadAttributes(Path.Combine(folder, "pts.shp")).Select(Function(r) Convert.ToDouble(r("VAL"))))
+    End Sub
+
+    <Fact>
     Public Sub GraphLineColourIsTheOneSet()
         WriteShapefile(Path.Combine(WorkingFolder("linecol"), "pts.shp"), {"POINT(0 0)", "POINT(1 1)", "POINT(2 4)"}, New Dictionary(Of String, Object()) From {{"X", {0.0, 1.0, 2.0}}, {"Y", {0.0, 1.0, 4.0}}})
         program.Submit("r.graphsettings(linecol=""red"");")

@@ -96,6 +96,10 @@ Public Class RasterTests1
         Assert.Contains("New raster created", log)
         Assert.Equal({"ncols 3", "nrows 2", "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -2147483648",
                       "-2147483648 -2147483648 -2147483648", "-2147483648 -2147483648 -2147483648"}, Export("made\new.img"))
+        ' A double raster asked for as .tif, even with the pixel type before the name, becomes .img.
+        program.SubmitLicensed("raster.create(extent=c(0, 30, 0, 15), pixeltype=""DOUBLE"", out=""dbl.tif"", cellsize=10);")
+        Assert.True(File.Exists(Path.Combine(folder, "dbl.img")))
+        Assert.Contains("The cell size has not been specified.", program.SubmitLicensed("raster.create(extent=c(0, 30, 0, 15), out=""nocell.img"");"))
     End Sub
 
     <Fact>
@@ -109,6 +113,9 @@ Public Class RasterTests1
         Assert.Contains("slope", log)
         Assert.DoesNotContain("notes.txt", log)
         Assert.Contains("2 datasets found", log)
+        ' print=FALSE lists nothing; by default the list is printed once.
+        Assert.DoesNotContain("dem.img", program.SubmitLicensed("list.raster(in=""data"", variable=""found"", print=FALSE);"))
+        Assert.Single(Text.RegularExpressions.Regex.Matches(log, "slope"))
     End Sub
 
     <Fact>
@@ -242,6 +249,11 @@ Public Class RasterTests1
         Assert.Equal({"1 2", "3 4"}, Export("comb.img").Skip(6))
         ' The attribute table beside the raster: each code, its cell count and the class of each input.
         Assert.Equal({"Value=1,Count=1,RASTER1=1,RASTER2=5", "Value=2,Count=1,RASTER1=1,RASTER2=6", "Value=3,Count=1,RASTER1=2,RASTER2=5", "Value=4,Count=1,RASTER1=2,RASTER2=6"}, VatRows("comb.img"))
+        ' Overlap 0.4 to 4.8 is 4.4 cells high: the four output rows are taken from their own centres.
+        Import("cs.img", "ncols 1|nrows 5|xllcorner 0|yllcorner 0.4|cellsize 1", {"1", "1", "1", "1", "1"})
+        Import("co.img", "ncols 1|nrows 3|xllcorner 0|yllcorner 0|cellsize 1.6", {"7", "8", "9"})
+        program.SubmitLicensed("raster.combinethematic(in=""cs.img"", in2=""co.img"", out=""csco.img"");")
+        Assert.Equal({"yllcorner 0.4", "cellsize 1", "NODATA_value -32768", "1", "2", "2", "3"}, Export("csco.img").Skip(3))
     End Sub
 
     ''' <summary>The rows of a raster's attribute table (x.img.vat.dbf), each as Field=value pairs.</summary>

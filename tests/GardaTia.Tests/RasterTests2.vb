@@ -147,6 +147,10 @@ Public Class RasterTests2
         ' Densities are per 1000 x 1000 map units: the cells of 2 x 2 sum to the whole.
         Dim volume As Double = ReadRaster(folder, "kde.img").SelectMany(Function(r) r).Where(Function(v) v > 0).Sum() * 4 / 1000000.0
         Assert.InRange(volume, 0.98, 1.01)
+        ' Weighted points (Gaussian kernel, normalized) integrate to one as well.
+        WriteShapefile(Path.Combine(folder, "wpts.shp"), {"POINT(10 10)", "POINT(60 70)", "POINT(90 95)"}, New Dictionary(Of String, Object()) From {{"W", {1.0, 2.0, 5.0}}})
+        program.SubmitLicensed("kde(in=""wpts.shp"", out=""kdew.img"", cellsize=2, bandwidth=c(100, 100, 0), weightfield=""W"");")
+        Assert.InRange(ReadRaster(folder, "kdew.img").SelectMany(Function(r) r).Where(Function(v) v > 0).Sum() * 4 / 1000000.0, 0.98, 1.01)
     End Sub
 
     <Fact>
@@ -232,6 +236,9 @@ Public Class RasterTests2
         ' The two left columns: 1, 2, 4, 5, 7, 8.
         Dim row = ReadAttributes(Path.Combine(folder, "polys.shp"))(0)
         Assert.Equal({4.5, 1.0, 8.0, 6.0, 27.0}, {"MN", "MIN", "MAX", "CNT", "SUM"}.Select(Function(f) Convert.ToDouble(row(f))))
+        ' The median alone, with quantiles off.
+        program.SubmitLicensed("isectpolyrst(in=""polys.shp"", raster=""g.img"", metrics=""MED"", quantiles=FALSE, prefix=""Q"");")
+        Assert.Equal(4.5, Convert.ToDouble(ReadAttributes(Path.Combine(folder, "polys.shp"))(0)("QMED")))
     End Sub
 
     <Fact>

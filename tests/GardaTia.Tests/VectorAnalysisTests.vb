@@ -70,6 +70,10 @@ Public Class VectorAnalysisTests
         Assert.Equal({1.0}, Field("borders", "SRCUID"))
         Assert.Equal({2.0}, Field("borders", "NEIGHUID"))
         Assert.Equal(New Envelope(10, 10, 0, 10), Geometries("borders")(0).EnvelopeInternal)
+        ' Polygons that touch only at a corner share no border.
+        Shapes("corner", {SquareA, "POLYGON((-10 -10, -10 0, 0 0, 0 -10, -10 -10))"}, Col("PID", 1, 2))
+        Assert.Contains("0 shared border lines written.", program.SubmitLicensed("calc.sharedborders(in=""corner.shp"", out=""cborders.shp"", uidfield=""PID"");"))
+        Assert.Empty(Geometries("cborders"))
     End Sub
 
     <Fact>
@@ -108,6 +112,11 @@ Public Class VectorAnalysisTests
         Assert.Equal({50.0, 50.0}, g.Select(Function(x) x.Area))
         Assert.Equal({1.0, 1.0}, Field("land", "PID"))
         Assert.Equal({0.0, 15.0}, g.Select(Function(x) x.EnvelopeInternal.MinX).OrderBy(Function(x) x))
+        ' A feature that two neighbouring clip polygons cover only together is deleted as well.
+        Shapes("strip", {"POLYGON((2 2, 2 8, 18 8, 18 2, 2 2))", SquareD}, Col("PID", 1, 2))
+        Shapes("pair", {SquareA, SquareB})
+        program.SubmitLicensed("geom.difference(in=""strip.shp"", clip=""pair.shp"");")
+        Assert.Equal({2.0}, Field("strip", "PID"))
     End Sub
 
     <Fact>
