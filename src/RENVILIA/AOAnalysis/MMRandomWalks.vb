@@ -591,10 +591,6 @@ Friend Class MMRandomWalks
       If Not sr Is Nothing Then sr.Close()
       If Not fs Is Nothing Then fs.Close()
     End Try
-    sr.Close()
-    sr = Nothing
-    fs.Close()
-    fs = Nothing
     ' Trims the arrays to the Idx terms read. With no raster lines they become empty arrays.
     ReDim Preserve RRResSPDF(Idx - 1)
     ReDim Preserve Coef(Idx - 1)

@@ -865,11 +865,7 @@ Friend Class RTKDE
                                 ' Normalizing also divides by the point count. Without weights the
                                 ' surface then integrates to one times dMult. Unnormalized, it
                                 ' integrates to the number of points times dMult.
-                                If bWeights Then
-                                    AOCal = 1 / (2 * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
-                                Else
-                                    AOCal = 1 / (2 * CC.Count * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
-                                End If
+                                AOCal = 1 / (2 * If(bWeights, 1, CC.Count) * dWeightSum * Math.PI * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
                             Else
                                 AOCal = 1 / (2 * Math.PI * dWeightSum * (SDX) * (SDY) * (1 - (R ^ 2)) ^ 0.5)
                             End If
