@@ -170,6 +170,10 @@ Friend Class UIOutputWriter
             bDeleteOutputOnSessionClose = False
             Return sFolder & "\" & sFile
         Catch ex As Exception
+            If SW Is Nothing Then
+                FS = New FileStream(sFolder & "\" & sFile, FileMode.Append, FileAccess.Write)
+                SW = New StreamWriter(FS)
+            End If
             ShowErrorMessage(ex)
         End Try
         Return ""
@@ -509,7 +513,7 @@ Friend Class UIOutputWriter
         Dim SW2 As New StreamWriter(FS2)
 
         SW2.WriteLine("body {font-family:Verdana,Arial,Helvetica,Sans-Serif; font-size:" & FontSize & "; font-weight:normal; margin-left:10; margin-right:10; background-color:" & colBackground & "}")
-        SW2.WriteLine("A {font-family:Verdana,Arial,Helvetica,Sans-Serif; color=" & colLink & "; font-size:" & FontSize & "}")
+        SW2.WriteLine("A {font-family:Verdana,Arial,Helvetica,Sans-Serif; color:" & colLink & "; font-size:" & FontSize & "}")
         SW2.WriteLine("p {font-family:Verdana,Arial,Helvetica,Sans-Serif; font-size:" & FontSize & "}")
         SW2.WriteLine("p.warning {color:" & colWarn & "}")
         SW2.WriteLine("p.error {color:" & colErr & "}")
@@ -567,7 +571,7 @@ Friend Class UIOutputWriter
 
         Dim fs1 As FileStream
         Dim sw1 As StreamWriter
-        fs1 = New FileStream(sHome & "\sme_settings.ini", FileMode.OpenOrCreate)
+        fs1 = New FileStream(sHome & "\sme_settings.ini", FileMode.Create)
         sw1 = New StreamWriter(fs1)
 
         sw1.WriteLine("[BACKGROUND]")
@@ -580,6 +584,8 @@ Friend Class UIOutputWriter
         sw1.WriteLine(colErr)
         sw1.WriteLine("[WARN]")
         sw1.WriteLine(colWarn)
+        sw1.WriteLine("[INFO]")
+        sw1.WriteLine(colInfo)
         sw1.WriteLine("[TEXT]")
         sw1.WriteLine(colText)
         sw1.WriteLine("[SYNTAX]")
