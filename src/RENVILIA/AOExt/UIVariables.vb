@@ -78,7 +78,7 @@ Friend Class UIVariables
             If VarName(i) = VariableName Then
                 ' Drops the leading "c(". For "c(4,5,8)" this leaves "4,5,8" after the closing
                 ' parenthesis is removed, which gives 3 elements.
-                V = VarValue(i).Substring(2).Trim
+                V = If(VarValue(i).Length >= 2, VarValue(i).Substring(2), "").Trim
                 If V.EndsWith(")") Then
                     V = V.Substring(0, V.Length - 1)
                     VElemts = Split(V, ",")
