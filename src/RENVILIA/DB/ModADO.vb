@@ -28,6 +28,7 @@ Module ModADO
                 Throw
             End If
         Finally
+            ReleaseCOMObject(cat)
             cat = Nothing
         End Try
 
