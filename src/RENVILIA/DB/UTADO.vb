@@ -42,7 +42,7 @@ Friend Class UTADO
             ' otherwise it propagates.
             If G_DEBUG Then ShowErrorMessage(ex) Else Throw
         Finally
-            If Cn.State & ConnectionState.Open Then Cn.Close()
+            If Cn IsNot Nothing AndAlso Cn.State & ConnectionState.Open Then Cn.Close()
         End Try
         Return TName
     End Function
@@ -98,7 +98,7 @@ Friend Class UTADO
             G_ERROR = True
             If G_DEBUG Then ShowErrorMessage(ex) Else Throw
         Finally
-            If Cn.State & ConnectionState.Open Then Cn.Close()
+            If Cn IsNot Nothing AndAlso Cn.State & ConnectionState.Open Then Cn.Close()
         End Try
         Return tSummary
     End Function
@@ -140,7 +140,7 @@ Friend Class UTADO
             G_ERROR = True
             If G_DEBUG Then ShowErrorMessage(ex) Else Throw
         Finally
-            If Cn.State & ConnectionState.Open Then Cn.Close()
+            If Cn IsNot Nothing AndAlso Cn.State & ConnectionState.Open Then Cn.Close()
         End Try
         Return sList
     End Function
@@ -222,7 +222,7 @@ Friend Class UTADO
             G_ERROR = True
             If G_DEBUG Then ShowErrorMessage(ex) Else Throw
         Finally
-            If Cn.State & ConnectionState.Open Then Cn.Close()
+            If Cn IsNot Nothing AndAlso Cn.State & ConnectionState.Open Then Cn.Close()
         End Try
         Return TimeSeries
     End Function
