@@ -30,6 +30,7 @@ Namespace RENVILIA.Epi
                 Locs = Value
                 DM = CalcDistanceMatrix(Locs, 1)
                 bBMCalculated = False
+                bKCalculated = False
             End Set
         End Property
         Friend ReadOnly Property DistanceMatrix() As System.Array
@@ -41,6 +42,7 @@ Namespace RENVILIA.Epi
         Friend WriteOnly Property R0_Constant() As Double
             Set(ByVal Value As Double)
                 dR0 = Value
+                bKCalculated = False
             End Set
         End Property
         ''' <summary>
@@ -50,6 +52,7 @@ Namespace RENVILIA.Epi
         Friend WriteOnly Property R0_Variable() As Array
             Set(ByVal Value As System.Array)
                 R0 = Value : dR0 = -1
+                bKCalculated = False
             End Set
         End Property
 
@@ -73,12 +76,14 @@ Namespace RENVILIA.Epi
         Friend WriteOnly Property DispersalProb_Exponential() As Double
             Set(ByVal Value As Double)
                 bDP_Exp = True : dDP_Exp = Value
+                bBMCalculated = False : bKCalculated = False
             End Set
         End Property
 
         Friend WriteOnly Property DeathRate() As Double
             Set(ByVal Value As Double)
                 rD = Value
+                bKCalculated = False
             End Set
         End Property
 
@@ -95,13 +100,13 @@ Namespace RENVILIA.Epi
         Private Sub CalcBM()
             Dim i As Integer, j As Integer
 
-            ReDim BM(Locs.GetLength(0), Locs.GetLength(0))
+            ReDim BM(Locs.GetLength(0) - 1, Locs.GetLength(0) - 1)
             ' Only exponential dispersal is computed, as beta = exp(-rate * distance). For
             ' example, rate 0.001 and distance 500 give exp(-0.5) ≈ 0.607. If
             ' DispersalProb_Exponential was never set, BM stays all zeros.
             If bDP_Exp Then
-                For i = 0 To Locs.GetLength(0)
-                    For j = 0 To Locs.GetLength(0)
+                For i = 0 To Locs.GetLength(0) - 1
+                    For j = 0 To Locs.GetLength(0) - 1
                         BM(i, j) = System.Math.Exp(-dDP_Exp * DM(i, j)) : BM(j, i) = BM(i, j)
                     Next j
                 Next i
@@ -113,7 +118,7 @@ Namespace RENVILIA.Epi
             Dim i As Integer, j As Integer, dTemp As Double, dR0_Temp As Double = dR0
             If Not bBMCalculated Then CalcBM()
 
-            ReDim K(Locs.GetLength(0))
+            ReDim K(Locs.GetLength(0) - 1)
             For i = 0 To BM.GetUpperBound(0)
                 If dR0 = -1 Then dR0_Temp = R0(i)
                 dTemp = 0
