@@ -84,6 +84,8 @@ Namespace RENVILIA.Epi
                     ' run.
                     rI = initrI
                     N = nS + nE + nI
+                    b = 1 / (rI * nS * nI / N + rDD * nI + rEI * nE)
+                    w = New Math.Exponential(b)
                     currTime = 0
                     MaxI = nI
                     NewInf = nI
@@ -91,8 +93,8 @@ Namespace RENVILIA.Epi
                     TotDead = 0
                     If nI > 0 Then bIsInfected = True Else bIsInfected = False
                     Do While nI + nE <> 0
-                        ' The wait is drawn from w as set at the end of the previous pass, with
-                        ' argument 1/rTot.
+                        ' The wait is drawn from w as set at the start of the run or at the end of
+                        ' the previous pass, with argument 1/rTot.
                         t = w.NextValue()
                         currTime += t
                         ' Once past SwitchTime, the second rate holds for the rest of this run.
