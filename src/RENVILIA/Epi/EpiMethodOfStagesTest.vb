@@ -64,7 +64,7 @@ Namespace RENVILIA.Epi
                 ' the columns aligned with the header.
                 sLine = ""
                 For j = 0 To M - 1
-                    sLine &= "," & Results(i, j)
+                    sLine &= "," & Results(i, j).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Next
                 sw.WriteLine(i + 1 & sLine)
             Next
