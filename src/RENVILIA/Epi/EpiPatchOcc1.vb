@@ -213,14 +213,17 @@ Namespace RENVILIA.Epi
                     ' Holds at most 1001 data rows. A longer file raises an exception, which the
                     ' Catch below turns into the fatal flag.
                     Dim sData(1000) As String
-                    While Not SR.EndOfStream
-                        sData(nv) = SR.ReadLine
-                        nv += 1
-                    End While
-                    SR.Close()
-                    SR = Nothing
-                    FS.Close()
-                    FS = Nothing
+                    Try
+                        While Not SR.EndOfStream
+                            sData(nv) = SR.ReadLine
+                            nv += 1
+                        End While
+                    Finally
+                        SR.Close()
+                        SR = Nothing
+                        FS.Close()
+                        FS = Nothing
+                    End Try
 
                     ReDim PID(nv - 1)
                     ReDim PName(nv - 1)
@@ -259,13 +262,14 @@ Namespace RENVILIA.Epi
 
                     ' Read in occupancy information if available
                     Dim sVals2() As String, bMatchFound As Boolean
+                    ReDim Occ(nv - 1, nt - 1)
                     If File.Exists(FileOccupancy) Then
                         FS = New FileStream(FileOccupancy, FileMode.Open)
                         SR = New StreamReader(FS)
+                        Try
                         ' Each record is "time,name", with time 1-based. Any other field count is
                         ' logged and skipped.
                         SR.ReadLine()
-                        ReDim Occ(nv - 1, nt - 1)
                         While Not SR.EndOfStream
                             sLine = SR.ReadLine()
                             sVals2 = sLine.Split(",")
@@ -291,10 +295,12 @@ Namespace RENVILIA.Epi
                                     SEMessageType.mtError)
                             End If
                         End While
+                        Finally
                         SR.Close()
                         SR = Nothing
                         FS.Close()
                         FS = Nothing
+                        End Try
                     End If
 
                     ' Counts the observed patch-time cells. Calculate later produces the simulated
@@ -343,14 +349,17 @@ Namespace RENVILIA.Epi
                     SR.ReadLine()
                     nv = 0
                     Dim sData(1000) As String
-                    While Not SR.EndOfStream
-                        sData(nv) = SR.ReadLine
-                        nv += 1
-                    End While
-                    SR.Close()
-                    SR = Nothing
-                    FS.Close()
-                    FS = Nothing
+                    Try
+                        While Not SR.EndOfStream
+                            sData(nv) = SR.ReadLine
+                            nv += 1
+                        End While
+                    Finally
+                        SR.Close()
+                        SR = Nothing
+                        FS.Close()
+                        FS = Nothing
+                    End Try
 
                     ReDim PID(nv - 1)
                     ReDim PName(nv - 1)
