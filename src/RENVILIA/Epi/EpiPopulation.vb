@@ -373,6 +373,11 @@ Friend Class EpiPopulation
                 CurrI(IStages) -= 1
                 CurrN -= 1
 
+                If (bInOutbreak) AndAlso (CurrE(EStages) = 0) AndAlso (CurrI(IStages) = 0) Then
+                    OutbreakEnd(OutbreakCnt - 1) = t
+                    bInOutbreak = False
+                End If
+
                 bDecremented = True
 
                 Exit For
@@ -490,7 +495,7 @@ Friend Class EpiPopulation
                 End If
             End If
         Catch ex As Exception
-            MsgBox("Fromstage, stagecnts, estages, outbreakcnt: " & FromStage & ", " & CurrI(0) & ", " & CurrI(1) & ", " & CurrI(2) & ", " & CurrI(3) & ", " & CurrE(1) & ", " & OutbreakCnt)
+            MsgBox("Fromstage, stagecnts, estages, outbreakcnt: " & FromStage & ", " & String.Join(", ", Array.ConvertAll(CurrI, Function(x As Integer) x.ToString())) & ", " & CurrE(1) & ", " & OutbreakCnt)
             Call ShowErrorMessage(ex)
         End Try
     End Sub
@@ -518,7 +523,7 @@ Friend Class EpiPopulation
         Caller = 13
         Call SetSimTime(t)
 
-        If (FromStage < (VStages - 1)) Then
+        If (FromStage < VStages) Then
             CurrV(FromStage - 1) = CurrV(FromStage - 1) - 1
             CurrV(FromStage) = CurrV(FromStage) + 1
         Else
