@@ -81,11 +81,12 @@ Namespace RENVILIA.Epi
                 'Perform the calculation for each iteration
                 For i = 0 To Iters - 1
                     'update percentages
-                    PctDone = CInt(Int(i * 100 / (Iters - 1)))
+                    PctDone = CInt(Int(i * 100 / System.Math.Max(Iters - 1, 1)))
                     'initialize variables for new simulation
                     nS = initnS
                     nI = initnI
                     nE = initnE
+                    N = initnS + initnI + initnE
                     aPLog(i) = New EventLogSimpleSEIRV
                     ' Each run's log starts with the initial counts at time 0.
                     aPLog(i).AddValues(0, nS, nE, nI, 0, 0)
@@ -151,8 +152,9 @@ Namespace RENVILIA.Epi
                                 End If
                                 '4. External Infection
                             ElseIf runningtotalR < cRates(3) Then
-                                If nI > 0 Then
-                                    nI = nI - 1
+                                If nS > 0 Then
+                                    nS = nS - 1
+                                    nI = nI + 1
                                     Exit_Flag = True
                                 End If
                             Else
@@ -355,7 +357,7 @@ Namespace RENVILIA.Epi
             AWPMO(0) = EpiFunctions.AWProbabilityMajorOutbreak(RBeta * InitN, RInfection, IStages, ExpArr, InfArr)
             TimeToFirstFadeout = -1
             TimeToExtinction = -1
-            MaxI = 0
+            MaxI = CurrentI
             TimeToMaxI = 0
 
             nTraces = 5 + (EStages * 2) + (IStages * 2)
