@@ -66,6 +66,7 @@ Friend Class EpiSOOController : Inherits BTProgressMonitor
          ByVal BailoutTime As Double) As Integer
     ' Result arrays are sized from Iterations, which must be set first.
     ReDim TransCnt(Iters - 1) : ReDim SimDeathTimes(Iters - 1) : ReDim SimAWPMO(Iters - 1)
+    bErrorCondition = False
     Try
       Dim i As Integer, j As Integer, nDeathCnt As Long
       Dim pEpiSEIR As EpiSEIRStartOfOutbreak
@@ -105,9 +106,10 @@ Friend Class EpiSOOController : Inherits BTProgressMonitor
     End Try
   End Function
   Friend Sub WriteOutputA() 'Time series generation...
+    Dim pStream As System.IO.FileStream = Nothing, pSW As System.IO.StreamWriter = Nothing
     Try
-      Dim pStream As New System.IO.FileStream(sOutFolder & "\deathtimes" & sSuffix & ".csv", IO.FileMode.Create)
-      Dim pSW As New System.IO.StreamWriter(pStream)
+      pStream = New System.IO.FileStream(sOutFolder & "\deathtimes" & sSuffix & ".csv", IO.FileMode.Create)
+      pSW = New System.IO.StreamWriter(pStream)
       Dim stg As String = "", i, j As Integer
       stg = "ITER"
       ' With TargetDeathCnt = 3 the header is ITER,TIME1,TIME2,TIME3,INTVL1_2,INTVL2_3.
@@ -115,6 +117,7 @@ Friend Class EpiSOOController : Inherits BTProgressMonitor
       For i = 2 To TargetDeathCnt : stg &= ",INTVL" & i - 1 & "_" & i : Next i
       pSW.WriteLine(stg) : pSW.Flush()
       For i = 0 To Iters - 1
+        If SimDeathTimes(i) Is Nothing Then Exit For
         stg = i + 1
         'Write the death time...
         For j = 0 To TargetDeathCnt - 1
@@ -141,17 +144,22 @@ Friend Class EpiSOOController : Inherits BTProgressMonitor
       pSW.Close() : pSW = Nothing : pStream.Close() : pStream = Nothing
     Catch ex As Exception
       ShowErrorMessage(ex)
+    Finally
+      If pSW IsNot Nothing Then pSW.Close()
+      If pStream IsNot Nothing Then pStream.Close()
     End Try
   End Sub
   Friend Sub WriteOutputB(ByVal MaxDeaths As Integer) 'Awaiting mortal outcme...
+    Dim pStream As System.IO.FileStream = Nothing, pSW As System.IO.StreamWriter = Nothing
     Try
-      Dim pStream As New System.IO.FileStream(sOutFolder & "\awpmo" & sSuffix & ".csv", IO.FileMode.Create)
-      Dim pSW As New System.IO.StreamWriter(pStream)
+      pStream = New System.IO.FileStream(sOutFolder & "\awpmo" & sSuffix & ".csv", IO.FileMode.Create)
+      pSW = New System.IO.StreamWriter(pStream)
       Dim stg As String = "", i, j As Integer
       stg = "ITER,TRANSCNT"
       For i = 1 To MaxDeaths : stg &= ",PRD" & i : Next i
       pSW.WriteLine(stg) : pSW.Flush()
       For i = 0 To Iters - 1
+        If SimAWPMO(i) Is Nothing Then Exit For
         stg = (i + 1) & "," & TransCnt(i)
         For j = 1 To MaxDeaths
           ' Columns PRD1 onward read from index 1, so index 0 is never written. Positions beyond
@@ -167,6 +175,9 @@ Friend Class EpiSOOController : Inherits BTProgressMonitor
       pSW.Close() : pSW = Nothing : pStream.Close() : pStream = Nothing
     Catch ex As Exception
       ShowErrorMessage(ex)
+    Finally
+      If pSW IsNot Nothing Then pSW.Close()
+      If pStream IsNot Nothing Then pStream.Close()
     End Try
   End Sub
 End Class
