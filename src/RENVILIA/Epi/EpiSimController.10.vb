@@ -49,10 +49,14 @@ Partial Friend Class EpiSimController
         Dim TransFader As Long
         Dim SampleRowIdx As Integer
         Dim idx As Integer
+        Dim SampleOutputStream As FileStream
+        Dim SampleOutputWriter As StreamWriter
 
         EpiSim = Nothing
         MyStream = Nothing
         MyStreamWriter = Nothing
+        SampleOutputStream = Nothing
+        SampleOutputWriter = Nothing
 
         Rand = New GardaTia.RENVILIA.Math.RandomNumberGenerator
         bSameBeta = False
@@ -128,8 +132,6 @@ Partial Friend Class EpiSimController
 
             SumRowIdx = 1
 
-            Dim SampleOutputStream As FileStream
-            Dim SampleOutputWriter As StreamWriter
             SampleOutputStream = Nothing
             SampleOutputWriter = Nothing
 
@@ -213,6 +215,7 @@ Partial Friend Class EpiSimController
                 ' always below NParticles inside the loop, so Weights(ParticleCount) stays in
                 ' range.
                 SampleOutputWriter.WriteLine(SumRowIdx & "," & Model & "," & Mu & "," & Beta & "," & Weights(ParticleCount) & "," & SumSq)
+                SumRowIdx = SumRowIdx + 1
 
                 ' Acceptance is inclusive: a fit exactly equal to Epsilon is kept.
                 If SumSq <= Epsilon Then        'candidate sample occurs
@@ -277,6 +280,15 @@ Partial Friend Class EpiSimController
                     MyStreamWriter = Nothing
                     MyStream.Close() 'clean up 
                     MyStream = Nothing
+                Catch ex As Exception
+                End Try
+            End If
+            If (Not SampleOutputWriter Is Nothing) Then
+                Try
+                    SampleOutputWriter.Close()
+                    SampleOutputWriter = Nothing
+                    SampleOutputStream.Close()
+                    SampleOutputStream = Nothing
                 Catch ex As Exception
                 End Try
             End If
