@@ -24,16 +24,16 @@ Partial Friend Class EpiSimController
     ''' already stored stay as they are.
     ''' </summary>
     Private Sub CalculateStatisticsB()
+        Dim fs As FileStream = Nothing
+        Dim sr As StreamReader = Nothing
         Try
             Dim iLoops As Integer
             Dim iLoopSize As Integer = 100
             Dim TimeStepResults() As Integer
             Dim data(,) As Integer
-            Dim fs As FileStream
             Dim i, j, k, m As Integer
             Dim lData As Integer
             Dim fields() As String
-            Dim sr As StreamReader
             Dim iOffset As Integer
             ' Pass count for n time steps is Int(n / 100) + 1. For 250 steps that is 3 passes of
             ' 100, 100 and 50 columns. For exactly 200 steps it is also 3, and the last pass gets
@@ -106,14 +106,16 @@ Partial Friend Class EpiSimController
                     ' The column order 0..7 (mean, std dev, min, max, lower and upper quantile,
                     ' median, std err) must match the header written in WriteOutputB. m2 keeps
                     ' counting across passes, so row m2 lines up with SimTime(m2).
-                    StatsS(m2, 0) = Stats.Mean
-                    StatsS(m2, 1) = Stats.StdDev
-                    StatsS(m2, 2) = Stats.Minimum
-                    StatsS(m2, 3) = Stats.Maximum
-                    StatsS(m2, 4) = Stats.QuantileLower
-                    StatsS(m2, 5) = Stats.QuantileUpper
-                    StatsS(m2, 6) = Stats.Median
-                    StatsS(m2, 7) = Stats.StdErr
+                    If bS Then
+                        StatsS(m2, 0) = Stats.Mean
+                        StatsS(m2, 1) = Stats.StdDev
+                        StatsS(m2, 2) = Stats.Minimum
+                        StatsS(m2, 3) = Stats.Maximum
+                        StatsS(m2, 4) = Stats.QuantileLower
+                        StatsS(m2, 5) = Stats.QuantileUpper
+                        StatsS(m2, 6) = Stats.Median
+                        StatsS(m2, 7) = Stats.StdErr
+                    End If
                     m2 += 1
                     Application.DoEvents()
                 Next
@@ -200,14 +202,16 @@ Partial Friend Class EpiSimController
                         TimeStepResults(k) = data(k, j)
                     Next
                     Stats.InputData(TimeStepResults, True, 0.025)
-                    StatsI(m2, 0) = Stats.Mean
-                    StatsI(m2, 1) = Stats.StdDev
-                    StatsI(m2, 2) = Stats.Minimum
-                    StatsI(m2, 3) = Stats.Maximum
-                    StatsI(m2, 4) = Stats.QuantileLower
-                    StatsI(m2, 5) = Stats.QuantileUpper
-                    StatsI(m2, 6) = Stats.Median
-                    StatsI(m2, 7) = Stats.StdErr
+                    If bI Then
+                        StatsI(m2, 0) = Stats.Mean
+                        StatsI(m2, 1) = Stats.StdDev
+                        StatsI(m2, 2) = Stats.Minimum
+                        StatsI(m2, 3) = Stats.Maximum
+                        StatsI(m2, 4) = Stats.QuantileLower
+                        StatsI(m2, 5) = Stats.QuantileUpper
+                        StatsI(m2, 6) = Stats.Median
+                        StatsI(m2, 7) = Stats.StdErr
+                    End If
                     m2 += 1
                     Application.DoEvents()
                 Next
@@ -249,14 +253,16 @@ Partial Friend Class EpiSimController
                         If (TimeStepResults(m) = 0) Then k += 1
                     Next
                     Stats.InputData(TimeStepResults, True, 0.025)
-                    StatsN(m2, 0) = Stats.Mean
-                    StatsN(m2, 1) = Stats.StdDev
-                    StatsN(m2, 2) = Stats.Minimum
-                    StatsN(m2, 3) = Stats.Maximum
-                    StatsN(m2, 4) = Stats.QuantileLower
-                    StatsN(m2, 5) = Stats.QuantileUpper
-                    StatsN(m2, 6) = Stats.Median
-                    StatsN(m2, 7) = Stats.StdErr
+                    If bN Then
+                        StatsN(m2, 0) = Stats.Mean
+                        StatsN(m2, 1) = Stats.StdDev
+                        StatsN(m2, 2) = Stats.Minimum
+                        StatsN(m2, 3) = Stats.Maximum
+                        StatsN(m2, 4) = Stats.QuantileLower
+                        StatsN(m2, 5) = Stats.QuantileUpper
+                        StatsN(m2, 6) = Stats.Median
+                        StatsN(m2, 7) = Stats.StdErr
+                    End If
                     ' "/" is floating-point division, so there is no integer truncation. For
                     ' example, 30 zero totals out of 200 runs gives 0.15.
                     ExtinctionProp(m2) = k / Iters
@@ -309,6 +315,9 @@ Partial Friend Class EpiSimController
 
         Catch ex As Exception
             Call Initialization.ShowErrorMessage(ex)     ' handles any suprises.
+        Finally
+            If sr IsNot Nothing Then sr.Close()
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Sub
 #End Region
