@@ -253,6 +253,11 @@ Namespace RENVILIA.Epi
           ' Tested only between iterations, after this iteration's rows are written, so a long
           ' Calculate call is not interrupted.
           If (G_CANCEL_ALL_PROCESSING = True) Then
+            swn.Close()
+            swe.Close()
+            swi.Close()
+            sws.Close()
+            swp.Close()
             RunSEIR = 0
             Exit Function
           End If
@@ -477,6 +482,12 @@ Namespace RENVILIA.Epi
           Application.DoEvents()
 
           If (G_CANCEL_ALL_PROCESSING = True) Then
+            swn.Close()
+            swe.Close()
+            swi.Close()
+            sws.Close()
+            swp.Close()
+            swd.Close()
             RunSEIRDeaths = 0
             Exit Function
           End If
