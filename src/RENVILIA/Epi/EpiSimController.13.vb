@@ -27,18 +27,23 @@ Partial Friend Class EpiSimController
     ' The "_raw" text is appended straight to the folder string, so an output folder of "C:\out"
     ' writes "C:\out_raw\rawsuscb.csv". That folder must already exist. FileMode.Create overwrites
     ' earlier results.
-    Dim pSStream As New System.IO.FileStream(sOutFolder & "_raw\rawsuscb" & sSuffix & ".csv", IO.FileMode.Create)
-    Dim pSSW As New System.IO.StreamWriter(pSStream)
-    Dim pERStream As New System.IO.FileStream(sOutFolder & "_raw\rawrecb" & sSuffix & ".csv", IO.FileMode.Create)
-    Dim pERSW As New System.IO.StreamWriter(pERStream)
-    Dim pISStream As New System.IO.FileStream(sOutFolder & "_raw\rawinfb" & sSuffix & ".csv", IO.FileMode.Create)
-    Dim pISSW As New System.IO.StreamWriter(pISStream)
-    Dim pNStream As New System.IO.FileStream(sOutFolder & "_raw\rawnb" & sSuffix & ".csv", IO.FileMode.Create)
-    Dim pNSW As New System.IO.StreamWriter(pNStream)
-    Dim pPersStream As New IO.FileStream(sOutFolder & "_raw\rawpersb" & sSuffix & ".csv", IO.FileMode.Create)
-    Dim pPersSW As New IO.StreamWriter(pPersStream)
-    bS = True : bE = False : bI = True : bN = True
+    Dim pSStream As System.IO.FileStream = Nothing, pSSW As System.IO.StreamWriter = Nothing
+    Dim pERStream As System.IO.FileStream = Nothing, pERSW As System.IO.StreamWriter = Nothing
+    Dim pISStream As System.IO.FileStream = Nothing, pISSW As System.IO.StreamWriter = Nothing
+    Dim pNStream As System.IO.FileStream = Nothing, pNSW As System.IO.StreamWriter = Nothing
+    Dim pPersStream As IO.FileStream = Nothing, pPersSW As IO.StreamWriter = Nothing
     Try
+      pSStream = New System.IO.FileStream(sOutFolder & "_raw\rawsuscb" & sSuffix & ".csv", IO.FileMode.Create)
+      pSSW = New System.IO.StreamWriter(pSStream)
+      pERStream = New System.IO.FileStream(sOutFolder & "_raw\rawrecb" & sSuffix & ".csv", IO.FileMode.Create)
+      pERSW = New System.IO.StreamWriter(pERStream)
+      pISStream = New System.IO.FileStream(sOutFolder & "_raw\rawinfb" & sSuffix & ".csv", IO.FileMode.Create)
+      pISSW = New System.IO.StreamWriter(pISStream)
+      pNStream = New System.IO.FileStream(sOutFolder & "_raw\rawnb" & sSuffix & ".csv", IO.FileMode.Create)
+      pNSW = New System.IO.StreamWriter(pNStream)
+      pPersStream = New IO.FileStream(sOutFolder & "_raw\rawpersb" & sSuffix & ".csv", IO.FileMode.Create)
+      pPersSW = New IO.StreamWriter(pPersStream)
+      bS = True : bE = False : bI = True : bN = True
       StatusMessage = "Simulating..."
       For i = 0 To Iters - 1
         ' Percentage of iterations started. With Iters = 4, the first pass reports 25.
@@ -107,6 +112,16 @@ Partial Friend Class EpiSimController
     Finally
       ' Progress is reset on success, on cancel and on error.
       Me.InformProgress(0)
+      If pSSW IsNot Nothing Then pSSW.Close()
+      If pSStream IsNot Nothing Then pSStream.Close()
+      If pERSW IsNot Nothing Then pERSW.Close()
+      If pERStream IsNot Nothing Then pERStream.Close()
+      If pISSW IsNot Nothing Then pISSW.Close()
+      If pISStream IsNot Nothing Then pISStream.Close()
+      If pNSW IsNot Nothing Then pNSW.Close()
+      If pNStream IsNot Nothing Then pNStream.Close()
+      If pPersSW IsNot Nothing Then pPersSW.Close()
+      If pPersStream IsNot Nothing Then pPersStream.Close()
     End Try
   End Function
 End Class 'EpiSimController...
