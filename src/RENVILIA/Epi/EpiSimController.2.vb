@@ -494,6 +494,11 @@ Namespace RENVILIA.Epi
                 Throw
             Finally
                 Me.InformProgress(0)
+                If fSout IsNot Nothing Then fSout.Close()
+                If fEout IsNot Nothing Then fEout.Close()
+                If fIout IsNot Nothing Then fIout.Close()
+                If fNout IsNot Nothing Then fNout.Close()
+                If fPout IsNot Nothing Then fPout.Close()
 
             End Try
         End Function
