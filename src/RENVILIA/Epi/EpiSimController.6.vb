@@ -86,6 +86,8 @@ Partial Class EpiSimController
 
         Dim ParticleFile As FileStream = Nothing
         Dim ParticleStream As StreamWriter = Nothing
+        Dim initialsampleStream As FileStream = Nothing
+        Dim initialsampleWriter As StreamWriter = Nothing
 
 
         Try
@@ -97,9 +99,9 @@ Partial Class EpiSimController
 
             NSMCStages = Epsilon.GetUpperBound(0)
 
-            ' M layout per particle and stage: 0 is HIModel, 1 is rho, 2 is fit, 3 is trans model
-            ' and 4 is beta.
-            ReDim M(5, NParticles - 1, NSMCStages)
+            ' M layout per particle and stage: 0 is HIModel, 1 is rho, 2 is fit, 3 is trans model,
+            ' 4 is beta, and 6 to 10 are the densities of later stages.
+            ReDim M(10, NParticles - 1, NSMCStages)
             ReDim W(NParticles - 1, NSMCStages)
 
             '1. resample from the model space. We just need to do it once.
@@ -131,8 +133,6 @@ Partial Class EpiSimController
                     '2. generate prior distribution (stage 0) 
                     n = 1
 
-                    Dim initialsampleStream As FileStream = Nothing
-                    Dim initialsampleWriter As StreamWriter = Nothing
                     initialsampleStream = New FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", FileMode.Create)
                     initialsampleWriter = New StreamWriter(initialsampleStream)
 
@@ -349,6 +349,9 @@ Partial Class EpiSimController
                             M(2, ParticlesAccepted, nStage) = dBestFit
                             M(3, ParticlesAccepted, nStage) = InitialTransModel
                             M(4, ParticlesAccepted, nStage) = dBeta
+                            For nIter = 0 To 4
+                                M(6 + nIter, ParticlesAccepted, nStage) = SimulatedTraj(nIter)
+                            Next
 
                             'first, calculate the sum( W_i^p *  K_rho(r_n, r^(i_p)_(t-1))
 
@@ -412,15 +415,12 @@ Partial Class EpiSimController
                         For fld = 6 To M.GetUpperBound(0)
                             ssmp = ssmp & "," & CStr(M(fld, nParticle, nStage))
                         Next
-                        ' Rows are written after normalization. The DENS columns repeat the
-                        ' histogram of the last simulated draw on every row.
+                        ' Rows are written after normalization. The DENS columns hold each
+                        ' particle's own histogram.
                         ParticleStream.WriteLine(nParticle & "," & M(0, nParticle, nStage) & "," & _
                                                        M(1, nParticle, nStage) & "," & M(3, nParticle, nStage) & "," & _
                                                        M(4, nParticle, nStage) & "," & W(nParticle, nStage) & "," & _
-                                                       M(2, nParticle, nStage) & "," & _
-                                                      SimulatedTraj(0) & "," & _
-                                                       SimulatedTraj(1) & "," & SimulatedTraj(2) & "," & _
-                                                       SimulatedTraj(3) & "," & SimulatedTraj(4))
+                                                       M(2, nParticle, nStage) & ssmp)
                     Next
                 End If
 
@@ -444,6 +444,17 @@ Partial Class EpiSimController
             Call ShowErrorMessage(ex)
         Finally
             Me.InformProgress(0)
+            Try
+                If Not (initialsampleWriter Is Nothing) Then
+                    initialsampleWriter.Close()
+                    initialsampleWriter = Nothing
+                End If
+                If Not (initialsampleStream Is Nothing) Then
+                    initialsampleStream.Close()
+                    initialsampleStream = Nothing
+                End If
+            Catch ex As Exception
+            End Try
             ' This closes the stage file when the loop is left early by an exception or by Exit
             ' For.
             If Not (ParticleStream Is Nothing) Then
