@@ -35,6 +35,9 @@ Namespace RENVILIA.Epi
             Dim sim As EpiStochSimSEIIVHI
             Dim dCum As Double
             Dim sw As StreamWriter = Nothing
+            Dim fsInit As FileStream = Nothing
+            Dim swInit As StreamWriter = Nothing
+            Dim dPartDens(,) As Double
 
             rng = New GardaTia.RENVILIA.Math.RandomNumberGenerator
             bRandomModel = False
@@ -63,6 +66,7 @@ Namespace RENVILIA.Epi
                 ' beta.
                 ReDim dParticles(5, NParticles - 1, nStages)
                 ReDim dWeights(NParticles - 1, nStages)
+                ReDim dPartDens(4, NParticles - 1)
                 ' resamp thins each simulated outbreak size binomially by the detection
                 ' probability, giving the number of cases that would be observed.
                 Initialization.G_RI.EvaluateNoReturn("resamp <- function(size, prob){ return(rbinom(n=1, size=size, prob=prob)) }")
@@ -85,8 +89,8 @@ Namespace RENVILIA.Epi
                     iAttempts = 0
                     If iStage = 0 Then
                         iIdx = 1
-                        Dim fsInit As FileStream = Nothing
-                        Dim swInit As StreamWriter = Nothing
+                        fsInit = Nothing
+                        swInit = Nothing
                         fsInit = New FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", FileMode.Create)
                         swInit = New StreamWriter(fsInit)
                         swInit.WriteLine("SAMPLEID,HIMODEL,KAPPA,TRANSMODEL,BETA,WEIGHT,FIT")
@@ -162,6 +166,7 @@ Namespace RENVILIA.Epi
                             ' Every stage-0 candidate is logged here, whether it is accepted or
                             ' not.
                             swInit.WriteLine(iIdx & "," & HIModel & "," & dRho & "," & iTransModel & "," & dBeta & "," & dWeights(iPart, iStage) & "," & dFit)
+                            iIdx = iIdx + 1
                             If dFit <= Epsilon(iStage) Then
                                 dParticles(0, iPart, iStage) = HIModel
                                 dParticles(1, iPart, iStage) = dRho
@@ -265,6 +270,9 @@ Namespace RENVILIA.Epi
                                 dParticles(2, iPart, iStage) = dFit
                                 dParticles(3, iPart, iStage) = iTransModel
                                 dParticles(4, iPart, iStage) = dBeta
+                                For iIter = 0 To 4
+                                    dPartDens(iIter, iPart) = dDens(iIter)
+                                Next
                                 dSum = 0
                                 For iP = 0 To NParticles - 1
                                     ' The new weight is the uniform prior density divided by the
@@ -305,7 +313,7 @@ Namespace RENVILIA.Epi
                             For iP = 6 To dParticles.GetUpperBound(0)
                                 sExtra = sExtra & "," & dParticles(iP, iPart, iStage)
                             Next
-                            sw.WriteLine(iPart & "," & dParticles(0, iPart, iStage) & "," & dParticles(1, iPart, iStage) & "," & dParticles(3, iPart, iStage) & "," & dParticles(4, iPart, iStage) & "," & dWeights(iPart, iStage) & "," & dParticles(2, iPart, iStage) & "," & dDens(0) & "," & dDens(1) & "," & dDens(2) & "," & dDens(3) & "," & dDens(4))
+                            sw.WriteLine(iPart & "," & dParticles(0, iPart, iStage) & "," & dParticles(1, iPart, iStage) & "," & dParticles(3, iPart, iStage) & "," & dParticles(4, iPart, iStage) & "," & dWeights(iPart, iStage) & "," & dParticles(2, iPart, iStage) & "," & dPartDens(0, iPart) & "," & dPartDens(1, iPart) & "," & dPartDens(2, iPart) & "," & dPartDens(3, iPart) & "," & dPartDens(4, iPart))
                         Next
                     End If
                     sw.Close()
@@ -335,6 +343,15 @@ Namespace RENVILIA.Epi
                         sw = Nothing
                         fs.Close()
                         fs = Nothing
+                    Catch ex As Exception
+                    End Try
+                End If
+                If swInit IsNot Nothing Then
+                    Try
+                        swInit.Close()
+                        swInit = Nothing
+                        fsInit.Close()
+                        fsInit = Nothing
                     Catch ex As Exception
                     End Try
                 End If
