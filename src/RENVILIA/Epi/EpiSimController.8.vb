@@ -23,6 +23,7 @@ Namespace RENVILIA.Epi
             Dim mR0Matrix(Kappa.GetUpperBound(0), Beta.GetUpperBound(0)) As Double
             Dim sim As EpiStochSimSpSEIRThesis1
             Dim R0Tmp As Long
+            Dim RunCnt As Integer
             bS = False
             bE = False
             bI = False
@@ -33,6 +34,7 @@ Namespace RENVILIA.Epi
                     InformProgress(((i + 1) * 100) / (Kappa.GetUpperBound(0) + 1))
                     For j = 0 To Beta.GetUpperBound(0)
                         R0Tmp = 0
+                        RunCnt = 0
                         ReDim TransCnt(Iters - 1)
                         For k = 0 To Iters - 1
                             sim = New EpiStochSimSpSEIRThesis1(PopCnt, EStages, IStages, VStages, 30)
@@ -40,6 +42,7 @@ Namespace RENVILIA.Epi
                             sim.SetPopulationData(GroupSizes)
                             sim.InitializeRates(Birth, Death, Expos, Infec, Beta(j), 0, 0, 0, 0, Kappa(i), ExternalInfection)
                             R0Tmp = R0Tmp + sim.CalculateR0()
+                            RunCnt = RunCnt + 1
                             'Extract the messages
                             For jLog = 0 To sim.MsgLog.MessageCount - 1
                                 ' Messages are copied per run because each sim is dropped
@@ -60,7 +63,7 @@ Namespace RENVILIA.Epi
                             sim = Nothing
                         Next
                         ' Example: R0Tmp = 45 over Iters = 10 gives 4.5.
-                        mR0Matrix(i, j) = CDbl(R0Tmp) / CDbl(Iters)
+                        mR0Matrix(i, j) = CDbl(R0Tmp) / CDbl(RunCnt)
                         ' Beta rises with j, so this skips the rest of the row once the mean
                         ' passes r0limit. Skipped cells stay 0 in the written matrix.
                         If mR0Matrix(i, j) > r0limit Then
@@ -159,7 +162,7 @@ Namespace RENVILIA.Epi
                 StatusMessage = "Simulating..."
                 ' Upper bound, so the number of stages is NSteps + 1.
                 Dim NSteps As Integer = Epsilon.GetUpperBound(0)
-                ReDim Particles(5, NParticles - 1, NSteps)
+                ReDim Particles(10, NParticles - 1, NSteps)
                 ReDim Weights(NParticles - 1, NSteps)
                 ' resamp thins one outbreak size; prob and n are set once and reused by every
                 ' stage.
@@ -185,6 +188,7 @@ Namespace RENVILIA.Epi
                             i = 1
                             Dim fs2 As System.IO.FileStream = Nothing
                             Dim sw2 As System.IO.StreamWriter = Nothing
+                            Try
                             fs2 = New System.IO.FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", System.IO.FileMode.Create)
                             sw2 = New System.IO.StreamWriter(fs2)
                             sw2.WriteLine("SAMPLEID,MODEL,MU,BETA,WEIGHT,FIT")
@@ -272,6 +276,7 @@ Namespace RENVILIA.Epi
                                 Next
                                 ' Every attempt is logged to the initial sample, accepted or not.
                                 sw2.WriteLine(i & "," & Model & "," & Mu & "," & BetaVal & "," & Weights(IParticle, ISMCStage) & "," & PFit)
+                                i = i + 1
                                 ' Accept only when the fit is within this stage's tolerance.
                                 If PFit <= Epsilon(ISMCStage) Then
                                     Particles(0, IParticle, ISMCStage) = Model
@@ -296,10 +301,12 @@ Namespace RENVILIA.Epi
                                 End If
                                 l = l + 1
                             Loop
-                            sw2.Close()
+                            Finally
+                            If Not sw2 Is Nothing Then sw2.Close()
                             sw2 = Nothing
-                            fs2.Close()
+                            If Not fs2 Is Nothing Then fs2.Close()
                             fs2 = Nothing
+                            End Try
                         Else
                             'Check to see if the file exists
                             If Not System.IO.File.Exists(sInitialSampleFile) Then
@@ -308,6 +315,7 @@ Namespace RENVILIA.Epi
                             End If
                             Dim fs2 As System.IO.FileStream = Nothing
                             Dim sr As System.IO.StreamReader = Nothing
+                            Try
                             fs2 = New System.IO.FileStream(sInitialSampleFile, System.IO.FileMode.Open)
                             sr = New System.IO.StreamReader(fs2)
                             Dim sData As String
@@ -329,10 +337,12 @@ Namespace RENVILIA.Epi
                                 IParticle = IParticle + 1
                                 sData = sr.ReadLine()
                             End While
-                            sr.Close()
+                            Finally
+                            If Not sr Is Nothing Then sr.Close()
                             sr = Nothing
-                            fs2.Close()
+                            If Not fs2 Is Nothing Then fs2.Close()
                             fs2 = Nothing
+                            End Try
                             ' A count mismatch is logged, but the run still continues.
                             If IParticle <> NParticles Then
                                 MsgLog.AddMessage("Number of particles in initial sample does not match model specification (" & IParticle & " <> " & NParticles & ")", SEMessageType.mtError)
@@ -431,6 +441,9 @@ Namespace RENVILIA.Epi
                                 Particles(1, IParticle, ISMCStage) = Mu
                                 Particles(2, IParticle, ISMCStage) = PFit
                                 Particles(4, IParticle, ISMCStage) = BetaVal
+                                For n = 0 To 4
+                                    Particles(6 + n, IParticle, ISMCStage) = SsSizes(n)
+                                Next n
                                 WeightSum = 0
                                 'Sum the weights from the previous stage
                                 For IParticle2 = 0 To NParticles - 1
@@ -473,7 +486,7 @@ Namespace RENVILIA.Epi
                             For k = 6 To Particles.GetUpperBound(0)
                                 sOut = sOut & "," & Particles(k, IParticle, ISMCStage)
                             Next
-                            sw.WriteLine(IParticle & "," & Particles(0, IParticle, ISMCStage) & "," & Particles(1, IParticle, ISMCStage) & "," & Particles(4, IParticle, ISMCStage) & "," & Weights(IParticle, ISMCStage) & "," & Particles(2, IParticle, ISMCStage) & "," & SsSizes(0) & "," & SsSizes(1) & "," & SsSizes(2) & "," & SsSizes(3) & "," & SsSizes(4))
+                            sw.WriteLine(IParticle & "," & Particles(0, IParticle, ISMCStage) & "," & Particles(1, IParticle, ISMCStage) & "," & Particles(4, IParticle, ISMCStage) & "," & Weights(IParticle, ISMCStage) & "," & Particles(2, IParticle, ISMCStage) & sOut)
                         Next
                     End If
                     sw.Close()
