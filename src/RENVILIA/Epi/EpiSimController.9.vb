@@ -81,9 +81,9 @@ Namespace RENVILIA.Epi
                 ' Epsilon holds one tolerance per stage, so its length sets the number of stages;
                 ' an array of 3 gives stages 0 to 2.
                 Totstages = Epsilon.GetUpperBound(0)
-                ' Rows of the first dimension written here: 0 model, 1 mu, 2 fit, 4 beta. The
-                ' third index is the stage.
-                ReDim StageMatrix(5, NParticles - 1, Totstages)
+                ' Rows of the first dimension written here: 0 model, 1 mu, 2 fit, 4 beta, and 6 to 10
+                ' the densities of later stages. The third index is the stage.
+                ReDim StageMatrix(10, NParticles - 1, Totstages)
                 ReDim WtMatrix(NParticles - 1, Totstages)
 
                 ' resamp thins one outbreak size binomially: each case is kept with probability
@@ -124,6 +124,7 @@ Namespace RENVILIA.Epi
 
                         fsInitialSamp = New FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", FileMode.Create)
                         swInitialSamp = New StreamWriter(fsInitialSamp)
+                        Try
                         swInitialSamp.WriteLine("SAMPLEID,MODEL,MU,BETA,WEIGHT,FIT")
 
                         For a As Integer = 0 To NParticles - 1
@@ -236,6 +237,7 @@ Namespace RENVILIA.Epi
                             ' Every attempt is logged here, accepted or not. The weight column
                             ' shows 1/NParticles.
                             swInitialSamp.WriteLine(Ord & "," & Model & "," & MuNow8 & "," & BetaNow8 & "," & WtMatrix(PartCnt, StageCntr) & "," & fit)
+                            Ord = Ord + 1
 
                             If fit <= Epsilon(StageCntr) Then
 
@@ -268,11 +270,12 @@ Namespace RENVILIA.Epi
 
                         Loop
 
-
+                        Finally
                         swInitialSamp.Close()
                         swInitialSamp = Nothing
                         fsInitialSamp.Close()
                         fsInitialSamp = Nothing
+                        End Try
 
                     Else
                         Do While PartCnt <> NParticles
@@ -389,6 +392,9 @@ Namespace RENVILIA.Epi
                                 StageMatrix(1, PartCnt, StageCntr) = MuNow8
                                 StageMatrix(2, PartCnt, StageCntr) = fit
                                 StageMatrix(4, PartCnt, StageCntr) = BetaNow8
+                                For j As Integer = 0 To 4
+                                    StageMatrix(6 + j, PartCnt, StageCntr) = spredictor(j)
+                                Next
 
                                 'Step - 3
                                 Total2 = 0.0
@@ -438,15 +444,14 @@ Namespace RENVILIA.Epi
 
 
                         ' Rows for later stages are written only after normalisation, so the file
-                        ' holds final weights. The DENS columns come from spredictor as the last
-                        ' simulation of the stage left it.
+                        ' holds final weights. The DENS columns hold each particle's own densities.
                         For i As Integer = 0 To NParticles - 1
 
                             Dim sRISTAT As String = ""
                             For d3 As Integer = 6 To StageMatrix.GetUpperBound(0)
                                 sRISTAT = sRISTAT & "," & StageMatrix(d3, i, StageCntr)
                             Next
-                            swOutFile.WriteLine(i & "," & StageMatrix(0, i, StageCntr) & "," & StageMatrix(1, i, StageCntr) & "," & StageMatrix(4, i, StageCntr) & "," & WtMatrix(i, StageCntr) & "," & StageMatrix(2, i, StageCntr) & "," & spredictor(0) & "," & spredictor(1) & "," & spredictor(2) & "," & spredictor(3) & "," & spredictor(4))
+                            swOutFile.WriteLine(i & "," & StageMatrix(0, i, StageCntr) & "," & StageMatrix(1, i, StageCntr) & "," & StageMatrix(4, i, StageCntr) & "," & WtMatrix(i, StageCntr) & "," & StageMatrix(2, i, StageCntr) & sRISTAT)
 
                         Next
 
