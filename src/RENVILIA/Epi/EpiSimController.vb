@@ -364,6 +364,11 @@ Partial Friend Class EpiSimController
                 If bErrorCondition Then Exit For
                 System.Windows.Forms.Application.DoEvents()
                 If G_CANCEL_ALL_PROCESSING Then
+                    SW3.Close()
+                    SW3a.Close()
+                    SW3b.Close()
+                    SW3c.Close()
+                    SW3d.Close()
                     Return 0
                 End If
                 ' Drops the reference before the next run creates its replacement.
@@ -766,6 +771,11 @@ Partial Friend Class EpiSimController
                 If bErrorCondition Then Exit For
                 System.Windows.Forms.Application.DoEvents()
                 If G_CANCEL_ALL_PROCESSING Then
+                    SW3.Close()
+                    SW3a.Close()
+                    SW3b.Close()
+                    SW3c.Close()
+                    SW3d.Close()
                     Return 0
                 End If
                 MySim = Nothing
