@@ -306,8 +306,8 @@ Namespace RENVILIA.Epi
                             TimeSeriesI(j) = CurrentI(0)
                             TimeSeriesN(j) = CurrentS + CurrentE(0) + CurrentI(0)
                         Next
-                        LastTimeStep = CurrentTimeStep
                     End If
+                    LastTimeStep = CurrentTimeStep
 
                     Dim MasterProb As Double = G_MASTER_RANDOM.NextDouble
 
