@@ -134,6 +134,7 @@ Friend Class EpiStochSimSEIIVHI
     Friend Sub InitializeDebug(ByVal DebugFile As String)
 
         bWriteDebug = True
+        If DebugSW IsNot Nothing Then DebugSW.Close()
         ' FileMode.Create replaces any existing file at that path.
         DebugFS = New System.IO.FileStream(DebugFile, IO.FileMode.Create)
         DebugSW = New System.IO.StreamWriter(DebugFS)
@@ -309,9 +310,11 @@ Friend Class EpiStochSimSEIIVHI
         Next
 
         'Reset sim results variables
+        ExtInfCnt = 0
+        TransCnt = 0
         TimeToFirstFadeout = -1.0
         TimeToExtinction = -1.0
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0.0
 
         'Initialize the probability stacks
@@ -341,6 +344,7 @@ Friend Class EpiStochSimSEIIVHI
             DebugSW.WriteLine("External infection: " & RExternalInfection)
             DebugSW.WriteLine("")
             DebugSW.Flush()
+            DebugSW.Close() : bWriteDebug = False
 
         End If
 
@@ -638,6 +642,7 @@ ExitFor:
                     ' Reintroduction by external infection after that point is not followed.
                     If CurrentE = 0 And CurrentI = 0 Then
                         TimeToFirstFadeout = CurrentTime
+                        If CurrentN = 0 Then TimeToExtinction = CurrentTime
                         Exit Do
                     End If
                 End If
@@ -712,8 +717,10 @@ ExitFor:
         'Reset sim results variables
         TimeToFirstFadeout = -1.0
         TimeToExtinction = -1.0
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0.0
+        ExtInfCnt = 0
+        TransCnt = 0
 
         'Initialize the probability stacks
         Dim StackDimension As Integer = 6 + (EStages * 2) + (IStages * 4) + 2
