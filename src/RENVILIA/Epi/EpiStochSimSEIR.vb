@@ -324,7 +324,7 @@ Namespace RENVILIA.Epi
             ' DeathCntCurrent carry over between calls on the same instance.
             TimeToFirstFadeout = -1
             TimeToExtinction = -1
-            MaxI = 0
+            MaxI = CurrentI
             TimeToMaxI = 0
 
             Dim EventCnt As Integer = 5 + (EStages * 2) + (IStages * 2)
@@ -382,8 +382,18 @@ Namespace RENVILIA.Epi
 
                     ' A zero total means no event can occur, for example when N is zero and there
                     ' is no external infection. The run then stops because no waiting time can be
-                    ' drawn.
+                    ' drawn, and the later steps keep the final state.
                     If SumRateValues = 0 Then
+                        For a = LastSimTimeUpdate + 1 To TimeSeriesSteps
+                            TimeSeriesS(a) = CurrentS
+                            TimeSeriesE(a) = CurrentE
+                            TimeSeriesI(a) = CurrentI
+                            TimeSeriesR(a) = CurrentR
+                            TimeSeriesN(a) = CurrentS + CurrentE + CurrentI
+                            If (CurrentE + CurrentI) > 0 Then
+                                TimeSeriesP(a) = 1
+                            End If
+                        Next
                         Exit While
                     End If
 
@@ -416,7 +426,10 @@ Namespace RENVILIA.Epi
                             TimeSeriesE(a) = CurrentE
                             TimeSeriesI(a) = CurrentI
                             TimeSeriesR(a) = CurrentR
-                            TimeSeriesN(a) = CurrentS + CurrentE + CurrentI + CurrentR
+                            TimeSeriesN(a) = CurrentS + CurrentE + CurrentI
+                            If (CurrentE + CurrentI) > 0 Then
+                                TimeSeriesP(a) = 1
+                            End If
                         Next
                         Exit While
                     End If
@@ -430,7 +443,7 @@ Namespace RENVILIA.Epi
                     TimeSeriesE(LastSimStepUpdate) = CurrentE
                     TimeSeriesI(LastSimStepUpdate) = CurrentI
                     TimeSeriesR(LastSimStepUpdate) = CurrentR
-                    TimeSeriesN(LastSimStepUpdate) = CurrentS + CurrentE + CurrentI + CurrentR
+                    TimeSeriesN(LastSimStepUpdate) = CurrentS + CurrentE + CurrentI
                     If (CurrentE + CurrentI) > 0 Then
                         TimeSeriesP(LastSimStepUpdate) = 1
                     End If
@@ -443,13 +456,13 @@ Namespace RENVILIA.Epi
                             TimeSeriesE(a) = CurrentE
                             TimeSeriesI(a) = CurrentI
                             TimeSeriesR(a) = CurrentR
-                            TimeSeriesN(a) = CurrentS + CurrentE + CurrentI + CurrentR
+                            TimeSeriesN(a) = CurrentS + CurrentE + CurrentI
                             If (CurrentE + CurrentI) > 0 Then
                                 TimeSeriesP(a) = 1
                             End If
                         Next
-                        LastSimTimeUpdate = LastSimStepUpdate
                     End If
+                    LastSimTimeUpdate = LastSimStepUpdate
 
                     ' An event whose time falls past the end of the simulation is recorded in the
                     ' series but not carried out.
@@ -587,6 +600,7 @@ NextEvent:
                     ' covers a single Calculate.
                     DebugSW.Close() : DebugSW = Nothing
                     DebugFS.Close() : DebugFS = Nothing
+                    bWriteDebug = False
                 End If
 
                 If sOutFile <> "" Then
