@@ -58,7 +58,7 @@ Namespace RENVILIA.Epi
             CurrentE = NE
             CurrentI = NI
             CurrentR = NR
-            CurrentN = CurrentS + CurrentE + CurrentI
+            CurrentN = CurrentS + CurrentE + CurrentI + CurrentR
 
         End Sub
 
@@ -247,8 +247,12 @@ Namespace RENVILIA.Epi
 
             TimeToFirstFadeout = -1.0#
             TimeToExtinction = -1.0#
-            MaxI = 0
+            MaxI = CurrentI
             TimeToMaxI = 0.0#
+            ExtInfCnt = 0
+            TransCnt = 0
+            BirthCnt = 0
+            DeathCnt = 0
 
             'total number of events
 
@@ -550,6 +554,7 @@ SkipReminder:       'increment event counter
 
                         If CurrentE = 0 And CurrentI = 0 Then
                             TimeToFirstFadeout = DebugT
+                            If CurrentN = 0 Then TimeToExtinction = DebugT
                             Exit Do
                         End If
 
