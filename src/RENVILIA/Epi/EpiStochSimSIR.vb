@@ -90,7 +90,7 @@ Namespace RENVILIA.Epi
             CurrentS = NS
             CurrentI = NI
             CurrentR = NR
-            CurrentN = CurrentS + CurrentI
+            CurrentN = CurrentS + CurrentI + CurrentR
 
         End Sub
 
@@ -323,15 +323,18 @@ Namespace RENVILIA.Epi
             TimeSeriesS(0) = CurrentS
             TimeSeriesI(0) = CurrentI
             TimeSeriesR(0) = CurrentR
-            TimeSeriesN(0) = CurrentS + CurrentI
+            TimeSeriesN(0) = CurrentS + CurrentI + CurrentR
 
             ' All initial infectious animals start in stage 0.
             CurrentIStages(0) = CurrentI
 
             TimeToFirstFadeout = -1.0#
             TimeToExtinction = -1.0#
-            MaxI = 0
+            MaxI = CurrentI
             TimeToMaxI = 0.0#
+            System.Array.Clear(TimeSeriesP, 0, TimeSeriesP.Length)
+            TransCnt = 0
+            ExtInfCnt = 0
 
             'total number of events
 
@@ -408,6 +411,17 @@ Namespace RENVILIA.Epi
                     If dSumRates = 0.0# Then
                         ' No event can happen here, for example in an empty population with no
                         ' external infection.
+                        For q As Integer = DebugNTimes + 1 To TimeSeriesSteps
+                            TimeSeriesS(q) = CurrentS
+                            TimeSeriesI(q) = CurrentI
+                            TimeSeriesR(q) = CurrentR
+                            TimeSeriesN(q) = CurrentS + CurrentI + CurrentR
+
+                            If CurrentI > 0 Then
+                                TimeSeriesP(q) = 1
+                            End If
+                        Next q
+
                         Exit Do
                     End If
 
@@ -448,6 +462,10 @@ Namespace RENVILIA.Epi
                             TimeSeriesI(u) = CurrentI
                             TimeSeriesR(u) = CurrentR
                             TimeSeriesN(u) = CurrentS + CurrentI + CurrentR
+
+                            If CurrentI > 0 Then
+                                TimeSeriesP(u) = 1
+                            End If
                         Next u
 
                         Exit Do
@@ -481,9 +499,9 @@ Namespace RENVILIA.Epi
 
                             Next u
 
-                            DebugNTimes = DebugStep
-
                         End If
+
+                        DebugNTimes = DebugStep
 
                         'if reached or passed simulation time, then end writing in loop
                         If DebugT > SimEndTime Then
