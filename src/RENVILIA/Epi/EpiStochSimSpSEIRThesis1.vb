@@ -517,6 +517,7 @@ EventFound:
 
         Catch ex As Exception
             ShowErrorMessage(ex)
+            G_ERROR = True
         Finally
         End Try
 
@@ -803,7 +804,7 @@ EventFound:
 
         Catch ex As Exception
             ShowErrorMessage(ex)
-            ' Unlike Calculate, an exception here also sets G_ERROR. The return value is then 0.
+            ' As in Calculate, an exception here also sets G_ERROR. The return value is then 0.
             G_ERROR = True
         Finally
         End Try
