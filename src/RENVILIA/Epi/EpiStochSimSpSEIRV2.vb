@@ -239,6 +239,8 @@ Namespace RENVILIA.Epi
             Event_Mortality_Offset = 4 + PopCnt + EStages * 2 + IStages * 2
             ReDim bePopWithin(PopCnt - 1, Event_Mortality_Offset - 1)
 
+            If Me.DebugSW IsNot Nothing Then Me.DebugSW.Close()
+            If Me.DebugFS IsNot Nothing Then Me.DebugFS.Close()
             Me.DebugFS = New System.IO.FileStream(Me.sOutFolder & "\debugparams.csv", System.IO.FileMode.Create)
             Me.DebugSW = New System.IO.StreamWriter(Me.DebugFS)
             Me.DebugSW.WriteLine("PARAMETERS AND INITIAL CONDITIONS")
@@ -276,12 +278,12 @@ Namespace RENVILIA.Epi
                         i = 0
                         bePopWithin(k, i) = Me.RBirth * Me.Pops(k).CurrentN : i += 1
                         bePopWithin(k, i) = Me.RDeath * Me.Pops(k).CurrentS : i += 1
-                        bePopWithin(k, i) = Me.ContactRate(Me.Pops(k).CurrentN) * (Me.RBeta * Me.Pops(k).CurrentS * Me.Pops(k).CurrentI(-1)) / Me.Pops(k).CurrentN : i += 1
+                        bePopWithin(k, i) = If(Me.Pops(k).CurrentN = 0, 0.0R, Me.ContactRate(Me.Pops(k).CurrentN) * (Me.RBeta * Me.Pops(k).CurrentS * Me.Pops(k).CurrentI(-1)) / Me.Pops(k).CurrentN) : i += 1
                         For j = 0 To PopCnt - 1
                             If j = k Then
                                 bePopWithin(k, i) = 0
                             Else
-                                bePopWithin(k, i) = Me.RRho * System.Math.Exp(-Me.RKappa * Me.DM(k, j)) * Me.ContactRate(Me.Pops(k).CurrentN) * (Me.RBeta * Me.Pops(k).CurrentS * Me.Pops(j).CurrentI(-1)) / Me.Pops(k).CurrentN
+                                bePopWithin(k, i) = If(Me.Pops(k).CurrentN = 0, 0.0R, Me.RRho * System.Math.Exp(-Me.RKappa * Me.DM(k, j)) * Me.ContactRate(Me.Pops(k).CurrentN) * (Me.RBeta * Me.Pops(k).CurrentS * Me.Pops(j).CurrentI(-1)) / Me.Pops(k).CurrentN)
                             End If
                             i = i + 1
                         Next
@@ -356,7 +358,7 @@ Namespace RENVILIA.Epi
                             bePopWithinCum(k, i) = bePopWithinCum(k, i - 1) + bePopWithin(k, i)
                         Next
                         If k < (PopCnt - 1) Then
-                            bePopWithinCum(k + 1, 0) = bePopWithinCum((k), Event_Mortality_Offset - 1)
+                            bePopWithinCum(k + 1, 0) = bePopWithinCum((k), Event_Mortality_Offset - 1) + bePopWithin(k + 1, 0)
                         End If
                     Next
 
@@ -473,6 +475,9 @@ Namespace RENVILIA.Epi
                     Iter += 1
                     If Me.TimeToFirstFadeout = -1 AndAlso Me.CurrentE = 0 And Me.CurrentI = 0 Then
                         Me.TimeToFirstFadeout = TotTime
+                        If Me.TimeToExtinction = -1 AndAlso Me.CurrentN = 0 Then
+                            Me.TimeToExtinction = TotTime
+                        End If
                         Exit While
                     End If
                     If Me.TimeToExtinction = -1 AndAlso Me.CurrentN = 0 Then
@@ -538,6 +543,7 @@ Namespace RENVILIA.Epi
                     Dim sLine As String()
                     sr.ReadLine() 'this reads the header line
                     Dim iIndex As Integer = 0
+                    Try
                     While Not sr.EndOfStream
                         sLine = Split(sr.ReadLine, ",")
                         If sLine.GetUpperBound(0) >= 7 Then
@@ -550,6 +556,10 @@ Namespace RENVILIA.Epi
                             Exit Sub
                         End If
                     End While
+                    Finally
+                        sr.Close()
+                        fs.Close()
+                    End Try
                     sr.Close()
                     sr = Nothing
                     fs.Close()
