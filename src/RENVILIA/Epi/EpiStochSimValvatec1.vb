@@ -213,7 +213,7 @@ Friend Class EpiStochSimValvatec1
         TimeToExtinction = -1
 
         ' Initialize Max I
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0
 
         ' Define working event array
@@ -282,8 +282,18 @@ Friend Class EpiStochSimValvatec1
                 For Ix = 0 To TotalEvents - 1
                     CumulativeProb += EventProb(Ix)
                 Next Ix
-                ' A total rate of zero means no event can ever happen, so the run stops here.
-                If CumulativeProb = 0 Then Exit While
+                ' A total rate of zero means no event can ever happen, so the run stops here and
+                ' the later steps keep the final state.
+                If CumulativeProb = 0 Then
+                    For Ix = TimeLastPeriod + 1 To TimeSeriesSteps
+                        TimeSeriesS(Ix) = CurrentS
+                        TimeSeriesE(Ix) = CurrentE
+                        TimeSeriesI(Ix) = CurrentI
+                        TimeSeriesN(Ix) = CurrentS + CurrentE + CurrentI
+                        If CurrentE + CurrentI > 0 Then TimeSeriesP(Ix) = 1
+                    Next Ix
+                    Exit While
+                End If
                 ' CumulativeProb keeps the total rate from before this loop; the waiting time
                 ' below depends on it.
                 For Ix = 0 To TotalEvents - 1
@@ -303,8 +313,8 @@ Friend Class EpiStochSimValvatec1
                 dblTime += dblDelta
 
                 ' Obtain Time step
-                If Int(dblTime / SimStepTime) > TimeSeriesSteps Then Exit While
-                Dim TimeStep As Integer = CInt(Int(dblTime / SimStepTime))
+                Dim TimeStep As Integer = TimeSeriesSteps
+                If Int(dblTime / SimStepTime) <= TimeSeriesSteps Then TimeStep = CInt(Int(dblTime / SimStepTime))
 
                 ' Update Time Series
                 TimeSeriesS(TimeStep) = CurrentS
@@ -322,8 +332,8 @@ Friend Class EpiStochSimValvatec1
                         TimeSeriesN(Ix) = CurrentS + CurrentE + CurrentI
                         If CurrentE + CurrentI > 0 Then TimeSeriesP(Ix) = 1
                     Next Ix
-                    TimeLastPeriod = TimeStep
                 End If
+                TimeLastPeriod = TimeStep
 
                 ' Exit loop if done
                 If dblTime > SimEndTime Then Exit While
