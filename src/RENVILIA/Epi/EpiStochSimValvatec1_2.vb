@@ -71,6 +71,14 @@ Class EpiStochSimValvatec1_2
         DebugSW = New StreamWriter(DebugFS)
     End Sub
 
+    Private Sub CloseDebug()
+        If DebugSW IsNot Nothing Then DebugSW.Close()
+        DebugSW = Nothing
+        If DebugFS IsNot Nothing Then DebugFS.Close()
+        DebugFS = Nothing
+        bWriteDebug = False
+    End Sub
+
     Friend Sub SetOutputFile(ByVal FilePath As String)
         sOutFile = FilePath
     End Sub
@@ -136,7 +144,7 @@ Class EpiStochSimValvatec1_2
         ' -1 marks a time not reached in this run.
         TimeToFirstFadeout = -1
         TimeToExtinction = -1
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0
 
         EventCount = 5 + EStages * 2 + IStages * 2
@@ -322,6 +330,7 @@ Class EpiStochSimValvatec1_2
                             ' GetFileNameWithoutExtension drops the folder, so this file is
                             ' created in the current working directory, and FileMode.Create
                             ' overwrites it.
+                            CloseDebug()
                             DebugFS = New FileStream(System.IO.Path.GetFileNameWithoutExtension(sOutFile) & "eventfail.csv", FileMode.Create)
                             DebugSW = New StreamWriter(DebugFS)
                             sTemp = ""
@@ -351,6 +360,7 @@ FinEvent:
                 'check for loop termination
                 If TimeToFirstFadeout = -1 AndAlso CurrentE = 0 And CurrentI = 0 Then
                     TimeToFirstFadeout = ETemp
+                    If CurrentN = 0 Then TimeToExtinction = ETemp
                     Exit Do
                 End If
                 If TimeToExtinction = -1 AndAlso CurrentN = 0 Then
@@ -361,6 +371,7 @@ FinEvent:
                     Exit Do
                 End If
             Loop
+            CloseDebug()
             Return iSteps
         Catch ex As Exception
             ' After an exception the function falls through and returns 0, the Int64 default.
