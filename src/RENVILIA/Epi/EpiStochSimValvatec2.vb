@@ -237,6 +237,7 @@ Friend Class EpiStochSimValvatec2
         TimeSeriesE(0) = CurrentE
         TimeSeriesI(0) = CurrentI
         TimeSeriesN(0) = CurrentS + CurrentE + CurrentI
+        If CurrentE + CurrentI > 0 Then TimeSeriesP(0) = 1
         ' All exposed hosts present at the start go into the first normal stage; the slow stages
         ' start empty.
         EI(0) = CurrentE
@@ -246,7 +247,7 @@ Friend Class EpiStochSimValvatec2
         TimeToExtinction = -1
         'ending
         'tracking the epidemic peak (09/20/2011)
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0
         '------------- DEBUG
         'write out header info
@@ -341,8 +342,19 @@ Friend Class EpiStochSimValvatec2
                     SumProb += Prob(ev)
                 Next ev
                 ' With a total rate of zero no event can happen, so the run stops. Steps after the
-                ' last recorded one keep their ReDim default of zero.
-                If SumProb = 0 Then Exit Do
+                ' last recorded one keep the final state.
+                If SumProb = 0 Then
+                    For step1 As Integer = SimStepIndex + 1 To TimeSeriesSteps
+                        TimeSeriesS(step1) = CurrentS
+                        TimeSeriesE(step1) = CurrentE
+                        TimeSeriesI(step1) = CurrentI
+                        TimeSeriesN(step1) = CurrentS + CurrentE + CurrentI
+                        If CurrentE + CurrentI > 0 Then
+                            TimeSeriesP(step1) = 1
+                        End If
+                    Next step1
+                    Exit Do
+                End If
                 For ev = 0 To CumStages - 1
                     ' After normalising, the last CumProb is 1 up to rounding, so a uniform U
                     ' falls in the slot of exactly one event.
@@ -359,6 +371,15 @@ Friend Class EpiStochSimValvatec2
                 SimElapsedTime += interval
                 'check
                 If Int(SimElapsedTime / SimStepTime) > TimeSeriesSteps Then
+                    For step1 As Integer = SimStepIndex + 1 To TimeSeriesSteps
+                        TimeSeriesS(step1) = CurrentS
+                        TimeSeriesE(step1) = CurrentE
+                        TimeSeriesI(step1) = CurrentI
+                        TimeSeriesN(step1) = CurrentS + CurrentE + CurrentI
+                        If CurrentE + CurrentI > 0 Then
+                            TimeSeriesP(step1) = 1
+                        End If
+                    Next step1
                     Exit Do
                 End If
 
@@ -383,8 +404,8 @@ Friend Class EpiStochSimValvatec2
                             TimeSeriesP(step1) = 1
                         End If
                     Next step1
-                    SimStepIndex = CurrentStep
                 End If
+                SimStepIndex = CurrentStep
                 'exit?
                 If SimElapsedTime > SimEndTime Then
                     Exit Do
