@@ -153,9 +153,8 @@ Namespace RENVILIA.Epi
             Calculate2 = 0
             TimeToFirstFadeout = -1
             TimeToExtinction = -1
-            ' MaxI starts at 0, not at the initial infectious count, and changes only when
-            ' CurrentI rises.
-            MaxI = 0
+            ' MaxI starts at the initial infectious count and changes only when CurrentI rises.
+            MaxI = CurrentI
             TimeToMaxI = 0
             Dim Steps As Long = 0 'track the number of simulation iterations
 
@@ -389,22 +388,22 @@ Namespace RENVILIA.Epi
                                     MsgLog.AddMessage("Unable to resolve Event (P=" & UniformValue & ")", SEMessageType.mtError)
 
                                     'Write the final list of probabilities to debug
-                                    DebugFS = New IO.FileStream(System.IO.Path.GetFileNameWithoutExtension(sOutFile) & "eventfail.csv", IO.FileMode.Create)
-                                    DebugSW = New System.IO.StreamWriter(DebugFS)
+                                    Dim FailFS As New IO.FileStream(System.IO.Path.ChangeExtension(sOutFile, Nothing) & "eventfail.csv", IO.FileMode.Create)
+                                    Dim FailSW As New System.IO.StreamWriter(FailFS)
                                     DebugString = ""
                                     DebugString = CStr(CumSumArray(0))
                                     For sub_i = 1 To CumSumArray.GetUpperBound(0)
                                         DebugString = DebugString & "," & CStr(CumSumArray(sub_i))
                                     Next sub_i
-                                    DebugSW.WriteLine(DebugString)
-                                    DebugSW.WriteLine("")
-                                    DebugSW.WriteLine("UniformValue: " & CStr(UniformValue))
-                                    DebugSW.WriteLine("EventCount: " & CStr(EventCnt))
-                                    DebugSW.WriteLine("UBound: " & CStr(CumSumArray.GetUpperBound(0)))
-                                    DebugSW.Close()
-                                    DebugSW = Nothing
-                                    DebugFS.Close()
-                                    DebugFS = Nothing
+                                    FailSW.WriteLine(DebugString)
+                                    FailSW.WriteLine("")
+                                    FailSW.WriteLine("UniformValue: " & CStr(UniformValue))
+                                    FailSW.WriteLine("EventCount: " & CStr(EventCnt))
+                                    FailSW.WriteLine("UBound: " & CStr(CumSumArray.GetUpperBound(0)))
+                                    FailSW.Close()
+                                    FailSW = Nothing
+                                    FailFS.Close()
+                                    FailFS = Nothing
                                     G_ERROR = True
                                     ' Exit Try skips the assignment of Steps, so -1 is returned.
                                     Calculate2 = -1
@@ -422,6 +421,9 @@ Found_Event:
                     If TimeToFirstFadeout = -1 AndAlso (CurrentE = 0 And CurrentI = 0) Then
                         'Time to fade-out is the first time at which we have no more exposed or infectious 
                         TimeToFirstFadeout = SimTime
+                        If CurrentN = 0 Then
+                            TimeToExtinction = SimTime
+                        End If
                         Exit Do
                     End If
 
