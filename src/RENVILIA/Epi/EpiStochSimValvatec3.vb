@@ -243,10 +243,10 @@ Friend Class EpiStochSimValvatec3
         e(0) = 0
         CountNormal = 0
         CountCarrier = 0
-        ' Each starting infectious animal becomes a carrier with probability PropCarrier.
-        ' PropCarrier 1 makes every one a carrier, since NextDouble is below 1.
+        ' With InitializeAsCarrier, each starting infectious animal becomes a carrier with probability
+        ' PropCarrier. PropCarrier 1 makes every one a carrier, since NextDouble is below 1.
         For iLoop = 1 To CurrentI
-            If G_MASTER_RANDOM.NextDouble > PropCarrier Then
+            If Not bInitAsCarrier OrElse G_MASTER_RANDOM.NextDouble > PropCarrier Then
                 e(0) += 1
                 CountNormal += 1
             Else
@@ -257,8 +257,11 @@ Friend Class EpiStochSimValvatec3
 
         TimeToFirstFadeout = -1.0#
         TimeToExtinction = -1.0#
+        TransCnt = 0
+        ExtInfCnt = 0
+        System.Array.Clear(TimeSeriesP, 0, TimeSeriesP.Length)
 
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0.0#
 
         ' The slots written below total 6 + 2*EStages + 2*IStages, one fewer than NEvents. The
@@ -351,7 +354,7 @@ Friend Class EpiStochSimValvatec3
                 'Sum probabilities
                 v1 = 0
                 ' A zero total means no event can happen, for example no animals and no external
-                ' infection. The run then stops and the later slots are not filled.
+                ' infection. The run then stops and the later slots take the final state.
                 For N = 0 To NEvents - 1
                     v1 = v1 + Probability(N)
                 Next N
@@ -415,8 +418,8 @@ Friend Class EpiStochSimValvatec3
                             TimeSeriesP(iT) = 1
                         End If
                     Next iT
-                    iCurrentStep = iSlot
                 End If
+                iCurrentStep = iSlot
 
                 'Exit if past simulation end time
                 If TimeCurrent > Me.SimEndTime Then Exit While
@@ -605,6 +608,15 @@ NextStep:
                 '2) Running the calculate subroutine again, ie below inside a loop
                 '   Database insert method would have to change to accomodate multiple sims in ensembles
             End While
+            For iT = iCurrentStep + 1 To Me.TimeSeriesSteps
+                TimeSeriesS(iT) = CurrentS
+                TimeSeriesE(iT) = CurrentE
+                TimeSeriesI(iT) = CurrentI
+                TimeSeriesN(iT) = CurrentS + CurrentE + CurrentI
+                If CurrentE + CurrentI > 0 Then
+                    TimeSeriesP(iT) = 1
+                End If
+            Next iT
             If Me.bWriteDebug Then
                 Me.DebugSW.WriteLine("")
                 Me.DebugSW.WriteLine("Time,S,E,I,N")
