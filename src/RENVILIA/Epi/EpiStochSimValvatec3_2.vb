@@ -160,7 +160,7 @@ Friend Class EpiStochSimValvatec3_2
         CountNormal = 0
         CountCarrier = 0
         For i As Integer = 1 To CurrentI
-            If G_MASTER_RANDOM.NextDouble() > PropCarrier Then
+            If Not bInitAsCarrier OrElse G_MASTER_RANDOM.NextDouble() > PropCarrier Then
                 IinStages(0) += 1
                 CountNormal += 1
             Else
@@ -168,12 +168,15 @@ Friend Class EpiStochSimValvatec3_2
                 CountCarrier += 1
             End If
         Next
+        CurrentI -= nCarrier
 
         ' Outputs are reset per run, and -1 means the event was not reached.
         TimeToFirstFadeout = -1
         TimeToExtinction = -1
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0
+        TransCnt = 0
+        ExtInfCnt = 0
         Dim EventCount As Integer = 6 + EStages * 2 + IStages * 2 + 2
         Dim EventRate(EventCount - 1) As Double
 
@@ -252,8 +255,8 @@ Friend Class EpiStochSimValvatec3_2
             For j = 0 To EventCount - 1
                 EventRate(j) = EventRate(j) / GlobEventRateAccum
             Next
-            ' Rounding can leave the last sum slightly under 1. A ustar above it falls through
-            ' every slot into the unresolved-event branch below.
+            ' Rounding can leave the last sum slightly under 1, so ustar is scaled to the last
+            ' sum below to keep it inside the slots.
             Dim EventRateAccum(EventCount - 1) As Double 'Cumulative event rates by proportion (0-1)
             EventRateAccum(0) = EventRate(0)
             For j = 1 To EventCount - 1
@@ -266,6 +269,7 @@ Friend Class EpiStochSimValvatec3_2
 
             'Generate uniform RV to select event
             Dim ustar As Double = G_MASTER_RANDOM.NextDouble()
+            ustar *= EventRateAccum(EventCount - 1)
             ' The non-zero check keeps a zero-width slot from being chosen when ustar lands
             ' exactly on a boundary, for example ustar = 0 with leading rates of zero.
             If ustar <= EventRateAccum(0) AndAlso EventRate(0) <> 0 Then
@@ -387,7 +391,9 @@ Friend Class EpiStochSimValvatec3_2
                 'Write out UValue
                 MsgLog.AddMessage("Unable to resolve Event (P=" & ustar & ")", SEMessageType.mtError)
                 ' Only the file name is taken from the output path, so this file is written
-                ' relative to the current directory. It replaces any debug stream opened earlier.
+                ' relative to the current directory. Any debug stream opened earlier is closed first.
+                If DebugSW IsNot Nothing Then DebugSW.Close()
+                If DebugFS IsNot Nothing Then DebugFS.Close()
                 DebugFS = New System.IO.FileStream(System.IO.Path.GetFileNameWithoutExtension(sOutFile) & "eventfail.csv", IO.FileMode.Create)
                 DebugSW = New System.IO.StreamWriter(DebugFS)
                 Dim sOut As String = ""
@@ -415,6 +421,7 @@ TopEvent:
             'Test whether fadeout has occurred, if yes record the time and quit
             If TimeToFirstFadeout = -1 AndAlso CurrentE = 0 And CurrentI = 0 And nCarrier = 0 Then
                 TimeToFirstFadeout = rValue
+                If CurrentN = 0 Then TimeToExtinction = rValue
                 Exit While
             End If
 
