@@ -200,7 +200,7 @@ Friend Class EpiStochSimValvatec4
         'Set the initial values of the states of interest (if not in default states)
         TimeToFirstFadeout = -1
         TimeToExtinction = -1
-        MaxI = 0
+        MaxI = CurrentI
         TimeToMaxI = 0
         'Cycle through the stages until I is 0 and the simulation ends.
         Dim N As Integer = 5 + (EStages * 2) + (IStages * 2) + 2
@@ -274,7 +274,16 @@ Friend Class EpiStochSimValvatec4
                     tot += Probs(j)
                 Next
                 'Now calculate the cumulative sums
-                If tot = 0 Then Exit Do 'Everybody's dead, Dave
+                If tot = 0 Then 'Everybody's dead, Dave
+                    For i = LastWriteTS + 1 To TimeSeriesSteps
+                        TimeSeriesS(i) = CurrentS
+                        TimeSeriesE(i) = CurrentE
+                        TimeSeriesI(i) = CurrentI
+                        TimeSeriesN(i) = CurrentS + CurrentE + CurrentI
+                        If CurrentE + CurrentI > 0 Then TimeSeriesP(i) = 1
+                    Next
+                    Exit Do
+                End If
                 'Normalize the probabilities
                 For j = 0 To N - 1
                     Probs(j) /= tot
@@ -290,6 +299,13 @@ Friend Class EpiStochSimValvatec4
                 ' Exiting here keeps the index inside the arrays, which only go up to
                 ' TimeSeriesSteps.
                 If Int(t / SimStepTime) > TimeSeriesSteps Then
+                    For i = LastWriteTS + 1 To TimeSeriesSteps
+                        TimeSeriesS(i) = CurrentS
+                        TimeSeriesE(i) = CurrentE
+                        TimeSeriesI(i) = CurrentI
+                        TimeSeriesN(i) = CurrentS + CurrentE + CurrentI
+                        If CurrentE + CurrentI > 0 Then TimeSeriesP(i) = 1
+                    Next
                     Exit Do
                 Else
                     ' J, the index used to build Probs, and j, the summing index, are one variable
@@ -313,8 +329,8 @@ Friend Class EpiStochSimValvatec4
                             TimeSeriesN(i) = CurrentS + CurrentE + CurrentI
                             If CurrentE + CurrentI > 0 Then TimeSeriesP(i) = 1
                         Next
-                        LastWriteTS = J
                     End If
+                    LastWriteTS = J
                     If t > SimEndTime Then Exit Do
                 End If
                 'Determine the event
