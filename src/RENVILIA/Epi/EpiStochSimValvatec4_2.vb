@@ -175,8 +175,12 @@ Friend Class EpiStochSimValvatec4_2 : Inherits BTProgressMonitor
     ' values at -1.
     TimeToFirstFadeout = -1
     TimeToExtinction = -1
-    MaxI = 0
+    MaxI = CurrentI
     TimeToMaxI = 0
+    TransCnt = 0
+    ExtInfCnt = 0
+    CountNormal = 0
+    CountImmune = 0
 
     EventCount = 5 + EStages * 2 + IStages * 2 + 2
     ReDim Mu(EventCount - 1)
@@ -419,6 +423,7 @@ Friend Class EpiStochSimValvatec4_2 : Inherits BTProgressMonitor
                   ' count.
                   CurCount += 1
                   MsgLog.AddMessage("Unable to resolve Event (P=" & dU & ")", SEMessageType.mtError)
+                  If DebugSW IsNot Nothing Then DebugSW.Close()
                   ' GetFileNameWithoutExtension drops the directory, so this file is created
                   ' relative to the current working directory and replaces any earlier one.
                   DebugFS = New System.IO.FileStream(System.IO.Path.GetFileNameWithoutExtension(sOutFile) & "eventfail.csv", IO.FileMode.Create)
@@ -455,6 +460,7 @@ UpdateI:
         If TimeToFirstFadeout = -1 AndAlso _
             CurrentE = 0 And CurrentI = 0 Then
           TimeToFirstFadeout = MyTime
+          If CurrentN = 0 Then TimeToExtinction = MyTime
           Exit Do
         End If
 
