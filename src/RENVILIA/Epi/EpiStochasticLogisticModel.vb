@@ -45,6 +45,7 @@ Friend Class EpiStochasticLogisticModel
         Dim aTime(1000) As Double, aProp(1000) As Double, tIndex As Integer
         aTime(0) = 0 : aProp(0) = GValue : tIndex = 0
         Do Until CurrTime > TargetTime 'Begin iteration...
+          If GValue = 0 Then Exit Do
           ' Probability that the next event is an extinction rather than a colonisation.
           LValue = (rE * GValue) / (rC * GValue * (1 - GValue) + rE * GValue)
           CValue = (rC * GValue * (1 - GValue)) / (rC * GValue * (1 - GValue) + rE * GValue)
@@ -64,17 +65,16 @@ Friend Class EpiStochasticLogisticModel
           End If
           aTime(tIndex) = CurrTime : aProp(tIndex) = GValue
         Loop  'End iteration...
+        Dim nEvents As Integer = tIndex
         Results(Iter, 0) = initP
         tIndex = 0
-        ' Each grid point takes the first recorded state at or after that time. tIndex carries
+        ' Each grid point takes the last recorded state at or before that time. tIndex carries
         ' over between grid points, so the events are scanned once.
         For i = 1 To NTIMEINTVLS
-          Do While tIndex <= aTime.GetUpperBound(0)
-            If aTime(tIndex) >= Results(0, i) Then
-              Results(Iter, i) = aProp(tIndex) : Exit Do
-            End If
+          Do While tIndex < nEvents AndAlso aTime(tIndex + 1) <= Results(0, i)
             tIndex += 1
           Loop
+          Results(Iter, i) = aProp(tIndex)
         Next i
       Next Iter
     Catch ex As Exception
