@@ -78,9 +78,10 @@ Namespace RENVILIA.Epi
                     objStat.InputData(arrN, False, 0.025) : N(i) = objStat.Mean : mdN(i) = objStat.Median : seN(i) = objStat.StdErr
                 Next i
             Catch f As Exception
-                ' An error shows a message box and ends construction. Grid points not yet reached
-                ' keep zeros.
+                ' An error shows a message box and is then passed on to the caller, so no
+                ' partly filled object is returned.
                 MsgBox("Error: " & f.Message, MsgBoxStyle.Critical, "Error")
+                Throw
             End Try
         End Sub
 
