@@ -50,6 +50,8 @@ Namespace RENVILIA.Geometry
                 Coords(i, 0) = CentreX + Math.Sin(CurrentInterval * i) * Radius
                 Coords(i, 1) = CentreY + Math.Cos(CurrentInterval * i) * Radius
             Next
+
+            Return True
         End Function
 
     End Class
