@@ -25,9 +25,9 @@ Friend Class CGNodeICCollection
             ReDim Preserve Nodes(Me.Nodes.GetUpperBound(0) + 100)
         End If
 
-        ' When the added node's ID exceeds NID, NID moves past it so the next Add(XC, YC) issues a
-        ' higher ID.
-        If [Node].ID > Me.NID Then
+        ' When the added node's ID reaches or exceeds NID, NID moves past it so the next Add(XC, YC)
+        ' issues a higher ID.
+        If [Node].ID >= Me.NID Then
             Me.NID = [Node].ID + 1
         End If
 
