@@ -10,7 +10,7 @@ Friend Class CGPolygon
     Friend ArcRight As New CGArc
     Friend Closed As Boolean = False
 
-    Private PC As CGPolygonCollection
+    Private PC As New CGPolygonCollection
 
     Public Sub New()
 
@@ -27,8 +27,11 @@ Friend Class CGPolygon
 
         If JoinedLeft = False Then
             JoinedRight = ArcRight.AddSegment(FromNode, ToNode, LeftPoly, RightPoly)
+            If JoinedRight = True And ArcLeft.LastNodeID = ArcRight.LastNodeID Then
+                Me.Closed = True
+            End If
         Else
-            ' Closure is checked only after a left join, when both arcs now end on one node.
+            ' Closure is checked after either arc joins, when both arcs now end on one node.
             If ArcLeft.LastNodeID = ArcRight.LastNodeID Then
                 Me.Closed = True
             End If
@@ -41,6 +44,7 @@ Friend Class CGPolygon
             Dim Cnt As Integer = Me.PC.Count - 1
 
             For I As Integer = 0 To Cnt
+                If I > Cnt Then Exit For
 
                 'Process all polygons, that are not yet closed
                 If Not Me.PC.Item(I).Closed Then
@@ -193,6 +197,7 @@ Friend Class CGPolygon
                 Dim Cnt As Integer = Me.PC.Count - 1
 
                 For I As Integer = 0 To Cnt
+                    If I > Cnt Then Exit For
 
                     If JoinedLeft = True Then
 
@@ -338,7 +343,7 @@ Friend Class CGPolygon
             ID = ID + 1
         Next I
 
-        For I As Integer = 1 To ARight.GetUpperBound(0)
+        For I As Integer = 1 To ARight.GetUpperBound(0) - 1
             RArray(ID) = ARight(ARight.GetUpperBound(0) - I)
             ID = ID + 1
         Next I
