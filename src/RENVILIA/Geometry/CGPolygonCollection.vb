@@ -25,9 +25,9 @@ Friend Class CGPolygonCollection
             ReDim Preserve Polygons(Me.Polygons.GetUpperBound(0) + 100)
         End If
 
-        ' When the added ID exceeds PID, PID moves past it, keeping generated IDs above those
+        ' When the added ID reaches or exceeds PID, PID moves past it, keeping generated IDs above those
         ' added by hand.
-        If Polygon.ID > Me.PID Then
+        If Polygon.ID >= Me.PID Then
             Me.PID = Polygon.ID + 1
         End If
 
@@ -57,6 +57,8 @@ Friend Class CGPolygonCollection
 
         'Increment Count
         Me.Cnt = Me.Cnt + 1
+
+        Return P.ID
 
     End Function
 
