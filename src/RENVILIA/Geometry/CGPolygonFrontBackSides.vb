@@ -85,8 +85,9 @@ Friend Class CGPolygonFrontBackSides
                 'find the back most point of polygon
                 ''''''''''''''''''''''''
                 If Me.SX = Coords(0, 0) AndAlso Me.SY = Coords(0, 1) Then
-                    'first point of the polygon is the initial front most vertex
+                    'first point of the polygon is the initial front and back most vertex
                     Xf = 1
+                    Xb = 1
                 End If
 
                 ' Rows 0 and UB are never candidates. Vertices equal to the source are skipped
@@ -98,6 +99,8 @@ Friend Class CGPolygonFrontBackSides
                         'find front most point
                         ''''''''''''''''''''''''
                         dA = System.Math.Atan2(Coords(Xf, 1) - Me.SY, Coords(Xf, 0) - Me.SX) - System.Math.Atan2(Coords(X, 1) - Me.SY, Coords(X, 0) - Me.SX)
+                        If dA > System.Math.PI Then dA -= 2 * System.Math.PI
+                        If dA < -System.Math.PI Then dA += 2 * System.Math.PI
 
                         'If A is negative or X left from Xt than this is the front most point
                         ''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -115,6 +118,8 @@ Friend Class CGPolygonFrontBackSides
 
                         'find the back most point
                         dA = System.Math.Atan2(Coords(Xb, 1) - Me.SY, Coords(Xb, 0) - Me.SX) - System.Math.Atan2(Coords(X, 1) - Me.SY, Coords(X, 0) - Me.SX)
+                        If dA > System.Math.PI Then dA -= 2 * System.Math.PI
+                        If dA < -System.Math.PI Then dA += 2 * System.Math.PI
 
                         'If A is positive or X right from Xt than this is the back most point
                         ''''''''''''''''''''''''''''''''''''''''''''''''''''''
