@@ -21,8 +21,8 @@ Friend Class CGSegmentCollection
             ReDim Preserve Segments(Me.Segments.GetUpperBound(0) + 100)
         End If
 
-        ' When the added ID exceeds SID, SID moves past it.
-        If Segment.ID > Me.SID Then
+        ' When the added ID reaches or exceeds SID, SID moves past it.
+        If Segment.ID >= Me.SID Then
             Me.SID = Segment.ID + 1
         End If
 
