@@ -95,7 +95,7 @@ Friend Class SmallestEnclosingCircle
                 Exit Sub
             End If
             'generate random series of points
-            RSA = MathFunctions.GetRandomSeriesArray(d.GetLength(0) - 1, 0, d.GetUpperBound(0))
+            RSA = MathFunctions.GetRandomSeriesArray(d.GetLength(0), 0, d.GetUpperBound(0))
             'create an estimated circle based on the 
             '  first 2 points in the random series
             Estimated_Circ = CircleThrough2Points(d(RSA(0), 0), d(RSA(0), 1), _
@@ -112,6 +112,7 @@ Friend Class SmallestEnclosingCircle
                     Estimated_Circ = MiniDiscWithPoint(i - 1)
                 End If
             Next
+            Circ = Estimated_Circ
         Catch ex As Exception
         End Try
     End Sub
@@ -130,14 +131,14 @@ Friend Class SmallestEnclosingCircle
         ' Any exception returns the circle built so far, which may be the empty one created above.
         Try
             'generate random series array
-            RSA2 = MathFunctions.GetRandomSeriesArray(RSA_index, 0, RSA_index)
+            RSA2 = MathFunctions.GetRandomSeriesArray(RSA_index + 1, 0, RSA_index)
             'create a circle for the first 2 pnts in the subset
             Estimated_Circ = CircleThrough2Points(d(RSA(RSA2(0)), 0), d(RSA(RSA2(0)), 1), _
                 d(RSA(RSA_index + 1), 0), d(RSA(RSA_index + 1), 1))
             ' Every circle here keeps RSA(RSA_index + 1) on its boundary. That point is passed on
             ' as a row of d, not as a position in RSA, because MiniDiscWith2Points indexes d with
             ' it directly.
-            For i = 1 To d.GetLength(0) - 1
+            For i = 1 To RSA_index
                 'check if the point is inside our Circ
                 If MathFunctions.DistanceBetweenPoints(Estimated_Circ.X, Estimated_Circ.Y, _
                         d(RSA(RSA2(i)), 0), d(RSA(RSA2(i)), 1)) > Estimated_Circ.Radius Then
@@ -154,8 +155,8 @@ Friend Class SmallestEnclosingCircle
     '________________________________________________________________________________
     'Description:
     'Put the points of the subset in a random order (RSA3) and set the estimated 
-    'circle to be the circle through three points, one of them the fixed point.
-    'Each point found outside the circle replaces the first of the three points.
+    'circle to be the circle that has the two fixed points as its diameter.
+    'Each point found outside the circle gives a circle through it and both fixed points.
     'Return the estimated circle.
     '________________________________________________________________________________
     Private Function MiniDiscWith2Points(ByVal RSA_index As Integer, _
@@ -169,14 +170,13 @@ Friend Class SmallestEnclosingCircle
         ' Any exception returns the last circle built.
         Try
             'generate random series array
-            RSA3 = MathFunctions.GetRandomSeriesArray(RSA_index, 0, RSA_index)
-            ' The starting circle runs through one point of the shuffled subset, the point at RSA2
-            ' position RSA_index + 1, and row FixedPnt1Index of d.
-            EstimatedCirc = CircleThrough3Points(d(RSA(RSA2(RSA3(0))), 0), _
-                d(RSA(RSA2(RSA3(0))), 1), d(RSA(RSA2(RSA_index + 1)), 0), _
+            RSA3 = MathFunctions.GetRandomSeriesArray(RSA_index + 1, 0, RSA_index)
+            ' The starting circle has the point at RSA2 position RSA_index + 1 and row
+            ' FixedPnt1Index of d as its diameter.
+            EstimatedCirc = CircleThrough2Points(d(RSA(RSA2(RSA_index + 1)), 0), _
                 d(RSA(RSA2(RSA_index + 1)), 1), d(FixedPnt1Index, 0), _
                 d(FixedPnt1Index, 1))
-            For i = 1 To d.GetLength(0) - 1
+            For i = 0 To RSA_index
                 'redefine Circ
                 If MathFunctions.DistanceBetweenPoints(EstimatedCirc.X, _
                     EstimatedCirc.Y, d(RSA(RSA2(RSA3(i))), 0), _
