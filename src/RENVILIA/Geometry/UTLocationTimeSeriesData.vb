@@ -78,6 +78,7 @@ Namespace RENVILIA.Geometry
                 If bWeights Then ReDim Preserve dW(dW.GetUpperBound(0) + INCR)
             End If
             dX(Cnt) = X : dY(Cnt) = Y : dtDT(Cnt) = DateTime
+            bHasMoveParams = False
             If bWeights Then dW(Cnt) = Weight
 
             ' Keeps an already computed extent current; until the first extent request, min/max
@@ -104,6 +105,7 @@ Namespace RENVILIA.Geometry
                     If bWeights Then ReDim Preserve dW(dW.GetUpperBound(0) + INCR)
                 End If
                 dX(Cnt) = XYArray(i, 0) : dY(Cnt) = XYArray(i, 1) : dtDT(Cnt) = DateTime(i)
+                bHasMoveParams = False
                 If bWeights Then dW(Cnt) = Weights(i)
 
                 If bHasStats Then
@@ -229,6 +231,7 @@ Namespace RENVILIA.Geometry
             ' setting is kept.
             ReDim dX(INCR) : ReDim dY(INCR) : ReDim dtDT(INCR)
             bHasStats = False
+            bHasMoveParams = False
             XMin = 0.0 : YMin = 0.0 : XMax = 0.0 : YMax = 0.0
             If bWeights Then ReDim dW(INCR)
             Cnt = 0
