@@ -57,6 +57,7 @@ Friend Class GTDijkstra
   Friend WriteOnly Property GraphData() As GTGraphData
     Set(ByVal Value As GTGraphData)
       GD = Value
+      bCalculatedCosts = False
     End Set
   End Property
 #End Region
@@ -87,6 +88,7 @@ Friend Class GTDijkstra
     Dim pField As AOAnalysis.UTFieldManager = Nothing
     Dim i, OrderNDXF, NodeIDNDXF As Integer, ptFB As IFeatureBuffer = Nothing
     Dim ptFC As IFeatureCursor = Nothing
+    Dim bEditP As Boolean = False, bEditL As Boolean = False
 
     Try
       ' Reset first so a failed call leaves a zero cost and a one-slot path rather than the
@@ -117,7 +119,7 @@ Friend Class GTDijkstra
       End If
 
       'Check if there is a connection between the source and destination nodes
-      If Not Reached(TargetNId) Then
+      If Not Reached(TargetNId) AndAlso TargetNId <> SNID Then
         MsgLog.AddMessage("There is no path connecting the specified source and target nodes in this network.", SEMessageType.mtWarning)
         Return False
       End If
@@ -128,11 +130,11 @@ Friend Class GTDijkstra
       ' took its PNID from a node expanded earlier. Example: target 5, PNID(5)=3, PNID(3)=0=SNID
       ' gives RPNID 5,3,0 and iCnt 3.
       iCnt = 0 : RPNID(iCnt) = TargetNId : PathCost = Cost(TargetNId) : iCnt += 1
-      Do
+      Do While Not TargetNId = SNID
         ' Grow in steps of 100 so long paths do not run past the buffer.
         If iCnt > RPNID.GetUpperBound(0) Then ReDim Preserve RPNID(RPNID.GetUpperBound(0) + 100)
         RPNID(iCnt) = PNID(TargetNId) : TargetNId = RPNID(iCnt) : iCnt += 1
-      Loop While Not TargetNId = SNID
+      Loop
 
       'Copy results to class implementation variables
       ReDim PathNodes(iCnt - 1) : ReDim PathXY(iCnt - 1, 1)
@@ -161,7 +163,7 @@ Friend Class GTDijkstra
           OrderNDXF = pField.GetFieldIndex("NODEORDER", esriFieldType.esriFieldTypeInteger, "", 30)
 
           'Initialize feature insertion
-          FCIOP.StartEditing() : FCIOP.StartLoadOnlyMode()
+          FCIOP.StartEditing() : FCIOP.StartLoadOnlyMode() : bEditP = True
           ' Insert(True) opens a buffered insert cursor. Features are written only when Flush
           ' runs, so Flush must come before the cursor is released.
           ptFC = FCIOP.FeatureClass.Insert(True)
@@ -186,7 +188,7 @@ Friend Class GTDijkstra
           ReleaseCOMObject(ptFB) : ReleaseCOMObject(ptFC)
 
           'Reset the load-only mode
-          FCIOP.StopLoadOnlyMode() : FCIOP.StopEditing()
+          FCIOP.StopLoadOnlyMode() : FCIOP.StopEditing() : bEditP = False
         End If
       End If
 
@@ -195,7 +197,7 @@ Friend Class GTDijkstra
         If Not (FCIOL.FeatureClass Is Nothing) Then
 
           'Initialize feature insertion
-          FCIOL.StartEditing() : FCIOL.StartLoadOnlyMode()
+          FCIOL.StartEditing() : FCIOL.StartLoadOnlyMode() : bEditL = True
           ptFC = FCIOL.FeatureClass.Insert(True)
           ptFB = FCIOL.FeatureClass.CreateFeatureBuffer
 
@@ -217,15 +219,18 @@ Friend Class GTDijkstra
           ReleaseCOMObject(ptFB) : ReleaseCOMObject(ptFC)
 
           'Reset the load-only mode
-          FCIOL.StopLoadOnlyMode() : FCIOL.StopEditing()
+          FCIOL.StopLoadOnlyMode() : FCIOL.StopEditing() : bEditL = False
 
         End If
       End If
     Catch ex As Exception
       G_ERROR = True
       If G_DEBUG Then ShowErrorMessage(ex) Else Throw
+      Return False
     Finally
       ReleaseCOMObject(ptFB) : ReleaseCOMObject(ptFC)
+      If bEditP Then FCIOP.StopLoadOnlyMode() : FCIOP.StopEditing()
+      If bEditL Then FCIOL.StopLoadOnlyMode() : FCIOL.StopEditing()
     End Try
     Return True
   End Function
