@@ -264,6 +264,7 @@ Namespace RENVILIA.Graphs
                 Else
                     Throw
                 End If
+                Return False
             Finally
                 ReleaseCOMObject(pFBuffer)
                 ReleaseCOMObject(pFCursor)
