@@ -290,14 +290,16 @@ Namespace RENVILIA.Graphs
                 Dim x As New XmlSerializer(GetType(GTGraphData))
                 ' FileMode.Create overwrites an existing file, and FileShare.None blocks other
                 ' access while writing.
-                Dim fs As FileStream = New FileStream(sOutFile, FileMode.Create, FileAccess.Write, FileShare.None)
-                x.Serialize(fs, GD)
-                fs.Close()
+                Using fs As FileStream = New FileStream(sOutFile, FileMode.Create, FileAccess.Write, FileShare.None)
+                    x.Serialize(fs, GD)
+                    fs.Close()
+                End Using
             Catch e As Exception
                 G_ERROR = True
                 ' In debug mode the exception is shown and swallowed. Otherwise Throw rethrows it
                 ' with its stack trace intact.
                 If G_DEBUG Then ShowErrorMessage(e) Else Throw
+                Return False
             Finally
                 ' This also runs when an Exit Function inside the Try leaves early, so cursors are
                 ' released and status and progress are reset on every path.
