@@ -176,6 +176,7 @@ Friend Class GTMinimumSpanningTree
                 iFieldIndex = FM.GetFieldIndex("NODEID", esriFieldType.esriFieldTypeInteger, "", 30)
                 FCIOP.StartEditing()
                 FCIOP.StartLoadOnlyMode()
+                Try
                 FC = FCIOP.FeatureClass.Insert(True)
                 F = FCIOP.FeatureClass.CreateFeatureBuffer()
                 For k = 0 To NodeCycles.GetUpperBound(0)
@@ -192,8 +193,10 @@ Friend Class GTMinimumSpanningTree
                 FM = Nothing
                 ReleaseCOMObject(F)
                 ReleaseCOMObject(FC)
+                Finally
                 FCIOP.StopLoadOnlyMode()
                 FCIOP.StopEditing()
+                End Try
             End If
             'write edge network ID
             If Not FCIOL Is Nothing AndAlso Not FCIOL.FeatureClass Is Nothing Then
@@ -202,6 +205,7 @@ Friend Class GTMinimumSpanningTree
                 iFieldIndex = FM.GetFieldIndex("EDGEID", esriFieldType.esriFieldTypeInteger, "", 30)
                 FCIOL.StartEditing()
                 FCIOL.StartLoadOnlyMode()
+                Try
                 FC = FCIOL.FeatureClass.Insert(True)
                 F = FCIOL.FeatureClass.CreateFeatureBuffer()
                 For k = 0 To OLDE.Count - 1
@@ -225,13 +229,16 @@ Friend Class GTMinimumSpanningTree
                 FC.Flush()
                 ReleaseCOMObject(F)
                 ReleaseCOMObject(FC)
+                Finally
                 FCIOL.StopLoadOnlyMode()
                 FCIOL.StopEditing()
+                End Try
             End If
         Catch ex As Exception
             G_ERROR = True
             If G_DEBUG Then
                 ShowErrorMessage(ex)
+                Return False
             Else
                 Throw
             End If
