@@ -167,6 +167,7 @@ Namespace RENVILIA.Graphs
                 Y(PntCnt) = ycoord
                 SType(PntCnt) = sitetype
                 ' Update current extent
+                If PntCnt = 0 Then dXMin = X(PntCnt) : dXMax = X(PntCnt) : dYMin = Y(PntCnt) : dYMax = Y(PntCnt)
                 If X(PntCnt) < dXMin Then dXMin = X(PntCnt)
                 If X(PntCnt) > dXMax Then dXMax = X(PntCnt)
                 If Y(PntCnt) < dYMin Then dYMin = Y(PntCnt)
@@ -205,6 +206,7 @@ Namespace RENVILIA.Graphs
                     X(PntCnt) = Coordinates(a, 0)
                     Y(PntCnt) = Coordinates(a, 1)
                     ' Update current extent
+                    If PntCnt = 0 Then dXMin = X(PntCnt) : dXMax = X(PntCnt) : dYMin = Y(PntCnt) : dYMax = Y(PntCnt)
                     If X(PntCnt) < dXMin Then dXMin = X(PntCnt)
                     If X(PntCnt) > dXMax Then dXMax = X(PntCnt)
                     If Y(PntCnt) < dYMin Then dYMin = Y(PntCnt)
@@ -224,10 +226,12 @@ Namespace RENVILIA.Graphs
             ' We remove the entire horizontal line
             Dim a, b As Integer
             FindYMaxEvents()
-            For b = 0 To PosYMaxCnt - 1
+            If SType.GetUpperBound(0) < X.GetUpperBound(0) Then ReDim Preserve SType(X.GetUpperBound(0))
+            For b = PosYMaxCnt - 1 To 0 Step -1
                 For a = PosYMax(b) To PntCnt - 2
                     X(a) = X(a + 1)
                     Y(a) = Y(a + 1)
+                    SType(a) = SType(a + 1)
                 Next a
                 PntCnt -= 1
             Next
@@ -249,6 +253,7 @@ Namespace RENVILIA.Graphs
             ' the output is an array with the positions of these events
             ' several events may share the same maximal y value
             Dim a As Integer
+            PosYMaxCnt = 0
             For a = 0 To PntCnt - 1
                 If Y(a) = dYMax Then
                     If PosYMaxCnt >= PosYMax.GetUpperBound(0) Then
