@@ -261,6 +261,8 @@ Public Module Initialization
                     bReDirectToSysWow = False
                 Catch ex As Exception
                     G_ESRI_VERSION = ""
+                Finally
+                    regKey.Close()
                 End Try
             End If
 
@@ -276,6 +278,8 @@ Public Module Initialization
                         End If
                     Catch ex As Exception
                         G_ESRI_VERSION = ""
+                    Finally
+                        regKey.Close()
                     End Try
                 End If
             End If
