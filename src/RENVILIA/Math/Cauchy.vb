@@ -10,6 +10,7 @@ Friend Class Cauchy
     Private range As Double
     Private dp As Integer
     Private lc As Integer
+    Private useInverse As Boolean
     Private MAX_ATTEMPTS As Integer = 1000000
 
     Friend Sub New(ByVal param_b As Double, ByVal param_median As Double)
@@ -18,6 +19,7 @@ Friend Class Cauchy
         dm = Density(m)
         llim = m - 1000000000000000.0
         ulim = m + 1000000000000000.0
+        useInverse = True
         range = ulim - llim
     End Sub
     Friend Sub New(ByVal param_b As Double, ByVal param_median As Double, ByVal lowerlim As Double, ByVal upperlim As Double)
@@ -29,7 +31,8 @@ Friend Class Cauchy
         range = ulim - llim
     End Sub
     ''' <summary>
-    ''' This is rejection sampling. A candidate drawn uniformly over llim..ulim is kept with
+    ''' Without explicit limits the inverse CDF over llim..ulim is used; otherwise this is
+    ''' rejection sampling. A candidate drawn uniformly over llim..ulim is kept with
     ''' probability Density(r)/dm. Because dm is the peak density at the median, that ratio never
     ''' exceeds 1.
     ''' </summary>
@@ -37,6 +40,12 @@ Friend Class Cauchy
         Dim U_1 As Double
         Dim U_2 As Double
         lc = 0
+        If useInverse Then
+            Dim a1 As Double = System.Math.Atan((llim - m) / b)
+            Dim a2 As Double = System.Math.Atan((ulim - m) / b)
+            r = m + b * System.Math.Tan(a1 + G_MASTER_RANDOM.NextDouble * (a2 - a1))
+            Return r
+        End If
         Do
             r = (G_MASTER_RANDOM.NextDouble * range) + llim
             U_2 = Density(r)
