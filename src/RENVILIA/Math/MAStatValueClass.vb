@@ -300,7 +300,7 @@ Friend Class MAFrequencyArray
                 If input(counter1) <> NDV Then
                     ' Int rounds down, so with minimum 0 and interval 5 both 35 and 37 land in bin
                     ' 7.
-                    binIndex = CInt(Int((input(counter1) - min) / intvl))
+                    If intvl <> 0 Then binIndex = CInt(Int((input(counter1) - min) / intvl)) Else binIndex = 0
                     ' The maximum itself gives index b (100 / 5 = 20), so it is folded into the
                     ' last bin, which is closed at both ends.
                     If binIndex >= b Then binIndex = b - 1
@@ -311,7 +311,7 @@ Friend Class MAFrequencyArray
             For counter1 = input.GetLowerBound(0) To input.GetUpperBound(0)
                 For counter2 = input.GetLowerBound(1) To input.GetUpperBound(1)
                     If input(counter1, counter2) <> NDV Then
-                        binIndex = CInt(Int((input(counter1, counter2) - min) / intvl))
+                        If intvl <> 0 Then binIndex = CInt(Int((input(counter1, counter2) - min) / intvl)) Else binIndex = 0
                         If binIndex >= b Then binIndex = b - 1
                         Freq(binIndex) += 1
                     End If
