@@ -25,7 +25,7 @@ Module MathFunctions
         Dim randomgen As RandomNumberGenerator = New RandomNumberGenerator
         ReDim AvailVals(maxvalue - minvalue)
         ReDim TargetSeries(samplesize - 1)
-        ' Any exception ends the draw silently, and entries not yet filled stay 0.
+        ' Any exception ends the draw and is passed on to the caller.
         Try
             For x = 0 To maxvalue - minvalue
                 AvailVals(x) = x + minvalue
@@ -40,6 +40,7 @@ Module MathFunctions
                 n = n - 1
             Next
         Catch ex As System.Exception
+            Throw
         End Try
         Return TargetSeries
     End Function
@@ -145,7 +146,8 @@ Module MathFunctions
                 Arg1 = Params(1)
                 rng.Set2DDistributionNormal(0.0, Arg1)
             Case Else
-                MsgBox("Error: the distribution type was not recognized.", vbCritical)
+                MsgLog.AddMessage("Error: the distribution type was not recognized.", SEMessageType.mtError)
+                Return Nothing
         End Select
         ' Messages that rng logged while being configured are copied to the caller's log. rng is
         ' returned even if those messages include errors.
