@@ -31,6 +31,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub New(ByVal minimum As Double, ByVal maximum As Double)
         minValue = minimum : maxValue = maximum : bWithMinMax = True
+        ReDim RN(99999)
     End Sub
 
     Friend Sub SetMinMax(ByVal minimum As Double, ByVal maximum As Double)
@@ -41,6 +42,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionEmpirical(ByVal FilePath As String)
         DISTR = Initialization.SE_DISTRIBUTION.EMPIRICAL
+        bBivariate = False
         ED = New MAEmpiricalDistribution
         ED.LoadFromFile(FilePath)
         ' Copies the loader's messages into this log and drops ED, so FillRNArray reports an error
@@ -78,6 +80,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionUniform(Optional ByVal Minimum As Double = 0, Optional ByVal Maximum As Double = 1)
         DISTR = Initialization.SE_DISTRIBUTION.UNIFORM
+        bBivariate = False
         Param1 = Minimum
         Param2 = Maximum
         bReset = True
@@ -85,6 +88,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionNormal(ByVal Mean As Double, ByVal SD As Double)
         DISTR = Initialization.SE_DISTRIBUTION.NORMAL
+        bBivariate = False
         Param1 = Mean
         Param2 = SD
         bReset = True
@@ -92,6 +96,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionBeta(ByVal Shape1 As Double, ByVal Shape2 As Double)
         DISTR = Initialization.SE_DISTRIBUTION.BETA
+        bBivariate = False
         Param1 = Shape1
         Param2 = Shape2
         bReset = True
@@ -99,6 +104,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionExponential(ByVal Rate As Double)
         DISTR = Initialization.SE_DISTRIBUTION.EXPONENTIAL
+        bBivariate = False
         Param1 = Rate
         Param2 = 0
         bReset = True
@@ -106,6 +112,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionGamma(ByVal Shape As Double, ByVal Rate As Double)
         DISTR = Initialization.SE_DISTRIBUTION.GAMMA
+        bBivariate = False
         Param1 = Shape
         Param2 = Rate
         bReset = True
@@ -113,6 +120,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionWeibull(ByVal Shape As Double, ByVal Scale As Double)
         DISTR = Initialization.SE_DISTRIBUTION.WEIBULL
+        bBivariate = False
         Param1 = Shape
         Param2 = Scale
         bReset = True
@@ -120,6 +128,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionLogNormal(ByVal MeanLog As Double, ByVal SDLog As Double)
         DISTR = Initialization.SE_DISTRIBUTION.LOGNORMAL
+        bBivariate = False
         Param1 = MeanLog
         Param2 = SDLog
         bReset = True
@@ -127,6 +136,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionPoisson(ByVal Lambda As Double)
         DISTR = Initialization.SE_DISTRIBUTION.POISSON
+        bBivariate = False
         Param1 = Lambda
         Param2 = 0
         bReset = True
@@ -134,6 +144,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionBinomial(ByVal Size As Double, ByVal Prob As Double)
         DISTR = Initialization.SE_DISTRIBUTION.BINOMIAL
+        bBivariate = False
         Param1 = Size
         Param2 = Prob
         bReset = True
@@ -141,6 +152,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionNegBinomial(ByVal Size As Double, ByVal Prob As Double)
         DISTR = Initialization.SE_DISTRIBUTION.NEGBINOMIAL
+        bBivariate = False
         Param1 = Size
         Param2 = Prob
         bReset = True
@@ -148,6 +160,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionGeometric(ByVal Prob As Double)
         DISTR = Initialization.SE_DISTRIBUTION.GEOMETRIC
+        bBivariate = False
         Param1 = Prob
         Param2 = 0
         bReset = True
@@ -155,6 +168,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionCauchy(ByVal Location As Double, ByVal Scale As Double)
         DISTR = Initialization.SE_DISTRIBUTION.CAUCHY
+        bBivariate = False
         Param1 = Location
         Param2 = Scale
         bReset = True
@@ -162,6 +176,7 @@ Friend Class RandomNumberGenerator
 
     Friend Sub SetDistributionWrappedCauchy(ByVal Location As Double, ByVal Rho As Double)
         DISTR = Initialization.SE_DISTRIBUTION.WRAPPEDCAUCHY
+        bBivariate = False
         Param1 = Location
         Param2 = Rho
         bReset = True
