@@ -351,9 +351,10 @@ Namespace RENVILIA.R
             ' Run the command/s. The paths are quoted: Mono splits the line shell-style, where an
             ' unquoted "\" escapes the next character and a space splits a path.
             ProcessProperties.Arguments = """" & sWD & "\rscript" & CurrentFileIndex & ".txt"" > """ & sWD & "\results.txt"" 2>&1"
-            Dim RunProcess As Process = Process.Start(ProcessProperties)
-            ' Blocks the calling thread until R finishes, with no timeout.
-            RunProcess.WaitForExit()
+            Using RunProcess As Process = Process.Start(ProcessProperties)
+               ' Blocks the calling thread until R finishes, with no timeout.
+               RunProcess.WaitForExit()
+            End Using
             System.Threading.Thread.Sleep(50)
 
             ' Check to see whether the command/s produced some output
@@ -700,6 +701,8 @@ Namespace RENVILIA.R
             ' library() stops with an error when the package is missing, and HasError sees that.
             ' ContinueOnError keeps this expected failure out of the message log and G_ERROR.
             If RunRScript(ContinueOnError:=True) Then
+               DeleteScriptFile()
+               DeleteResultsFile()
                Return True
             End If
             DeleteScriptFile()
@@ -987,7 +990,8 @@ Namespace RENVILIA.R
                      End If
 
                      ' Short vector
-                  ElseIf sResults.Contains(":") Then
+                  ElseIf sResults.Contains(":") AndAlso IsNumeric(sResults.Substring(0, sResults.IndexOf(":"))) AndAlso _
+                        IsNumeric(sResults.Substring(sResults.IndexOf(":") + 1)) Then
                      ' dump writes a run of integers as "from:to", with both ends included. "3:7"
                      ' gives 3, 4, 5, 6, 7, which is 7 - 3 + 1 = 5 items; "6:1" counts down.
                      Dim istart As Integer = CInt(sResults.Substring(0, sResults.IndexOf(":")))
