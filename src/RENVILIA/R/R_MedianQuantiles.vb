@@ -14,11 +14,10 @@ Namespace RENVILIA.R
         Private Q1 As Double
         Private Q2 As Double
         ''' <summary>
-        ''' LQ and UQ stay 0 until QuatileProbabilities is called, so both quantiles then return the
-        ''' minimum.
+        ''' LQ and UQ default to 0.25 and 0.75 until QuatileProbabilities is called.
         ''' </summary>
-        Private LQ As Double
-        Private UQ As Double
+        Private LQ As Double = 0.25
+        Private UQ As Double = 0.75
         ''' <summary>
         ''' NDV marks missing input values and is also what the getters return before a successful
         ''' Calculate.
@@ -65,8 +64,7 @@ Namespace RENVILIA.R
         ''' <remarks></remarks>
         Friend ReadOnly Property Median() As Double
             Get
-                ' Calculated is cleared only when R returns a result of the wrong shape. Other
-                ' early exits keep the earlier results.
+                ' Calculated is cleared at the start of each Calculate and set only on success.
                 If (Me.Calculated) Then
                     Return Me.med
                 End If
@@ -113,8 +111,9 @@ Namespace RENVILIA.R
 
             'return if null
             '
+            Me.Calculated = False
             If (arr Is Nothing) Then Exit Sub
-            ' Nothing or empty input leaves any earlier results unchanged.
+            ' Nothing or empty input leaves no valid results.
             If (arr.Length = 0) Then Exit Sub
 
             Dim a() As Double
@@ -129,11 +128,11 @@ Namespace RENVILIA.R
 
                 'set nodata to NA
                 '
-                If (Not G_RI.EvaluateNoReturn("x[x==" & Me.NDV & "] <- NA")) Then Exit Sub
+                If (Not G_RI.EvaluateNoReturn("x[x==" & Me.NDV.ToString(System.Globalization.CultureInfo.InvariantCulture) & "] <- NA")) Then Exit Sub
 
                 'calculate & get values
                 '
-                a = G_RI.Evaluate_VectorDouble("c(median(x, na.rm=T), quantile(x, na.rm=T, probs=c(" & Me.LQ & ", " & Me.UQ & ")))")
+                a = G_RI.Evaluate_VectorDouble("c(median(x, na.rm=T), quantile(x, na.rm=T, probs=c(" & Me.LQ.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", " & Me.UQ.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")))")
 
                 ' Exactly three values are expected: the median, then the lower and upper
                 ' quantiles. For x = 1..9 with probs 0.25 and 0.75 the result is 5, 3, 7.
