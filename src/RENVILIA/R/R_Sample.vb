@@ -15,7 +15,7 @@ Namespace RENVILIA.R
 
 
         ''' <summary>
-        ''' Create a sorted sample sequence with replacement from a sequence of integers.
+        ''' Create a sorted sample sequence without replacement from a sequence of integers.
         ''' </summary>
         ''' <param name="MinVal"></param>
         ''' <param name="MaxVal"></param>
@@ -35,8 +35,9 @@ Namespace RENVILIA.R
                 If (Weights Is Nothing) Then
                     'sample without weights
                     '
-                    a = G_RI.Evaluate_VectorInt32("sseq <- sort(sample(c(" & CStr(MinVal) & ":" & CStr(MaxVal) & _
-                                                         "), size=" & CStr(n) & "))")
+                    a = G_RI.Evaluate_VectorInt32("sseq <- sort((" & CStr(MinVal) & ":" & CStr(MaxVal) & _
+                                                         ")[sample.int(length(" & CStr(MinVal) & ":" & CStr(MaxVal) & _
+                                                         "), size=" & CStr(n) & ")])")
                     Return a
                 End If
 
@@ -46,8 +47,9 @@ Namespace RENVILIA.R
 
                 'sample with weights
                 '
-                a = G_RI.Evaluate_VectorInt32("sseq <- sort(sample(c(" & CStr(MinVal) & ":" & CStr(MaxVal) & _
-                                                     "), size=" & CStr(n) & ", prob=sseqw))")
+                a = G_RI.Evaluate_VectorInt32("sseq <- sort((" & CStr(MinVal) & ":" & CStr(MaxVal) & _
+                                                     ")[sample.int(length(" & CStr(MinVal) & ":" & CStr(MaxVal) & _
+                                                     "), size=" & CStr(n) & ", prob=sseqw)])")
 
             Catch E As Exception
                 G_ERROR = True
