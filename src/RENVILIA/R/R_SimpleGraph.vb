@@ -616,10 +616,13 @@ Class R_SimpleGraph
         ' A unique name is picked only when none was set, or when a file type change cleared it.
         If sOutputFile = "" Then sOutputFile = GetUniqueGraphicName(Me.sOutputFolder)
 
+        ' A file left by an earlier call counts only if this call rewrites it.
+        Dim dtBefore As DateTime = File.GetLastWriteTimeUtc(sOutputFolder + "\" + sOutputFile)
+
         MakeGraph()
 
         ' The same path form as the file argument given to R.
-        If File.Exists(sOutputFolder + "\" + sOutputFile) Then Return True
+        If File.Exists(sOutputFolder + "\" + sOutputFile) AndAlso File.GetLastWriteTimeUtc(sOutputFolder + "\" + sOutputFile) <> dtBefore Then Return True
     End Function
 
     ''' <summary>
@@ -644,6 +647,7 @@ Class R_SimpleGraph
             bShowErrorBars = False
         End If
 
+        ReDim sRGCmds(100)
         Dim lRgc As Integer = 0
 
         ' Builds A as 51 evenly spaced values from min to max of SMEX, in steps of range / 50. For
@@ -809,8 +813,6 @@ Class R_SimpleGraph
                         sRGCmds(lRgc) = "arrows(SMEX, SMEY + EBAR, SMEX, " & _
                             "SMEY - EBAR, length = 0.05, angle = 90, code = 3, col = " & Chr(34) & "grey50" & Chr(34) & ")"
                         lRgc += 1
-                        G_RI.EvaluateNoReturn("arrows(SMEX, SMEY + EBAR, SMEX, " & _
-                            "SMEY - EBAR, length = 0.05, angle = 90, code = 3, col = " & Chr(34) & "grey50" & Chr(34) & ")")
                         sRCmdSeq = sRCmdSeq & vbCrLf & "arrows(SMEX, SMEY + EBAR, SMEX, " & _
                             "SMEY - EBAR, length = 0.05, angle = 90, code = 3, col = " & Chr(34) & "grey50" & Chr(34) & ")"
                     End If
@@ -833,7 +835,7 @@ Class R_SimpleGraph
                     If bPlotEqnLine And bHasXData Then
                         sRGCmds(lRgc) = "lines(A, B, lwd=2, col=" & Chr(34) & "red" & Chr(34) & ")"
                         lRgc += 1
-                        G_RI.EvaluateNoReturn("lines(A, B, lwd=2, col=" & Chr(34) & "red" & Chr(34) & ")")
+
                         sRCmdSeq = sRCmdSeq & vbCrLf & "lines(A, B)"
 
                     End If
