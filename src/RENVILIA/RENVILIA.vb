@@ -85,6 +85,12 @@ Namespace RENVILIA
                 ' 5 and 7, adding 4 replaces 2, and the rescan finds 4 as the new minimum.
                 If Value > MinVal Then
                     Data(MinValPos) = Value : Vals(MinValPos) = UID
+                    If Value > MaxVal Then
+                        MaxVal = Value
+                        MaxValPos = MinValPos
+                    ElseIf Value = MaxVal Then
+                        If RNG.NextValue > 0.5 Then MaxValPos = MinValPos
+                    End If
                     ' The evicted entry was the minimum, so the minimum is rebuilt by scanning all
                     ' ValCnt entries, at a cost of O(N) per accepted value. Among equal values
                     ' here the lowest index wins, not a random one.
@@ -92,12 +98,6 @@ Namespace RENVILIA
                     For i As Integer = 1 To ValCnt - 1
                         If Data(i) < MinVal Then MinVal = Data(i) : MinValPos = i
                     Next i
-                End If
-                If Value > MaxVal Then
-                    MaxVal = Value
-                    MaxValPos = ValCnt
-                ElseIf Value = MaxVal Then
-                    If RNG.NextValue > 0.5 Then MaxValPos = ValCnt
                 End If
             End If
         End Sub
@@ -134,16 +134,16 @@ Namespace RENVILIA
                 ' at MaxValPos, and the maximum is then rebuilt by a full scan.
                 If Value < MaxVal Then
                     Data(MaxValPos) = Value : Vals(MaxValPos) = UID
+                    If Value < MinVal Then
+                        MinVal = Value
+                        MinValPos = MaxValPos
+                    ElseIf Value = MinVal Then
+                        If RNG.NextValue > 0.5 Then MinValPos = MaxValPos
+                    End If
                     MaxVal = Data(0) : MaxValPos = 0
                     For i As Integer = 1 To ValCnt - 1
                         If Data(i) > MaxVal Then MaxVal = Data(i) : MaxValPos = i
                     Next i
-                End If
-                If Value < MinVal Then
-                    MinVal = Value
-                    MinValPos = ValCnt
-                ElseIf Value = MinVal Then
-                    If RNG.NextValue > 0.5 Then MinValPos = ValCnt
                 End If
             End If
         End Sub
@@ -162,8 +162,9 @@ Namespace RENVILIA
 
             Vals(ValCnt) = UID
             Data(ValCnt) = Value
-            ' Add compares against the current MinVal and MaxVal, which are 0 after construction
-            ' or Reset.
+            ' Add compares against the current MinVal and MaxVal. The first entry after
+            ' construction or Reset sets both.
+            If ValCnt = 0 Then MinVal = Value : MaxVal = Value : MinValPos = 0 : MaxValPos = 0
             If Value > MaxVal Then
                 MaxVal = Value
                 MaxValPos = ValCnt
@@ -187,20 +188,21 @@ Namespace RENVILIA
         Friend Sub SortedValues(ByRef UID() As String, ByRef Value() As Double, Optional ByVal Ascending As Boolean = True)
             Try
                 Dim bData(N - 1) As Boolean
-                ReDim UID(N - 1)
-                ReDim Value(N - 1)
+                ReDim UID(ValCnt - 1)
+                ReDim Value(ValCnt - 1)
                 ' sort the arrays 
-                Array.Sort(Data, Vals)
+                Array.Sort(Data, Vals, 0, ValCnt)
+                If ValCnt > 0 Then MinValPos = 0 : MaxValPos = ValCnt - 1
                 Dim i As Integer
                 If Ascending Then
-                    For i = 0 To N - 1
+                    For i = 0 To ValCnt - 1
                         UID(i) = Vals(i) : Value(i) = Data(i)
                     Next i
                 Else
-                    For i = 0 To N - 1
-                        ' The descending copy reads slot N - 1 - i. With N = 4, output position 0
+                    For i = 0 To ValCnt - 1
+                        ' The descending copy reads slot ValCnt - 1 - i. With ValCnt = 4, output position 0
                         ' takes slot 3.
-                        UID(i) = Vals(N - 1 - i) : Value(i) = Data(N - 1 - i)
+                        UID(i) = Vals(ValCnt - 1 - i) : Value(i) = Data(ValCnt - 1 - i)
                     Next i
                 End If
             Catch ex As Exception
