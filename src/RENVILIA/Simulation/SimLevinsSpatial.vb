@@ -258,6 +258,11 @@ Friend Class SimLevinsSpatial
 
             'initialize data for simulation
 
+            bHasData = False
+            ExtinctionCnt = 0
+            BurninExtCnt = 0
+            SimulatedEventCnt = 0
+
             PopCnt = FCI.FeatureCount
             ' Arrays are sized from FeatureCount. The cursor must return that many features, and
             ' each shape must be a point.
@@ -350,7 +355,7 @@ Friend Class SimLevinsSpatial
             ReDim MeanOcc(Iters - 1)
             ReDim PopData(M, Iters, PopCnt - 1)
 
-            ' These labels fill the TIMESTEP column of the output. Row 0 stays 0.
+            ' These labels hold each step's time as a whole number. Row 0 stays 0.
             For i = 1 To M
                 For j = 0 To PopCnt - 1
                     PopData(i, 0, j) = intvl * i
@@ -469,7 +474,7 @@ Friend Class SimLevinsSpatial
                     End If
 
                     ' This keeps the form responsive and lets the cancel flag be seen. A cancel
-                    ' returns False, and bHasData stays unchanged.
+                    ' returns False, and bHasData stays False.
                     System.Windows.Forms.Application.DoEvents()
 
                     If G_CANCEL_ALL_PROCESSING = True Then
@@ -526,6 +531,11 @@ Friend Class SimLevinsSpatial
                         Next i
 
                         If r = 0.0 Then
+                            For i = pPrev + 1 To M
+                                For p = 0 To PopCnt - 1
+                                    PopData(i, uniqID, p) = PopData(pPrev, uniqID, p)
+                                Next p
+                            Next i
                             Exit Do
                         End If
 
@@ -690,7 +700,7 @@ Friend Class SimLevinsSpatial
                 For i = 1 To Iters
                     If BurninExtinction(i - 1) = False Then
                         For j = 0 To PopData.GetUpperBound(0)    'iterate through time-steps
-                            s = i & "," & PopData(j, 0, 0)
+                            s = i & "," & (intvl * j)
                             For k = 0 To PopCnt - 1  'iterate through patches
                                 s = s & "," & PopData(j, i, k)
                             Next k
