@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Globalization
 
 Namespace RENVILIA.Simulation
 
@@ -138,6 +139,9 @@ Namespace RENVILIA.Simulation
                 Dim nrint As Integer = Fix(duration / intvl)
                 duration = nrint * intvl
 
+                bHasData = False
+                ExtinctionCnt = 0
+                SimulatedEventCnt = 0
                 ' Reallocated on every run, so every entry starts at 0.
                 ReDim ExtinctionT(Iters - 1)
 
@@ -236,12 +240,13 @@ Namespace RENVILIA.Simulation
                             ' Store the change in the output data matrix
                             If currentint > previntpk Then
                                 ' currentint is the row of the first summary time after t (intvl
-                                ' 1, t 2.4 gives row 3). Rows skipped since the last event take
-                                ' the new size, and a later event in the same interval overwrites
-                                ' row currentint.
-                                For j = previntpk + 1 To currentint
-                                    PopData(j, i) = bPop
+                                ' 1, t 2.4 gives row 3). Rows skipped since the last event keep
+                                ' the size held before it, and a later event in the same interval
+                                ' overwrites row currentint.
+                                For j = previntpk + 1 To currentint - 1
+                                    PopData(j, i) = PopData(previntpk, i)
                                 Next j
+                                PopData(currentint, i) = bPop
                                 ' previntpk only grows, so rows already passed are never
                                 ' revisited.
                                 previntpk = currentint
@@ -259,7 +264,7 @@ Namespace RENVILIA.Simulation
                             End If
 
                             ' DoEvents lets the UI repaint and the cancel flag be set. Cancelling
-                            ' returns False and leaves bHasData unchanged.
+                            ' returns False and leaves bHasData False.
                             System.Windows.Forms.Application.DoEvents()
                             If (G_CANCEL_ALL_PROCESSING) Then
                                 Return False
@@ -328,9 +333,10 @@ Namespace RENVILIA.Simulation
 
                             ' Store the change in the output data matrix
                             If currentint > previntpk Then
-                                For j = previntpk + 1 To currentint
-                                    PopData(j, i) = bPop
+                                For j = previntpk + 1 To currentint - 1
+                                    PopData(j, i) = PopData(previntpk, i)
                                 Next j
+                                PopData(currentint, i) = bPop
                                 previntpk = currentint
                             Else
                                 PopData(currentint, i) = bPop
@@ -390,8 +396,8 @@ Namespace RENVILIA.Simulation
                 ' gives ln(100)/0.1 ≈ 46.1.
                 If d > b Then MsgLog.AddMessage("Given d > b, a simple deterministic expectation of the time to population extinction, T=-ln(N0)/r, is: " & (-System.Math.Log(N0)) / (b - d), SEMessageType.mtInformation)
 
-                ' Set only after a full run, so a cancelled or failed run leaves the flag as it
-                ' was.
+                ' Cleared when a run starts and set only after a full run, so a cancelled or
+                ' failed run exposes no half-filled data.
                 bHasData = True
                 Return True
             Catch ex As Exception
@@ -516,9 +522,9 @@ Namespace RENVILIA.Simulation
                     For i = 0 To PopData.GetUpperBound(0)
                         ' One row per summary time: the time first, then one value per iteration,
                         ' matching the ITER header.
-                        sLine = PopData(i, 0)
+                        sLine = PopData(i, 0).ToString(CultureInfo.InvariantCulture)
                         For j = 1 To PopData.GetUpperBound(1)
-                            sLine = sLine & "," & PopData(i, j)
+                            sLine = sLine & "," & PopData(i, j).ToString(CultureInfo.InvariantCulture)
                         Next j
                         csvWriter.WriteLine(sLine)
                     Next i
@@ -590,7 +596,7 @@ Namespace RENVILIA.Simulation
                     For i = 0 To ExtinctionT.GetUpperBound(0)
                         ' ITER numbers match the ITERn columns of the population file; 0 means
                         ' that iteration did not go extinct.
-                        csvWriter.WriteLine(i + 1 & "," & ExtinctionT(i))
+                        csvWriter.WriteLine(i + 1 & "," & ExtinctionT(i).ToString(CultureInfo.InvariantCulture))
                     Next i
 
                     csvWriter.Close()
