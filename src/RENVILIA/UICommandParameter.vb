@@ -74,6 +74,8 @@ Class UICommandParameter
 
     Friend Sub SetDefaultValue(ByVal value As Object)
         oDefaultValue = value
+        bHasDefault = True
+        If bHasValue = False Then oCurrentValue = value
     End Sub
 
     ''' <summary>
