@@ -45,11 +45,11 @@ Namespace RENVILIA
         End Sub
 
         Friend Sub Add(ByVal pPoly As IPolygon4, Optional ByVal ID As Integer = 0)
-            ' When every slot is filled, both arrays grow by N slots. With N=10, the capacity goes
-            ' 11, 21, 31 and so on.
+            ' When every slot is filled, both arrays grow by N slots (at least one). With N=10, the
+            ' capacity goes 11, 21, 31 and so on.
             If ValCnt > Polys.GetUpperBound(0) Then
-                ReDim Preserve Polys(Polys.GetUpperBound(0) + N)
-                ReDim Preserve IDs(IDs.GetUpperBound(0) + N)
+                ReDim Preserve Polys(Polys.GetUpperBound(0) + Math.Max(N, 1))
+                ReDim Preserve IDs(IDs.GetUpperBound(0) + Math.Max(N, 1))
             End If
             Polys(ValCnt) = pPoly
             IDs(ValCnt) = ID
