@@ -132,9 +132,11 @@ Namespace RENVILIA
         End Sub
 
         Friend Sub SetAreaUnits(ByVal InputUnitName As String, ByVal OutputUnitName As String)
+            InAI = -1
+            OutAI = -1
             For i As Integer = 0 To AUnitCnt - 1
-                If InputUnitName = AUnits(i) Then InAI = i
-                If OutputUnitName = AUnits(i) Then OutAI = i
+                If InputUnitName.ToUpper = AUnits(i) Then InAI = i
+                If OutputUnitName.ToUpper = AUnits(i) Then OutAI = i
             Next
             If InAI = -1 Then Call MsgLog.AddMessage("Unable to resolve specified input area units. Please check the unit specification format.", SEMessageType.mtWarning)
             If OutAI = -1 Then Call MsgLog.AddMessage("Unable to resolve specified output area units. Please check the unit specification format.", SEMessageType.mtWarning)
