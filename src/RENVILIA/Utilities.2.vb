@@ -345,7 +345,7 @@ Public Module Utilities
             pLine.FromPoint = StPt
             pLine.ToPoint = pNPt
             i = 4
-            pPtC = pTO.Intersect(pLine, esriGeometryDimension.esriGeometry1Dimension)
+            pPtC = pTO.Intersect(pLine, esriGeometryDimension.esriGeometry0Dimension)
 
             i = 6
             ReDim CrossSect(pPtC.PointCount)
@@ -430,7 +430,7 @@ Public Module Utilities
         If pInEnv.YMin < MinYint Then
             Env.YMin = MinYint
         Else
-            Seperation = (((pInEnv.YMin - MinYint) / b) - Int(((pInEnv.YMin - MinYint) / b))) * b
+            Seperation = (((pInEnv.YMin - MinYint) / pRProps.MeanCellSize.Y) - Int(((pInEnv.YMin - MinYint) / pRProps.MeanCellSize.Y))) * pRProps.MeanCellSize.Y
             Env.YMin = pInEnv.YMin - Seperation
         End If
         If pInEnv.XMax > MaxXint Then
@@ -442,7 +442,7 @@ Public Module Utilities
         If pInEnv.YMax > MaxYint Then
             Env.YMax = MaxYint
         Else
-            Seperation = (((MaxYint - pInEnv.YMax) / b) - Int(((MaxYint - pInEnv.YMax) / b))) * b
+            Seperation = (((MaxYint - pInEnv.YMax) / pRProps.MeanCellSize.Y) - Int(((MaxYint - pInEnv.YMax) / pRProps.MeanCellSize.Y))) * pRProps.MeanCellSize.Y
             Env.YMax = pInEnv.YMax + Seperation
         End If
         SnapEnvToRast = Env
@@ -478,7 +478,7 @@ Public Module Utilities
 
     Friend Sub SetMouseCursor(ByVal Style As Integer)
         Dim pMousePoint As ESRI.ArcGIS.Framework.IMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
-        pMousePoint.SetCursor(2)
+        pMousePoint.SetCursor(Style)
     End Sub
 
 
@@ -488,7 +488,7 @@ Public Module Utilities
         Dim ve As System.Collections.IEnumerator
         Dim sa() As String = Nothing
         Dim ia() As Integer = Nothing
-        Dim pFCur As IFeatureCursor
+        Dim pFCur As IFeatureCursor = Nothing
         Try
             pD = New DataStatistics
             pD.Field = FieldName
@@ -539,10 +539,12 @@ Public Module Utilities
                 Next i
             End If
 
-            Array.Sort(sa)
+            If pFType <> esriFieldType.esriFieldTypeSmallInteger And pFType <> esriFieldType.esriFieldTypeInteger Then Array.Sort(sa)
             pD = Nothing
         Catch ex As System.Exception
             G_ERROR = True : If G_DEBUG Then ShowErrorMessage(ex) Else Throw
+        Finally
+            If pFCur IsNot Nothing Then ReleaseCOMObject(pFCur)
         End Try
         Return sa
     End Function
@@ -744,7 +746,7 @@ Public Module Utilities
         Else
             If sName.LastIndexOf(".") > 0 Then
                 Dim sExt As String = sName.Substring(sName.LastIndexOf(".") + 1)
-                Select Case sExt
+                Select Case LCase(sExt)
                     Case "shp", ".shp"
                         sName = sName.Substring(0, sName.LastIndexOf("."))
                         Dim pWF As IWorkspaceFactory = New ShapefileWorkspaceFactory
