@@ -74,6 +74,7 @@ Partial Public Module Utilities
                     Dim FeatureWorkspaces As ESRI.ArcGIS.Geoprocessing.IGpEnumList = G_GP.ListDatasets("", "")
                     Dim FW As String = FeatureWorkspaces.Next
                     While FW <> ""
+                        If Datasets Is Nothing = False Then ReleaseCOMObject(Datasets) : Datasets = Nothing
                         G_GP.SetEnvironmentValue("workspace", sWorkspace & "\" & FW)
                         If IsVector Then
                             Datasets = G_GP.ListFeatureClasses(sMatch, DStypeText, "")
@@ -93,6 +94,7 @@ Partial Public Module Utilities
                         End While
                         FW = FeatureWorkspaces.Next
                     End While
+                    ReleaseCOMObject(FeatureWorkspaces)
                     ReDim Preserve memlist(i - 1)
                 Else
                     If IsVector Then
@@ -207,7 +209,7 @@ Partial Public Module Utilities
                                     If bSearchSubfolders Then
                                         'if adf hdr does not exist in current workspace, 
                                         'call ListRasterDataset recursively
-                                        Dim Layers() As String = ListRasterDatasets(sDirs(i3), sMatch, True)
+                                        Dim Layers() As String = ListRasterDatasets(sDirs(i3), sMatch, True, bSearchGDBs)
                                         If Layers Is Nothing = False Then
                                             For j2 = 0 To Layers.GetUpperBound(0)
                                                 If Layers(j2) <> "" Then
