@@ -38,7 +38,7 @@ Public Class UIControlBoolean
     End Sub
 
    
-    Private Sub LabelTip_MouseClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub LabelTip_MouseClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
         ToolTipParam.Show(TipText, LabelTip)
     End Sub
 End Class
