@@ -148,7 +148,7 @@ Friend Class UIControlDataset
 #End Region
 
 #Region "Command Line Control Methods"
-  Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+  Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
 
     ToolTipParam.Show(TipText, Me.LabelTip)
 
@@ -315,12 +315,12 @@ Friend Class UIControlDataset
         ElseIf pGxDataset.DatasetName.Category.IndexOf("Geodatabase") > 0 Then
           ' A geodatabase dataset is written as workspace path, then "!", then dataset name, e.g.
           ' C:\d\w.gdb!roads. Categories matched by none of these tests join the path and name
-          ' with no separator.
+          ' with a backslash.
           sFile = pGxDataset.DatasetName.WorkspaceName.PathName & "!" & pGxDataset.DatasetName.Name
         ElseIf pGxDataset.DatasetName.Category.StartsWith("dBASE") Then
           sFile = pGxDataset.DatasetName.WorkspaceName.PathName & "\" & pGxDataset.DatasetName.Name & ".dbf"
         Else
-          sFile = pGxDataset.DatasetName.WorkspaceName.PathName & pGxDataset.DatasetName.Name
+          sFile = pGxDataset.DatasetName.WorkspaceName.PathName & "\" & pGxDataset.DatasetName.Name
         End If
 
         ' update the current output folder
@@ -377,6 +377,8 @@ Friend Class UIControlDataset
           sFile = sFile.Substring(0, sFile.IndexOf(".gdb") + 4) & "!" & sFile.Substring(sFile.IndexOf(".gdb") + 5)
         ElseIf sFile.IndexOf(".mdb") > -1 Then
           sFile = sFile.Substring(0, sFile.IndexOf(".mdb") + 4) & "!" & sFile.Substring(sFile.IndexOf(".mdb") + 5)
+        ElseIf PType = GME_PARAMETER_TYPE.TYPE_TABLE AndAlso sFile.EndsWith(".shp") = False AndAlso sFile.EndsWith(".dbf") = False Then
+          sFile = sFile & ".dbf"
         ElseIf sFile.EndsWith(".shp") = False AndAlso PType <> GME_PARAMETER_TYPE.TYPE_RASTER AndAlso sFile.EndsWith(".dbf") = False Then
           sFile = sFile & ".shp"
         End If
