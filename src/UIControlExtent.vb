@@ -71,7 +71,7 @@ Public Class UIControlExtent
         Next
     End Sub
 
-    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
         ToolTipParam.Show(TipText, LabelTip)
     End Sub
 
@@ -114,7 +114,7 @@ Public Class UIControlExtent
             ElseIf pGxDataset.DatasetName.Category.IndexOf("Geodatabase") > 0 Then
                 dSelectedFile = pGxDataset.DatasetName.WorkspaceName.PathName & "!" & pGxDataset.DatasetName.Name
             Else
-                dSelectedFile = pGxDataset.DatasetName.WorkspaceName.PathName & pGxDataset.DatasetName.Name
+                dSelectedFile = pGxDataset.DatasetName.WorkspaceName.PathName & "\" & pGxDataset.DatasetName.Name
             End If
 
             'update current folder
