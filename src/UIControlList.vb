@@ -43,7 +43,7 @@ Public Class UIControlList
         ToolTipParam.SetToolTip(LabelTip, TipText)
         ToolTipParam.Active = True
     End Sub
-    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
         ToolTipParam.Show(TipText, LabelTip)
     End Sub
     Private Sub TextBoxValue_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBoxList.TextChanged
