@@ -61,6 +61,9 @@ Public Class UIControlMultiChoice
     Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
         ToolTipParam.Show(TipText, LabelTip)
     End Sub
+    Private Sub UIControlMultiChoice_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        CmdFrm = Nothing
+    End Sub
     Private Sub CheckedListBox1_SelectedValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckedListBox1.ItemCheck
         ' ItemCheck fires before the check state changes, so CheckedItems read here would still
         ' hold the old set. BeginInvoke defers the read until after the change.
