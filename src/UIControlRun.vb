@@ -51,6 +51,7 @@ Public Class UIControlRun
 
     Private Sub ButtonCopy_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonCopy.Click
         ' Clipboard.SetText rejects an empty string, so this needs a command to be shown.
+        If String.IsNullOrEmpty(Me.TextBoxConstructedCmd.Text) Then Return
         System.Windows.Forms.Clipboard.SetText(Me.TextBoxConstructedCmd.Text)
     End Sub
 
