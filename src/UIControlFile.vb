@@ -70,7 +70,7 @@ Public Class UIControlFile
 
 
     End Sub
-    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
         ToolTipParam.Show(TipText, LabelTip)
     End Sub
 

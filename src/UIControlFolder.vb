@@ -44,7 +44,7 @@ Public Class UIControlFolder
             ComboBoxFile.Items.Add((G_GUI_RECENTFOLDERLIST(k)))
         Next
     End Sub
-    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
         ToolTipParam.Show(TipText, LabelTip)
     End Sub
     Private Sub ComboBoxFile_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBoxFile.TextChanged

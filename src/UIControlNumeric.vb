@@ -47,7 +47,7 @@ Public Class UIControlNumeric
     End Sub
 
 
-    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub LabelTip_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LabelTip.MouseClick
         Me.ToolTipParam.Show(Me.TipText, LabelTip)
     End Sub
 
