@@ -66,6 +66,9 @@ Public Class EpiCommandTests
         Assert.Equal(11, susc.Length)
         Assert.All(susc, Sub(r) Assert.InRange(Num(r(1)), 0, 30))
         Assert.Equal(4, Rows(Out("v1") & "/iterstats.csv").Length)
+        ' No infection and rare deaths: the steps after the last event still hold the hosts.
+        Run("epi.stochsimvalvatec1(out=""" & Out("v1d") & """, iterations=4, duration=10, timestep=1, ns=30, ni=0, birth=0, death=0.001, exposure=0.5, infectious=0.3, beta=0.02);")
+        Assert.All(Rows(Out("v1d_raw") & "/rawsuscb.csv").SelectMany(Function(r) r), Sub(s) Assert.InRange(CInt(s), 1, 30))
     End Sub
 
     <Fact>
@@ -103,6 +106,11 @@ Public Class EpiCommandTests
         ' ITER, FADEOUT, EXTINCT, TRANSMISSIONS: at most every susceptible is infected.
         Assert.All(runs, Sub(r) Assert.InRange(CInt(r(3)), 0, 30))
         Assert.Equal(1, Rows(Out("f") & "/fadeout.csv").Length)
+        If command = "epi.stochsimvalvatec1_2" Then
+            ' No susceptibles: the 2 infectious are the peak, and their fade-out is the extinction.
+            Run(command & "(out=""" & Out("x") & """, iterations=3, " & args & ", " & SEI & ", ns=0);")
+            Assert.All(Rows(Out("x") & "/iterstats.csv"), Sub(r) Assert.Equal({r(1), "2"}, {r(2), r(5)}))
+        End If
     End Sub
 
     <Fact>
@@ -120,6 +128,9 @@ Public Class EpiCommandTests
         Assert.Equal(New String() {"1", "2", "3"}, raw.Select(Function(r) r(0)).ToArray())
         Assert.All(raw.SelectMany(Function(r) r.Skip(1)), Sub(s) Assert.InRange(CInt(s), 0, 30))
         Assert.Equal(3, Rows(Out("seir_raw") & "/rawnb.csv").Length)
+        ' N counts S, E and I: 5 recovered at the start do not add to the 32 others.
+        Run("epi.stochsimseir(out=""" & Out("seirr") & """, iterations=3, duration=10, timestep=1, nr=5, " & SEI & ");")
+        Assert.All(Rows(Out("seirr_raw") & "/rawnb.csv").SelectMany(Function(r) r.Skip(1)), Sub(n) Assert.InRange(CInt(n), 0, 32))
     End Sub
 
     <Fact>
@@ -129,6 +140,9 @@ Public Class EpiCommandTests
         Dim susc = Rows(Out("sir") & "/susc.csv")
         Assert.Equal(11, susc.Length)
         Assert.All(susc, Sub(r) Assert.InRange(Num(r(4)), 0, 30))
+        ' No births or deaths: N counts the 5 recovered too, from the start and after the fade-out.
+        Run("epi.stochsimsir(out=""" & Out("sirr") & """, iterations=10, duration=10, timestep=1, ns=30, ni=2, nr=5, birth=0, death=0, infectious=0.3, beta=0.001);")
+        Assert.All(Rows(Out("sirr_raw") & "/rawnb.csv").SelectMany(Function(r) r), Sub(n) Assert.Equal("37", n))
     End Sub
 
     <Theory>
