@@ -78,6 +78,10 @@ Public Class EpiCommandTests
         Assert.Equal(11, Rows(Out("v3") & "/rawsusc.csv").Length)
         Assert.False(Directory.Exists(Out("v3_raw")))
         Assert.Equal(3, Rows(Out("v3") & "/ninfectious.csv").Length)
+        ' Without initcarrier the 2 starting infectious hosts are normal; propcarrier 1 makes only
+        ' the later ones carriers.
+        Run("epi.stochsimvalvatec3(out=""" & Out("v3c") & """, iterations=3, duration=10, timestep=1, propcarrier=1, inmemory=TRUE, " & SEI & ");")
+        Assert.All(Rows(Out("v3c") & "/ninfectious.csv"), Sub(r) Assert.Equal("2", r(1)))
     End Sub
 
     <Theory>
@@ -96,6 +100,7 @@ Public Class EpiCommandTests
     <InlineData("epi.stochsimvalvatec1_2", "nv=0")>
     <InlineData("epi.stochsimvalvatec2_2", "exposslow=0.1, propslow=0.3")>
     <InlineData("epi.stochsimvalvatec3_2", "propcarrier=0.2, rq=0.5")>
+    <InlineData("epi.stochsimvalvatec3_2", "propcarrier=1, initcarrier=TRUE, rq=0")>
     <InlineData("epi.stochsimvalvatec4_2", "propimmune=0.2")>
     <InlineData("epi.stochsimseir2", "nr=0")>
     <InlineData("epi.stochsimseiivhi", "infectioushi=0.2, phi=0.1, rho=0.5, himodel=1")>
@@ -106,6 +111,8 @@ Public Class EpiCommandTests
         ' ITER, FADEOUT, EXTINCT, TRANSMISSIONS: at most every susceptible is infected.
         Assert.All(runs, Sub(r) Assert.InRange(CInt(r(3)), 0, 30))
         Assert.Equal(1, Rows(Out("f") & "/fadeout.csv").Length)
+        ' Every starting infectious host is a carrier, and with rq 0 carriers do not transmit.
+        If args.Contains("initcarrier") Then Assert.All(runs, Sub(r) Assert.Equal("0", r(3)))
         If command = "epi.stochsimvalvatec1_2" Then
             ' No susceptibles: the 2 infectious are the peak, and their fade-out is the extinction.
             Run(command & "(out=""" & Out("x") & """, iterations=3, " & args & ", " & SEI & ", ns=0);")
@@ -346,6 +353,12 @@ Public Class EpiCommandTests
             ' MU, the third column, stays within its prior.
             Assert.All(particles, Sub(r) Assert.InRange(Num(r(2)), 0.1, 0.9))
         Next
+        If Not command.EndsWith("smc2") Then
+            ' Two particles log two candidates or more in the initial sample, numbered from 1.
+            Run(command & "(out=""" & Out("ids") & """, " & THESIS.Replace("particles=1", "particles=2") & ", " & args & ");")
+            Dim ids = Rows(Out("ids") & "/t_initialsample.csv").Select(Function(r) CInt(r(0))).ToArray()
+            Assert.Equal(Enumerable.Range(1, ids.Length), ids)
+        End If
     End Sub
 
     <Fact>
