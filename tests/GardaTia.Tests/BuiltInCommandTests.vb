@@ -45,6 +45,10 @@ Public Class BuiltInCommandTests
         Dim text As String = program.LogText()
         Assert.Contains("is Julian day 32", text)
         Assert.Contains("is Julian day 33", text)
+        ' Saving into the same folder again cannot copy the log onto itself; the log goes on.
+        program.Submit("save(out=""" & target & """);")
+        program.Submit("julian(date=""2011-02-03"");")
+        Assert.Contains("is Julian day 34", program.LogText())
     End Sub
 
     <Fact>

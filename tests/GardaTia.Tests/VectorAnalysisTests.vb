@@ -173,6 +173,10 @@ Public Class VectorAnalysisTests
         Assert.Equal(30.0, g(0).Length, 9)
         Assert.Equal(10.0, g(1).Length, 9)
         Assert.Equal(New Envelope(10, 10, 0, 10), g(1).EnvelopeInternal)
+        ' From the east the polygon lies across the bearing's wrap at +-pi; the front is x = 20.
+        program.SubmitLicensed("geom.polygonfrontback(in=""sq.shp"", out=""east.shp"", source=c(30, 5));")
+        Assert.Equal({0.0, 1.0}, Field("east", "Front"))
+        Assert.Equal(New Envelope(20, 20, 0, 10), Geometries("east")(1).EnvelopeInternal)
     End Sub
 
     <Fact>
@@ -274,6 +278,9 @@ Public Class VectorAnalysisTests
         Assert.Contains("3 points read.", log)
         Assert.Equal({"UID1,UID2,DISTANCE", "1,2,5", "1,3,15", "2,3,10"}, File.ReadAllLines(Path.Combine(folder, "dist.csv")))
         Assert.Equal({"UID,UIDNN1,DISTNN1", "1,2,5", "2,1,5", "3,2,10"}, File.ReadAllLines(Path.Combine(folder, "nn.csv")))
+        ' Asked for more neighbours than there are, each row lists the two there are.
+        program.SubmitLicensed("pointdistances(in=""pts.shp"", uidfield=""PID"", out=""dist3.csv"", nn=3, nnout=""nn3.csv"");")
+        Assert.Equal({"1,2,5,3,15", "2,1,5,3,10", "3,2,10,1,15"}, File.ReadAllLines(Path.Combine(folder, "nn3.csv")).Skip(1))
     End Sub
 
     <Fact>

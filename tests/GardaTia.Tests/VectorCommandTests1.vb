@@ -46,6 +46,9 @@ Public Class VectorCommandTests1
         WritePolygons()
         Dim log = program.SubmitLicensed("uniquevalues(in=""polys.shp"", field=""CODE"");")
         Assert.Contains("1<br>2<br>(2 unique values)", log)
+        ' Integer values are listed in numeric order: 2 before 10.
+        ShapefileData.WriteShapefile(Path.Combine(folder, "in", "codes.shp"), Squares, New Dictionary(Of String, Object()) From {{"CODE", New Object() {10, 2, 10}}})
+        Assert.Contains("2<br>10<br>(2 unique values)", program.SubmitLicensed("uniquevalues(in=""codes.shp"", field=""CODE"");"))
     End Sub
 
     <Fact>
