@@ -152,6 +152,10 @@ Public Class MovementGraphNetworkTests
         Assert.Contains("Path cost: 10", log)
         Assert.Contains("Path nodes: 1, 2, 3", log)
         Assert.Equal(20.0, ShapefileData.ReadGeometries(OutFile("path.shp")).Sum(Function(g) g.Length), 6)
+        ' A path from a node to itself is that node alone, at no cost.
+        log = program.SubmitLicensed("graph.leastcostpath(in=""../out/square.xml"", source=1, target=1);")
+        Assert.Contains("Path cost: 0", log)
+        Assert.Contains("Path nodes: 1<", log)
     End Sub
 
     <Fact>

@@ -178,6 +178,10 @@ Public Class RCommandTests
         Assert.Contains("is Julian day 61<", program.Submit("julian(date=r.eval(d));"))
         program.Submit("v <- r.eval(c(""one"", ""two""));")
         Assert.Contains("<td width=30%>v</td><td>c(""one"", ""two"")</td>", program.Submit("ls();"))
+        ' A text holding a colon is text, not a run of integers.
+        program.Submit("r(tm <- ""12:30"");")
+        program.Submit("v <- r.eval(tm);")
+        Assert.Contains("<td width=30%>v</td><td>""12:30""</td>", program.Submit("ls();"))
     End Sub
 
     <Fact>

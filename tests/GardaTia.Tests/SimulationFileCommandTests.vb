@@ -50,6 +50,10 @@ Public Class SimulationFileCommandTests
         Assert.Equal({"0", "1", "2", "3", "4", "5"}, data.Select(Function(r) r(0)).ToArray())
         Assert.All(data, Sub(r) Assert.All(r.Skip(1), Sub(v) Assert.InRange(CInt(v), 0, 200)))
         Assert.Equal(3, Rows(Path.Combine(folder, "pd", "extinctiontimes.csv")).Length)
+        ' One individual that can only die: each iteration reads 1 until its extinction time, 0 after.
+        program.Submit("simulation.popdy(out=""pd1"", birth=0, death=0.1, n0=1, duration=20, interval=1, iterations=20);")
+        Dim ends As Double() = Rows(Path.Combine(folder, "pd1", "extinctiontimes.csv")).Select(Function(r) CDbl(r(1))).ToArray()
+        Assert.All(Rows(Path.Combine(folder, "pd1", "popdata.csv")), Sub(r) Assert.Equal(ends.Select(Function(e) If(e = 0 OrElse CDbl(r(0)) < e, "1", "0")).ToArray(), r.Skip(1).ToArray()))
     End Sub
 
     <Fact>
@@ -86,6 +90,12 @@ Public Class SimulationFileCommandTests
         ' Each iteration starts with initocc patches occupied.
         Assert.All(data.Where(Function(r) r(1) = "0"), Sub(r) Assert.Equal(2, r.Skip(2).Count(Function(v) v = "1")))
         Assert.Equal(3, File.ReadAllLines(Path.Combine(folder, "lv", "meanoccupancy.csv")).Length)
+        ' Without extinction the burn-in fills every patch, and with no event left every row keeps them.
+        program.SubmitLicensed("simulation.levinsspatial(in=""patches.shp"", uidfield=""ID"", size=10, zetaem=1, zetaim=1, zetaex=1, kappa=0.1, erate=0, crate=1, initocc=2, burnin=50, duration=4, interval=1, iterations=2, out=""full"");")
+        Assert.All(Rows(Path.Combine(folder, "full", "popdata.csv")), Sub(r) Assert.Equal({"1", "1", "1", "1"}, r.Skip(2).ToArray()))
+        ' TIMESTEP is the time of each row, also for an interval below 1.
+        program.SubmitLicensed("simulation.levinsspatial(in=""patches.shp"", uidfield=""ID"", size=10, zetaem=1, zetaim=1, zetaex=1, kappa=0.1, erate=0.5, crate=0.1, initocc=2, duration=2, interval=0.5, iterations=2, out=""half"");")
+        Assert.Equal({"0", "0.5", "1", "1.5", "2"}, Rows(Path.Combine(folder, "half", "popdata.csv")).Take(5).Select(Function(r) r(1)).ToArray())
     End Sub
 
     <Fact>
