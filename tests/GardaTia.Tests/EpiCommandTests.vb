@@ -113,10 +113,11 @@ Public Class EpiCommandTests
         Assert.Equal(1, Rows(Out("f") & "/fadeout.csv").Length)
         ' Every starting infectious host is a carrier, and with rq 0 carriers do not transmit.
         If args.Contains("initcarrier") Then Assert.All(runs, Sub(r) Assert.Equal("0", r(3)))
-        If command = "epi.stochsimvalvatec1_2" Then
-            ' No susceptibles: the 2 infectious are the peak, and their fade-out is the extinction.
+        If Not args.Contains("initcarrier") Then
+            ' No susceptibles: the 2 infectious are the peak, and their fade-out is the extinction
+            ' unless they recover.
             Run(command & "(out=""" & Out("x") & """, iterations=3, " & args & ", " & SEI & ", ns=0);")
-            Assert.All(Rows(Out("x") & "/iterstats.csv"), Sub(r) Assert.Equal({r(1), "2"}, {r(2), r(5)}))
+            Assert.All(Rows(Out("x") & "/iterstats.csv"), Sub(r) Assert.Equal({If(command = "epi.stochsimseir2", "-1", r(1)), "2"}, {r(2), r(5)}))
         End If
     End Sub
 
@@ -138,6 +139,9 @@ Public Class EpiCommandTests
         ' N counts S, E and I: 5 recovered at the start do not add to the 32 others.
         Run("epi.stochsimseir(out=""" & Out("seirr") & """, iterations=3, duration=10, timestep=1, nr=5, " & SEI & ");")
         Assert.All(Rows(Out("seirr_raw") & "/rawnb.csv").SelectMany(Function(r) r.Skip(1)), Sub(n) Assert.InRange(CInt(n), 0, 32))
+        ' With nothing left to happen, every step keeps the starting 30 susceptibles.
+        Run("epi.stochsimseir(out=""" & Out("seirz") & """, iterations=2, duration=10, timestep=1, nr=0, " & SEI & ", ni=0, death=0);")
+        Assert.All(Rows(Out("seirz_raw") & "/rawsuscb.csv").SelectMany(Function(r) r.Skip(1)), Sub(s) Assert.Equal("30", s))
     End Sub
 
     <Fact>
@@ -162,6 +166,9 @@ Public Class EpiCommandTests
         Run(command & "(out=""" & Out("w") & """, iterations=2, duration=10, timestep=1, " & args & SEI & ");")
         Assert.Equal("T0,T1,T2,T3,T4,T5,T6,T7,T8,T9,T10", Header(Out("w_raw") & "/rawsuscb.csv"))
         Assert.All(Rows(Out("w_raw") & "/rawsuscb.csv"), Sub(r) Assert.Equal(11, r.Length))
+        ' With nothing left to happen, every step keeps the starting 30 susceptibles.
+        Run(command & "(out=""" & Out("z") & """, iterations=2, duration=10, timestep=1, " & args & SEI & ", ni=0, death=0);")
+        Assert.All(Rows(Out("z_raw") & "/rawsuscb.csv").SelectMany(Function(r) r), Sub(s) Assert.Equal("30", s))
     End Sub
 
     <Fact>
