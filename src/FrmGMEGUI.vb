@@ -426,6 +426,10 @@ Match:
         Dim sLabel As String = ""
         RichTextBoxSyntax.Clear()
 
+        ' Clear only removes the old panels; disposing them drops their links to this form.
+        For Each oPanel As UserControl In TabPage3.Controls.OfType(Of UserControl)().ToArray()
+            oPanel.Dispose()
+        Next
         TabPage3.Controls.Clear()
 
         lblCommand = New Label

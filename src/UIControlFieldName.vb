@@ -78,6 +78,9 @@ Public Class UIControlFieldName
     ''' Only a panel with GetFields1 set reacts. The items are replaced, not merged, so fields from
     ''' earlier data do not linger.
     ''' </summary>
+    Private Sub UIControlFieldName_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        CmdFrm = Nothing
+    End Sub
     Private Sub UpdateFields1() Handles CmdFrm.FieldList1Changed
         If Me.bGetFields1 Then
             Me.ComboBox1.Items.Clear()

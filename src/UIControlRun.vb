@@ -19,9 +19,13 @@ Public Class UIControlRun
 
         PName = sName
         ' The shared form's event keeps a reference to this panel while the handler stays
-        ' attached.
+        ' attached, until the panel is disposed.
         AddHandler Initialization.G_GUI_CMDFRM.CommandTextChanged, AddressOf Me.UpdateCurrentCommandText
 
+    End Sub
+
+    Private Sub UIControlRun_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        RemoveHandler Initialization.G_GUI_CMDFRM.CommandTextChanged, AddressOf Me.UpdateCurrentCommandText
     End Sub
 
     Private Sub ButtonMove_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonMove.Click
