@@ -360,12 +360,10 @@ Public Class EpiCommandTests
             ' MU, the third column, stays within its prior.
             Assert.All(particles, Sub(r) Assert.InRange(Num(r(2)), 0.1, 0.9))
         Next
-        If Not command.EndsWith("smc2") Then
-            ' Two particles log two candidates or more in the initial sample, numbered from 1.
-            Run(command & "(out=""" & Out("ids") & """, " & THESIS.Replace("particles=1", "particles=2") & ", " & args & ");")
-            Dim ids = Rows(Out("ids") & "/t_initialsample.csv").Select(Function(r) CInt(r(0))).ToArray()
-            Assert.Equal(Enumerable.Range(1, ids.Length), ids)
-        End If
+        ' Two particles log two candidates or more in the initial sample, numbered from 1.
+        Run(command & "(out=""" & Out("ids") & """, " & THESIS.Replace("particles=1", "particles=2") & ", " & args & ");")
+        Dim ids = Rows(Out("ids") & "/t_initialsample.csv").Select(Function(r) CInt(r(0))).ToArray()
+        Assert.Equal(Enumerable.Range(1, ids.Length), ids)
     End Sub
 
     <Fact>
