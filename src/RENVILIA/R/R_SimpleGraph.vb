@@ -835,7 +835,6 @@ Class R_SimpleGraph
                     If bPlotEqnLine And bHasXData Then
                         sRGCmds(lRgc) = "lines(A, B, lwd=2, col=" & Chr(34) & "red" & Chr(34) & ")"
                         lRgc += 1
-
                         sRCmdSeq = sRCmdSeq & vbCrLf & "lines(A, B)"
 
                     End If
