@@ -6,7 +6,7 @@
 ''' raster.mergepolygons, raster.combinethematic, regiongroup, generalizeregions.
 ''' </summary>
 <Collection("program")>
-Public Class RasterTests1
+Public Class RasterConversionTests
     Private ReadOnly program As ProgramFixture
     Private ReadOnly folder As String
 

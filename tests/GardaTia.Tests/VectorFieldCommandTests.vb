@@ -3,7 +3,7 @@
 ''' behind the licence check, on shapefiles each test writes into its own folder.
 ''' </summary>
 <Collection("program")>
-Public Class VectorCommandTests2
+Public Class VectorFieldCommandTests
     Private ReadOnly program As ProgramFixture
 
     Public Sub New(fixture As ProgramFixture)

@@ -5,7 +5,7 @@ Imports GardaTia.RENVILIA
 ''' uniquevalues, export.csv, list.vector, setspatialreference (and the interpreter's setsr); buffer on rooted paths.
 ''' </summary>
 <Collection("program")>
-Public Class VectorCommandTests1
+Public Class VectorUtilityCommandTests
     Private ReadOnly program As ProgramFixture
     Private ReadOnly folder As String
 
