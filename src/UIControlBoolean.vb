@@ -24,7 +24,7 @@ Public Class UIControlBoolean
 
         ' sTipText must not be Nothing here.
         If sTipText.Length > 75 Then
-            TipText = GardaTia.RENVILIA.Utilities.SplitToolTip(CStr(sTipText))
+            TipText = GardaTia.RENVILIA.Utilities.SplitToolTip(sTipText)
         Else
             TipText = sTipText
         End If

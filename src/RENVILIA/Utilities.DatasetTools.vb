@@ -302,7 +302,7 @@ Public Module Utilities
                 Case rstPixelType.PT_FLOAT : Return Single.MinValue
                 Case rstPixelType.PT_UCHAR : Return CType(0, Byte)
                 Case rstPixelType.PT_CHAR : Return CType(-128, SByte)
-                Case Else : Return CType(0, Integer)
+                Case Else : Return 0
             End Select
         Else
             Return RasterProps.NoDataValue
