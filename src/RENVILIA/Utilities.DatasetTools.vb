@@ -86,8 +86,7 @@ Public Module Utilities
                 End With
             End If
             iStep = 1002
-            Dim pTN As ITable = pFW.CreateTable(sName, pFields, Nothing, Nothing, "")
-            Return pTN
+            Return pFW.CreateTable(sName, pFields, Nothing, Nothing, "")
         Catch ex As System.Exception
             G_ERROR = True : If G_DEBUG Then ShowErrorMessage(ex) Else Throw
         End Try
@@ -597,8 +596,7 @@ Public Module Utilities
             pPropSet = New PropertySet
             pPropSet.SetProperty("DATABASE", dir)
             pFeatureWS = pWorkspaceFactory.Open(pPropSet, 0)
-            Dim pFeatureClass1 As IFeatureClass = pFeatureWS.OpenFeatureClass(name)
-            pFeatureClass = pFeatureClass1
+            pFeatureClass = pFeatureWS.OpenFeatureClass(name)
         End If
         Return pFeatureClass
     End Function
@@ -826,11 +824,9 @@ Public Module Utilities
         'so the IsXYPrecisionEqual test is required
         Dim lhs As IClone = pSourceSR
         Dim rhs As IClone = pTargetSR
-        Dim ir As Boolean = lhs.IsEqual(rhs)
-        If ir = False Then Return False
+        If lhs.IsEqual(rhs) = False Then Return False
         Dim pSR As ISpatialReference2 = pSourceSR
-        Dim bl As Boolean = pSR.IsXYPrecisionEqual(pTargetSR)
-        If bl = False Then Return False
+        If pSR.IsXYPrecisionEqual(pTargetSR) = False Then Return False
         Return True
     End Function
 
