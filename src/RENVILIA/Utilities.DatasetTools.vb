@@ -65,7 +65,7 @@ Public Module Utilities
                 If bDel = True Then
                     System.IO.File.Delete(sDir & "\" & sName)
                     If System.IO.File.Exists(sDir & "\" & sName) Then
-                        MsgBox("Error: could not delete DBF file. The file may be in use by another application." & Chr(13) & "Please select a different name and try again.", MsgBoxStyle.Critical, "Error") : Return Nothing
+                        MsgBox("Error: could not delete DBF file. The file may be in use by another application." & vbCr & "Please select a different name and try again.", MsgBoxStyle.Critical, "Error") : Return Nothing
                     End If
                 Else
                     MsgBox("Error: DBF file already exists. Please select a different name and try again.", MsgBoxStyle.Critical, "Error") : Return Nothing
@@ -294,13 +294,13 @@ Public Module Utilities
         If RasterProps.NoDataValue Is Nothing Then
             Select Case RasterProps.PixelType
                 Case rstPixelType.PT_USHORT : Return CType(0, UShort)
-                Case rstPixelType.PT_SHORT : Return CType(-32768, Short)
+                Case rstPixelType.PT_SHORT : Return Short.MinValue
                 Case rstPixelType.PT_ULONG : Return CType(0, UInteger)
-                Case rstPixelType.PT_LONG : Return CType(-2147483648, Integer)
+                Case rstPixelType.PT_LONG : Return Integer.MinValue
                 Case rstPixelType.PT_DOUBLE : Return Double.MinValue
                 Case rstPixelType.PT_FLOAT : Return Single.MinValue
                 Case rstPixelType.PT_UCHAR : Return CType(0, Byte)
-                Case rstPixelType.PT_CHAR : Return CType(-128, SByte)
+                Case rstPixelType.PT_CHAR : Return SByte.MinValue
                 Case Else : Return 0
             End Select
         Else
@@ -834,7 +834,7 @@ Public Module Utilities
 
     Friend Function SplitToolTip(ByVal strOrig As String) As String
         Dim strSpace As String = " "
-        Dim strReturn As String = Chr(13) & Chr(10)
+        Dim strReturn As String = vbCrLf
         Dim strArray() As String
         Dim strAccum As String = ""
         Dim strPart As String
