@@ -179,27 +179,27 @@ Namespace RENVILIA.AOExt
                                 Next
                                 ' A fix with no earlier fixes in its window writes no row.
                                 If el.Count > 0 Then
-                                    Dim doe As New AOAnalysis.RTKDE
-                                    doe.SetBandwidth(bandwidth(0), bandwidth(1), bandwidth(2))
-                                    doe.SetCellSize(PRM_CELLSIZE)
-                                    doe.SetInput(el)
+                                    Dim KDE As New AOAnalysis.RTKDE
+                                    KDE.SetBandwidth(bandwidth(0), bandwidth(1), bandwidth(2))
+                                    KDE.SetCellSize(PRM_CELLSIZE)
+                                    KDE.SetInput(el)
                                     ' Without normalization, the raw density times the scaling
                                     ' factor (1,000,000 unless set) is what gets written.
-                                    doe.Normalize = False
+                                    KDE.Normalize = False
                                     If PRM_KERNEL = "GAUSSIAN" Then
-                                        doe.SetKernelType(SE_KERNEL_TYPE.GAUSSIAN)
+                                        KDE.SetKernelType(SE_KERNEL_TYPE.GAUSSIAN)
                                     ElseIf PRM_KERNEL = "QUARTIC" Then
-                                        doe.SetKernelType(SE_KERNEL_TYPE.QUARTIC)
+                                        KDE.SetKernelType(SE_KERNEL_TYPE.QUARTIC)
                                     End If
-                                    doe.SetMultiplier(PRM_SCALAR)
+                                    KDE.SetMultiplier(PRM_SCALAR)
                                     Dim density As Double
-                                    density = doe.PointDensityEstimate(lor.ItemX(index), lor.ItemY(index))
+                                    density = KDE.PointDensityEstimate(lor.ItemX(index), lor.ItemY(index))
                                     sw.WriteLine(TagList(TagIndex) & "," & CStr(lor.ItemDate(index)) & "," & CStr(el.Count) & "," & CStr(density))
                                     Dim j2 As Integer
                                     ' Messages from the estimator are copied into this command's
                                     ' log.
-                                    For j2 = 0 To doe.MsgLog.MessageCount - 1
-                                        MsgLog.AddMessage(doe.MsgLog.MessageText(j2), doe.MsgLog.MessageType(j2))
+                                    For j2 = 0 To KDE.MsgLog.MessageCount - 1
+                                        MsgLog.AddMessage(KDE.MsgLog.MessageText(j2), KDE.MsgLog.MessageType(j2))
                                     Next
                                 End If
                             Next

@@ -322,9 +322,9 @@ Partial Friend Class UICommandInterpreter
     ''' </summary>
     ''' 
     Friend Sub Cmd_setsr()
-        Dim im3 As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory3 = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
+        Dim SpatialRefFact As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory3 = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
         ' Parameters are not read; every call loads the same projection file and replaces G_SR.
-        G_SR = im3.CreateESRISpatialReferenceFromPRJFile("C:\Program Files\ArcGIS\Coordinate Systems\Projected Coordinate Systems\Utm\Wgs 1984\WGS 1984 UTM Zone 30N.prj")
+        G_SR = SpatialRefFact.CreateESRISpatialReferenceFromPRJFile("C:\Program Files\ArcGIS\Coordinate Systems\Projected Coordinate Systems\Utm\Wgs 1984\WGS 1984 UTM Zone 30N.prj")
         ' Sets the XY domain to 0 to 1,000,000 on both x and y, replacing the domain read from the
         ' file.
         G_SR.SetDomain(0, 1000000.0, 0, 1000000.0)
