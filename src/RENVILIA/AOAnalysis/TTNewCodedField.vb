@@ -156,7 +156,7 @@ Namespace RENVILIA.AOAnalysis
                         d = Split(sList, ",") : n = d.GetUpperBound(0)
                         While Not uRow Is Nothing
                             InformProgress(CInt(iCnt * 100 / lNumRecs))
-                            uRow.Value(iFldID) = CStr(d(lPos))
+                            uRow.Value(iFldID) = d(lPos)
                             lPos += 1
                             If (lPos > n) Then lPos = 0
                             uCursor.UpdateRow(uRow) : iRecsUpdated += 1

@@ -133,7 +133,7 @@ Namespace RENVILIA.AOAnalysis
             Dim j As Integer
             Try
                 IFCur = FCI.GetFeatureCursor(Nothing)
-                lRecCount = CInt(FCI.FeatureCount)
+                lRecCount = FCI.FeatureCount
                 If lRecCount = 0 Then
                     Return 0
                 End If

@@ -171,7 +171,7 @@ Namespace RENVILIA.AOAnalysis
 
                   ' The back line is always written before the front line. The first ring gets
                   ' LineID 0 for back and 1 for front, the next gets 2 and 3.
-                  pFB.Value(iLineID) = CInt(cnt)
+                  pFB.Value(iLineID) = cnt
                   pFB.Value(iPolyID) = pFtr.Value(iID)
                   pFB.Value(iFrontID) = 0
                   pFCurOut.InsertFeature(pFB)
@@ -186,7 +186,7 @@ Namespace RENVILIA.AOAnalysis
                     pPointCollOut.AddPoint(pPt2)
                   Next
                   pFB.Shape = CType(pPLOut, IGeometry)
-                  pFB.Value(iLineID) = CInt(cnt)
+                  pFB.Value(iLineID) = cnt
                   pFB.Value(iPolyID) = pFtr.Value(iID)
                   pFB.Value(iFrontID) = 1
 

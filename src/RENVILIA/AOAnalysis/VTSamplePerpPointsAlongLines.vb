@@ -292,8 +292,8 @@ Friend Class VTSamplePerpPointsAlongLines
                                         Exit Do
                                     End If
                                     PointGeom = GetPointFromRadians(LinesD(LineNodesIntCount, 0), LinesD(LineNodesIntCount, 1), LineBearing(LineNodesIntCount), dRemainDist)
-                                    LinesX(LineNodes) = CDbl(PointGeom.X)
-                                    LinesY(LineNodes) = CDbl(PointGeom.Y)
+                                    LinesX(LineNodes) = PointGeom.X
+                                    LinesY(LineNodes) = PointGeom.Y
                                     ' Keeps the segment index so the perpendiculars use that
                                     ' segment's bearing.
                                     LineFID(LineNodes) = LineNodesIntCount
@@ -312,9 +312,9 @@ Friend Class VTSamplePerpPointsAlongLines
                                 For k = 0 To LineNodes - 1
                                     LineDistPointsIdx = 0
                                     For j = 0 To LineDistCnt - 1
-                                        LineDistPoints(LineDistPointsIdx) = GetPointFromRadians(CDbl(LinesX(k)), CDbl(LinesY(k)), LineBearing(LineFID(k)) - (Math.PI / 2), LineDist(j))
+                                        LineDistPoints(LineDistPointsIdx) = GetPointFromRadians(LinesX(k), LinesY(k), LineBearing(LineFID(k)) - (Math.PI / 2), LineDist(j))
                                         LineDistPointsIdx = LineDistPointsIdx + 1
-                                        LineDistPoints(LineDistPointsIdx) = GetPointFromRadians(CDbl(LinesX(k)), CDbl(LinesY(k)), LineBearing(LineFID(k)) + (Math.PI / 2), LineDist(j))
+                                        LineDistPoints(LineDistPointsIdx) = GetPointFromRadians(LinesX(k), LinesY(k), LineBearing(LineFID(k)) + (Math.PI / 2), LineDist(j))
                                         LineDistPointsIdx = LineDistPointsIdx + 1
                                     Next j
                                     bPassMinDist = True

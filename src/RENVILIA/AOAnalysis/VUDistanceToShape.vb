@@ -113,10 +113,10 @@ Friend Class VUDistanceToShape
                 If fromPoint.X <> toPoint.X Or fromPoint.Y <> toPoint.Y Then
                     'Add Segment to array
                     If SegCnt > X1.GetUpperBound(0) Then
-                        ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
-                        ReDim Preserve Y1(CInt(Y1.GetUpperBound(0) + 1000))
-                        ReDim Preserve X2(CInt(X2.GetUpperBound(0) + 1000))
-                        ReDim Preserve Y2(CInt(Y2.GetUpperBound(0) + 1000))
+                        ReDim Preserve X1(X1.GetUpperBound(0) + 1000)
+                        ReDim Preserve Y1(Y1.GetUpperBound(0) + 1000)
+                        ReDim Preserve X2(X2.GetUpperBound(0) + 1000)
+                        ReDim Preserve Y2(Y2.GetUpperBound(0) + 1000)
                     End If 'If SegCnt>UBound(X1) Then
                     X1(SegCnt) = fromPoint.X
                     Y1(SegCnt) = fromPoint.Y
@@ -130,10 +130,10 @@ Friend Class VUDistanceToShape
             Next 'For j = 1 To pPC.PointCount - 1
             'Add last Segment to complete polygon
             If SegCnt > X1.GetUpperBound(0) Then
-                ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
-                ReDim Preserve Y1(CInt(Y1.GetUpperBound(0) + 1000))
-                ReDim Preserve X2(CInt(X2.GetUpperBound(0) + 1000))
-                ReDim Preserve Y2(CInt(Y2.GetUpperBound(0) + 1000))
+                ReDim Preserve X1(X1.GetUpperBound(0) + 1000)
+                ReDim Preserve Y1(Y1.GetUpperBound(0) + 1000)
+                ReDim Preserve X2(X2.GetUpperBound(0) + 1000)
+                ReDim Preserve Y2(Y2.GetUpperBound(0) + 1000)
             End If 'If SegCnt>UBound(X1) Then
             X1(SegCnt) = fromPoint.X
             Y1(SegCnt) = fromPoint.Y
@@ -159,10 +159,10 @@ Friend Class VUDistanceToShape
                     If fromPoint.X <> toPoint.X Or fromPoint.Y <> toPoint.Y Then
                         'Add Segment to array
                         If SegCnt > X1.GetUpperBound(0) Then
-                            ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
-                            ReDim Preserve Y1(CInt(Y1.GetUpperBound(0) + 1000))
-                            ReDim Preserve X2(CInt(X2.GetUpperBound(0) + 1000))
-                            ReDim Preserve Y2(CInt(Y2.GetUpperBound(0) + 1000))
+                            ReDim Preserve X1(X1.GetUpperBound(0) + 1000)
+                            ReDim Preserve Y1(Y1.GetUpperBound(0) + 1000)
+                            ReDim Preserve X2(X2.GetUpperBound(0) + 1000)
+                            ReDim Preserve Y2(Y2.GetUpperBound(0) + 1000)
                         End If 'If SegCnt>UBound(X1) Then
                         X1(SegCnt) = fromPoint.X
                         Y1(SegCnt) = fromPoint.Y
@@ -174,10 +174,10 @@ Friend Class VUDistanceToShape
                 Next 'For j = 1 To pPC.PointCount - 1
                 'Add last Segment to complete Hole
                 If SegCnt > X1.GetUpperBound(0) Then
-                    ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
-                    ReDim Preserve Y1(CInt(Y1.GetUpperBound(0) + 1000))
-                    ReDim Preserve X2(CInt(X2.GetUpperBound(0) + 1000))
-                    ReDim Preserve Y2(CInt(Y2.GetUpperBound(0) + 1000))
+                    ReDim Preserve X1(X1.GetUpperBound(0) + 1000)
+                    ReDim Preserve Y1(Y1.GetUpperBound(0) + 1000)
+                    ReDim Preserve X2(X2.GetUpperBound(0) + 1000)
+                    ReDim Preserve Y2(Y2.GetUpperBound(0) + 1000)
                 End If 'If SegCnt>UBound(X1) Then
                 X1(SegCnt) = fromPoint.X
                 Y1(SegCnt) = fromPoint.Y
@@ -217,10 +217,10 @@ Friend Class VUDistanceToShape
                 '
                 '
                 If SegCnt > X1.GetUpperBound(0) Then
-                    ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
-                    ReDim Preserve Y1(CInt(Y1.GetUpperBound(0) + 1000))
-                    ReDim Preserve X2(CInt(X2.GetUpperBound(0) + 1000))
-                    ReDim Preserve Y2(CInt(Y2.GetUpperBound(0) + 1000))
+                    ReDim Preserve X1(X1.GetUpperBound(0) + 1000)
+                    ReDim Preserve Y1(Y1.GetUpperBound(0) + 1000)
+                    ReDim Preserve X2(X2.GetUpperBound(0) + 1000)
+                    ReDim Preserve Y2(Y2.GetUpperBound(0) + 1000)
                 End If
                 X1(SegCnt) = qPnt.X
                 Y1(SegCnt) = qPnt.Y
@@ -241,10 +241,10 @@ Friend Class VUDistanceToShape
                     qPnt = pPC.Point(j)
                     'Add Segment to array
                     If SegCnt > X1.GetUpperBound(0) Then
-                        ReDim Preserve X1(CInt(X1.GetUpperBound(0) + 1000))
-                        ReDim Preserve Y1(CInt(Y1.GetUpperBound(0) + 1000))
-                        ReDim Preserve X2(CInt(X2.GetUpperBound(0) + 1000))
-                        ReDim Preserve Y2(CInt(Y2.GetUpperBound(0) + 1000))
+                        ReDim Preserve X1(X1.GetUpperBound(0) + 1000)
+                        ReDim Preserve Y1(Y1.GetUpperBound(0) + 1000)
+                        ReDim Preserve X2(X2.GetUpperBound(0) + 1000)
+                        ReDim Preserve Y2(Y2.GetUpperBound(0) + 1000)
                     End If 'If SegCnt>UBound(X1) Then
                     X1(SegCnt) = qPnt.X
                     Y1(SegCnt) = qPnt.Y

@@ -96,7 +96,7 @@ Friend Class VUGenSamplingShape
                     Dim pBufferOp As ESRI.ArcGIS.Geometry.ITopologicalOperator
                     pBufferOp = pPnt
                     ' Radius is Dimension1; Dimension2 and rotation do not apply to a circle.
-                    Return pBufferOp.Buffer(CDbl(dX))
+                    Return pBufferOp.Buffer(dX)
 
                 Case ModVectorTools.SE_POLYGON_SHAPE.DIAMOND
                     'Create the 4 points in diamond shape
