@@ -532,11 +532,11 @@ Namespace RENVILIA.AOAnalysis
 				fsOut.Close()
 				fsOut = Nothing
 				
-				Dim pVaDCount, k As Integer
+				Dim iLastMessage, k As Integer
 				' Messages from the unit converter are copied into this tool's log after the file
 				' is written.
-				pVaDCount = uc.MsgLog.MessageCount - 1
-				For k = 0 To pVaDCount
+				iLastMessage = uc.MsgLog.MessageCount - 1
+				For k = 0 To iLastMessage
 					MsgLog.AddMessage(uc.MsgLog.MessageText(k), uc.MsgLog.MessageType(k))
 				Next k
 				
