@@ -81,7 +81,7 @@ Friend Class SAClipRaster
         Dim pRasAnalysEnv As ESRI.ArcGIS.GeoAnalyst.IRasterAnalysisEnvironment
         Dim pRasBands As ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection
         Dim pR As ESRI.ArcGIS.Geodatabase.IRaster
-        Dim ExtensionType As Integer = 1
+        Dim iStageReached As Integer = 1
 
         If pRDS Is Nothing Or pGeom Is Nothing Then
             Exit Function
@@ -93,34 +93,34 @@ Friend Class SAClipRaster
                 ' An envelope is widened on every side, so X 0..10 with a buffer of 2 becomes
                 ' -2..12.
                 If TypeOf pGeom Is ESRI.ArcGIS.Geometry.IEnvelope Then
-                    ExtensionType = 2
+                    iStageReached = 2
                     pEnv = New ESRI.ArcGIS.Geometry.Envelope
                     pEnv.XMin = pGeom.Envelope.XMin - BufferDist
                     pEnv.XMax = pGeom.Envelope.XMax + BufferDist
                     pEnv.YMin = pGeom.Envelope.YMin - BufferDist
                     pEnv.YMax = pGeom.Envelope.YMax + BufferDist
-                    ExtensionType = 4
+                    iStageReached = 4
                     pBuffGeom = pEnv
                 ElseIf TypeOf pGeom Is ESRI.ArcGIS.Geometry.IPolygon Then
-                    ExtensionType = 6
+                    iStageReached = 6
                     pPoly = pGeom
-                    ExtensionType = 7
+                    iStageReached = 7
                     pTopo = pPoly
-                    ExtensionType = 8
+                    iStageReached = 8
                     pBuffGeom = pTopo.Buffer(BufferDist)
                 ElseIf TypeOf pGeom Is ESRI.ArcGIS.Geometry.IPolyline Then
-                    ExtensionType = 9
+                    iStageReached = 9
                     pPolyLine = pGeom
-                    ExtensionType = 10
+                    iStageReached = 10
                     pTopo = pPolyLine
-                    ExtensionType = 11
+                    iStageReached = 11
                     pBuffGeom = pTopo.Buffer(BufferDist)
                 ElseIf TypeOf pGeom Is ESRI.ArcGIS.Geometry.IPoint Then
-                    ExtensionType = 12
+                    iStageReached = 12
                     pPoint = pGeom
-                    ExtensionType = 13
+                    iStageReached = 13
                     pTopo = pPoint
-                    ExtensionType = 14
+                    iStageReached = 14
                     pBuffGeom = pTopo.Buffer(BufferDist)
                 Else
                     ' Other geometry types are clipped unbuffered.
@@ -130,7 +130,7 @@ Friend Class SAClipRaster
                 pBuffGeom = pGeom
             End If
 
-            ExtensionType = 20
+            iStageReached = 20
 
             pR = pRDS.CreateDefaultRaster
             pRProps = pR
@@ -144,12 +144,12 @@ Friend Class SAClipRaster
             pRasAnalysEnv.OutSpatialReference = pRProps.SpatialReference
             pRasAnalysEnv.SetExtent(ESRI.ArcGIS.GeoAnalyst.esriRasterEnvSettingEnum.esriRasterEnvValue, SnapEnvToRast(pRProps, pBuffGeom.Envelope))
 
-            ExtensionType = 22
+            iStageReached = 22
 
             pF = New ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory
             pRWS = pF.OpenFromFile(sDir, 0)
 
-            ExtensionType = 24
+            iStageReached = 24
 
             ' Buffered points and lines are polygons by now and take the polygon branch. Any other
             ' shape is clipped to its envelope.
@@ -161,7 +161,7 @@ Friend Class SAClipRaster
                 pR = pRExtractOp.Rectangle(pRDS, pBuffGeom.Envelope, True)
             End If
 
-            ExtensionType = 26
+            iStageReached = 26
 
             pRasBands = pR
             pNewRD = pRasBands.SaveAs(sDir & "\" & sName, Nothing, sRF)
