@@ -34,21 +34,21 @@ Friend Class UTCombineUniquePairs
     ''' <remarks>The index value is 1-based</remarks>
     Friend Function GetBewUniqueValueCode(ByVal Value1 As Integer, ByVal Value2 As Integer) As Integer
         Dim i As Integer
-        Dim IsNew As Boolean = False
+        Dim bFound As Boolean = False
         If Cnt = 0 Then
             UV1(0) = Value1
             UV2(0) = Value2
             Cnt = 1
         Else
             ' A linear search, so each lookup costs time in proportion to the pairs already
-            ' stored. A match sets IsNew and leaves i at the matching slot.
+            ' stored. A match sets bFound and leaves i at the matching slot.
             For i = 0 To Cnt - 1
                 If UV1(i) = Value1 AndAlso UV2(i) = Value2 Then
-                    IsNew = True
+                    bFound = True
                     Exit For
                 End If
             Next
-            If IsNew = True Then
+            If bFound = True Then
                 GetBewUniqueValueCode = i + 1
                 Exit Function
             End If
