@@ -25,7 +25,7 @@ Namespace RENVILIA.AOAnalysis
             RW.WriterWindowCellCount = 1
             Dim i As Integer
             Dim SpatialRefFactory As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
-            Dim SpatRef As ESRI.ArcGIS.Geometry.ISpatialReference = SpatialRefFactory.CreateGeographicCoordinateSystem(4326)
+            Dim SpatRef As ESRI.ArcGIS.Geometry.ISpatialReference = SpatialRefFactory.CreateGeographicCoordinateSystem(ESRI.ArcGIS.Geometry.esriSRGeoCSType.esriSRGeoCS_WGS1984)
             RW.OpenRasterDataset(sFullPath, ESRI.ArcGIS.Geodatabase.rstPixelType.PT_SHORT, 1, 1.0, 1.0, 180, 360, -180, -90, SpatRef)
             ' Copies the writer's messages into this object's log so callers see them.
             For i = 0 To RW.MsgLog.MessageCount - 1
@@ -67,7 +67,7 @@ Namespace RENVILIA.AOAnalysis
                         ' ---------- Open a new output file ----------
                         RW = New RTRasterWriter(MsgLog)
                         Dim SpatialRefFactory As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
-                        Dim SpatRef As ESRI.ArcGIS.Geometry.ISpatialReference = SpatialRefFactory.CreateGeographicCoordinateSystem(4326)
+                        Dim SpatRef As ESRI.ArcGIS.Geometry.ISpatialReference = SpatialRefFactory.CreateGeographicCoordinateSystem(ESRI.ArcGIS.Geometry.esriSRGeoCSType.esriSRGeoCS_WGS1984)
                         RW.OpenRasterDataset(sDir & "\SST" & sLine, ESRI.ArcGIS.Geodatabase.rstPixelType.PT_SHORT, 1, 1.0, 1.0, 180, 360, -180, -90, SpatRef)
                         If Initialization.G_ERROR Then Return -1
 
