@@ -110,7 +110,7 @@ Friend Class VTIsectPolyPoly
         Dim lQueryFilter As ISpatialFilter
         Dim lTestString As String = ""
         Dim iTemp As Integer
-        Dim bTemp As Boolean = False
+        Dim bLongNameWarned As Boolean = False
         Dim bEditing As Boolean = False
         Dim bLoadOnly As Boolean = False
 
@@ -171,12 +171,12 @@ Friend Class VTIsectPolyPoly
                 ReDim iFieldIndexes(UV.GetUpperBound(0))
                 For i = 0 To UV.GetUpperBound(0)
                     ' The class field name is the prefix plus "V" plus the value. Names over 10
-                    ' characters get one warning, controlled by bTemp, because some file formats
+                    ' characters get one warning, controlled by bLongNameWarned, because some file formats
                     ' cut names at that length.
                     lTestString = sPrefix & "V" & UV(i)
-                    If lTestString.Length > 10 And bTemp = False Then
+                    If lTestString.Length > 10 And bLongNameWarned = False Then
                         MsgLog.AddMessage("The combination of the prefix and unique values has resulted in a long field name that may exceed the limits of your data file format. If an error is generated, please use a shorter prefix or use a geodatabase file format as this can accomodate longer field names.", SEMessageType.mtWarning)
-                        bTemp = True
+                        bLongNameWarned = True
                     End If
                     iFieldIndexes(i) = FM.GetFieldIndex(sPrefix & "V" & UV(i), esriFieldType.esriFieldTypeDouble, "", 30)
                 Next
