@@ -285,13 +285,13 @@ Partial Class EpiSimController
                         ' Redraws until the perturbed value lies inside the prior range. This only
                         ' ends if draws near the parent can land in range.
                         While (dRho < MinRho OrElse dRho > MaxRho)
-                            dRho = CDbl(M(1, nResampledParticle, nStage - 1) + (g_PS.NextValue() * KRho))
+                            dRho = M(1, nResampledParticle, nStage - 1) + (g_PS.NextValue() * KRho)
                         End While
                         If (low_transmission_model) Then
                             dBeta = MinBeta
                         Else
                             While (dBeta < MinBeta OrElse dBeta > MaxBeta)
-                                dBeta = CDbl((M(4, nResampledParticle, nStage - 1) + (g_PS.NextValue() * KBeta)))
+                                dBeta = (M(4, nResampledParticle, nStage - 1) + (g_PS.NextValue() * KBeta))
                             End While
                         End If
 

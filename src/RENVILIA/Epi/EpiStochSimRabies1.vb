@@ -627,12 +627,12 @@ Namespace RENVILIA.Epi
                     ' bFatalError is never reset, so once any step reports an error the remaining
                     ' sweep is skipped and later calls stop at the first check.
                     If bFatalError Then Exit Sub
-                    ExtInf = CDbl(KMin + (k * ExtInfStep))
+                    ExtInf = KMin + (k * ExtInfStep)
 
                     ' This t is a local counter that hides the field t used for waiting times.
                     For t As Integer = 0 To Divs
                         If bFatalError Then Exit Sub
-                        rTC1 = CDbl(rTC1Min + (t * rTC1Step))
+                        rTC1 = rTC1Min + (t * rTC1Step)
                         ' rTC2 follows rTC1 at a fixed ratio, for example rTC1 0.2 with rTCProp
                         ' 0.5 gives rTC2 0.1.
                         rTC2 = rTC1 * rTCProp
@@ -664,7 +664,7 @@ Namespace RENVILIA.Epi
 
                 For t As Integer = 0 To Divs
                     If bFatalError Then Exit Sub
-                    rTC1 = CDbl(rTC1Min + (t * rTC1Step))
+                    rTC1 = rTC1Min + (t * rTC1Step)
                     rTC2 = rTC1 * rTCProp
                     DoSimulation()
                     If bFatalError Then Exit Sub

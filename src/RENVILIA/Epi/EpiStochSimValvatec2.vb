@@ -69,7 +69,7 @@ Friend Class EpiStochSimValvatec2
         ReDim TimeSeriesP(TimeSeriesSteps)
         'build times
         For i As Integer = 1 To TimeSeriesSteps
-            TimeSeriesT(i) = CDbl(i * SimStepTime)
+            TimeSeriesT(i) = i * SimStepTime
         Next i
     End Sub
 

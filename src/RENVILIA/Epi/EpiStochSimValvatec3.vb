@@ -66,7 +66,7 @@ Friend Class EpiStochSimValvatec3
         Dim iLoop As Integer
         ' Slot 0 keeps its default time of 0.
         For iLoop = 1 To Me.TimeSeriesSteps
-            Me.TimeSeriesT(iLoop) = CDbl(iLoop * SimStepTime)
+            Me.TimeSeriesT(iLoop) = iLoop * SimStepTime
         Next iLoop
     End Sub
     Friend Sub InitializePopulation(ByVal NS As Integer, ByVal NE As Integer, ByVal NI As Integer)
