@@ -177,8 +177,8 @@ Namespace RENVILIA.Geometry
                                                     ' 1009 slots.
                                                     dTX = AX(n)
                                                     dTY = AY(n)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(k)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(k)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(k))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(k))
                                                     AX(n) = dTX
                                                     AY(n) = dTY
                                                 End If
@@ -220,8 +220,8 @@ Namespace RENVILIA.Geometry
                                                 If Cnt(n) + Cnt(k) >= AX(n).GetUpperBound(0) Then
                                                     dTX = AX(n)
                                                     dTY = AY(n)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(k)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(k)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(k))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(k))
                                                     AX(n) = dTX
                                                     AY(n) = dTY
                                                 End If
@@ -303,8 +303,8 @@ Namespace RENVILIA.Geometry
                                                 If Cnt(k) + Cnt(n) >= AX(k).GetUpperBound(0) Then
                                                     dTX = AX(k)
                                                     dTY = AY(k)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(n)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(n)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(n))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(n))
                                                     AX(k) = dTX
                                                     AY(k) = dTY
                                                 End If
@@ -336,8 +336,8 @@ Namespace RENVILIA.Geometry
                                                 If Cnt(n) + Cnt(k) >= AX(n).GetUpperBound(0) Then
                                                     dTX = AX(n)
                                                     dTY = AY(n)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(k)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(k)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(k))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(k))
                                                     AX(n) = dTX
                                                     AY(n) = dTY
                                                 End If
@@ -414,8 +414,8 @@ Namespace RENVILIA.Geometry
                                                 If Cnt(n) + Cnt(k) >= AX(n).GetUpperBound(0) Then
                                                     dTX = AX(n)
                                                     dTY = AY(n)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(k)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(k)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(k))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(k))
                                                     AX(n) = dTX
                                                     AY(n) = dTY
                                                 End If
@@ -446,8 +446,8 @@ Namespace RENVILIA.Geometry
                                                 If Cnt(n) + Cnt(k) >= AX(n).GetUpperBound(0) Then
                                                     dTX = AX(n)
                                                     dTY = AY(n)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(k)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(k)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(k))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(k))
                                                     AX(n) = dTX
                                                     AY(n) = dTY
                                                 End If
@@ -520,8 +520,8 @@ Namespace RENVILIA.Geometry
                                                 If Cnt(k) + Cnt(n) >= AX(k).GetUpperBound(0) Then
                                                     dTX = AX(k)
                                                     dTY = AY(k)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(n)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(n)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(n))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(n))
                                                     AX(k) = dTX
                                                     AY(k) = dTY
                                                 End If
@@ -552,8 +552,8 @@ Namespace RENVILIA.Geometry
                                                 If Cnt(n) + Cnt(k) >= AX(n).GetUpperBound(0) Then
                                                     dTX = AX(n)
                                                     dTY = AY(n)
-                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + CInt(Cnt(k)))
-                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + CInt(Cnt(k)))
+                                                    ReDim Preserve dTX(dTX.GetUpperBound(0) + 100 + Cnt(k))
+                                                    ReDim Preserve dTY(dTY.GetUpperBound(0) + 100 + Cnt(k))
                                                     AX(n) = dTX
                                                     AY(n) = dTY
                                                 End If
