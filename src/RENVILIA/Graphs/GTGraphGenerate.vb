@@ -183,7 +183,7 @@ Namespace RENVILIA.Graphs
                     ' The connector is sized from the node count and the X range of the node layer
                     ' extent, with dTol as the snap tolerance. Line ends are matched against the
                     ' points added here.
-                    NEC = New GTNodeEdgeConnector([iN], CType(EnvE.XMin, Double), CType(EnvE.XMax, Double), dTol)
+                    NEC = New GTNodeEdgeConnector([iN], EnvE.XMin, EnvE.XMax, dTol)
                     pNC = FCIN.GetFeatureCursor(Nothing)
                     pF = pNC.NextFeature
                     iR = 0

@@ -274,7 +274,7 @@ Friend Class GTGraphGenerateFDCore
                             ' Visibility points that are not ring vertices get a negative ID and
                             ' add no edge. A point matching the source node is skipped as well.
                             ' Every edge added here has weight 1.
-                            UID = CInt(UT.GetID(XYV(k, 0), XYV(k, 1)))
+                            UID = UT.GetID(XYV(k, 0), XYV(k, 1))
                             If UID >= 0 AndAlso iLastNode <> UID Then
                                 If GD.AddEdge(iEdgeID, iLastNode, UID, 1, True, True) Then iEdgeID += 1
                                 If bWriteOutput Then
