@@ -198,7 +198,7 @@ Friend Class RandomNumberGenerator
         ' Math.Round rounds halves to the even integer, so the two end values are half as likely
         ' as the inner ones under a uniform draw.
         dblThis = System.Math.Round(dblThis * (dblMax - dblMin))
-        dblThis = CDbl(dblThis) + dblMin
+        dblThis = dblThis + dblMin
         Return CInt(dblThis)
     End Function
 
