@@ -36,7 +36,7 @@ Partial Friend Class EpiSimController
                                             ByVal StepIntvl As Double, _
                                             ByVal Detection As Double) As Integer
 
-        Dim ParticleCount As Integer, Nmaybe As Integer
+        Dim ParticleCount As Integer, PopCnt As Integer
         Dim MyStream As FileStream
         Dim SumSq As Double, Mu As Double, Beta As Double, MyStreamWriter As StreamWriter
         Dim i As Integer, AttemptCount As Integer, SumRowIdx As Integer
@@ -103,29 +103,29 @@ Partial Friend Class EpiSimController
             AttemptCount = 0
 
             ' Each model splits the same 288 animals into equal groups: 6x48, 12x24, 24x12 or
-            ' 48x6. Any other Model value leaves Nmaybe at 0 and PopData as two zero entries.
+            ' 48x6. Any other Model value leaves PopCnt at 0 and PopData as two zero entries.
             If Model = 1 Then
-                Nmaybe = 6
-                ReDim PopData(Nmaybe - 1)
-                For SampleRowIdx = 0 To Nmaybe - 1
+                PopCnt = 6
+                ReDim PopData(PopCnt - 1)
+                For SampleRowIdx = 0 To PopCnt - 1
                     PopData(SampleRowIdx) = 48
                 Next SampleRowIdx
             ElseIf Model = 2 Then
-                Nmaybe = 12
-                ReDim PopData(Nmaybe - 1)
-                For SampleRowIdx = 0 To Nmaybe - 1
+                PopCnt = 12
+                ReDim PopData(PopCnt - 1)
+                For SampleRowIdx = 0 To PopCnt - 1
                     PopData(SampleRowIdx) = 24
                 Next SampleRowIdx
             ElseIf Model = 3 Then
-                Nmaybe = 24
-                ReDim PopData(Nmaybe - 1)
-                For SampleRowIdx = 0 To Nmaybe - 1
+                PopCnt = 24
+                ReDim PopData(PopCnt - 1)
+                For SampleRowIdx = 0 To PopCnt - 1
                     PopData(SampleRowIdx) = 12
                 Next SampleRowIdx
             ElseIf Model = 4 Then
-                Nmaybe = 48
-                ReDim PopData(Nmaybe - 1)
-                For SampleRowIdx = 0 To Nmaybe - 1
+                PopCnt = 48
+                ReDim PopData(PopCnt - 1)
+                For SampleRowIdx = 0 To PopCnt - 1
                     PopData(SampleRowIdx) = 6
                 Next SampleRowIdx
             End If
@@ -166,7 +166,7 @@ Partial Friend Class EpiSimController
                 For idx = 0 To Iters - 1
                     ' A new simulator is created for every run, so no state carries over between
                     ' runs.
-                    EpiSim = New EpiStochSimSpSEIRThesis1(Nmaybe, EStages, IStages, VStages, StepIntvl)
+                    EpiSim = New EpiStochSimSpSEIRThesis1(PopCnt, EStages, IStages, VStages, StepIntvl)
                     EpiSim.SetOutputFolder(sOutFolder)
                     EpiSim.SetPopulationData(PopData)  'total population
                     EpiSim.InitializeRates(Birth, Death, Expos, Infec, Beta, 0, 0, 0, 0, Mu, ExternalInfection)
