@@ -100,7 +100,7 @@ Namespace RENVILIA.Graphs
             Dim iEwtI As Integer
             Dim iNodeUID As Integer
             Dim iEdgeUID As Integer
-            Dim iquado As Integer
+            Dim iMsg As Integer
 
             Dim pF As IFeature = Nothing
             Dim pNC As IFeatureCursor = Nothing
@@ -261,8 +261,8 @@ Namespace RENVILIA.Graphs
                     End While
                     ReleaseCOMObject(pNC)
                     ' AddEdge problems are reported only here, after all edges are processed.
-                    For iquado = 0 To GD.MsgLog.MessageCount - 1
-                        MsgLog.AddMessage(GD.MsgLog.MessageText(iquado), GD.MsgLog.MessageType(iquado))
+                    For iMsg = 0 To GD.MsgLog.MessageCount - 1
+                        MsgLog.AddMessage(GD.MsgLog.MessageText(iMsg), GD.MsgLog.MessageType(iMsg))
                     Next
                 Else
 
@@ -271,8 +271,8 @@ Namespace RENVILIA.Graphs
                     If iNodeUID > 1 Then
                         iEdgeUID = GD.LoadEdgesFromDelimitedFile(sEdge, bDW)
                     End If
-                    For iquado = 0 To GD.MsgLog.MessageCount - 1
-                        MsgLog.AddMessage(GD.MsgLog.MessageText(iquado), GD.MsgLog.MessageType(iquado))
+                    For iMsg = 0 To GD.MsgLog.MessageCount - 1
+                        MsgLog.AddMessage(GD.MsgLog.MessageText(iMsg), GD.MsgLog.MessageType(iMsg))
                     Next
                 End If
                 ' G_ERROR is shared state, so any error flagged earlier stops here before the
