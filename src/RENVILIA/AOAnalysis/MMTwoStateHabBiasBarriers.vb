@@ -904,7 +904,7 @@ Namespace RENVILIA.AOAnalysis
             ' turn angle is applied to that state's previous heading, not simply to the heading of
             ' the last step.
             ReDim dInitAng(1)
-            ReDim CoordDate(CType(Steps, Integer))
+            ReDim CoordDate(Steps)
             Coords(0, 0) = StartX
             Coords(0, 1) = StartY
             ' -999 marks the absence of a turn angle at the start point.

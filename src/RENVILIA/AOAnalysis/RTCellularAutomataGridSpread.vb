@@ -355,7 +355,7 @@ Friend Class RTCellularAutomataGridSpread
                 While Not bDone
 
                     ' The percentage of the run completed. For example, step 5 of 20 gives 25.
-                    InformProgress(Int(CInt(iActivePeriod * 100) / CInt(SimulationDuration)))
+                    InformProgress(Int((iActivePeriod * 100) / SimulationDuration))
 
                     '================================
                     'determine the number of new events 

@@ -593,9 +593,9 @@ Namespace RENVILIA.AOAnalysis
                                                 i = sValues.GetUpperBound(0) + 1
                                                 ' The denominator is every cell in the polygon, so 3
                                                 ' matching cells out of 12 gives 0.25.
-                                                fFeature.Value(lList(j)) = CDbl(TSL(j) / i)
+                                                fFeature.Value(lList(j)) = TSL(j) / i
                                             Else
-                                                fFeature.Value(lList(j)) = CDbl(TSL(j))
+                                                fFeature.Value(lList(j)) = TSL(j)
                                             End If
                                         Next j
                                         ' In both branches i holds the polygon's cell count here.

@@ -2940,7 +2940,7 @@ Namespace RENVILIA.AOAnalysis
                     ' get the back table and use it to update the
                     ' merged id's in the raster file.
                     ' - - - - - - - - - - - - - - - - - - - - - -
-                    Dim RC() As Integer = CType(RidT.ReturnRasterMergeList, System.Array)
+                    Dim RC() As Integer = RidT.ReturnRasterMergeList
 
                     ' RC(id) gives the final ID for each provisional ID. Building it also moves
                     ' merged cell counts onto their target IDs, and the summary table relies on
@@ -3038,7 +3038,7 @@ Namespace RENVILIA.AOAnalysis
 
                 ' This is read after the remap, so merged-away IDs hold 0 and targets hold
                 ' combined counts. The array is indexed by region ID, and entry 0 is never issued.
-                aCellCnts = CType(RidT.GetCellCountArray, System.Array)
+                aCellCnts = RidT.GetCellCountArray
 
                 Dim pF As ESRI.ArcGIS.Geodatabase.IField
                 Dim pFEd As ESRI.ArcGIS.Geodatabase.IFieldEdit
@@ -3226,7 +3226,7 @@ Namespace RENVILIA.AOAnalysis
 
                     ' IDs outside 0 to lRValue - 1 are ignored without error. This includes the
                     ' no-data marker -32768, should it ever be passed.
-                    If CBool(ID >= lRValue Or ID < 0) Then Exit Sub
+                    If ID >= lRValue Or ID < 0 Then Exit Sub
                     aRCnt(ID) += Increment
                     COUNTTEST += Increment
 
