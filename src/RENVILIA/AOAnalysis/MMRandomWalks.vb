@@ -295,7 +295,7 @@ Friend Class MMRandomWalks
           ' ErrorCode is reset for every start location so that a 2000 from a skipped location
           ' does not suppress the next one. After the run it holds the state of the last location
           ' read.
-          ErrorCode = 0
+          ErrorCode = BTErrorCodes.NoError
           If Not FLatest.Shape Is Nothing Then 'or empty then
             If FLatest.Shape.IsEmpty = False Then
               pPntCur = CType(FLatest.Shape, ESRI.ArcGIS.Geometry.IPoint)
@@ -318,7 +318,7 @@ Friend Class MMRandomWalks
                 ' Start locations with a step count of zero or less, or lying outside the
                 ' boundary, are skipped without output, and their iterations are never counted in
                 ' k.
-                If (Steps > 0) And (ErrorCode = 0) Then
+                If (Steps > 0) And (ErrorCode = BTErrorCodes.NoError) Then
                   l = 0
                   UID = 0
 
@@ -676,7 +676,7 @@ Friend Class MMRandomWalks
         StatusMessage = "Simulating paths..."
         k = 0
         While Not FLatest Is Nothing
-          ErrorCode = 0
+          ErrorCode = BTErrorCodes.NoError
           If Not FLatest.Shape Is Nothing Then 'or empty then
             If FLatest.Shape.IsEmpty = False Then
               pPntCur = CType(FLatest.Shape, ESRI.ArcGIS.Geometry.IPoint)
@@ -690,7 +690,7 @@ Friend Class MMRandomWalks
                     ErrorCode = 2000
                   End If
                 End If
-                If (Steps > 0) And (ErrorCode = 0) Then
+                If (Steps > 0) And (ErrorCode = BTErrorCodes.NoError) Then
                   l = 0
                   UID = 0
 
@@ -929,7 +929,7 @@ Friend Class MMRandomWalks
         StatusMessage = "Simulating paths..."
         k = 0
         While Not FLatest Is Nothing
-          ErrorCode = 0
+          ErrorCode = BTErrorCodes.NoError
           If Not FLatest.Shape Is Nothing Then 'or empty then
             If FLatest.Shape.IsEmpty = False Then
               pPntCur = CType(FLatest.Shape, ESRI.ArcGIS.Geometry.IPoint)
@@ -943,7 +943,7 @@ Friend Class MMRandomWalks
                     ErrorCode = 2000
                   End If
                 End If
-                If (Steps > 0) And (ErrorCode = 0) Then
+                If (Steps > 0) And (ErrorCode = BTErrorCodes.NoError) Then
                   l = 0
                   UID = 0
 

@@ -175,7 +175,7 @@ Namespace RENVILIA.AOAnalysis
                     LoadTwoPoints()
                     'multiple solves with the same network requires creating a NAContext, but it is slow
                     'that's why a NAContext is created only once in EstablishNASettings function and reused here
-                    ErrorCode = 0
+                    ErrorCode = BTErrorCodes.NoError
                     If Solve() Then
                         If ErrorCode > 0 Then
                             Return -1
