@@ -1,7 +1,7 @@
 Imports GardaTia.RENVILIA
 
 ''' <summary>
-''' The first commit's table and field commands on shapefiles the tests write: deletefield,
+''' Table and field commands on shapefiles the tests write: deletefield,
 ''' uniquevalues, export.csv, list.vector, setspatialreference (and the interpreter's setsr); buffer on rooted paths.
 ''' </summary>
 <Collection("program")>
