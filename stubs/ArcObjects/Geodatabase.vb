@@ -1530,7 +1530,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>A shape as stored: a copy, in the class's spatial reference.</summary>
         Friend Function StoredShape(g As IGeometry) As IGeometry
             If g Is Nothing Then Return Nothing
-            Dim c = DirectCast(DirectCast(g, GeometryBase).Copy(), GeometryBase)
+            Dim c = DirectCast(g, GeometryBase).Copy()
             If c.SR Is Nothing Then
                 c.SR = SR
             ElseIf Not SpatialReferences.SameSystem(c.SR, SR) Then

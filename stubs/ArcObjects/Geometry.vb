@@ -1879,7 +1879,7 @@ Namespace ESRI.ArcGIS.Geometry
             If String.IsNullOrWhiteSpace(wkt) Then Return Unknown()
             wkt = wkt.Trim()
             Try
-                Dim cs = TryCast(New ProjNet.CoordinateSystems.CoordinateSystemFactory().CreateFromWkt(wkt), ProjNet.CoordinateSystems.CoordinateSystem)
+                Dim cs = New ProjNet.CoordinateSystems.CoordinateSystemFactory().CreateFromWkt(wkt)
                 If cs IsNot Nothing Then Return FromCS(cs, wkt)
             Catch ex As Exception
             End Try
