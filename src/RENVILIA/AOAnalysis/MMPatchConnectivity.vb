@@ -45,6 +45,10 @@ Namespace RENVILIA.AOAnalysis
         Private Coords(,) As Double
         Private CoordDate() As Date
 
+        ' Results of Calculate: walks from patch column + 1 that ended in patch row + 1, and their
+        ' summed steps.
+        Friend xRn(,), nxRn(,) As Integer
+
         ' Random number generators for turn angles and move distances.
         Private RNT As RandomNumberGenerator, RNS As RandomNumberGenerator
 
@@ -151,7 +155,7 @@ Namespace RENVILIA.AOAnalysis
             Dim F2 As IFeature
             Dim TrPt As New VTRandomPoints
             Dim Rnd As New Random
-            Dim dTA, X() As Double, xRn(,), nxRn(,), k, Dx, n As Integer
+            Dim dTA, X() As Double, k, Dx, n As Integer
             Dim dXMin, dXMax, dYMin, dYMax As Double
             Dim IB As Boolean = False
             Dim TB As Boolean = False
