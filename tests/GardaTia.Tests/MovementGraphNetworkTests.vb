@@ -406,6 +406,12 @@ Public Class MovementGraphNetworkTests
         Dim rows = Query(OutFile("track.mdb"), "SELECT AGENTID, LOCDATE, X, Y FROM fixes ORDER BY RECID")
         Assert.Equal({"4|2021-03-01 06:30:00|1.5|10", "4|2021-03-02 18:00:15|2.5|20", "9|2021-03-01 12:00:00|3.5|30"},
                      rows.Select(Function(r) r(0).ToString() & "|" & CDate(r(1)).ToString("yyyy-MM-dd HH:mm:ss") & "|" & r(2).ToString() & "|" & r(3).ToString()))
+        Assert.Equal({"integer"}, Query(OutFile("track.mdb"), "SELECT DISTINCT typeof(AGENTID) FROM fixes").Select(Function(r) r(0).ToString()))
+        ' Text agent IDs are written as text.
+        ShapefileData.WriteShapefile(InFile("tags.shp"), {"POINT(0 0)", "POINT(0 0)"}, New Dictionary(Of String, Object()) From {
+            {"ANIMAL", New Object() {"A4", "B9"}}, {"DAY", New Object() {New DateTime(2021, 3, 1), New DateTime(2021, 3, 2)}}, {"EAST", New Object() {1.5, 2.5}}, {"NORTH", New Object() {10.0, 20.0}}})
+        Assert.Contains("2 records imported.", program.SubmitLicensed("lts.import(in=""tags.dbf"", out=""tags.mdb"", table=""fixes"", agentfield=""ANIMAL"", datefield=""DAY"", xfield=""EAST"", yfield=""NORTH"");"))
+        Assert.Equal({"A4", "B9"}, Query(OutFile("tags.mdb"), "SELECT AGENTID FROM fixes ORDER BY RECID").Select(Function(r) r(0).ToString()))
     End Sub
 
     <Fact>

@@ -189,9 +189,10 @@ Namespace RENVILIA.AOAnalysis
             If TI.Table.Fields.Field(iFldAgentID).Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger _
                 Or TI.Table.Fields.Field(iFldAgentID).Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSmallInteger Then
 
-                bAgentIDFldIsString = True
+                bAgentIDFldIsString = False
             Else
                 If TI.Table.Fields.Field(iFldAgentID).Type = ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString Then
+                    bAgentIDFldIsString = True
                     ' A text agent ID keeps its source width, so the TEXT(n) column below holds
                     ' the longest ID.
                     AgentIDFldLength = TI.Table.Fields.Field(iFldAgentID).Length
