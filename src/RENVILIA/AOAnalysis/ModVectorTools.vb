@@ -215,7 +215,7 @@ Module ModVectorTools
                 Dim pSelSet As IFeatureSelection = pFLayer
                 pFeatCursor2 = Nothing
                 Dim pFields As IFields = pFC.Fields
-                pSelSet.SelectionSet.Search(Nothing, True, pFeatCursor2)
+                pFeatCursor2 = pFC.Search(Nothing, True)
                 Dim pFeature As IFeature
                 pFeature = pFeatCursor2.NextFeature
                 Dim iCount As Long
