@@ -61,11 +61,10 @@ Namespace RENVILIA.AOExt
             ' A return value of 0 means success. Any other value copies the interface's messages
             ' into the caller's log and sets G_ERROR.
             If i = 0 Then
-                ' Every successful open replaces G_SR with this layer's reference, assigned
-                ' directly. The esriGeometryType overload goes through SetGlobalSpatialReference
-                ' instead, which clones the reference and skips unknown systems.
+                ' Every successful open replaces G_SR with a clone of this layer's reference,
+                ' skipping Nothing and unknown systems, as the esriGeometryType overload does.
                 If G_SRDefault Then
-                    G_SR = FClassInterface.SpatialReference
+                    SetGlobalSpatialReference(FClassInterface.SpatialReference)
                 End If
                 Return FClassInterface
             End If
