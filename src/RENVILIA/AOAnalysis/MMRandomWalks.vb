@@ -795,8 +795,8 @@ Friend Class MMRandomWalks
     Return (NumPath)
   End Function
   ''' <summary>
-  ''' Same run as CalculateSimpleCRW, but with one raster reader and its statistic passed to the
-  ''' generator along with NSamples.
+  ''' Same run as CalculateSimpleCRW kept inside the boundary polygon, which it needs, but with one
+  ''' raster reader and its statistic passed to the generator along with NSamples.
   ''' </summary>
   Friend Function CalculateSSFSim2(ByVal RRRSPF As RTRasterReader, ByVal Statistic As String, ByVal NSamples As Integer) As Long
     Dim sVals As Double(,)
