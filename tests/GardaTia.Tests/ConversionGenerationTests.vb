@@ -406,6 +406,26 @@ Public Class ConversionGenerationTests
     End Sub
 
     <Fact>
+    Public Sub MergeSamplePlotsByEdgeSuitabilityCountsEverySegmentOfTheSharedEdge()
+        Dim folder As String = WorkingFolder("mergeplotsedge")
+        ' Plot 2 shares a straight edge with plot 1 and plot 3 an L-shaped one; cells of 1 everywhere
+        ' but one along the edge with plot 1.
+        WriteShapefile(Path.Combine(folder, "plots.shp"),
+                       {"POLYGON((0 0, 0 3, 3 3, 3 0, 0 0))", "POLYGON((3 0, 3 3, 6 3, 6 0, 3 0))", "POLYGON((6 0, 6 3, 3 3, 3 6, 9 6, 9 0, 6 0))"},
+                       New Dictionary(Of String, Object()) From {{"PlotArea", Column(9.0, 9.0, 27.0)}, {"PrSuitHab", Column(0.5, 0.1, 0.5)}, {"ArSuitHab", Column(4.5, 0.9, 13.5)}})
+        File.WriteAllLines(Path.Combine(folder, "suit.asc"), {"ncols 9", "nrows 6", "xllcorner 0", "yllcorner 0", "cellsize 1", "NODATA_value -9999"}.Concat(
+                           Enumerable.Range(0, 6).Select(Function(r) If(r = 4, "1 1 1 0 1 1 1 1 1", "1 1 1 1 1 1 1 1 1"))))
+        File.WriteAllText(Path.Combine(folder, "suit.prj"), "GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]")
+        program.SubmitLicensed("import.asciigrid(in=""suit.asc"", out=""suit.img"", prj=""suit.prj"", pixeltype=""LONG"");")
+
+        Dim log As String = program.SubmitLicensed("mergesampleplots(in=""plots.shp"", out=""merged.shp"", plotrule=2, minplotarea=2, suitability=""suit.img"");")
+
+        ' Plot 3 scores 6 cells on its 6 units of edge, plot 1 only 2 on 3: plot 2 joins plot 3.
+        Assert.Contains("2 plots after merging.", log)
+        Assert.Equal({9.0, 36.0}, ReadGeometries(Path.Combine(folder, "merged.shp")).Select(Function(g) g.Area))
+    End Sub
+
+    <Fact>
     Public Sub PLSSDivideSectionsCutsEachSectionIntoSixteenQuarterQuarters()
         Dim folder As String = WorkingFolder("plss")
         WriteShapefile(Path.Combine(folder, "sections.shp"), {"POLYGON((1000 1000, 1000 2600, 2600 2600, 2600 1000, 1000 1000))"},

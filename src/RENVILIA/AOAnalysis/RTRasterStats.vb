@@ -416,6 +416,7 @@ Friend Class RTRasterStats
 
             ' Vertices are taken in consecutive pairs. A line with fewer than two points skips the
             ' loop and returns 0.
+            lReturn = 0
             For lXPos = 0 To (pPointCollection.PointCount - 2)
 
                 ' This replaces the class fields with band 0 of the dataset, so after this call
@@ -452,8 +453,6 @@ Friend Class RTRasterStats
 
                     pRawPixels.Read(pUpperLeft, pPixelBlock)
 
-                    lReturn = 0
-
                     For lYPos = 0 To (lTop - lBottom)
 
                         If (pPixelBlock.GetVal(0, 0, lYPos) Is Nothing) = False AndAlso Int(pPixelBlock.GetVal(0, 0, lYPos)) = 1 Then
@@ -485,8 +484,6 @@ Friend Class RTRasterStats
                     pPixelBlock = pRawPixels.CreatePixelBlock(pCursorPoint)
                     'read into pixelblock
                     pRawPixels.Read(pUpperLeft, pPixelBlock)
-
-                    lReturn = 0
 
                     For lYPos = 0 To (lRight - lLeft)
                         If (pPixelBlock.GetVal(0, lYPos, 0) Is Nothing) = False AndAlso Int(pPixelBlock.GetVal(0, lYPos, 0)) = 1 Then
