@@ -537,12 +537,12 @@ Namespace RENVILIA.AOAnalysis
                 ' windows, and the last one is 2500 - 2*1000 = 500 rows starting at row 2000.
                 If index = lWindowCnt - 1 Then 'last row iteration will usually be different from others
                     'reset window/pixel block for the partial last row
-                    lWindowRows = lRows - Int(index * lWindowRows)
+                    lWindowRows = lRows - Int(index * lInitialWindowRows)
                     pSize.SetCoords(lWindowCols, lWindowRows)
                     pPB = pRawP.CreatePixelBlock(pSize)
                     pTLC.SetCoords(0, lRows - lWindowRows)
                 Else
-                    pTLC.SetCoords(0, index * lWindowRows)
+                    pTLC.SetCoords(0, index * lInitialWindowRows)
                     pSize.SetCoords(lWindowCols, lInitialWindowRows)
                     lWindowRows = lInitialWindowRows
                 End If
