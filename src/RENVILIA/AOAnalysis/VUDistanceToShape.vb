@@ -228,10 +228,10 @@ Friend Class VUDistanceToShape
             Next 'For j = 0 To pPC.PointCount - 1
         Next
         If bExteriorOnly Then Exit Sub 'Exit If you do not want Holes
-        iInteriorRingCount = pPoly.InteriorRingCount(pExteriorRings(i))
+        iInteriorRingCount = pPoly.InteriorRingCount(pExteriorRings(0))
         If iInteriorRingCount > 0 Then
             ReDim pInteriorRings(iInteriorRingCount - 1)
-            pPoly.QueryInteriorRings(pExteriorRings(i), pInteriorRings(0))
+            pPoly.QueryInteriorRings(pExteriorRings(0), pInteriorRings(0))
             '
             For i = 0 To iInteriorRingCount - 1
                 pPC = CType(pInteriorRings(i), ESRI.ArcGIS.Geometry.IPointCollection)
@@ -355,10 +355,10 @@ Friend Class VUDistanceToShape
         ' Skipping holes still records the result in MinDist through Done.
         If bExteriorOnly Then GoTo Done
         '
-        iInteriorRingCount = pPolygon.InteriorRingCount(pExteriorRings(i))
+        iInteriorRingCount = pPolygon.InteriorRingCount(pExteriorRings(0))
         If iInteriorRingCount > 0 Then
             ReDim pInteriorRings(iInteriorRingCount - 1)
-            pPolygon.QueryInteriorRings(pExteriorRings(i), pInteriorRings(0))
+            pPolygon.QueryInteriorRings(pExteriorRings(0), pInteriorRings(0))
             '
             For i = 0 To iInteriorRingCount - 1
                 '
