@@ -81,6 +81,17 @@ Public Class SimulationCommandTests
     End Sub
 
     <Fact>
+    Public Sub SimRabies2WithoutRemovalEndsWhenAllAreInfectious()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "rabies2rdd0")).FullName
+        Dim outFile As String = Path.Combine(folder, "seirv.csv")
+        ' With rdd=0 no animal leaves I, so every run ends with all 32 infectious and no event left.
+        Dim run = Threading.Tasks.Task.Run(Function() program.Submit("simrabies2(outfile=""" & outFile & """, iters=2, nS=30, nE=1, nI=1, rse=0.02, rei=0.5, rdd=0);"))
+        Assert.True(run.Wait(TimeSpan.FromMinutes(1)), "simrabies2 did not finish")
+        Assert.All(Rows(outFile), Sub(r) Assert.Equal({"32", "1"}, {r(2), r(3)}))
+        Assert.Equal(2, Rows(outFile).Length)
+    End Sub
+
+    <Fact>
     Public Sub SimRabies3CarriesTheStateThroughIntervalsWithoutEvents()
         Dim folder As String = Path.Combine(program.WorkFolder, "rabies3")
         ' No infection, births or natural deaths: the 30 susceptibles stay after the 2 infectious die.

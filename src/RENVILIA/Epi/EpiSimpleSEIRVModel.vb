@@ -62,7 +62,7 @@ Friend Class EpiSimpleSEIRVModel
   Friend Sub Calc()
     ' Event-driven simulation. Each step picks one event with probability proportional to its
     ' rate, and the clock advances by an exponential wait based on the total rate. An iteration
-    ' ends when no exposed or infectious individuals remain.
+    ' ends when no exposed or infectious individuals remain, or when no event can happen.
     Dim myRand As Double
     Dim bFound As Boolean
     Dim i As Integer
@@ -107,6 +107,8 @@ Friend Class EpiSimpleSEIRVModel
           For i = 0 To myRates.GetUpperBound(0)
             mySum += myRates(i)
           Next i
+          ' A total of 0 means no event can happen, e.g. with rDD = 0 once S and E are empty.
+          If mySum = 0 Then Exit Do
           'Normalize the rates
           For i = 0 To myRates.GetUpperBound(0)
             myRates(i) = myRates(i) / mySum
@@ -154,7 +156,8 @@ Friend Class EpiSimpleSEIRVModel
           End Select
           pSW2.WriteLine(Iter & "," & currTime & "," & eventIndex & "," & nS & "," & nE & "," & nI)
           aPLog(Iter).AddValues(currTime, nS, nE, nI, nR, 0)
-          ' At this point currTime is the time to extinction that goes to the summary file.
+          ' At this point currTime is the time to extinction that goes to the summary file. When
+          ' no event can happen, it is the time of the last event.
           If nE + nI = 0 Then bFade = True
         Loop
         ' Proportion infected, e.g. initS = 1000 and S = 700 gives 0.3.
