@@ -195,12 +195,14 @@ Friend Class EpiSEIVSpatial
             Dim cnts(3) As Integer
 
             For i = 0 To Iters - 1
-                ' Each initial array must have VlgCnt elements. Array assignment shares the arrays
-                ' set through the properties, so events change those arrays too.
-                If Not initnS Is Nothing Then nS = initnS
-                If Not initnE Is Nothing Then nE1 = initnE
-                If Not initnI Is Nothing Then nI = initnI
-                If Not initnV Is Nothing Then nV = initnV
+                ' Each initial array must have VlgCnt elements. Every iteration starts again from
+                ' copies of the arrays set through the properties, so events leave those unchanged.
+                ReDim nS(VlgCnt - 1), nI(VlgCnt - 1), nE1(VlgCnt - 1), nE2(VlgCnt - 1), nE3(VlgCnt - 1), nV(VlgCnt - 1)
+                ReDim tcVal(VlgCnt - 1), tcStartTime(VlgCnt - 1), LastEventTime(12)
+                If Not initnS Is Nothing Then nS = CType(initnS.Clone(), Integer())
+                If Not initnE Is Nothing Then nE1 = CType(initnE.Clone(), Integer())
+                If Not initnI Is Nothing Then nI = CType(initnI.Clone(), Integer())
+                If Not initnV Is Nothing Then nV = CType(initnV.Clone(), Integer())
 
                 ' cnts holds totals over all villages: 0 is susceptible, 1 is exposed (all
                 ' stages), 2 is infectious and 3 is vaccinated.
