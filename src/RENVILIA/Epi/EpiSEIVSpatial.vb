@@ -262,9 +262,10 @@ Friend Class EpiSEIVSpatial
                             Rate += rates(j, r)
                         Next
                     Next
-                    ' After this loop the rates sum to 1 and act as event probabilities. At least
-                    ' one rate must be positive, because with all of them zero this divides by
-                    ' zero.
+                    ' A total of 0 means no event can happen, e.g. with no deaths, waning or
+                    ' wildlife infection once no exposed or infectious animal is left.
+                    If Rate = 0 Then Exit Do
+                    ' After this loop the rates sum to 1 and act as event probabilities.
                     For j = 0 To VlgCnt - 1
                         For r = 0 To rates.GetUpperBound(1)
                             rates(j, r) = rates(j, r) / Rate
