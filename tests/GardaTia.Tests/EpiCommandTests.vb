@@ -82,6 +82,9 @@ Public Class EpiCommandTests
         ' the later ones carriers.
         Run("epi.stochsimvalvatec3(out=""" & Out("v3c") & """, iterations=3, duration=10, timestep=1, propcarrier=1, inmemory=TRUE, " & SEI & ");")
         Assert.All(Rows(Out("v3c") & "/ninfectious.csv"), Sub(r) Assert.Equal("2", r(1)))
+        ' A duration shorter than one step keeps only time point 0.
+        Run("epi.stochsimvalvatec3(out=""" & Out("v3s") & """, iterations=3, duration=0.5, timestep=1, propcarrier=0.2, inmemory=TRUE, " & SEI & ");")
+        Assert.Equal("0", Rows(Out("v3s") & "/susc.csv").Single()(0))
     End Sub
 
     <Theory>

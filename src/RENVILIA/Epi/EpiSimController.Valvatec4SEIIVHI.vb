@@ -395,7 +395,7 @@ Namespace RENVILIA.Epi
 
             For i = 0 To SimTime.GetUpperBound(0)
                 ' Progress here runs from 0 at the first time point to 100 at the last.
-                InformProgress(Int(i * 100 / SimTime.GetUpperBound(0)))
+                InformProgress(Int(i * 100 / System.Math.Max(SimTime.GetUpperBound(0), 1)))
 
                 If bS Then
                     ReDim Values(Iters - 1)
