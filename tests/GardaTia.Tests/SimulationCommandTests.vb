@@ -62,6 +62,21 @@ Public Class SimulationCommandTests
     End Sub
 
     <Fact>
+    Public Sub SimRabies1InfectiousVillagesInfectTheOthersFromTheStart()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "rabies1inf")).FullName
+        ' Village 1 starts with 2 infectious and the model seeds one in each other village. With no
+        ' external infection and no onset of infectiousness, only these can expose susceptibles.
+        File.WriteAllLines(Path.Combine(folder, "villages.csv"), {"VID,X,Y,S,E,I,V,K,INC", "1,0,0,20,0,2,0,0,0", "2,1000,0,20,0,0,0,0,0", "3,0,1000,20,0,0,0,0,0"})
+        File.WriteAllLines(Path.Combine(folder, "occupancy.csv"), {"T1,T2,T3,T4", "1,1,1,1", "1,1,1,1", "1,1,1,1"})
+        Dim log As String = program.Submit("simrabies1(infile=""" & Path.Combine(folder, "villages.csv") & """, occfile=""" & Path.Combine(folder, "occupancy.csv") & """, iters=2, dur=20, interval=5, divisions=1, rdd=0.1, rei=0, rd=0.01, kmin=0, kmax=0, rtc1min=0.5, rtc1max=1, tcprop=0.5, tctime=5, outfolder=""" & folder & """, outprefix=""rab"");")
+        Assert.Contains("Simulations complete.", log)
+        ' A village holds at most its one seeded exposed animal unless it is infected.
+        For Each series In Directory.GetFiles(folder, "Sim*_iter*_timeseries.csv")
+            Assert.Contains(Rows(series), Function(r) CInt(r(3)) > 1)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SimRabies2WritesARowPerIterationWithinThePopulation()
         Dim folder As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "rabies2")).FullName
         Dim outFile As String = Path.Combine(folder, "seirv.csv")

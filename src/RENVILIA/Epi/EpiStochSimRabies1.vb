@@ -319,6 +319,7 @@ Namespace RENVILIA.Epi
                         state(0) += nS(i)
                         state(1) += nE(i)
                         state(2) += nI(i)
+                        InfBool(i) = nI(i) > 0
                     Next i
 
                     'Initialize the output event log
@@ -771,12 +772,14 @@ Namespace RENVILIA.Epi
                         End If
                     Loop
 
-                    ' Totals are taken after seeding, so state includes the seeded animals.
+                    ' Totals and infected flags are taken after seeding, so both include the
+                    ' seeded animals.
                     Dim state(0 To 2) As Integer
                     For i = 0 To VlgCnt - 1
                         state(0) += nS(i)
                         state(1) += nE(i)
                         state(2) += nI(i)
+                        InfBool(i) = nI(i) > 0
                     Next i
 
                     'Initialize the output event log
