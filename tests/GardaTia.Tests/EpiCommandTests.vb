@@ -200,6 +200,17 @@ Public Class EpiCommandTests
     End Sub
 
     <Fact>
+    Public Sub SpSeirvRecordsWhenThePopulationDiesOut()
+        Dim pop As String = Out("pop0.csv")
+        ' Only 3 infectious hosts and no births: the run ends when the last of them dies.
+        IO.File.WriteAllLines(pop, {"ID,X,Y,S,E,I,R,V", "1,10,10,0,0,2,0,0", "2,60,20,0,0,1,0,0"})
+        Run("epi.stochsimspseirv(out=""" & Out("sp0") & """, iterations=1, inpop=""" & pop & """, npop=2, xmin=0, xmax=100, ymin=0, ymax=100, birth=0, death=0.02, exposure=0.5, infectious=0.3, beta=0.5, eps=1, nt=30, kappa=0.01, rho=0.5, interval=1);")
+        Dim times = Rows(Out("sp0") & "/summary.csv").ToDictionary(Function(r) r(0), Function(r) Num(r(1)))
+        Assert.True(times("TimeToFirstFadeout") > 0)
+        Assert.Equal(times("TimeToFirstFadeout"), times("TimeToExtinction"))
+    End Sub
+
+    <Fact>
     Public Sub SpSeirThesis1RunsTheGroupsOfTheGivenSizes()
         Run("epi.stochsimspseirthesis1(out=""" & Out("th") & """, iterations=3, groupsizes=c(10,10,10,10,10,10), birth=0, death=0.01, exposure=0.5, infectious=0.3, beta=0.5, eps=1, nt=10, kappa=0.01, mu=0.5, rho=0.5, interval=1);")
         Dim summary = Rows(Out("th") & "/gssummary.csv")

@@ -516,6 +516,7 @@ cleanup:
                 iEventIter = iEventIter + 1
                 If TimeToFirstFadeout = -1 AndAlso CurrentE = 0 And CurrentI = 0 Then
                     TimeToFirstFadeout = k
+                    If CurrentN = 0 Then TimeToExtinction = k
                     Exit Do
                 End If
 
