@@ -108,6 +108,19 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub GraphFromPointsClosesItsFilesWhenARunFails()
+        Dim command = "graph.createfrompoints(in=""tnodes.shp"", uidfield=""NID"", threshold=15, out=""tedges.shp"", nodefile=""tnodes.txt"", edgefile=""tedges.txt"");"
+        ' The second UID is not a number, so the run fails after writing the first node.
+        ShapefileData.WriteShapefile(InFile("tnodes.shp"), {"POINT(0 0)", "POINT(10 0)"}, New Dictionary(Of String, Object()) From {{"NID", New Object() {"1", "x"}}})
+        Assert.ThrowsAny(Of Exception)(Sub() program.SubmitLicensed(command))
+        Assert.Equal({"NODEID,NODEX,NODEY", "1,0,0"}, File.ReadAllLines(OutFile("tnodes.txt")))
+        ' With the UID mended the same files are written again.
+        ShapefileData.WriteShapefile(InFile("tnodes.shp"), {"POINT(0 0)", "POINT(10 0)"}, New Dictionary(Of String, Object()) From {{"NID", New Object() {"1", "2"}}})
+        Assert.Contains("1 edges written.", program.SubmitLicensed(command))
+        Assert.Equal({"EDGEID,NODEIDFROM,NODEIDTO,EDGELENGTH", "1,1,2,10"}, File.ReadAllLines(OutFile("tedges.txt")))
+    End Sub
+
+    <Fact>
     Public Sub GraphFromPolygonsJoinsPolygonsByTheirBoundaryGap()
         ShapefileData.WriteShapefile(InFile("patches.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((15 0, 15 10, 25 10, 25 0, 15 0))", "POLYGON((100 0, 100 10, 110 10, 110 0, 100 0))"}, New Dictionary(Of String, Object()) From {{"PID", New Object() {1, 2, 3}}})
         Dim log = program.SubmitLicensed("graph.createfrompolygons(in=""patches.shp"", uidfield=""PID"", threshold=10, out=""pedges.shp"", outlinks=""links.shp"", outnodes=""pnodes.shp"", nodefile=""pnodes.txt"", edgefile=""pedges.txt"");")

@@ -125,13 +125,13 @@ Friend Class GTNodeConnection
         Dim pFS As ISpatialFilter
         Dim pNode As GTGraphData
         Dim iUIDCode As Integer
+        Dim fsNode As System.IO.FileStream = Nothing
+        Dim fsEdge As System.IO.FileStream = Nothing
+        Dim swNode As System.IO.StreamWriter = Nothing
+        Dim swEdge As System.IO.StreamWriter = Nothing
 
         Try
 
-            Dim fsNode As System.IO.FileStream
-            Dim fsEdge As System.IO.FileStream
-            Dim swNode As System.IO.StreamWriter
-            Dim swEdge As System.IO.StreamWriter
             Dim pLine As IPolyline
             Dim pPntFrom As IPoint
             Dim pPntTo As IPoint
@@ -630,8 +630,12 @@ Friend Class GTNodeConnection
 
         Finally
 
-            ' Runs on every exit, including the early Return False paths. It releases the cursors
-            ' and clears the progress display.
+            ' Runs on every exit, including the early Return False paths. It closes the node and
+            ' edge files still open, releases the cursors and clears the progress display.
+            If Not swNode Is Nothing Then swNode.Close()
+            If Not fsNode Is Nothing Then fsNode.Close()
+            If Not swEdge Is Nothing Then swEdge.Close()
+            If Not fsEdge Is Nothing Then fsEdge.Close()
             ReleaseCOMObject(pFeature)
             ReleaseCOMObject(pFeatureBuff)
             ReleaseCOMObject(pFCursorOut)
