@@ -221,6 +221,15 @@ Public Class EpiCommandTests
     End Sub
 
     <Fact>
+    Public Sub SpSeirThesis1RecordsWhenThePopulationDiesOut()
+        ' The seeded infectious host is the only one: the run ends when it dies.
+        Run("epi.stochsimspseirthesis1(out=""" & Out("th0") & """, iterations=1, groupsizes=c(0,0,0,1,0,0), birth=0, death=0.5, exposure=0.5, infectious=0.3, beta=0.5, eps=1, nt=10, kappa=0, mu=0.5, rho=0.5, interval=1);")
+        Dim times = Rows(Out("th0") & "/summary.csv").ToDictionary(Function(r) r(0), Function(r) Num(r(1)))
+        Assert.True(times("TimeToFirstFadeout") > 0)
+        Assert.Equal(times("TimeToFirstFadeout"), times("TimeToExtinction"))
+    End Sub
+
+    <Fact>
     Public Sub SpSeirThesis1R0GridWritesTheGridAsAnRScript()
         Run("epi.stochsimspseirthesis1_r0grid(out=""" & Out("tg") & """, iterations=2, groupsizes=c(10,10,10,10,10,10), minbeta=0.1, maxbeta=0.2, betainterval=0.1, minkappa=0.1, maxkappa=0.2, kappainterval=0.1, r0limit=100, birth=0, death=0.01, exposure=0.5, infectious=0.3);")
         Dim script = IO.File.ReadAllLines(Out("tg") & "/r0matrix.r")

@@ -475,11 +475,12 @@ EventFound:
                 Iters += 1
 
                 If TimeToFirstFadeout = -1 Then
+                    If CurrentN = 0 Then TimeToExtinction = CurrentTime
                     If CurrentE = 0 And CurrentI = 0 Then TimeToFirstFadeout = CurrentTime : Exit Do
                 End If
                 If TimeToExtinction = -1 Then
-                    ' A run that reaches N = 0 also has E = I = 0, so the fadeout exit above is
-                    ' taken first and this value stays -1 in that case.
+                    ' A run that reaches N = 0 also has E = I = 0, so the fadeout check above takes it
+                    ' and sets this value first.
                     If CurrentN = 0 Then TimeToExtinction = CurrentTime : Exit Do
                 End If
 
@@ -772,6 +773,7 @@ EventFound:
                 Iters += 1
 
                 If TimeToFirstFadeout = -1 Then
+                    If CurrentN = 0 Then TimeToExtinction = CurrentTime
                     If CurrentE = 0 And CurrentI = 0 Then TimeToFirstFadeout = CurrentTime : Exit Do
                 End If
                 If TimeToExtinction = -1 Then
