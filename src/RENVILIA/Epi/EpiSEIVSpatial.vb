@@ -205,12 +205,14 @@ Friend Class EpiSEIVSpatial
                 If Not initnV Is Nothing Then nV = CType(initnV.Clone(), Integer())
 
                 ' cnts holds totals over all villages: 0 is susceptible, 1 is exposed (all
-                ' stages), 2 is infectious and 3 is vaccinated.
+                ' stages), 2 is infectious and 3 is vaccinated. Villages that start with infectious
+                ' animals transmit from time 0.
                 cnts = New Integer(3) {}
                 For k = 0 To VlgCnt - 1
                     cnts(0) += nS(k)
                     cnts(1) += nE1(k) + nE2(k) + nE3(k)
                     cnts(2) += nI(k)
+                    tcVal(k) = nI(k) > 0
                     cnts(3) += nV(k)
                 Next
 
