@@ -205,14 +205,11 @@ Module ModVectorTools
                 pFeatClass = pFeatWksp.CreateFeatureClass(sName, pFC.Fields, Nothing, _
                                                           Nothing, esriFeatureType.esriFTSimple, _
                                                           "Shape", "")
-                Dim pFLayer As IFeatureLayer = New FeatureLayer
-                pFLayer.FeatureClass = pFC
                 ' Insert(True) buffers the inserts. The Flush every 500 features and the one after
                 ' the loop write them out; without the final Flush the last partial batch is not
                 ' written.
                 pFeatCursor = pFeatClass.Insert(True)
                 Dim pFeatBuff As IFeatureBuffer = pFeatClass.CreateFeatureBuffer
-                Dim pSelSet As IFeatureSelection = pFLayer
                 pFeatCursor2 = Nothing
                 Dim pFields As IFields = pFC.Fields
                 pFeatCursor2 = pFC.Search(Nothing, True)
@@ -248,7 +245,6 @@ Module ModVectorTools
                 ReleaseCOMObject(pFeatCursor2)
                 pFeatCursor2 = Nothing
                 pFields = Nothing
-                pSelSet = Nothing
                 CreateNewShapefileFromSelection = pFeatClass
             End If
         Catch ex As Exception
