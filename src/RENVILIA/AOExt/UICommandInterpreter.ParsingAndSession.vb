@@ -325,9 +325,9 @@ Partial Friend Class UICommandInterpreter
         Dim SpatialRefFact As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory3 = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
         ' Parameters are not read; every call loads the same projection file and replaces G_SR.
         G_SR = SpatialRefFact.CreateESRISpatialReferenceFromPRJFile("C:\Program Files\ArcGIS\Coordinate Systems\Projected Coordinate Systems\Utm\Wgs 1984\WGS 1984 UTM Zone 30N.prj")
-        ' Sets the XY domain to 0 to 1,000,000 on both x and y, replacing the domain read from the
-        ' file.
-        G_SR.SetDomain(0, 1000000.0, 0, 1000000.0)
+        ' Sets the XY domain to 0 to 1,000,000 on x and 0 to 10,000,000 on y, the full span of
+        ' northern UTM coordinates, replacing the domain read from the file.
+        G_SR.SetDomain(0, 1000000.0, 0, 10000000.0)
     End Sub
 
     ''' <summary>
