@@ -361,9 +361,9 @@ Friend Class RandomNumberGenerator
     Friend Function GetRandomSeriesArray(ByVal Min As Integer, ByVal Max As Integer) As Integer()
         ' The returned array is the one R produces; this sizing is replaced.
         Dim a(Max - Min) As Integer
-        ' seq yields Max - Min + 1 values, and Max - Min of them are drawn without replacement;
-        ' with 1 and 5, four distinct values out of five are returned.
-        a = G_RI.Evaluate_VectorInt32("sample(seq(" & CStr(Min) & ", " & CStr(Max) & ", 1), " & CStr(Max - Min) & ")")
+        ' seq yields Max - Min + 1 values, and all of them are drawn without replacement; with 1
+        ' and 5, the five values 1 to 5 are returned in random order.
+        a = G_RI.Evaluate_VectorInt32("sample(seq(" & CStr(Min) & ", " & CStr(Max) & ", 1), " & CStr(Max - Min + 1) & ")")
         Return a
     End Function
 
