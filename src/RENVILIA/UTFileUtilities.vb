@@ -229,7 +229,7 @@ Namespace RENVILIA
                                 If sLine.IndexOf(MatchString) > 0 Then
                                     lLine = lLine + 1
                                 End If
-                                If lLine = PartitionLine Then
+                                If lLine = PartitionLine AndAlso sLine.IndexOf(MatchString) > 0 Then
                                     sw1.Close()
                                     fs2 = New System.IO.FileStream(sNewFile2, System.IO.FileMode.CreateNew)
                                     sw1 = New System.IO.StreamWriter(fs2)
