@@ -226,10 +226,10 @@ Namespace RENVILIA
                         Else
                             Do While Not sr1.EndOfStream
                                 sLine = sr1.ReadLine()
-                                If sLine.IndexOf(MatchString) > 0 Then
+                                If sLine.IndexOf(MatchString) > -1 Then
                                     lLine = lLine + 1
                                 End If
-                                If lLine = PartitionLine AndAlso sLine.IndexOf(MatchString) > 0 Then
+                                If lLine = PartitionLine AndAlso sLine.IndexOf(MatchString) > -1 Then
                                     sw1.Close()
                                     fs2 = New System.IO.FileStream(sNewFile2, System.IO.FileMode.CreateNew)
                                     sw1 = New System.IO.StreamWriter(fs2)
