@@ -186,6 +186,10 @@ Friend Class EPSPOM
             Dim uri As Double, sourceRates() As Double
             For Iter = 0 To Iters - 1
                 currTime = 0 : lTmp = 0 : lAfterEvent = CType(lInitial.Clone(), Boolean())
+                ' Column 0 starts with the initial occupancy; the events then update it.
+                For i = 0 To N - 1
+                    If lAfterEvent(i) Then X(i, 0) = 1
+                Next i
                 Do Until currTime > TT
                     ' The running total starts with the external rate, so after normalizing, the
                     ' share left over is the chance of colonization from outside.
@@ -368,7 +372,8 @@ Friend Class EPSPOM
                 ReDim Preserve sTime(lTotal - 1)
                 For i = 0 To Int(TT)
                     For j = 0 To N - 1
-                        ' Clears the occupancy grid so the next iteration starts from zeros.
+                        ' Clears the occupancy grid before the next iteration writes its initial
+                        ' occupancy into column 0.
                         X(j, i) = 0
                     Next j
                 Next i
