@@ -255,6 +255,15 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub MeshOfAnExtentLowerThanOneRowWritesNoEdges()
+        ShapefileData.WriteShapefile(InFile("flat.shp"), {"POLYGON((100 100, 100 105, 140 105, 140 100, 100 100))"})
+        program.SubmitLicensed("graph.genmesh(in=""flat.shp"", edgelength=10, outpoints=""flatpts.shp"", outlines=""flatlines.shp"");")
+        ' A row of triangles is 8.66 high, more than the extent's 5, so there are no nodes to join.
+        Assert.Empty(ShapefileData.ReadGeometries(OutFile("flatpts.shp")))
+        Assert.Empty(ShapefileData.ReadGeometries(OutFile("flatlines.shp")))
+    End Sub
+
+    <Fact>
     Public Sub VisibilityGraphFinishesWithBarrierEdgesInARow()
         ShapefileData.WriteShapefile(InFile("row.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"})
         Dim run = Threading.Tasks.Task.Run(Function() program.SubmitLicensed("graph.generatefdcore(in=""row.shp"", out=""row.xml"", outnodes=""rownodes.shp"", outedges=""rowedges.shp"");"))

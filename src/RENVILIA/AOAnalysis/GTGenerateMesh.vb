@@ -535,8 +535,9 @@ Namespace RENVILIA.AOAnalysis
                 For x = 0 To NCols - 2
                     ' No strip writes the horizontal edges of its lower row, so after the loop x2
                     ' and y2 still hold the last lower row and its edges are added here. This also
-                    ' runs after a cancel.
-                    If Flag2(x) And Flag2(x + 1) Then
+                    ' runs after a cancel. An extent lower than one row has no strip, so no lower
+                    ' row and nothing to add.
+                    If NRows > 0 And Flag2(x) And Flag2(x + 1) Then
                         Dim pLn As New Polyline
                         Dim pPt1 As New Point
                         Dim pPt2 As New Point
