@@ -264,6 +264,17 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub MeshOfAnExtentNarrowerThanOneEdgeIsAZigzag()
+        ShapefileData.WriteShapefile(InFile("narrow.shp"), {"POLYGON((0 0, 0 30, 5 30, 5 0, 0 0))"})
+        Dim log = program.SubmitLicensed("graph.genmesh(in=""narrow.shp"", edgelength=10, outpoints=""narrowpts.shp"", outlines=""narrowlines.shp"");")
+        ' One node per row, 3 strips: each strip is one diagonal between its two nodes.
+        Assert.Contains("7 mesh features written.", log)
+        Dim lines = ShapefileData.ReadGeometries(OutFile("narrowlines.shp"))
+        Assert.Equal(3, lines.Count)
+        Assert.All(lines, Sub(l) Assert.Equal(10.0, l.Length, 6))
+    End Sub
+
+    <Fact>
     Public Sub VisibilityGraphFinishesWithBarrierEdgesInARow()
         ShapefileData.WriteShapefile(InFile("row.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((20 0, 20 10, 30 10, 30 0, 20 0))"})
         Dim run = Threading.Tasks.Task.Run(Function() program.SubmitLicensed("graph.generatefdcore(in=""row.shp"", out=""row.xml"", outnodes=""rownodes.shp"", outedges=""rowedges.shp"");"))

@@ -366,9 +366,9 @@ Namespace RENVILIA.AOAnalysis
 
                     Else 'for all odd rows
                         ' Here the upper row is the unshifted one, so each lower node x lies
-                        ' between upper nodes x and x+1. Indexes 0 and 1 are read, so this needs
-                        ' NCols of at least 2.
-                        If Flag1(0) And Flag1(1) Then
+                        ' between upper nodes x and x+1. Indexes 0 and 1 are read only with NCols
+                        ' of at least 2: a single column has no horizontal edge and no node 1.
+                        If NCols > 1 AndAlso Flag1(0) AndAlso Flag1(1) Then
                             Dim pLn As New Polyline
                             Dim pPt1 As New Point
                             Dim pPt2 As New Point
@@ -388,8 +388,9 @@ Namespace RENVILIA.AOAnalysis
                             End If
                         End If
 
-                        ' Upper node 0 to lower node 0 is the down-right diagonal.
-                        If Flag1(0) And Flag2(1) Then
+                        ' Upper node 0 to lower node 0 is the down-right diagonal. In a single
+                        ' column node 0 is also the last node, whose block below writes it.
+                        If NCols > 1 AndAlso Flag1(0) AndAlso Flag2(1) Then
                             Dim pLn As New Polyline
                             Dim pPt1 As New Point
                             Dim pPt2 As New Point
@@ -500,7 +501,7 @@ Namespace RENVILIA.AOAnalysis
                         ' Down-left diagonal of the last upper node. Together the odd strip gives
                         ' (NCols - 1) horizontal edges plus (2*NCols - 1) diagonals, the same
                         ' total as an even strip.
-                        If Flag1(NCols - 1) And Flag2(NCols - 1) Then
+                        If NCols > 1 AndAlso Flag1(NCols - 1) And Flag2(NCols - 1) Then
                             Dim pLn As New Polyline
                             Dim pPt1 As New Point
                             Dim pPt2 As New Point
