@@ -73,6 +73,27 @@ Public Class VectorFieldCommandTests
     End Sub
 
     <Fact>
+    Public Sub AddXYThatFailsInAGeodatabaseLeavesNoEditSessionOpen()
+        Dim folder As String = WorkingFolder("addxygdb")
+        Dim gdb As String = Path.Combine(folder, "data.gdb")
+        Directory.CreateDirectory(gdb)
+        WriteShapefile(Path.Combine(folder, "sites.shp"), {"POINT(50000 60000)"}, New Dictionary(Of String, Object()) From {{"ID", Column(1)}})
+        program.SubmitLicensed("addcodedfield(in=""sites.shp"", field=""X"", type=""SHORT"", constant=0);")
+        For Each f In Directory.GetFiles(folder, "sites.*")
+            File.Copy(f, Path.Combine(gdb, Path.GetFileName(f)))
+        Next
+        WriteShapefile(Path.Combine(gdb, "towns.shp"), {"POINT(3 4)"}, New Dictionary(Of String, Object()) From {{"ID", Column(1)}})
+        ' The SHORT field X cannot hold 50000, so the run fails at the first row.
+        Assert.ThrowsAny(Of Exception)(Sub() program.SubmitLicensed("addxy(in=""data.gdb!sites"");"))
+
+        ' A later run in the same geodatabase writes its values only if that session was ended.
+        Assert.Contains("1 features updated.", program.SubmitLicensed("addxy(in=""data.gdb!towns"");"))
+        Dim rows = ReadAttributes(Path.Combine(gdb, "towns.shp"))
+        Assert.Equal({3.0}, Values(rows, "X"))
+        Assert.Equal({4.0}, Values(rows, "Y"))
+    End Sub
+
+    <Fact>
     Public Sub AddCodedFieldFillsANewFieldWithASequence()
         Dim folder As String = WorkingFolder("addcodedfield")
         WriteShapefile(Path.Combine(folder, "pts.shp"), {"POINT(1 1)", "POINT(2 2)", "POINT(3 3)"},

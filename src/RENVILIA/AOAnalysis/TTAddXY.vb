@@ -67,6 +67,7 @@ Friend Class TTAddXY
     Dim piplCursor As IFeatureCursor = Nothing
     Dim pipxNewFeature As IFeature = Nothing
     Dim piFC As IFeatureClass
+    Dim bEditing As Boolean = False
     bPts = False
     bLine = False
     bPoly = False
@@ -217,6 +218,7 @@ Friend Class TTAddXY
       ' Editing starts only after all fields exist, so the schema changes happen outside the edit
       ' session.
       FCI.StartEditing()
+      bEditing = True
       ' The filter is Nothing, so every row is visited. Recycling is False, so each fetch returns
       ' a separate feature object that can be released on its own after UpdateFeature.
       piplCursor = piFC.Update(Nothing, False)
@@ -295,6 +297,7 @@ skipEmptyGeometry:
         If G_CANCEL_ALL_PROCESSING Then Exit Do
       Loop
       ReleaseCOMObject(piplCursor)
+      bEditing = False
       FCI.StopEditing()
       Return lRecord
     Catch myException As Exception
@@ -311,6 +314,8 @@ skipEmptyGeometry:
       ' here.
       If Not pipxNewFeature Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pipxNewFeature) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pipxNewFeature)
       If Not piplCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(piplCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(piplCursor)
+      ' A row that failed to read or write left the edit session open; it is ended here.
+      If bEditing Then FCI.StopEditing()
       StatusMessage = ""
       ' Clears the status text and progress on every exit path, including errors.
       InformProgress(0)
