@@ -237,6 +237,9 @@ Namespace RENVILIA.AOAnalysis
                                 If TAIsRadians Then dTA = AddRadians(dTA, RNT.NextValue) Else dTA = AddRadians(dTA, RNT.NextValue * System.Math.PI / 180)
                                 Pt = GetPointFromRadians(X(0), X(1), dTA, RNS.NextValue)
                                 Dx += 1
+                                ' The next step starts from this point.
+                                X(0) = Pt.X
+                                X(1) = Pt.Y
 
                                 ' Check for bounds
                                 If (Pt.X < dXMin) OrElse (Pt.X > dXMax) OrElse _
