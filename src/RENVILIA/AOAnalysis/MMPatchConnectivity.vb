@@ -122,8 +122,8 @@ Namespace RENVILIA.AOAnalysis
 #Region " Public methods "
 
         ''' <summary>
-        ''' Returns False only when the UID field is missing or ErrorCode is set. Exceptions are
-        ''' reported and the result is still True.
+        ''' Returns False only when the UID field is missing, ErrorCode is set or the class holds
+        ''' fewer than two patches. Exceptions are reported and the result is still True.
         ''' </summary>
         Friend Function Calculate() As Boolean
             Dim Ctr As Integer = -1
@@ -140,6 +140,15 @@ Namespace RENVILIA.AOAnalysis
 
             ' Check for a badly specified input.
             If ErrorCode > 0 Then
+                Return False
+            End If
+
+            ' A walk counts only when it ends in another patch, so from a lone patch the walks
+            ' would be retried without end.
+            If FCIIn.FeatureClass.FeatureCount(Nothing) < 2 Then
+                MsgLog.AddMessage("At least two patches are needed: a walk is counted only " & _
+                    "when it ends in another patch.", SEMessageType.mtError)
+                G_ERROR = True
                 Return False
             End If
 
