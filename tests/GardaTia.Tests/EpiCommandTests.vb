@@ -99,6 +99,23 @@ Public Class EpiCommandTests
         Assert.All(counts, Sub(r) Assert.InRange(CInt(r(1)) + CInt(r(2)), 0, 32))
     End Sub
 
+    <Fact>
+    Public Sub Valvatec4ClosesItsRawFilesWhenARunFailsOrIsCancelled()
+        Dim command = "epi.stochsimvalvatec4(out=""" & Out("v4") & """, iterations=3, duration=10, timestep=1, propimmune=0.2, " & SEI & ");"
+        ' The debug file's folder does not exist, so the first run fails with the raw files open.
+        Assert.ThrowsAny(Of Exception)(Sub() program.Submit(command.Replace("propimmune", "debug=""" & Out("none") & "/debug.txt"", propimmune")))
+        ' Stop (the cancel flag) ends the run after the first simulation: its rows are kept.
+        program.OnUi(Sub() Initialization.G_CANCEL_ALL_PROCESSING = True)
+        Try
+            Run(command)
+        Finally
+            program.OnUi(Sub() Initialization.G_CANCEL_ALL_PROCESSING = False)
+        End Try
+        Assert.Equal(1, Rows(Out("v4_raw") & "/rawsuscb.csv").Length)
+        Run(command)
+        Assert.Equal(3, Rows(Out("v4_raw") & "/rawpersb.csv").Length)
+    End Sub
+
     <Theory>
     <InlineData("epi.stochsimvalvatec1_2", "nv=0")>
     <InlineData("epi.stochsimvalvatec2_2", "exposslow=0.1, propslow=0.3")>

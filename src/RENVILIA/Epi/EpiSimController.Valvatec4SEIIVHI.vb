@@ -242,10 +242,16 @@ Namespace RENVILIA.Epi
                 Return i
             Catch ex As System.Exception
                 ' Throw rethrows the exception with its original stack trace. Finally resets
-                ' progress to 0 on every exit, including a cancel return.
+                ' progress to 0 on every exit, including a cancel return, and closes the raw
+                ' files still open, so their rows are kept and a later run can write them again.
                 Throw
             Finally
                 InformProgress(0)
+                If Not SusWriterB Is Nothing Then SusWriterB.Close()
+                If Not ExpWriterB Is Nothing Then ExpWriterB.Close()
+                If Not InfWriterB Is Nothing Then InfWriterB.Close()
+                If Not NtotalWriterB Is Nothing Then NtotalWriterB.Close()
+                If Not PersWriterB Is Nothing Then PersWriterB.Close()
             End Try
         End Function
 
