@@ -374,8 +374,13 @@ Public Class EpiCommandTests
         ' Beta 0: no run transmits, so size 0 (slot 1) has density 1 and the fit is
         ' 0.5^2 + 0.2^2 + 0.1^2 + 0.1^2 + 0.05^2 + 0.05^2 = 0.315.
         program.Submit("setparameter(maxattempts=20);")
+        Dim typed = command & "(out=""" & Out("z") & """, particles=2, " & SMC.Replace("epsilon=c(1000000, 1000000)", "epsilon=1") & ", " & args & ");"
         Try
-            Run(command & "(out=""" & Out("z") & """, particles=2, " & SMC.Replace("epsilon=c(1000000, 1000000)", "epsilon=1") & ", " & args & ");")
+            ' Epsilon 0.1 accepts none, so the run stops after 21 attempts. All are kept in the
+            ' initial sample, and the run with a larger epsilon writes it again.
+            Assert.Contains("maximum allowable number of attempts", program.Submit(typed.Replace("epsilon=1,", "epsilon=0.1,")))
+            Assert.Equal(21, Rows(Out("z") & "/s_initialsample.csv").Length)
+            Run(typed)
         Finally
             program.Submit("setparameter(maxattempts=1000000);")
         End Try

@@ -31,6 +31,8 @@ Partial Friend Class EpiSimController
 
         Dim FSOut As FileStream = Nothing
         Dim SWOut As StreamWriter = Nothing
+        Dim FSOutSampl As FileStream = Nothing
+        Dim SWOutSampl As StreamWriter = Nothing
 
         Rnd = New RandomNumberGenerator
         ' A standard normal draw scaled by KRho, KEps or KNt gives the perturbation step when
@@ -73,9 +75,6 @@ Partial Friend Class EpiSimController
                 If i = 0 Then
                     Dim SampleID As Integer
                     SampleID = 1
-
-                    Dim FSOutSampl As FileStream = Nothing
-                    Dim SWOutSampl As StreamWriter = Nothing
 
                     FSOutSampl = New FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", FileMode.Create)
                     SWOutSampl = New StreamWriter(FSOutSampl)
@@ -351,6 +350,8 @@ Partial Friend Class EpiSimController
 
                 End Try
             End If
+            ' The attempt limit and a cancel leave the initial sample file open as well.
+            If Not SWOutSampl Is Nothing Then SWOutSampl.Close()
         End Try
         ' This is reached only after an exception has been reported.
         Return 0

@@ -35,6 +35,8 @@ Namespace RENVILIA.Epi
             '---local variables---
             Dim pFS As System.IO.FileStream = Nothing
             Dim swWriter As System.IO.StreamWriter = Nothing
+            Dim SampleFsTest As System.IO.FileStream = Nothing
+            Dim SampleWriterTest As System.IO.StreamWriter = Nothing
 
             Dim ParamP As Integer ' HI model
 
@@ -113,8 +115,6 @@ Namespace RENVILIA.Epi
                         iSampleNo = 1
 
                         '---file to write the initial sample to.
-                        Dim SampleFsTest As System.IO.FileStream = Nothing
-                        Dim SampleWriterTest As System.IO.StreamWriter = Nothing
                         SampleFsTest = New System.IO.FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", System.IO.FileMode.Create)
                         SampleWriterTest = New System.IO.StreamWriter(SampleFsTest)
                         SampleWriterTest.WriteLine("SAMPLEID,HIMODEL,RHO,TRANSMODEL,BETA,WEIGHT,FIT")
@@ -427,6 +427,8 @@ exitfunction:
                     Catch ex1 As Exception
                     End Try
                 End If
+                ' The attempt limit and a cancel leave the initial sample file open as well.
+                If SampleWriterTest IsNot Nothing Then SampleWriterTest.Close()
             End Try
         End Function
 #End Region
