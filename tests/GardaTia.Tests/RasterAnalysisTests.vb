@@ -447,6 +447,19 @@ Public Class RasterAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub GridSpreadStartsEachIterationFromAnEmptyGrid()
+        Dim folder As String = WorkingFolder("gridspread-iterations")
+        WriteRaster(folder, "p", Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("0", 10)), 10).ToArray())
+        WriteRaster(folder, "s", Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("1", 10)), 10).ToArray())
+        Directory.CreateDirectory(Path.Combine(folder, "runs"))
+
+        Assert.Contains("Simulation complete.", program.SubmitLicensed("simulation.gridspread(spread=""p.img"", susceptibility=""s.img"", duration=2, iterations=2, binary=TRUE, erate=0.0001, eventduration=1, force=TRUE, spreadconstant=0, outfolder=""runs"", prefix=""run"");"))
+
+        ' Each run has one forced event at step 1, expired (3) by step 2; the first run's is gone.
+        Assert.Equal(1, ReadRaster(folder, "runs\runi2t2.img").Sum(Function(r) r.Count(Function(v) v = 3)))
+    End Sub
+
+    <Fact>
     Public Sub Hbrsf1WritesTheSamplesIntoTheOutputFolderAndNeedsAnInputThatExists()
         Dim folder As String = WorkingFolder("hbrsf1")
         Directory.CreateDirectory(Path.Combine(folder, "out"))

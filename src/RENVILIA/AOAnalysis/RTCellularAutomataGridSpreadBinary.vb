@@ -122,8 +122,8 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
     ''' <summary>
     ''' Keeps the scan window as the bounding box of every cell that has held an event, grown by one
     ''' cell on each side and clamped to the grid, because only neighbours of active cells can catch
-    ''' a spread. ActiveRowMin = -1 marks an empty box, and the box only ever grows. Example: on a
-    ''' 10x10 grid a first event at (5,5) gives rows 4-6 and cols 4-6.
+    ''' a spread. ActiveRowMin = -1 marks an empty box, and within an iteration the box only grows.
+    ''' Example: on a 10x10 grid a first event at (5,5) gives rows 4-6 and cols 4-6.
     ''' </summary>
     Private Sub UpdateActiveLimits(ByVal r As Integer, ByVal c As Integer)
         If Me.ActiveRowMin = -1 Then
@@ -310,6 +310,12 @@ Friend Class RTCellularAutomataGridSpreadBinary : Inherits BTProgressMonitor
                 TimeStep = 1
                 CurrentTimeStepIndex = 1
                 NextTimeStepIndex = 0
+                ' Each iteration starts from an empty grid: no cell state, no buffer and no
+                ' active window is kept from the previous run.
+                ReDim Events(Rows - 1, Cols - 1, 1)
+                ReDim EventsDataBufferA(Rows - 1, Cols - 1, 1)
+                Me.ActiveRowMin = -1
+                Me.bCoreOnly = True
                 res = False
                 While Not res
                     'inform progress
