@@ -426,6 +426,21 @@ Public Class VectorAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub IntersectFeaturesKeepsTheHoleOfAPolygonResult()
+        Const Ring As String = "POLYGON((0 0, 0 30, 30 30, 30 0, 0 0), (10 10, 20 10, 20 20, 10 20, 10 10))"
+        Const Wide As String = "POLYGON((0 0, 0 30, 40 30, 40 0, 0 0))"
+        Shapes("both", {Ring, Wide}, Col("PID", 1, 2))
+        Shapes("ring", {Ring}, Col("PID", 1))
+        Shapes("wide", {Wide}, Col("PID", 2))
+
+        ' One source and two sources: the overlap is the ring, 900 less its hole of 100.
+        Assert.Contains("1 intersection features written.", program.SubmitLicensed("isectfeatures(in=""both.shp"", uidfield=""PID"", out=""one.shp"", dim=2);"))
+        Assert.Contains("1 intersection features written.", program.SubmitLicensed("isectfeatures(in=""ring.shp"", uidfield=""PID"", in2=""wide.shp"", uidfield2=""PID"", out=""two.shp"", dim=2);"))
+        Assert.Equal({800.0}, Geometries("one").Select(Function(x) x.Area))
+        Assert.Equal({800.0}, Geometries("two").Select(Function(x) x.Area))
+    End Sub
+
+    <Fact>
     Public Sub CountPointsSumsTheWeightsAndRefusesAnExistingField()
         Shapes("sq", {SquareA, SquareB})
         Shapes("pts", {"POINT(2 2)", "POINT(3 3)", "POINT(15 5)"}, Col("W", 0.5, 2.0, 4.0))

@@ -283,7 +283,8 @@ Namespace RENVILIA.AOAnalysis
                                     If Not pGeomColOut Is Nothing Then
                                         If pGeomColOut.GeometryCount > 0 Then
                                             ' Each part of the result is written as its own
-                                            ' feature; parts whose type does not match the
+                                            ' feature (a polygon's holes with their exterior
+                                            ' ring); parts whose type does not match the
                                             ' requested dimension are skipped.
                                             For iLoop = 0 To pGeomColOut.GeometryCount - 1
                                                 If Not pGeomColOut.Geometry(iLoop) Is Nothing Then
@@ -337,9 +338,16 @@ Namespace RENVILIA.AOAnalysis
                                                                 pCw.InsertFeature(pRBuf1)
                                                                 lOutCount += 1
                                                             ElseIf pGeomColOut.Geometry(iLoop).GeometryType = esriGeometryType.esriGeometryRing Then
-                                                                'make a new polygon and set the shape
+                                                                ' A hole (a ring of negative area) goes into the polygon of its exterior
+                                                                ' ring, not into one of its own.
+                                                                If CType(pGeomColOut.Geometry(iLoop), IArea).Area < 0 Then Continue For
+                                                                'make a new polygon of the exterior ring and its holes and set the shape
                                                                 Dim pNewPg As IGeometryCollection = New Polygon
                                                                 pNewPg.AddGeometry(pGeomColOut.Geometry(iLoop))
+                                                                Dim pHoles As IGeometryCollection = CType(pGeomColOut, IPolygon4).InteriorRingBag(pGeomColOut.Geometry(iLoop))
+                                                                For iHole As Integer = 0 To pHoles.GeometryCount - 1
+                                                                    pNewPg.AddGeometry(pHoles.Geometry(iHole))
+                                                                Next
                                                                 pRBuf1.Shape = pNewPg
                                                                 pRBuf1.Value(iFldFID1leveled) = pRFeat1.Value(iFldR1)
                                                                 pRBuf1.Value(iFldFID2leveled) = pIdentFeat.Value(iFldR2)
@@ -493,9 +501,16 @@ Namespace RENVILIA.AOAnalysis
                                                         pCw.InsertFeature(pRBuf1)
                                                         lOutCount += 1
                                                     ElseIf pGeomColOut.Geometry(iLoop).GeometryType = esriGeometryType.esriGeometryRing Then
-                                                        'make a new polygon and set the shape
+                                                        ' A hole (a ring of negative area) goes into the polygon of its exterior
+                                                        ' ring, not into one of its own.
+                                                        If CType(pGeomColOut.Geometry(iLoop), IArea).Area < 0 Then Continue For
+                                                        'make a new polygon of the exterior ring and its holes and set the shape
                                                         Dim pNewPg As IGeometryCollection = New Polygon
                                                         pNewPg.AddGeometry(pGeomColOut.Geometry(iLoop))
+                                                        Dim pHoles As IGeometryCollection = CType(pGeomColOut, IPolygon4).InteriorRingBag(pGeomColOut.Geometry(iLoop))
+                                                        For iHole As Integer = 0 To pHoles.GeometryCount - 1
+                                                            pNewPg.AddGeometry(pHoles.Geometry(iHole))
+                                                        Next
                                                         pRBuf1.Shape = pNewPg
                                                         pRBuf1.Value(iFldFID1leveled) = pRFeat1.Value(iFldR1)
                                                         pRBuf1.Value(iFldFID2leveled) = pIdentFeat.Value(iFldR2)
