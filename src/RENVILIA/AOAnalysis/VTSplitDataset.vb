@@ -153,8 +153,8 @@ Namespace RENVILIA.AOAnalysis
                             ReleaseCOMObject(iFeat)
                             iFeat = iCur.NextFeature
                             i = i + 1
-                            ' This leaves only the feature loop for the current value; the For
-                            ' loop continues with the next value.
+                            ' This leaves the feature loop for the current value; the value is
+                            ' still closed below and the split then ends.
                             If G_CANCEL_ALL_PROCESSING Then Exit Do
                         Loop
                         ReleaseCOMObject(iCur)
@@ -179,6 +179,9 @@ Namespace RENVILIA.AOAnalysis
                         ReleaseCOMObject(iCursor)
                         ReleaseCOMObject(iBuf)
                     End Try
+                    ' A cancelled split writes no further value and counts the data sources
+                    ' written so far.
+                    If G_CANCEL_ALL_PROCESSING Then Return j + 1
 
                 Next j
 
