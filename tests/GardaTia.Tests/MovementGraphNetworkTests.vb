@@ -133,6 +133,14 @@ Public Class MovementGraphNetworkTests
     End Sub
 
     <Fact>
+    Public Sub GraphFromPolygonsMeasuresTheGapFromEveryPartOfAMultipartPatch()
+        ShapefileData.WriteShapefile(InFile("patches.shp"), {"MULTIPOLYGON(((0 0, 0 10, 10 10, 10 0, 0 0)), ((100 0, 100 10, 110 10, 110 0, 100 0)))", "POLYGON((115 0, 115 10, 125 10, 125 0, 115 0))"}, New Dictionary(Of String, Object()) From {{"PID", New Object() {1, 2}}})
+        Assert.Contains("1 edges written.", program.SubmitLicensed("graph.createfrompolygons(in=""patches.shp"", uidfield=""PID"", threshold=10, out=""pedges.shp"", outlinks=""links.shp"", outnodes=""pnodes.shp"", nodefile=""pnodes.txt"", edgefile=""pedges.txt"");"))
+        ' The second part of patch 1 lies 5 from patch 2.
+        Assert.Equal(5.0, CDbl(ShapefileData.ReadAttributes(OutFile("pedges.shp")).Single()("LINKLENGTH")), 6)
+    End Sub
+
+    <Fact>
     Public Sub GraphFromPolygonsNumbersItsEdgesAndLinks()
         ShapefileData.WriteShapefile(InFile("patches.shp"), {"POLYGON((0 0, 0 10, 10 10, 10 0, 0 0))", "POLYGON((15 0, 15 10, 25 10, 25 0, 15 0))", "POLYGON((30 0, 30 10, 40 10, 40 0, 30 0))"}, New Dictionary(Of String, Object()) From {{"PID", New Object() {1, 2, 3}}})
         Assert.Contains("2 edges written.", program.SubmitLicensed("graph.createfrompolygons(in=""patches.shp"", uidfield=""PID"", threshold=10, out=""pedges.shp"", outlinks=""links.shp"", outnodes=""pnodes.shp"", nodefile=""pnodes.txt"", edgefile=""pedges.txt"");"))

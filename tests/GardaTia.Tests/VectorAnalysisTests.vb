@@ -323,6 +323,18 @@ Public Class VectorAnalysisTests
     End Sub
 
     <Fact>
+    Public Sub RipleysKMeasuresTheBoundaryDistanceToEveryHole()
+        Shapes("plot", {"POLYGON((0 0, 0 30, 30 30, 30 0, 0 0), (2 2, 4 2, 4 4, 2 4, 2 2), (20 10, 26 10, 26 26, 20 26, 20 10))"}, Col("PID", 1))
+        Shapes("trees", {"POINT(18 18)", "POINT(17 18)"})
+        Directory.CreateDirectory(Path.Combine(folder, "rk"))
+
+        Assert.Contains("1 polygons analysed.", program.SubmitLicensed("ripleysk(in=""trees.shp"", poly=""plot.shp"", uidfield=""PID"", scale=c(1, 2, 1), iters=1, out=""rk"");"))
+
+        ' The second hole's left-hand edge (x = 20) is the nearest boundary of both trees.
+        Assert.Equal({"18,18,2", "17,18,3"}, File.ReadAllLines(Path.Combine(folder, "rk", "debug.csv")).Skip(1).Take(2))
+    End Sub
+
+    <Fact>
     Public Sub DifferenceRefusesLinesBeforeEditingThem()
         Shapes("roads", {"LINESTRING(6 1, 8 1)", "LINESTRING(0 5, 20 5)"})
         Shapes("lake", {"POLYGON((5 -5, 5 15, 15 15, 15 -5, 5 -5))"})

@@ -88,6 +88,7 @@ Friend Class VUDistanceToShape
         Dim pExteriorRings() As ESRI.ArcGIS.Geometry.IRing
         Dim iInteriorRingCount As Integer
         Dim pInteriorRings() As ESRI.ArcGIS.Geometry.IRing
+        Dim pRingBag As ESRI.ArcGIS.Geometry.IGeometryCollection
         '
         Dim i As Integer
         Dim j As Integer
@@ -98,7 +99,12 @@ Friend Class VUDistanceToShape
         '
         iExteriorRingCount = pPoly.ExteriorRingCount
         ReDim pExteriorRings(iExteriorRingCount - 1)
-        pPoly.QueryExteriorRings(pExteriorRings(0))
+        ' QueryExteriorRings does not work in .NET: it fills only the first element of the
+        ' array. The exterior ring bag holds every exterior ring.
+        pRingBag = CType(pPoly, ESRI.ArcGIS.Geometry.IPolygon4).ExteriorRingBag
+        For i = 0 To iExteriorRingCount - 1
+            pExteriorRings(i) = pRingBag.Geometry(i)
+        Next
         '
         For i = 0 To iExteriorRingCount - 1
             '
@@ -146,7 +152,11 @@ Friend Class VUDistanceToShape
         iInteriorRingCount = pPoly.InteriorRingCount(pExteriorRings(0))
         If iInteriorRingCount > 0 Then
             ReDim pInteriorRings(iInteriorRingCount - 1)
-            pPoly.QueryInteriorRings(pExteriorRings(0), pInteriorRings(0))
+            ' Likewise the first exterior ring's holes come from its interior ring bag.
+            pRingBag = CType(pPoly, ESRI.ArcGIS.Geometry.IPolygon4).InteriorRingBag(pExteriorRings(0))
+            For i = 0 To iInteriorRingCount - 1
+                pInteriorRings(i) = pRingBag.Geometry(i)
+            Next
             '
             For i = 0 To iInteriorRingCount - 1
                 '
@@ -198,6 +208,7 @@ Friend Class VUDistanceToShape
         Dim pExteriorRings() As ESRI.ArcGIS.Geometry.IRing
         Dim iInteriorRingCount As Integer
         Dim pInteriorRings() As ESRI.ArcGIS.Geometry.IRing
+        Dim pRingBag As ESRI.ArcGIS.Geometry.IGeometryCollection
         '
         Dim i As Integer
         Dim j As Integer
@@ -206,7 +217,12 @@ Friend Class VUDistanceToShape
 
         iExteriorRingCount = pPoly.ExteriorRingCount
         ReDim pExteriorRings(iExteriorRingCount - 1)
-        pPoly.QueryExteriorRings(pExteriorRings(0))
+        ' QueryExteriorRings does not work in .NET: it fills only the first element of the
+        ' array. The exterior ring bag holds every exterior ring.
+        pRingBag = CType(pPoly, ESRI.ArcGIS.Geometry.IPolygon4).ExteriorRingBag
+        For i = 0 To iExteriorRingCount - 1
+            pExteriorRings(i) = pRingBag.Geometry(i)
+        Next
         '
         For i = 0 To iExteriorRingCount - 1
             pPC = CType(pExteriorRings(i), ESRI.ArcGIS.Geometry.IPointCollection)
@@ -231,7 +247,11 @@ Friend Class VUDistanceToShape
         iInteriorRingCount = pPoly.InteriorRingCount(pExteriorRings(0))
         If iInteriorRingCount > 0 Then
             ReDim pInteriorRings(iInteriorRingCount - 1)
-            pPoly.QueryInteriorRings(pExteriorRings(0), pInteriorRings(0))
+            ' Likewise the first exterior ring's holes come from its interior ring bag.
+            pRingBag = CType(pPoly, ESRI.ArcGIS.Geometry.IPolygon4).InteriorRingBag(pExteriorRings(0))
+            For i = 0 To iInteriorRingCount - 1
+                pInteriorRings(i) = pRingBag.Geometry(i)
+            Next
             '
             For i = 0 To iInteriorRingCount - 1
                 pPC = CType(pInteriorRings(i), ESRI.ArcGIS.Geometry.IPointCollection)
@@ -324,6 +344,7 @@ Friend Class VUDistanceToShape
         Dim pExteriorRings() As ESRI.ArcGIS.Geometry.IRing
         Dim iInteriorRingCount As Integer
         Dim pInteriorRings() As ESRI.ArcGIS.Geometry.IRing
+        Dim pRingBag As ESRI.ArcGIS.Geometry.IGeometryCollection
         '
         Dim i As Integer
         Dim j As Integer
@@ -332,7 +353,12 @@ Friend Class VUDistanceToShape
         '
         iExteriorRingCount = pPolygon.ExteriorRingCount
         ReDim pExteriorRings(iExteriorRingCount - 1)
-        pPolygon.QueryExteriorRings(pExteriorRings(0))
+        ' QueryExteriorRings does not work in .NET: it fills only the first element of the
+        ' array. The exterior ring bag holds every exterior ring.
+        pRingBag = CType(pPolygon, ESRI.ArcGIS.Geometry.IPolygon4).ExteriorRingBag
+        For i = 0 To iExteriorRingCount - 1
+            pExteriorRings(i) = pRingBag.Geometry(i)
+        Next
         '
         For i = 0 To iExteriorRingCount - 1
             '
@@ -358,7 +384,11 @@ Friend Class VUDistanceToShape
         iInteriorRingCount = pPolygon.InteriorRingCount(pExteriorRings(0))
         If iInteriorRingCount > 0 Then
             ReDim pInteriorRings(iInteriorRingCount - 1)
-            pPolygon.QueryInteriorRings(pExteriorRings(0), pInteriorRings(0))
+            ' Likewise the first exterior ring's holes come from its interior ring bag.
+            pRingBag = CType(pPolygon, ESRI.ArcGIS.Geometry.IPolygon4).InteriorRingBag(pExteriorRings(0))
+            For i = 0 To iInteriorRingCount - 1
+                pInteriorRings(i) = pRingBag.Geometry(i)
+            Next
             '
             For i = 0 To iInteriorRingCount - 1
                 '
