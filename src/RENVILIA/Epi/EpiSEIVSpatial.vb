@@ -188,7 +188,7 @@ Friend Class EpiSEIVSpatial
             Dim RowCol(1) As Integer
             Dim i, j, r As Integer
             Dim k As Integer
-            Dim TotN As Integer
+            Dim TotN As Double
             Dim Found As Boolean
 
             Dim LastEventTime(12) As Double
