@@ -434,7 +434,7 @@ Friend Class EpiSEIVSpatial
         sw.WriteLine("TIME,MeanN,MeanS,MeanE,MeanI,MeanV,MedN,MedS,MedE,MedI,MedV,StdErrN,StdErrS,StdErrE,StdErrI,StdErrV")
 
         For iEvnt = 0 To StatsPLog.TimeSeries.GetUpperBound(0)
-            sw.WriteLine(StatsPLog.TimeSeries(iEvnt) & "," & StatsPLog.MeanNTotal(iEvnt) & "," & StatsPLog.MeanNSusceptible(iEvnt) & "," & StatsPLog.MeanNExposed(iEvnt) & "," & StatsPLog.MeanNInfected(iEvnt) & "," & StatsPLog.MeanNVaccinated(iEvnt) & "," & StatsPLog.MedianNTotal(iEvnt) & "," & StatsPLog.MedianNSusceptible(iEvnt) & "," & StatsPLog.MedianNExposed(iEvnt) & "," & StatsPLog.MedianNInfected(iEvnt) & "," & StatsPLog.MedianNVaccinated(iEvnt) & "," & StatsPLog.SErrNTotal(iEvnt) & "," & StatsPLog.SErrNVaccinated(iEvnt) & "," & StatsPLog.SErrNExposed(iEvnt) & "," & StatsPLog.SErrNInfected(iEvnt) & "," & StatsPLog.SErrNVaccinated(iEvnt))
+            sw.WriteLine(StatsPLog.TimeSeries(iEvnt) & "," & StatsPLog.MeanNTotal(iEvnt) & "," & StatsPLog.MeanNSusceptible(iEvnt) & "," & StatsPLog.MeanNExposed(iEvnt) & "," & StatsPLog.MeanNInfected(iEvnt) & "," & StatsPLog.MeanNVaccinated(iEvnt) & "," & StatsPLog.MedianNTotal(iEvnt) & "," & StatsPLog.MedianNSusceptible(iEvnt) & "," & StatsPLog.MedianNExposed(iEvnt) & "," & StatsPLog.MedianNInfected(iEvnt) & "," & StatsPLog.MedianNVaccinated(iEvnt) & "," & StatsPLog.SErrNTotal(iEvnt) & "," & StatsPLog.SErrNSusceptible(iEvnt) & "," & StatsPLog.SErrNExposed(iEvnt) & "," & StatsPLog.SErrNInfected(iEvnt) & "," & StatsPLog.SErrNVaccinated(iEvnt))
         Next
         sw.Close()
         fs.Close()
