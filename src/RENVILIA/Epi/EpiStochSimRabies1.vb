@@ -362,6 +362,9 @@ Namespace RENVILIA.Epi
 
                             Next
                         Next
+                        ' A total of 0 means no event can happen, e.g. with rD and rDD 0 once no
+                        ' susceptible or exposed animal is left.
+                        If Diff = 0 Then Exit Do
                         ' Rates are divided by their total so that the selection below can compare
                         ' a single uniform draw against cumulative shares.
                         For i = 0 To VlgCnt - 1
