@@ -1008,11 +1008,12 @@ Friend Class RTRasterReader
             pBlockTLC = New PntClass
             pBlockSize.SetCoords(lColCnt, lRowCnt)
             pBlockTLC.SetCoords(lMinCol, lMinRow)
-            pBlock = CType(pRawP.CreatePixelBlock(pBlockSize), IPixelBlock3)
+            Dim pBandRawP As IRawPixels = CType(pRBC.Item(Band), IRawPixels)
+            pBlock = CType(pBandRawP.CreatePixelBlock(pBlockSize), IPixelBlock3)
             ' The whole bounding box is read once, and every GetVal below indexes it relative to
             ' lMinCol and lMinRow.
             pBlock.PixelType(0) = pReadRstPixelType
-            pRawP.Read(pBlockTLC, CType(pBlock, IPixelBlock))
+            pBandRawP.Read(pBlockTLC, CType(pBlock, IPixelBlock))
 
             ' Vertical line case. The entries are stored as the top partial cell, then each full
             ' cell between with length dCellSizeY, then the bottom partial cell. No NoData mask is
