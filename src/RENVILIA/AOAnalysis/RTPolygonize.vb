@@ -154,7 +154,8 @@ Namespace RENVILIA.AOAnalysis
                         For i = 1 To RR.ReaderWindowSizeColumns - 2
                             ' no change
                             If CurCellVal(i) = PrevCellVal(i) And CurCellVal(i) = CurCellVal(i - 1) Then
-                                ' do nothing
+                                ' no edge; the cell continues the polygon above
+                                Poly(i) = PP(i)
                                 ' change for both cells
                             ElseIf CurCellVal(i) <> PrevCellVal(i) And CurCellVal(i) <> CurCellVal(i - 1) Then
                                 ' The value differs from both the cell above and the cell to the
