@@ -130,6 +130,9 @@ Public Class EpiCommandTests
         Assert.Equal(5, runs.Length)
         ' ITER, FADEOUT, EXTINCT, TRANSMISSIONS: at most every susceptible is infected.
         Assert.All(runs, Sub(r) Assert.InRange(CInt(r(3)), 0, 30))
+        ' BIRTHCNT and DEATHCNT: seir2 counts them (no births here, at most every host dies).
+        If command = "epi.stochsimseir2" Then Assert.All(runs, Sub(r) Assert.Equal("0", r(7)))
+        If command = "epi.stochsimseir2" Then Assert.All(runs, Sub(r) Assert.InRange(CInt(r(8)), 0, 32))
         Assert.Equal(1, Rows(Out("f") & "/fadeout.csv").Length)
         ' Every starting infectious host is a carrier, and with rq 0 carriers do not transmit.
         If args.Contains("initcarrier") Then Assert.All(runs, Sub(r) Assert.Equal("0", r(3)))

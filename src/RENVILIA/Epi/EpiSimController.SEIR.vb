@@ -77,8 +77,8 @@ Namespace RENVILIA.Epi
                        & "," & ExtInf(i) _
                        & "," & MaxI(i) _
                        & "," & TimeToMaxI(i) _
-                       & "," & "-1" _
-                       & "," & "-1" _
+                       & "," & If(BirthCnt Is Nothing, -1, BirthCnt(i)) _
+                       & "," & If(DeathCnt Is Nothing, -1, DeathCnt(i)) _
                        )
         Next i
         sw.Close()
