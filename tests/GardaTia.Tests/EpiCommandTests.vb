@@ -340,7 +340,16 @@ Public Class EpiCommandTests
     Public Sub PatchOccSmcWritesTheParticlesOfEachStage(command As String)
         WritePatches(Out("patches.csv"), Out("occ.csv"))
         Dim kernels As String = If(command.EndsWith("smc3"), "", "kbeta=0.05, kdelta=0.1, kkappa=0.1, kpsi=0.1, kmu=0.1, kphi=0.1, ")
-        Run(command & "(out=""" & Out("ps") & """, prefix=""ps"", inpop=""" & Out("patches.csv") & """, inocc=""" & Out("occ.csv") & """, timesteps=6, particles=3, epsilon=c(1, 1), " & kernels & PRIORS & ", minphi=0, maxphi=1);")
+        Dim typed = command & "(out=""" & Out("ps") & """, prefix=""ps"", inpop=""" & Out("patches.csv") & """, inocc=""" & Out("occ.csv") & """, timesteps=6, particles=3, epsilon=c(1, 1), " & kernels & PRIORS & ", minphi=0, maxphi=1);"
+        program.Submit("setparameter(maxattempts=5);")
+        Try
+            ' Epsilon -1 accepts none, so the run stops after 6 attempts, all kept in the initial sample.
+            Assert.Contains("maximum allowable number of attempts", program.Submit(typed.Replace("epsilon=c(1, 1)", "epsilon=c(-1, 1)")))
+            Assert.Equal(6, Rows(Out("ps") & "/ps_initialsample.csv").Length)
+        Finally
+            program.Submit("setparameter(maxattempts=1000000);")
+        End Try
+        Run(typed)
         Assert.True(Rows(Out("ps") & "/ps_initialsample.csv").Length >= 3)
         For Each stage In {"1", "2"}
             Dim particles = Rows(Out("ps") & "/ps_stage" & stage & "_particles.csv")

@@ -401,6 +401,8 @@ Namespace RENVILIA.Epi
             Dim ParticleIndex_Prev As Integer
             Dim Epi As EpiPatchOcc1
             Dim sw As System.IO.StreamWriter = Nothing
+            Dim fs3 As System.IO.FileStream = Nothing
+            Dim sw3 As System.IO.StreamWriter = Nothing
 
             Try
 
@@ -430,8 +432,6 @@ Namespace RENVILIA.Epi
                     If i = 0 Then
                         'Generate an initial sample directly from the prior
                         Dim particleIndex3 As Integer = 1
-                        Dim fs3 As System.IO.FileStream = Nothing
-                        Dim sw3 As System.IO.StreamWriter = Nothing
                         fs3 = New System.IO.FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", IO.FileMode.Create)
                         sw3 = New System.IO.StreamWriter(fs3)
                         sw3.WriteLine("SAMPLEID,BETA,DELTA,KAPPA,PSI,MU,PHI,GAMMA1,GAMMA2,GAMMA3,RHO,TAU,FIT,OBSPREV,SIMPREV")
@@ -464,7 +464,7 @@ Namespace RENVILIA.Epi
                             ' first particle stops on the fourth straight rejection and later
                             ' particles on the third after an acceptance. Exit For leaves the
                             ' stage loop, not only this Do loop. The Finally block then closes the
-                            ' stage writer still open at that point.
+                            ' stage writer and the initial sample writer still open at that point.
                             If particleIndex2 = G_MAX_ATTEMPTS Then
                                 MsgLog.AddMessage("The maximum allowable number of attempts (" & CStr(G_MAX_ATTEMPTS) & ") to generate a sample has been reached without a sample being generated. Quiting program. Try using larger values of epsilon.", SEMessageType.mtError)
                                 Exit For
@@ -584,6 +584,8 @@ Namespace RENVILIA.Epi
 
                     End Try
                 End If
+                ' The attempt limit, a simulator error and a cancel leave the initial sample file open as well.
+                If sw3 IsNot Nothing Then sw3.Close()
             End Try
         End Function
 
@@ -600,6 +602,8 @@ Namespace RENVILIA.Epi
             Dim HabitatDistances As Double()
             Dim HabitatCount As Integer
             Dim sw As System.IO.StreamWriter = Nothing
+            Dim fs3 As System.IO.FileStream = Nothing
+            Dim sw3 As System.IO.StreamWriter = Nothing
             Dim ParticleMatrix As Double(,,)
             Dim ParticleWeights As Double(,)
             Dim nRandomSampling As New GardaTia.RENVILIA.Math.RandomNumberGenerator()
@@ -662,8 +666,6 @@ Namespace RENVILIA.Epi
                     If i = 0 Then
                         'Generate an initial sample directly from the prior
                         Dim particleIndex3 As Integer = 1
-                        Dim fs3 As System.IO.FileStream = Nothing
-                        Dim sw3 As System.IO.StreamWriter = Nothing
                         fs3 = New System.IO.FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", IO.FileMode.Create)
                         sw3 = New System.IO.StreamWriter(fs3)
                         sw3.WriteLine("SAMPLEID,BETA,DELTA,KAPPA,PSI,MU,PHI,GAMMA1,GAMMA2,GAMMA3,RHO,TAU,WEIGHT,FIT,OBSPREV,SIMPREV")
@@ -867,6 +869,8 @@ Namespace RENVILIA.Epi
 
                     End Try
                 End If
+                ' The attempt limit, a simulator error and a cancel leave the initial sample file open as well.
+                If sw3 IsNot Nothing Then sw3.Close()
             End Try
         End Function
 
@@ -879,6 +883,8 @@ Namespace RENVILIA.Epi
             Dim HabitatDistances As Double()
             Dim HabitatCount As Integer
             Dim sw As System.IO.StreamWriter = Nothing
+            Dim fs3 As System.IO.FileStream = Nothing
+            Dim sw3 As System.IO.StreamWriter = Nothing
             Dim ParticleMatrix As Double(,,)
             Dim ParticleWeights As Double(,)
             Dim KMatrix As Double()
@@ -944,8 +950,6 @@ Namespace RENVILIA.Epi
                     If stageIdx = 0 Then
                         'Generate an initial sample directly from the prior
                         Dim particleIdx3 As Integer = 1
-                        Dim fs3 As System.IO.FileStream = Nothing
-                        Dim sw3 As System.IO.StreamWriter = Nothing
                         fs3 = New System.IO.FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", IO.FileMode.Create)
                         sw3 = New System.IO.StreamWriter(fs3)
                         sw3.WriteLine("SAMPLEID,BETA,DELTA,KAPPA,PSI,MU,PHI,GAMMA1,GAMMA2,GAMMA3,RHO,TAU,WEIGHT,FIT,OBSPREV,SIMPREV")
@@ -1183,6 +1187,8 @@ Namespace RENVILIA.Epi
 
                     End Try
                 End If
+                ' The attempt limit, a simulator error and a cancel leave the initial sample file open as well.
+                If sw3 IsNot Nothing Then sw3.Close()
             End Try
         End Function
 
@@ -1199,6 +1205,8 @@ Namespace RENVILIA.Epi
             Dim HabitatDistances As Double()
             Dim HabitatCount As Integer
             Dim sw As System.IO.StreamWriter = Nothing
+            Dim fs3 As System.IO.FileStream = Nothing
+            Dim sw3 As System.IO.StreamWriter = Nothing
             Dim ParticleMatrix As Double(,,)
             Dim ParticleWeights As Double(,)
             Dim nRandomSampling As New GardaTia.RENVILIA.Math.RandomNumberGenerator()
@@ -1261,8 +1269,6 @@ Namespace RENVILIA.Epi
                     If i = 0 Then
                         'Generate an initial sample directly from the prior
                         Dim particleIndex3 As Integer = 1
-                        Dim fs3 As System.IO.FileStream = Nothing
-                        Dim sw3 As System.IO.StreamWriter = Nothing
                         fs3 = New System.IO.FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", IO.FileMode.Create)
                         sw3 = New System.IO.StreamWriter(fs3)
                         sw3.WriteLine("SAMPLEID,BETA,DELTA,KAPPA,PSI,MU,PHI,GAMMA1,GAMMA2,GAMMA3,RHO,WEIGHT,TAU,OBSPREV,SIMPREV" & OutputData)
@@ -1453,6 +1459,8 @@ Namespace RENVILIA.Epi
 
                     End Try
                 End If
+                ' The attempt limit, a simulator error and a cancel leave the initial sample file open as well.
+                If sw3 IsNot Nothing Then sw3.Close()
             End Try
         End Function
 
@@ -1469,6 +1477,8 @@ Namespace RENVILIA.Epi
             Dim HabitatDistances As Double()
             Dim HabitatCount As Integer
             Dim sw As System.IO.StreamWriter = Nothing
+            Dim fs3 As System.IO.FileStream = Nothing
+            Dim sw3 As System.IO.StreamWriter = Nothing
             Dim ParticleMatrix As Double(,,)
             Dim ParticleWeights As Double(,)
             Dim nRandomSampling As New GardaTia.RENVILIA.Math.RandomNumberGenerator()
@@ -1532,8 +1542,6 @@ Namespace RENVILIA.Epi
                     If i = 0 Then
                         'Generate an initial sample directly from the prior
                         Dim particleIndex3 As Integer = 1
-                        Dim fs3 As System.IO.FileStream = Nothing
-                        Dim sw3 As System.IO.StreamWriter = Nothing
                         fs3 = New System.IO.FileStream(sOutFolder & "\" & sOutPrefix & "_initialsample.csv", IO.FileMode.Create)
                         sw3 = New System.IO.StreamWriter(fs3)
                         sw3.WriteLine("SAMPLEID,BETA,DELTA,KAPPA,PSI,MU,PHI,GAMMA1,GAMMA2,GAMMA3,RHO,WEIGHT,TAU,OBSPREV,SIMPREV" & OutputData)
@@ -1726,6 +1734,8 @@ Namespace RENVILIA.Epi
 
                     End Try
                 End If
+                ' The attempt limit, a simulator error and a cancel leave the initial sample file open as well.
+                If sw3 IsNot Nothing Then sw3.Close()
             End Try
         End Function
 
