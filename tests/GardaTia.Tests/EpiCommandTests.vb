@@ -380,6 +380,26 @@ Public Class EpiCommandTests
     End Sub
 
     <Theory>
+    <InlineData("epi.stochsimseiivhismc", "beta=0.05, mineps=0, maxeps=1, keps=0.1, minnt=1, maxnt=20, knt=1")>
+    <InlineData("epi.stochsimseiivhismc_2", "transmodel=1, minbeta=0.01, maxbeta=0.1, kbeta=0.05")>
+    Public Sub SeiivhiSmcWeighsAParticleByThePreviousParticlesOfItsModels(command As String, args As String)
+        Run(command & "(out=""" & Out("w") & """, particles=8, " & SMC & ", " & args & ");")
+        Dim first = Rows(Out("w") & "/s_stage1_particles.csv")
+        Dim second = Rows(Out("w") & "/s_stage2_particles.csv")
+        ' HIMODEL, RHO, TRANSMODEL, then EPS, NT, WEIGHT (seiivhismc) or BETA, WEIGHT (_2).
+        Dim smc2 = command.EndsWith("_2")
+        Dim w = If(smc2, 5, 6)
+        Dim density = Function(x As String, mu As String, k As Double) System.Math.Exp(-(Num(x) - Num(mu)) ^ 2 / (2 * k ^ 2)) / (k * System.Math.Sqrt(2 * System.Math.PI))
+        Dim kernel = Function(p As String(), q As String()) Num(q(w)) * density(q(2), p(2), 0.1) * If(smc2, density(q(4), p(4), 0.05), If(p(3) = "3", density(q(4), p(4), 0.1) * density(q(5), p(5), 1), 1))
+        ' The prior density (over eps and nt as well for transmission model 3) over the kernel sum
+        ' of the first stage's particles of the same HI and transmission models.
+        Dim weights = second.Select(Function(p) If(Not smc2 AndAlso p(3) = "3", 1 / 19, 1) / first.Where(Function(q) q(1) = p(1) AndAlso q(3) = p(3)).Sum(Function(q) kernel(p, q))).ToArray()
+        For i = 0 To second.Length - 1
+            Assert.Equal(weights(i) / weights.Sum(), Num(second(i)(w)), 6)
+        Next
+    End Sub
+
+    <Theory>
     <InlineData("epi.stochsimseiivhismc", "beta=0, mineps=0, maxeps=1, keps=0.1, minnt=1, maxnt=20, knt=1")>
     <InlineData("epi.stochsimseiivhismc_2", "transmodel=1, minbeta=0, maxbeta=0, kbeta=0.01")>
     Public Sub SeiivhiSmcFirstStageFitsTheOutbreakSizesAsTheLaterStages(command As String, args As String)

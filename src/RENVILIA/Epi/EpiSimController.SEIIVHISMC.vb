@@ -264,7 +264,9 @@ Partial Friend Class EpiSimController
                             StageSumW = 0#
                             ' The weight is the prior density divided by the previous weights
                             ' summed against the normal kernel density. The kernel covers eps and
-                            ' Nt only for model 3, to match which parameters were perturbed.
+                            ' Nt only for model 3, to match which parameters were perturbed. Only
+                            ' previous particles of the same HI and transmission models count, as
+                            ' the models are copied unchanged and no other particle can propose it.
                             For j = 0 To NParticles - 1
                                 tmpW = TempW(j, i - 1)
                                 If CurTransModel = 3 Then
@@ -272,7 +274,7 @@ Partial Friend Class EpiSimController
                                 Else
                                     tmpW = tmpW * MathFunctions.DensityNormalDistribution(TransCntOutStages(1, j, i - 1), TransCntOutStages(1, Particle, i), KRho)
                                 End If
-                                StageSumW = StageSumW + tmpW
+                                If TransCntOutStages(0, j, i - 1) = CurHIModel AndAlso TransCntOutStages(3, j, i - 1) = CurTransModel Then StageSumW = StageSumW + tmpW
                             Next
 
                             ' The prior density is recomputed to suit the current model, because

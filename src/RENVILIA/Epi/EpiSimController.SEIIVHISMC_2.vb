@@ -330,9 +330,11 @@ Namespace RENVILIA.Epi
                                     ' Each previous particle adds its weight times the normal
                                     ' densities of moving from it to the new rho and beta, using
                                     ' the same KRho and KBeta as the perturbation. Dividing the
-                                    ' constant prior a1 by this sum gives the new weight.
+                                    ' constant prior a1 by this sum gives the new weight. Only
+                                    ' previous particles of the same HI model count, as the model is
+                                    ' copied unchanged and no other particle can propose it.
                                     Kernel = Weights(i, s - 1) * MathFunctions.DensityNormalDistribution(Particles(1, i, s - 1), Particles(1, k, s), KRho) * MathFunctions.DensityNormalDistribution(Particles(4, i, s - 1), Particles(4, k, s), KBeta)
-                                    Numerator = Numerator + Kernel
+                                    If Particles(0, i, s - 1) = ParamP Then Numerator = Numerator + Kernel
                                 Next
 
                                 '---the denominator is based on the uniform prior distributions of rho and beta,
