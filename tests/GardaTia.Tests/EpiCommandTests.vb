@@ -99,11 +99,15 @@ Public Class EpiCommandTests
         Assert.All(counts, Sub(r) Assert.InRange(CInt(r(1)) + CInt(r(2)), 0, 32))
     End Sub
 
-    <Fact>
-    Public Sub Valvatec4ClosesItsRawFilesWhenARunFailsOrIsCancelled()
-        Dim command = "epi.stochsimvalvatec4(out=""" & Out("v4") & """, iterations=3, duration=10, timestep=1, propimmune=0.2, " & SEI & ");"
+    <Theory>
+    <InlineData("epi.stochsimvalvatec1", "ne=0")>
+    <InlineData("epi.stochsimvalvatec2", "exposslow=0.1, propslow=0.3")>
+    <InlineData("epi.stochsimvalvatec4", "propimmune=0.2")>
+    <InlineData("epi.stochsimseir", "nr=0")>
+    Public Sub StreamedModelsCloseTheirRawFilesWhenARunFailsOrIsCancelled(model As String, args As String)
+        Dim command = model & "(out=""" & Out("v4") & """, iterations=3, duration=10, timestep=1, " & args & ", " & SEI & ");"
         ' The debug file's folder does not exist, so the first run fails with the raw files open.
-        Assert.ThrowsAny(Of Exception)(Sub() program.Submit(command.Replace("propimmune", "debug=""" & Out("none") & "/debug.txt"", propimmune")))
+        Assert.ThrowsAny(Of Exception)(Sub() program.Submit(command.Replace("timestep=1,", "timestep=1, debug=""" & Out("none") & "/debug.txt"",")))
         ' Stop (the cancel flag) ends the run after the first simulation: its rows are kept.
         program.OnUi(Sub() Initialization.G_CANCEL_ALL_PROCESSING = True)
         Try

@@ -306,6 +306,13 @@ Namespace RENVILIA.Epi
         ' Runs on every exit, including the cancellation return and rethrown exceptions, so
         ' progress always ends at 0.
         InformProgress(0)
+        ' A failed run leaves the raw files open as well; close them so their rows are kept and a
+        ' later run can write them again.
+        If Not swn Is Nothing Then swn.Close()
+        If Not swe Is Nothing Then swe.Close()
+        If Not swi Is Nothing Then swi.Close()
+        If Not sws Is Nothing Then sws.Close()
+        If Not swp Is Nothing Then swp.Close()
       End Try
     End Function
 
@@ -532,6 +539,14 @@ Namespace RENVILIA.Epi
         Throw
       Finally
         InformProgress(0)
+        ' A failed run leaves the files open as well; close them so their rows are kept and a
+        ' later run can write them again.
+        If Not swn Is Nothing Then swn.Close()
+        If Not swe Is Nothing Then swe.Close()
+        If Not swi Is Nothing Then swi.Close()
+        If Not sws Is Nothing Then sws.Close()
+        If Not swp Is Nothing Then swp.Close()
+        If Not swd Is Nothing Then swd.Close()
       End Try
     End Function
 

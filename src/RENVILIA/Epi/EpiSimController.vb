@@ -414,6 +414,13 @@ Partial Friend Class EpiSimController
             Throw
         Finally
             InformProgress(0)
+            ' A failed run leaves the raw files open as well; close them so their rows are kept
+            ' and a later run can write them again.
+            If Not SW3 Is Nothing Then SW3.Close()
+            If Not SW3a Is Nothing Then SW3a.Close()
+            If Not SW3b Is Nothing Then SW3b.Close()
+            If Not SW3c Is Nothing Then SW3c.Close()
+            If Not SW3d Is Nothing Then SW3d.Close()
         End Try
     End Function
 
@@ -832,6 +839,13 @@ Partial Friend Class EpiSimController
             Throw
         Finally
             InformProgress(0)
+            ' A failed run leaves the raw files open as well; close them so their rows are kept
+            ' and a later run can write them again.
+            If Not SW3 Is Nothing Then SW3.Close()
+            If Not SW3a Is Nothing Then SW3a.Close()
+            If Not SW3b Is Nothing Then SW3b.Close()
+            If Not SW3c Is Nothing Then SW3c.Close()
+            If Not SW3d Is Nothing Then SW3d.Close()
         End Try
 
 
