@@ -169,6 +169,7 @@ Friend Class EpiSEIVSpatial
             debug.WriteLine("TIME,S,E,I,V,Event")
             ReDim TimeLog(10000)
             ReDim EventLog(10000)
+            EventCnt = 0
 
             Dim rates(,) As Double
             ' Thirteen event columns, 0 to 12, matching the Select Case below.
@@ -374,7 +375,7 @@ Friend Class EpiSEIVSpatial
                     End Select
 
                     ' The logs start with 10001 slots and grow when full. EventCnt runs across all
-                    ' iterations.
+                    ' iterations of this Calc.
                     If EventCnt > TimeLog.GetUpperBound(0) Then
                         ReDim Preserve TimeLog(TimeLog.GetUpperBound(0) + 1000)
                         ReDim Preserve EventLog(TimeLog.GetUpperBound(0) + 1000)
