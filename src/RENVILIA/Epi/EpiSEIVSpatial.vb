@@ -232,12 +232,12 @@ Friend Class EpiSEIVSpatial
                         rates(j, 3) = nS(j) * rWIC
 
                         ' Transmission into village j sums over every village r that currently has
-                        ' infectious animals, weighted by Beta(j, r). rTC1 applies until TCTime
-                        ' has passed since tcStartTime(j), then rTC2.
+                        ' infectious animals, weighted by Beta(j, r). From each village r, rTC1
+                        ' applies until TCTime has passed since tcStartTime(r), then rTC2.
                         TotN = 0
                         For r = 0 To VlgCnt - 1
                             If tcVal(r) Then
-                                If currTime - tcStartTime(j) >= TCTime Then
+                                If currTime - tcStartTime(r) >= TCTime Then
                                     TotN += rTC2 * Beta(j, r) * nS(j) * nI(r)
                                 Else
                                     TotN += rTC1 * Beta(j, r) * nS(j) * nI(r)
