@@ -74,6 +74,17 @@ Public Class SimulationCommandTests
         For Each series In Directory.GetFiles(folder, "Sim*_iter*_timeseries.csv")
             Assert.Contains(Rows(series), Function(r) CInt(r(3)) > 1)
         Next
+
+        ' Every village starts infectious, and with tcprop=0 each transmits only for tctime=5 from
+        ' its own onset: past time 5 only a village that became infectious again infects, and it also
+        ' infects villages with no infectious animal.
+        Dim late As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "rabies1late")).FullName
+        File.WriteAllLines(Path.Combine(late, "villages.csv"), {"VID,X,Y,S,E,I,V,K,INC", "1,0,0,20,1,1,0,0,0", "2,0,0,20,0,0,0,0,0", "3,0,0,20,0,0,0,0,0"})
+        File.WriteAllLines(Path.Combine(late, "occupancy.csv"), {"T1,T2,T3,T4", "1,1,1,1", "1,1,1,1", "1,1,1,1"})
+        program.Submit("simrabies1(infile=""" & Path.Combine(late, "villages.csv") & """, occfile=""" & Path.Combine(late, "occupancy.csv") & """, iters=2, dur=20, interval=5, divisions=1, rdd=1, rei=0.2, rd=0.01, kmin=0, kmax=0, rtc1min=0.05, rtc1max=0.05, tcprop=0, tctime=5, outfolder=""" & late & """, outprefix=""rab"", debug=TRUE);")
+        ' Debug rows are ITER,VILLAGEINDEX,TIME,S,E,I,NTotal,Event; an event's rates are those at the previous row's time.
+        Dim events As String()() = Directory.GetFiles(late, "rab_SimCnt*_debug.csv").SelectMany(Function(f) Rows(f)).ToArray()
+        Assert.Contains(Enumerable.Range(1, events.Length - 1), Function(k) events(k)(7) = "1" AndAlso events(k)(5) = "0" AndAlso events(k)(0) = events(k - 1)(0) AndAlso CDbl(events(k - 1)(2)) >= 5)
     End Sub
 
     <Fact>

@@ -340,8 +340,8 @@ Namespace RENVILIA.Epi
                                 If InfBool(j) = True Then
                                     ' Only villages j flagged in InfBool contribute. The constant
                                     ' switches from rTC1 to rTC2 once TCTime has passed since
-                                    ' tInf(i), the time recorded for village i.
-                                    If currTime - tInf(i) >= TCTime Then
+                                    ' tInf(j), the time recorded for the source village j.
+                                    If currTime - tInf(j) >= TCTime Then
                                         MMOIInf += (rTC2 * Beta(i, j) * nS(i) * nI(j))
                                     Else
                                         MMOIInf += (rTC1 * Beta(i, j) * nS(i) * nI(j))
@@ -797,7 +797,7 @@ Namespace RENVILIA.Epi
                             MMOIInf = 0                                                   'Susceptible->Exposed due to internal sources
                             For j As Integer = 0 To VlgCnt - 1
                                 If InfBool(j) = True Then
-                                    If currTime - tInf(i) >= TCTime Then
+                                    If currTime - tInf(j) >= TCTime Then
                                         MMOIInf += (rTC2 * Beta(i, j) * nS(i) * nI(j))
                                     Else
                                         MMOIInf += (rTC1 * Beta(i, j) * nS(i) * nI(j))
