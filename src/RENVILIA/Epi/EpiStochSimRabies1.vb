@@ -496,6 +496,9 @@ Namespace RENVILIA.Epi
                     Dim BracketOutput As BinaryArrayPairSumsOfSquares = _
                         New BinaryArrayPairSumsOfSquares(IncidenceCount, DELog(RepCnt).BinaryInfected)
                     SummaryStats(RepCnt) = BracketOutput.SumsOfSquares
+                    ' The statistic compares village (row) totals, so the summary file shows it as
+                    ' SSR. This model has no column statistic, and SSC stays 0.
+                    SummaryStats2(RepCnt, 0) = SummaryStats(RepCnt)
 
                 Next    'Next RepCnt iteration
 
