@@ -100,14 +100,14 @@ Friend Class EpiSimpleSEIRVModel
           ' Mass-action transmission. With rSE = 0.001, S = 990 and I = 10, the rate is 9.9.
           myRates(0) = rSE * nS * nI
           myRates(1) = rEI * nE
-          myRates(2) = rDD * nI
+          myRates(2) = (rR + rDD) * nI
           'Calculate the event rates
           'Calculate total rate
           mySum = 0.0
           For i = 0 To myRates.GetUpperBound(0)
             mySum += myRates(i)
           Next i
-          ' A total of 0 means no event can happen, e.g. with rDD = 0 once S and E are empty.
+          ' A total of 0 means no event can happen, e.g. with rR and rDD 0 once S and E are empty.
           If mySum = 0 Then Exit Do
           'Normalize the rates
           For i = 0 To myRates.GetUpperBound(0)
