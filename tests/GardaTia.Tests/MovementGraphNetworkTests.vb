@@ -453,7 +453,24 @@ Public Class MovementGraphNetworkTests
             {"ANIMAL", New Object() {"A4", "B9"}}, {"DAY", New Object() {New DateTime(2021, 3, 1), New DateTime(2021, 3, 2)}}, {"EAST", New Object() {1.5, 2.5}}, {"NORTH", New Object() {10.0, 20.0}}})
         Assert.Contains("2 records imported.", program.SubmitLicensed("lts.import(in=""tags.dbf"", out=""tags.mdb"", table=""fixes"", agentfield=""ANIMAL"", datefield=""DAY"", xfield=""EAST"", yfield=""NORTH"");"))
         Assert.Equal({"A4", "B9"}, Query(OutFile("tags.mdb"), "SELECT AGENTID FROM fixes ORDER BY RECID").Select(Function(r) r(0).ToString()))
+        ' Under a culture with a decimal comma the coordinates are written as numbers all the same.
+        Assert.Contains("3 records imported.", SubmitWithDecimalComma("lts.import(in=""gps.dbf"", out=""comma.mdb"", table=""fixes"", agentfield=""ANIMAL"", datefield=""DAY"", timefield=""HOUR"", xfield=""EAST"", yfield=""NORTH"");"))
+        Assert.Equal({1.5, 2.5, 3.5}, Query(OutFile("comma.mdb"), "SELECT X FROM fixes ORDER BY RECID").Select(Function(r) CDbl(r(0))))
     End Sub
+
+    ''' <summary>
+    ''' Submits a licence-gated command in German, whose decimal separator is a comma (the culture
+    ''' flows from this thread into the program's thread with each call).
+    ''' </summary>
+    Private Function SubmitWithDecimalComma(commandText As String) As String
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Return program.SubmitLicensed(commandText)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Function
 
     <Fact>
     Public Sub LtsMovementParametersFillsEachFixsStepAndInterval()
@@ -466,6 +483,11 @@ Public Class MovementGraphNetworkTests
         Assert.Equal({-999, 100, 100, -999, 600}, rows.Select(Function(r) CInt(r(3))))
         Assert.Equal({0.05, 0.06, -999, System.Math.Round(10 / 600, 6), -999}, rows.Select(Function(r) System.Math.Round(CDbl(r(4)), 6)))
         Assert.Equal({-999.0, -0.6435, -999.0, -999.0, -999.0}, rows.Select(Function(r) System.Math.Round(CDbl(r(5)), 4)))
+        ' Under a culture with a decimal comma the rates and angles are written as numbers all the same.
+        Query(database, "UPDATE fixes SET MOVERATE = NULL, TURNANGLE = NULL")
+        Assert.Contains("5 records updated.", SubmitWithDecimalComma("lts.movementparameters(in=""track.mdb"", table=""fixes"");"))
+        Assert.Equal({0.05, 0.06, -999, System.Math.Round(10 / 600, 6), -999}, Query(database, "SELECT MOVERATE FROM fixes ORDER BY AGENTID, LOCDATE").Select(Function(r) System.Math.Round(CDbl(r(0)), 6)))
+        Assert.Equal({-0.6435}, Query(database, "SELECT TURNANGLE FROM fixes WHERE TURNANGLE <> -999").Select(Function(r) System.Math.Round(CDbl(r(0)), 4)))
     End Sub
 
     <Fact>

@@ -266,6 +266,9 @@ Namespace RENVILIA.AOAnalysis
 
             Dim sSQL As String
             Dim cC As OleDbConnection
+            ' Numbers are written in the invariant culture, so a decimal comma cannot split one
+            ' value into two.
+            Dim inv As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
             Try
                 Dim pFPt As IPoint
@@ -337,7 +340,7 @@ Namespace RENVILIA.AOAnalysis
                     ' to parse the result.
                     sAgentID = sAgentID & ", '" & dDate.ToString("dd MMM yyyy HH:mm:ss") & "'"
 
-                    sAgentID = sAgentID & ", " & pR.Value(iFldX) & ", " & pR.Value(iFldY)
+                    sAgentID = sAgentID & ", " & Convert.ToString(pR.Value(iFldX), inv) & ", " & Convert.ToString(pR.Value(iFldY), inv)
 
                     If bInLatLon = True Then
                         pFPt = New ESRI.ArcGIS.Geometry.PointClass
@@ -346,7 +349,7 @@ Namespace RENVILIA.AOAnalysis
                         ' Project converts the point in place from the input to the output
                         ' reference, so X and Y below are map coordinates.
                         pFPt.Project(pSRef2)
-                        sAgentID = sAgentID & ", " & pFPt.X & ", " & pFPt.Y
+                        sAgentID = sAgentID & ", " & pFPt.X.ToString(inv) & ", " & pFPt.Y.ToString(inv)
                     End If
 
                     If FldIndex_Other.Length <> 0 Then
@@ -358,7 +361,7 @@ Namespace RENVILIA.AOAnalysis
                                     dDate = pR.Value(FldIndex_Other(k))
                                     sAgentID = sAgentID & ", '" & dDate.ToString("dd MMM yyyy HH:mm:ss") & "'"
                                 Case Else
-                                    sAgentID = sAgentID & ", " & pR.Value(FldIndex_Other(k))
+                                    sAgentID = sAgentID & ", " & Convert.ToString(pR.Value(FldIndex_Other(k)), inv)
                             End Select
                         Next
                     End If
@@ -408,6 +411,8 @@ Falsch:
 
             Dim oldAgentID As String = ""
             Dim nowAgentID As String = ""
+            ' Numbers are written in the invariant culture, so a decimal comma cannot break the SQL.
+            Dim inv As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
             Try
                 ' TIMEINTVLF and TIMEINTVLB hold seconds to the next and previous fix of the same
@@ -493,7 +498,7 @@ Falsch:
 
                 End If
 
-                sSQL = "UPDATE " & sOutTable & " SET TIMEINTVLF=" & iTimeIntvlF & ", TIMEINTVLB=-999, STEPLENGTH=" & dblStepLen & ", TURNANGLE=-999, MOVERATE=" & dblMoveRate & " WHERE " & sFldRecID & "=" & iRecIDs(0)
+                sSQL = "UPDATE " & sOutTable & " SET TIMEINTVLF=" & iTimeIntvlF & ", TIMEINTVLB=-999, STEPLENGTH=" & dblStepLen.ToString(inv) & ", TURNANGLE=-999, MOVERATE=" & dblMoveRate.ToString(inv) & " WHERE " & sFldRecID & "=" & iRecIDs(0)
                 pCmd = New OleDbCommand(sSQL, cC)
                 pCmd.ExecuteNonQuery()
 
@@ -517,7 +522,7 @@ Falsch:
                         End If
 
                         sSQL = "UPDATE " & sOutTable & " SET TIMEINTVLF=" & iTimeIntvlF & ", TIMEINTVLB=" & iTimeIntvlB & _
-                               ", STEPLENGTH=" & dblStepLen & ", TURNANGLE=" & dblTurnAngl & ", MOVERATE=" & dblMoveRate & _
+                               ", STEPLENGTH=" & dblStepLen.ToString(inv) & ", TURNANGLE=" & dblTurnAngl.ToString(inv) & ", MOVERATE=" & dblMoveRate.ToString(inv) & _
                                " WHERE " & sFldRecID & "=" & iRecIDs(i)
                         pCmd = New OleDbCommand(sSQL, cC)
                         pCmd.ExecuteNonQuery()
