@@ -488,6 +488,14 @@ Public Class MovementGraphNetworkTests
         Assert.Contains("5 records updated.", SubmitWithDecimalComma("lts.movementparameters(in=""track.mdb"", table=""fixes"");"))
         Assert.Equal({0.05, 0.06, -999, System.Math.Round(10 / 600, 6), -999}, Query(database, "SELECT MOVERATE FROM fixes ORDER BY AGENTID, LOCDATE").Select(Function(r) System.Math.Round(CDbl(r(0)), 6)))
         Assert.Equal({-0.6435}, Query(database, "SELECT TURNANGLE FROM fixes WHERE TURNANGLE <> -999").Select(Function(r) System.Math.Round(CDbl(r(0)), 4)))
+        ' A table of one fix, and an empty table.
+        Dim oneFix = InFile("one.mdb")
+        Query(oneFix, "CREATE TABLE fixes (RECID INTEGER PRIMARY KEY AUTOINCREMENT, AGENTID INTEGER, LOCDATE DATETIME, X FLOAT, Y FLOAT)")
+        Query(oneFix, "INSERT INTO fixes (AGENTID, LOCDATE, X, Y) VALUES (1, '2020-05-01 10:00:00', 0, 0)")
+        Assert.Contains("1 records updated.", program.SubmitLicensed("lts.movementparameters(in=""one.mdb"", table=""fixes"");"))
+        Assert.Equal({-999.0, -999.0, -999.0, -999.0, -999.0}, Query(oneFix, "SELECT STEPLENGTH, TIMEINTVLF, TIMEINTVLB, MOVERATE, TURNANGLE FROM fixes")(0).Select(Function(v) CDbl(v)))
+        Query(oneFix, "DELETE FROM fixes")
+        Assert.Contains("0 records updated.", program.SubmitLicensed("lts.movementparameters(in=""one.mdb"", table=""fixes"");"))
     End Sub
 
     <Fact>

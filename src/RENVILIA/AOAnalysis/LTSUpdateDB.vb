@@ -431,6 +431,8 @@ Falsch:
                 ' The arrays below are sized from this count, one slot per row read by the sorted
                 ' query.
                 iRC = pCmd.ExecuteScalar
+                ' An empty table has no row to update.
+                If iRC = 0 Then Return 0
 
                 Dim iTimeIntvlF As Integer
                 Dim dblStepLen As Double
@@ -481,8 +483,8 @@ Falsch:
                 StatusMessage = "Calculating parameters..."
 
                 ' The first row has no earlier fix. Only its forward values can be set, so
-                ' TIMEINTVLB and TURNANGLE are -999.
-                If iGrpCnt(0) = iGrpCnt(1) Then
+                ' TIMEINTVLB and TURNANGLE are -999. A single row has no forward values either.
+                If iRC > 1 AndAlso iGrpCnt(0) = iGrpCnt(1) Then
                     ' For example, 10:00:00 to 10:30:00 gives 1800 seconds. A step of 900 units
                     ' over that time gives a rate of 0.5 per second.
                     iTimeIntvlF = System.Math.Abs(DateDiff(DateInterval.Second, dDate(0), dDate(1)))
@@ -542,12 +544,13 @@ Falsch:
 
                 Next i
 
-                ' After the loop, i is iRC - 1, the last row, which never has a following fix.
-                sSQL = "UPDATE " & sOutTable & " SET TIMEINTVLF=-999, TIMEINTVLB=" & iTimeIntvlB & ", STEPLENGTH=-999, TURNANGLE=-999, MOVERATE=-999 WHERE " & sFldRecID & "=" & iRecIDs(i)
+                ' The last row, iRC - 1, never has a following fix. A single row is the first row
+                ' as well, and gets the same -999 values again.
+                sSQL = "UPDATE " & sOutTable & " SET TIMEINTVLF=-999, TIMEINTVLB=" & iTimeIntvlB & ", STEPLENGTH=-999, TURNANGLE=-999, MOVERATE=-999 WHERE " & sFldRecID & "=" & iRecIDs(iRC - 1)
                 pCmd = New OleDbCommand(sSQL, cC)
                 pCmd.ExecuteNonQuery()
-                ' i now equals iRC and is returned as the number of rows updated.
-                i += 1
+                ' i is returned as the number of rows updated.
+                i = iRC
 
 
             Catch ex As Exception
