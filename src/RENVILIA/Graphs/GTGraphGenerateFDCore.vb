@@ -345,6 +345,18 @@ Friend Class GTGraphGenerateFDCore
                 Throw
             End If
         Finally
+            ' A cancel or an error leaves no output class in load-only mode or in an edit session.
+            ' A class stopped already, or never started, is left as it is.
+            If bWriteOutput Then
+                FCIN.StopLoadOnlyMode()
+                FCIN.StopEditing()
+                FCIE.StopLoadOnlyMode()
+                FCIE.StopEditing()
+            End If
+            If bWriteLOSPolys Then
+                FCIL.StopLoadOnlyMode()
+                FCIL.StopEditing()
+            End If
             ReleaseCOMObject(F)
             ReleaseCOMObject(FB)
             ReleaseCOMObject(FC)
