@@ -317,12 +317,15 @@ Friend Class CGPolygon
 
                 Next I
 
+                ' Neither arc took the segment and the open polygon exists already, so the
+                ' segment is placed nowhere.
+                Return False
+
             End If
 
         End If
 
-        ' True is returned on every path, so the result does not say whether the segment was
-        ' placed.
+        ' The segment was placed on an arc or in the new open polygon.
         Return True
 
     End Function
