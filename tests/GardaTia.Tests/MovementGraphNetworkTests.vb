@@ -164,6 +164,17 @@ Public Class MovementGraphNetworkTests
         Dim xml = XDocument.Load(OutFile("square.xml"))
         Assert.Equal("10", xml.Root.Element("EdgeCnt").Value)
         Assert.Equal({"1", "2", "3", "4"}, xml.Root.Element("NodeEID").Elements().Select(Function(e) e.Value))
+        ' The extent is that of the nodes, not widened to the origin.
+        File.WriteAllLines(InFile("farnodes.txt"), {"NID,X,Y", "1,100,200", "2,150,260"})
+        File.WriteAllLines(InFile("faredges.txt"), {"EID,FROM,TO,W,TWOWAY", "1,1,2,1,T"})
+        program.SubmitLicensed("graph.generate(nodefile=""farnodes.txt"", edgefile=""faredges.txt"", distanceweighted=FALSE, out=""far.xml"");")
+        xml = XDocument.Load(OutFile("far.xml"))
+        Assert.Equal({"100", "150", "200", "260"}, {"ExtentMinX", "ExtentMaxX", "ExtentMinY", "ExtentMaxY"}.Select(Function(n) xml.Root.Element(n).Value))
+        ' A graph of one node has no edges to sort and is written.
+        File.WriteAllLines(InFile("onenode.txt"), {"NID,X,Y", "7,100,200"})
+        Dim run = Threading.Tasks.Task.Run(Function() program.SubmitLicensed("graph.generate(nodefile=""onenode.txt"", edgefile=""faredges.txt"", out=""one.xml"");"))
+        Assert.True(run.Wait(TimeSpan.FromMinutes(1)), "graph.generate did not finish")
+        Assert.Equal("1", XDocument.Load(OutFile("one.xml")).Root.Element("NodeCnt").Value)
     End Sub
 
     <Fact>

@@ -80,10 +80,13 @@ Namespace RENVILIA.Graphs
         Array.Copy(NodeWeight, Result.NodeWeight, NodeWeight.Length)
         ReDim Result.EdgeEID(EdgeEID.GetUpperBound(0))
         Array.Copy(EdgeEID, Result.EdgeEID, EdgeEID.Length)
-        ReDim Result.LUTEdgesF(LUTEdgesF.GetUpperBound(0))
-        Array.Copy(LUTEdgesF, Result.LUTEdgesF, LUTEdgesF.Length)
-        ReDim Result.LUTEdgesT(LUTEdgesT.GetUpperBound(0))
-        Array.Copy(LUTEdgesT, Result.LUTEdgesT, LUTEdgesT.Length)
+        ' The lookup tables exist only once PerformEdgeTableOptimization has built them.
+        If LUTEdgesF IsNot Nothing Then
+            ReDim Result.LUTEdgesF(LUTEdgesF.GetUpperBound(0))
+            Array.Copy(LUTEdgesF, Result.LUTEdgesF, LUTEdgesF.Length)
+            ReDim Result.LUTEdgesT(LUTEdgesT.GetUpperBound(0))
+            Array.Copy(LUTEdgesT, Result.LUTEdgesT, LUTEdgesT.Length)
+        End If
 
         Result.NodeCnt = NodeCnt
         Result.EdgeCnt = EdgeCnt
@@ -126,11 +129,11 @@ Namespace RENVILIA.Graphs
             NodeWeight(NodeCnt) = Weight
             NodeCnt += 1
             '
-            'Compare for extent
-            If XCoord < ExtentMinX Then ExtentMinX = XCoord
-            If XCoord > ExtentMaxX Then ExtentMaxX = XCoord
-            If YCoord < ExtentMinY Then ExtentMinY = YCoord
-            If YCoord > ExtentMaxY Then ExtentMaxY = YCoord
+            'Compare for extent; the first node sets it
+            If NodeCnt = 1 OrElse XCoord < ExtentMinX Then ExtentMinX = XCoord
+            If NodeCnt = 1 OrElse XCoord > ExtentMaxX Then ExtentMaxX = XCoord
+            If NodeCnt = 1 OrElse YCoord < ExtentMinY Then ExtentMinY = YCoord
+            If NodeCnt = 1 OrElse YCoord > ExtentMaxY Then ExtentMaxY = YCoord
             '
             'Compare for maximum external node identifier value
             If NodeID > MaximumExternalNodeUID Then MaximumExternalNodeUID = NodeID
@@ -287,7 +290,7 @@ Namespace RENVILIA.Graphs
                 iCnt += 1
                 ' The last node index is never searched, because once every other node has been
                 ' pulled forward its edges can only be left at the end.
-                If iCnt = NodeCnt - 1 Then Exit Do
+                If iCnt >= NodeCnt - 1 Then Exit Do
                 System.Windows.Forms.Application.DoEvents()
                 ' On cancel the edges are left partly sorted and the lookup tables are not
                 ' rebuilt.
