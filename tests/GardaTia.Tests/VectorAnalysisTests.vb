@@ -332,6 +332,14 @@ Public Class VectorAnalysisTests
 
         ' The second hole's left-hand edge (x = 20) is the nearest boundary of both trees.
         Assert.Equal({"18,18,2", "17,18,3"}, File.ReadAllLines(Path.Combine(folder, "rk", "debug.csv")).Skip(1).Take(2))
+
+        ' In an L-shaped plot the inner edge y = 10 runs from x = 10 to 20, so the trees are 5 and 4
+        ' from the edge x = 10, not 2 from the line of the edge y = 10.
+        Shapes("lplot", {"POLYGON((0 0, 0 20, 10 20, 10 10, 20 10, 20 0, 0 0))"}, Col("PID", 1))
+        Shapes("ltrees", {"POINT(5 12)", "POINT(6 12)"})
+        Directory.CreateDirectory(Path.Combine(folder, "rkl"))
+        program.SubmitLicensed("ripleysk(in=""ltrees.shp"", poly=""lplot.shp"", uidfield=""PID"", scale=c(1, 2, 1), iters=1, out=""rkl"");")
+        Assert.Equal({"5,12,5", "6,12,4"}, File.ReadAllLines(Path.Combine(folder, "rkl", "debug.csv")).Skip(1).Take(2))
     End Sub
 
     <Fact>

@@ -422,6 +422,12 @@ Done:
     ''' </summary>
     Private Function GetClosestDistance(ByVal SegID As Integer) As Double
         Dim dTmp As Double
+        ' Where the point projects beyond either end, or the segment has no length, the nearest
+        ' point of the segment is an end point rather than a point of the infinite line.
+        dTmp = ((FromX - X1(SegID)) * (X2(SegID) - X1(SegID)) + (FromY - Y1(SegID)) * (Y2(SegID) - Y1(SegID))) / _
+        ((X2(SegID) - X1(SegID)) ^ 2 + (Y2(SegID) - Y1(SegID)) ^ 2)
+        If Not dTmp > 0 Then Return ModVectorTools.DistanceBetweenCoords(FromX, FromY, X1(SegID), Y1(SegID))
+        If dTmp > 1 Then Return ModVectorTools.DistanceBetweenCoords(FromX, FromY, X2(SegID), Y2(SegID))
         '
         dTmp = (Y1(SegID) - Y2(SegID)) * FromX + _
         (X2(SegID) - X1(SegID)) * FromY + _
