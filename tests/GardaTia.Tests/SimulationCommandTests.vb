@@ -59,6 +59,18 @@ Public Class SimulationCommandTests
             Next
         Next
         Assert.Equal(8, Directory.GetFiles(folder, "Sim*_iter*_timeseries.csv").Length)
+
+        ' Only villages 2 and 3 have no infectious animal, so they get the seeded ones; with no
+        ' susceptibles, deaths or onset they have no event, and their seeds show in every step.
+        Dim seeded As String = Directory.CreateDirectory(Path.Combine(program.WorkFolder, "rabies1seeded")).FullName
+        File.WriteAllLines(Path.Combine(seeded, "villages.csv"), {"VID,X,Y,S,E,I,V,K,INC", "1,0,0,20,1,1,0,0,0", "2,0,0,0,1,0,0,0,0", "3,0,0,0,1,0,0,0,0", "4,0,0,0,0,1,0,0,0", "5,0,0,0,0,1,0,0,0"})
+        File.WriteAllLines(Path.Combine(seeded, "occupancy.csv"), {"T1,T2,T3,T4", "1,1,1,1", "1,1,1,1", "1,1,1,1", "1,1,1,1", "1,1,1,1"})
+        Assert.Contains("Simulations complete.", program.Submit("simrabies1(infile=""" & Path.Combine(seeded, "villages.csv") & """, occfile=""" & Path.Combine(seeded, "occupancy.csv") & """, iters=1, dur=20, interval=5, divisions=1, rdd=0, rei=0, rd=0.01, kmin=0, kmax=0, rtc1min=0.05, rtc1max=0.05, tcprop=1, tctime=5, outfolder=""" & seeded & """, outprefix=""rab"");"))
+        For Each series In Directory.GetFiles(seeded, "Sim*_iter*_timeseries.csv")
+            Dim seededRows As String()() = Rows(series).Where(Function(r) r(0) = "2" OrElse r(0) = "3").ToArray()
+            Assert.Equal(8, seededRows.Length)
+            Assert.All(seededRows, Sub(r) Assert.Equal("1", r(4)))
+        Next
     End Sub
 
     <Fact>

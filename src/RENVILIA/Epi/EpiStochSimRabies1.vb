@@ -788,8 +788,8 @@ Namespace RENVILIA.Epi
                         InfBool(i) = nI(i) > 0
                     Next i
 
-                    'Initialize the output event log
-                    ELog(RepCnt) = New EventLogMultisiteSEIRV(VlgCnt, initnS, initnE, initnI, Nothing, Nothing, initN)
+                    'Initialize the output event log with the seeded state, as copies because the log keeps the arrays it is given
+                    ELog(RepCnt) = New EventLogMultisiteSEIRV(VlgCnt, CType(nS.Clone(), Integer()), CType(nE.Clone(), Integer()), CType(nI.Clone(), Integer()), Nothing, Nothing, initN)
                     bExitLoops = False
                     currTime = 0
 
