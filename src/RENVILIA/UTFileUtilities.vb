@@ -50,7 +50,7 @@ Namespace RENVILIA
             If sPath = "" Then Return "File has not been specified"
 
             If System.IO.File.Exists(sPath) Then
-                fs = New System.IO.FileStream(sPath, System.IO.FileMode.Open)
+                fs = New System.IO.FileStream(sPath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 sr = New System.IO.StreamReader(fs)
                 lLine = 0
                 sLine = ""
@@ -122,7 +122,7 @@ Namespace RENVILIA
             If sPath = "" Then Return -1
 
             If System.IO.File.Exists(sPath) Then
-                fs = New System.IO.FileStream(sPath, System.IO.FileMode.Open)
+                fs = New System.IO.FileStream(sPath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 sr = New System.IO.StreamReader(fs)
                 lLine = 0
                 sLine = ""
@@ -198,7 +198,7 @@ Namespace RENVILIA
             If System.IO.File.Exists(sNewFile2) Then Return False
 
             If System.IO.File.Exists(sPath) Then
-                fs1 = New System.IO.FileStream(sPath, System.IO.FileMode.Open)
+                fs1 = New System.IO.FileStream(sPath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 sr1 = New System.IO.StreamReader(fs1)
                 lLine = 0
                 bError = False
@@ -279,7 +279,7 @@ Namespace RENVILIA
             If System.IO.File.Exists(sNewFile) Then Return False
 
             If System.IO.File.Exists(sPath) Then
-                fs1 = New System.IO.FileStream(sPath, System.IO.FileMode.Open)
+                fs1 = New System.IO.FileStream(sPath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 sr1 = New System.IO.StreamReader(fs1)
                 lLine = 0
                 bError = False
@@ -357,7 +357,7 @@ Namespace RENVILIA
             End If
 
             If System.IO.File.Exists(sPath) Then
-                fsIn = New System.IO.FileStream(sPath, System.IO.FileMode.Open)
+                fsIn = New System.IO.FileStream(sPath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 srIn = New System.IO.StreamReader(fsIn)
                 lLine = 0
                 lCount = 0
@@ -542,7 +542,7 @@ Namespace RENVILIA
                     swOut.WriteLine(vbCr)
                     For j = 1 To FileList.GetUpperBound(0)
                         InformProgress(Int((j + 1) * 100 / FileList.Length))
-                        fsIn = New System.IO.FileStream(FileList(j), System.IO.FileMode.Open)
+                        fsIn = New System.IO.FileStream(FileList(j), System.IO.FileMode.Open, System.IO.FileAccess.Read)
                         srIn = New System.IO.StreamReader(fsIn)
                         If SkipFirstLine Then
                             'Read and discard the first line (header)

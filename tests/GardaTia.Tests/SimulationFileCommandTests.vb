@@ -156,6 +156,10 @@ Public Class SimulationFileCommandTests
         Dim log As String = program.Submit("file.readlines(in=""lines.txt"", startline=3, endline=5);")
         Assert.Contains("2,v2<br>3,v3<br>4,v4<br>", log)
         Assert.DoesNotContain("5,v5", log)
+        ' A file that another program holds open for reading is read as well.
+        Using reader As New FileStream(Path.Combine(program.WorkFolder, "readlines", "lines.txt"), FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.Contains("2,v2<br>3,v3<br>4,v4<br>", program.Submit("file.readlines(in=""lines.txt"", startline=3, endline=5);"))
+        End Using
     End Sub
 
     <Fact>
