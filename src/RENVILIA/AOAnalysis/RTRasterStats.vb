@@ -297,6 +297,8 @@ Friend Class RTRasterStats
         Dim pUpperLeft As IPnt = Nothing
         Dim pCursorPoint As IPnt = Nothing
         Dim lNoData, plNoDataHabitat As Integer
+        Dim PolyArray() As Boolean
+        Dim lInside As Integer = 0
 
         Try
 
@@ -343,9 +345,12 @@ Friend Class RTRasterStats
                 pUpperLeft.SetCoords(lLeft, lYPos)
                 'read into pixelblock
                 pRawPixels.Read(pUpperLeft, pPixelBlock)
+                ' Only cells whose centre lies inside the polygon count, as in GetThematicRasterSummary.
+                PolyArray = GetPolyRasterArray(pPoly, pRP, lLeft, lRight, lYPos)
                 'read values out of pixelblock, assigning them to the count
                 For lXPos = 0 To (lRight - lLeft)
-                    If (pPixelBlock.GetVal(0, lXPos, 0) Is Nothing) = False Then
+                    If PolyArray(lXPos) Then lInside += 1
+                    If (pPixelBlock.GetVal(0, lXPos, 0) Is Nothing) = False AndAlso PolyArray(lXPos) Then
                         ' lNoData counts cells that return a value, and dCount counts those whose
                         ' floored value is 1.
                         lNoData = lNoData + 1
@@ -355,10 +360,10 @@ Friend Class RTRasterStats
             Next lYPos
 
             If ExcludeNoData = False Then
-                ' When NoData cells are kept, the denominator is the full window. For example,
-                ' with 4 columns by 3 rows, 9 valued cells and 6 ones, the result is 6/9 = 0.667
-                ' when excluding and 6/12 = 0.5 when keeping.
-                lNoData = (lBottom - lTop + 1) * (lRight - lLeft + 1)
+                ' When NoData cells are kept, the denominator is every cell inside the polygon.
+                ' For example, with 12 cells inside, 9 valued cells and 6 ones, the result is
+                ' 6/9 = 0.667 when excluding and 6/12 = 0.5 when keeping.
+                lNoData = lInside
             End If
 
             ' The / operator yields a Double, so a window with no valued cells gives 0 / 0 = NaN
@@ -442,6 +447,8 @@ Friend Class RTRasterStats
                         lBottom = Int((pRP.Extent.Envelope.YMax - (pPointCollection.Point(lXPos).Y) + (pRP.MeanCellSize.Y / 2 - 0.000001)) / pRP.MeanCellSize.Y)
                         lLeft = Int(((pPointCollection.Point(lXPos).X) - pRP.Extent.Envelope.XMin) / pRP.MeanCellSize.X)
                     End If
+                    ' A short segment that passes no cell centre reads no cells.
+                    If lTop < lBottom Then Continue For
 
                     ' The block is one column wide and lTop - lBottom + 1 rows high, starting at
                     ' row lBottom.
@@ -474,6 +481,7 @@ Friend Class RTRasterStats
                         lBottom = Int((pRP.Extent.Envelope.YMax - (pPointCollection.Point(lXPos).Y)) / pRP.MeanCellSize.Y)
                     End If
 
+                    If lRight < lLeft Then Continue For
                     pCursorPoint = New Pnt : pUpperLeft = New Pnt
                     ' The block is one row high and spans columns lLeft to lRight.
                     pCursorPoint.SetCoords(lRight - lLeft + 1, 1)
