@@ -626,14 +626,14 @@ Friend Class RTRasterReader
         If AOICMin < 0 Then
             AOICMin = 0
         End If
-        If AOICMax > lCols Then
-            AOICMax = lCols
+        If AOICMax > lCols - 1 Then
+            AOICMax = lCols - 1
         End If
         If AOIRMin < 0 Then
             AOIRMin = 0
         End If
-        If AOIRMax > lRows Then
-            AOIRMax = lRows
+        If AOIRMax > lRows - 1 Then
+            AOIRMax = lRows - 1
         End If
         If AOICMin > AOICMax Then
             AOICMax = AOICMin
