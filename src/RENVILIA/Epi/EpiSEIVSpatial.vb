@@ -164,7 +164,7 @@ Friend Class EpiSEIVSpatial
             Dim rng As New RandomNumberGenerator(0, 1)
             Dim rng2 As New RandomNumberGenerator
             Dim sInf As String = ""
-            Dim debugF As New System.IO.FileStream("D:\user1\proj\study1\debug.csv", IO.FileMode.Create)
+            Dim debugF As New System.IO.FileStream(AOAnalysis.ModVectorTools.GetTemporaryPath() & "\debug.csv", IO.FileMode.Create)
             Dim debug As New System.IO.StreamWriter(debugF)
             debug.WriteLine("TIME,S,E,I,V,Event")
             ReDim TimeLog(10000)
