@@ -196,9 +196,11 @@ Module ModTableTools
     ''' Returns the index of a field named sName with type pFldType, creating the field when it is
     ''' missing or has another type.
     ''' </summary>
-    Friend Function FindOrCreateField(ByVal FCI As UTFeatureClassInterface, ByVal sName As String, ByVal pFldType As ESRI.ArcGIS.Geodatabase.esriFieldType) As Integer
+    Friend Function FindOrCreateField(ByVal pFC As IFeatureClass, ByVal sName As String, ByVal pFldType As ESRI.ArcGIS.Geodatabase.esriFieldType) As Integer
 
         Try
+            ' The Table functions pass a plain feature class; AddNewField takes it in a wrapper.
+            Dim FCI As New UTFeatureClassInterface With {.FeatureClass = pFC}
 
             'If the existing field's type differs, the field is deleted and recreated. Note: Length is not handled!
             Dim IsNewField As Boolean = True
