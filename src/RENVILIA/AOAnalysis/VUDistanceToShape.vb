@@ -421,19 +421,9 @@ Done:
     ''' Takes the query point from FromX and FromY rather than from parameters.
     ''' </summary>
     Private Function GetClosestDistance(ByVal SegID As Integer) As Double
-        Dim dTmp As Double
-        ' Where the point projects beyond either end, or the segment has no length, the nearest
-        ' point of the segment is an end point rather than a point of the infinite line.
-        dTmp = ((FromX - X1(SegID)) * (X2(SegID) - X1(SegID)) + (FromY - Y1(SegID)) * (Y2(SegID) - Y1(SegID))) / _
-        ((X2(SegID) - X1(SegID)) ^ 2 + (Y2(SegID) - Y1(SegID)) ^ 2)
-        If Not dTmp > 0 Then Return ModVectorTools.DistanceBetweenCoords(FromX, FromY, X1(SegID), Y1(SegID))
-        If dTmp > 1 Then Return ModVectorTools.DistanceBetweenCoords(FromX, FromY, X2(SegID), Y2(SegID))
-        '
-        dTmp = (Y1(SegID) - Y2(SegID)) * FromX + _
-        (X2(SegID) - X1(SegID)) * FromY + _
-        (X1(SegID) * Y2(SegID) - X2(SegID) * Y1(SegID))
-        GetClosestDistance = System.Math.Abs(dTmp / _
-        (System.Math.Pow((X2(SegID) - X1(SegID)) ^ 2 + (Y2(SegID) - Y1(SegID)) ^ 2, 0.5)))
+        ' The distance to the segment itself, so a point that projects beyond either end is
+        ' measured to that end, and a segment of no length to its point.
+        Return New Geometry.CGPointSegmentDistance().DistanceFromPointToSegment(FromX, FromY, X1(SegID), Y1(SegID), X2(SegID), Y2(SegID))
 
     End Function 'GetClosestDistance
 
